@@ -146,7 +146,7 @@ Imports SAPbobsCOM
                 SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, MG2S_SBOClass.clsTools.enSeverity.ERR_, False, "Opération annulée")
                 Throw New ExceptionAnnulation("Gel_Annulation : Impossible d'accéder au contrat de service numéro " & SQL.ToString, False)
             Else
-                oServiceContracts.Status = BoSvcContractStatus.csc_Active
+                oServiceContracts.Status = BoSvcContractStatus.scs_Approved
                 oServiceContracts.CustomerCode = Client
                 ' The DI API Update returns 0 on success, so any non-zero value is an error.
                 If oServiceContracts.Update Then

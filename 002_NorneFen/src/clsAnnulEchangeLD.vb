@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 Imports System.Runtime.Serialization
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 ''' <summary>
 ''' This class reverses a recorded equipment swap on a rental contract. It is serialized so the

@@ -1,8 +1,8 @@
 Imports System.Runtime.Serialization
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
 
 ''' <summary>
 ''' Undo record for ending a rental contract. It is serialized so it can be replayed later, and the

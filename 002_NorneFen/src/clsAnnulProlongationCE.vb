@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports SAPbobsCOM
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
 
 ''' <summary>
 ''' Undo record for extending a maintenance contract. It terminates the contract created by the

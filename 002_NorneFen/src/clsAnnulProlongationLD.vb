@@ -136,7 +136,7 @@ Imports SAPbobsCOM
             ' On supprime le nouveau Contrat créé lors de la prolongation
             If SBOTools.UnLinkServiceContract(Me.NewContractID) AndAlso oServiceContracts.GetByKey(CInt(Me.NewContractID)) Then
                 ' The new contract is terminated, not deleted.
-                oServiceContracts.Status = SAPbobsCOM.BoSvcContractStatus.csc_Terminated
+                oServiceContracts.Status = SAPbobsCOM.BoSvcContractStatus.scs_Terminated
                 oServiceContracts.TerminationDate = Now
 
                 ' Si le contrat ne peut pas être annulé, on arrête la procedure, la transaction est annulée

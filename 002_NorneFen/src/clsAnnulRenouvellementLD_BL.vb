@@ -1,5 +1,5 @@
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib
 
 ''' <summary>
 ''' Undo record for a lease renewal built from delivery notes. It is persisted through

@@ -1,5 +1,5 @@
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib
 
 ''' <summary>
 ''' Undo record for the RenouvellementLD_FE renewal: same steps as the delivery-note variant,

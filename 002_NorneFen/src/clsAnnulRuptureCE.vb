@@ -6,8 +6,8 @@ Imports System.Windows.Forms
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 Imports System.Runtime.InteropServices
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
 
 
 ''' <summary>

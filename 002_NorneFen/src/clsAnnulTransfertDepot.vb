@@ -4,7 +4,7 @@ Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Windows.Forms
 Imports SAPbobsCOM
 
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_SBOClass.SBOTools
 
 ''' <summary>
 ''' Undo of a depot transfer. It has no fields of its own, so serialization only passes the base

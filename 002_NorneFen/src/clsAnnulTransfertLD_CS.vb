@@ -1,4 +1,4 @@
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 ''' <summary>
 ''' Undoes a transfer of a rental contract onto service contracts. The state captured by the

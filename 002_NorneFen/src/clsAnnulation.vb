@@ -3,8 +3,8 @@ Imports System.Runtime.Serialization
 Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.IO
 Imports System.Text
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 
 <Serializable()> _
 Public MustInherit Class clsAnnulation
@@ -838,7 +838,7 @@ Public MustInherit Class clsAnnulation
         objCS.GetByKey(pContractID)
 
         If (Term = True) Then
-            objCS.Status = BoSvcContractStatus.csTerminated
+            objCS.Status = BoSvcContractStatus.scs_Terminated
             objCS.TerminationDate = Now
             objCS.EndDate = Now
             objCS.Remarks = pRemarks
@@ -846,7 +846,7 @@ Public MustInherit Class clsAnnulation
                 objCS.StartDate = objCS.EndDate
             End If
         Else
-            objCS.Status = BoSvcContractStatus.csDraft
+            objCS.Status = BoSvcContractStatus.scs_Draft
             objCS.StartDate = exDateDeb
             objCS.EndDate = exDateFin
             objCS.TerminationDate = Nothing
@@ -921,6 +921,6 @@ Public MustInherit Class clsAnnulation
             End If
             res.MoveNext()
         End While
-        Runtime.InteropServices.Marshal.ReleaseComObject(res)
+        If Runtime.InteropServices.Marshal.IsComObject(res) Then Runtime.InteropServices.Marshal.ReleaseComObject(res)
     End Sub
 End Class

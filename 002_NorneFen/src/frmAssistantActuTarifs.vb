@@ -363,7 +363,7 @@ Module frmAssistantActuTarifs
 
             ' Each quotation object is released every pass so COM objects do not pile up over a
             ' long selection.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pDoc) : pDoc = Nothing
+            If System.Runtime.InteropServices.Marshal.IsComObject(pDoc) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pDoc) : pDoc = Nothing
             RS.MoveNext()
         End While
 
@@ -386,9 +386,9 @@ Module frmAssistantActuTarifs
         End If
 
         SBOForms.Item(pFormUID).Close()
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RS) : RS = Nothing
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(RSTmp) : RSTmp = Nothing
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(gProgressBar) : gProgressBar = Nothing
+        If System.Runtime.InteropServices.Marshal.IsComObject(RS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RS) : RS = Nothing
+        If System.Runtime.InteropServices.Marshal.IsComObject(RSTmp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RSTmp) : RSTmp = Nothing
+        If System.Runtime.InteropServices.Marshal.IsComObject(gProgressBar) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(gProgressBar) : gProgressBar = Nothing
         GC.Collect()
 
     End Sub

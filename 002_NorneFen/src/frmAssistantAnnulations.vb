@@ -216,7 +216,7 @@ Module frmAssistantAnnulations
         End If
         ' Releases the COM recordset so the DI API object is freed immediately instead of waiting
         ' for garbage collection.
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
+        If System.Runtime.InteropServices.Marshal.IsComObject(oRecordset) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordset)
     End Function
 
     Function Renseigne_tInfos(pFormUID As String) As String
@@ -269,4 +269,11 @@ Module frmAssistantAnnulations
     End Function
 
 
+
+    Public Sub frmAssistantAnnulation_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantAnnulation_loadSelect(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

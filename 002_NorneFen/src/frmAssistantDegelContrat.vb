@@ -1,11 +1,11 @@
 Option Strict Off
 Option Explicit On
 
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 Imports SAPbobsCOM
 Imports System.Runtime.Serialization.Formatters.Soap
-Imports IXVINOR_ClassLib
-Imports IXVINOR_WordLibrary
+Imports MG2S_ClassLib
+Imports MG2S_WordLibrary
 
 
 Partial Module frmAssistantDegelContrat
@@ -1148,4 +1148,11 @@ Partial Module frmAssistantDegelContrat
     End Sub
 
 #End Region
+
+    Public Sub frmAssistantDegelContrat_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantDegelContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

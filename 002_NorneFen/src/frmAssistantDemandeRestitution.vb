@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
-Imports IXVINOR_SBOClass
-Imports IXVINOR_WordLibrary
+Imports MG2S_SBOClass
+Imports MG2S_WordLibrary
 Imports IXVINOR_Waiter
-Imports IXVINOR_ClassLib
+Imports MG2S_ClassLib
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
@@ -624,4 +624,14 @@ Partial Module frmAssistantDemandeRestitution
 
     End Function
 
+
+    Public Sub frmAssistantDemandeRestitution_Load(ByVal pTypeContrat As enTypeContrat)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantDemandeRestitution_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantDemandeRestitution_LoadFE(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -224,7 +224,7 @@ Module frmAssistantDestruction
 		Else
 			Result = True
 		End If
-		System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+		If System.Runtime.InteropServices.Marshal.IsComObject(oRs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
 		Return Result
 	End Function
 
@@ -304,7 +304,7 @@ Module frmAssistantDestruction
 			CardCode = CustomerEquipmentCards.CustomerCode
 
 			' on passe le statut à Terminé
-			CustomerEquipmentCards.StatusOfSerialNumber = SAPbobsCOM.BoSerialNumberStatus.bsns_Terminated
+			CustomerEquipmentCards.StatusOfSerialNumber = SAPbobsCOM.BoSerialNumberStatus.sns_Terminated
 			If CustomerEquipmentCards.Update() <> 0 Then
 				SBOcomp.GetLastError(pErrCode, pErrMsg)
 				SBOTools.SetStatusBarMessage("NorneFen : Impossible de clôturer la fiche equipement : Err#" & pErrCode.ToString & ":" & pErrMsg, SAPbouiCOM.BoMessageTime.bmt_Long, True)
@@ -510,7 +510,7 @@ Module frmAssistantDestruction
 			If Not CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected Is Nothing Then
 				CustomerEquipmentCards.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
 			End If
-			CustomerEquipmentCards.StatusOfSerialNumber = SAPbobsCOM.BoSerialNumberStatus.bsns_Terminated
+			CustomerEquipmentCards.StatusOfSerialNumber = SAPbobsCOM.BoSerialNumberStatus.sns_Terminated
 			If CustomerEquipmentCards.Update() <> 0 Then
 				SBOcomp.GetLastError(pErrCode, pErrMsg)
 				SBOTools.SetStatusBarMessage("NorneFen : Impossible de réaffecter un equipement au client interne ! Err#" & pErrCode.ToString & ":" & pErrMsg, SAPbouiCOM.BoMessageTime.bmt_Long, True)
@@ -590,4 +590,11 @@ Module frmAssistantDestruction
 		End Try
 	End Sub
 
+
+    Public Sub frmAssistantDestruction_Load(ByVal pTypeMateriel As enTypeMateriel)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantDestruction_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

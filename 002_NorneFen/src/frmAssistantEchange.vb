@@ -1282,4 +1282,11 @@ Module frmAssistantEchange
 
 
 #End Region
+
+    Public Sub frmAssistantEchange_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantEchange_RefreshgSel(ByVal pFormUID As String, ByVal pGrille As Integer)
+            Throw New NotImplementedException()
+    End Sub
 End Module

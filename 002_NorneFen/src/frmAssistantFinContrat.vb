@@ -1,7 +1,7 @@
 Imports SAPbouiCOM
 Imports SAPbobsCOM
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
 
 Module frmAssistantFinContrat
     Public IXVINOR_FAssFIN_Count As Integer
@@ -476,4 +476,11 @@ Module frmAssistantFinContrat
         End Try
     End Sub
 
+
+    Public Sub frmAssistantFinContrat_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantFinContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

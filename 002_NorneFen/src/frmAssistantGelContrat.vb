@@ -414,7 +414,7 @@ Partial Module frmAssistantGelContrat
             ' The original customer is kept in objGel before CustomerCode is overwritten with the
             ' internal customer. Swapping these two lines would record ClientInt instead.
             objGel.Client = SboServiceContract.CustomerCode
-            SboServiceContract.Status = BoSvcContractStatus.scs_Deferred
+            SboServiceContract.Status = BoSvcContractStatus.scs_Frozen
             SboServiceContract.CustomerCode = ClientInt
             SboServiceContract.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = "-"
 
@@ -583,4 +583,11 @@ Partial Module frmAssistantGelContrat
     End Sub
 
 
+
+    Public Sub frmAssistantGelContrat_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantGelContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,7 +1,7 @@
 Imports System.Resources
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
 
 Partial Module frmAssistantMiseEnService
 

@@ -1,7 +1,7 @@
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 
-Module frmAssistantMiseEnService
+Partial Module frmAssistantMiseEnService
     Public Structure TypeMES
         Public Const LLD As String = "IXVINOR_FAssMES"
         Public Const LCD As String = "IXVINOR_FAssMESP"

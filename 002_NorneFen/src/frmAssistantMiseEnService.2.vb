@@ -1,6 +1,6 @@
 Option Explicit On
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 Imports System.Collections.Generic
 Imports SAPbobsCOM
 

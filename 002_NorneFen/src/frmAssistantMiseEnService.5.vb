@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Runtime.Serialization.Formatters.Soap
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 Imports System.Xml
 
 Partial Module frmAssistantMiseEnService

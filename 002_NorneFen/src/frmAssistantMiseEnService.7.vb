@@ -1,8 +1,8 @@
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
-Imports IXVINOR_ClassLib
+Imports MG2S_ClassLib
 
 Imports NorneFen.clsAnnulation
 
@@ -261,7 +261,7 @@ Partial Module frmAssistantMiseEnService
                     SBOTools.AddLog("MiseEnService_ValidationBL : Creation du contrat de service (Location)", 4)
                     oServContract = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
                     oServContract.ContractTemplate = SBOTools.GetValDataSource(pFormUID, "ModeleCon")
-                    oServContract.ServiceType = SAPbobsCOM.BoServiceTypes.st_Regular
+                    oServContract.ServiceType = SAPbobsCOM.BoServiceTypes.bst_Regular
                     oServContract.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                     ' The contract end date and both end-date user fields all take the same
                     ' tDateFIN value.

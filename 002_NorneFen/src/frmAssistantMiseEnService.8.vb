@@ -1,6 +1,6 @@
 Imports NorneFen.modNorneFen
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 Partial Module frmAssistantMiseEnService
     ''' <summary>
     ''' Validates the wizard and puts the selected equipment cards into service. Between
@@ -162,7 +162,7 @@ Partial Module frmAssistantMiseEnService
                 ' tDateFIN.
                 If oForm.DataSources.UserDataSources.Item("NumDemande").ValueEx = "" Then
                     oCS.ContractTemplate = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "ModeleCon", True)
-                    oCS.ServiceType = SAPbobsCOM.BoServiceTypes.st_Regular
+                    oCS.ServiceType = SAPbobsCOM.BoServiceTypes.bst_Regular
                     oCS.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                     oCS.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber
                     oCS.StartDate = IXVINOR_SBOClass.SBOTools.DStr2Date(IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "tDateDeb"))

@@ -154,7 +154,7 @@ Partial Module frmAssistantMiseEnService
                 oSC = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
 
                 oSC.ContractTemplate = SBOTools.GetValDataSource(pFormUID, "ModeleCon", True)
-                oSC.ServiceType = SAPbobsCOM.BoServiceTypes.st_Regular
+                oSC.ServiceType = SAPbobsCOM.BoServiceTypes.bst_Regular
                 oSC.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                 oSC.StartDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateDeb"))
                 oSC.EndDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))

@@ -305,4 +305,26 @@ Partial Module frmAssistantMiseEnService
         End Try
     End Sub
 
+
+    Public Sub frmAssistantMiseEnService_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantMiseEnService_LoadSelect(ByVal pFormUID As String, ByVal pAll As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantMiseEnService_LoadTab3(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Function frmAssistantMiseEnService_VerifTab3(ByVal pFormUID As String) As Boolean
+            Throw New NotImplementedException()
+    End Function
+    Public Function frmAssistantMiseEnService_VerifTab4(ByVal pFormUID As String) As Boolean
+            Throw New NotImplementedException()
+    End Function
+    Public Function frmAssistantMiseEnService_GenereDevisModele(ByVal pFormUID As String) As Boolean
+            Throw New NotImplementedException()
+    End Function
+    Public Sub frmAssistantMiseEnService_SetCSUserFields(ByVal pFormUID As String, ByVal pCS As SAPbobsCOM.ServiceContracts)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,5 +1,5 @@
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantProlongeContrat
     Public IXVINOR_FAssPRL_Count As Integer
@@ -448,7 +448,7 @@ Partial Module frmAssistantProlongeContrat
                         If FE.Update() <> 0 Then
                             Throw New Exception("La modification de la fiche équipement " & InsID.ToString & " a échouée : " & SBOComp.GetLastErrorDescription())
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(FE)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(FE) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(FE)
                         FE = Nothing
                     End If
                 Next
@@ -962,4 +962,14 @@ Partial Module frmAssistantProlongeContrat
         End Try
 
     End Function
+
+    Public Sub frmAssistantProlongeContrat_Load(ByVal pTypeContrat As enTypeContrat)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantProlongeContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantProlongeContrat_LoadFE(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -346,4 +346,17 @@ Module frmAssistantRachat
         Return StrClean(Renseigne_tInfos)
     End Function
 
+
+    Public Sub frmAssistantRachat_Load()
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRachat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRachat_gSelDoc_ItemPressed(ByVal pFormUID As String, ByVal pEvent As SAPbouiCOM.ItemEvent)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRachat_gSelDoc_LoadDoc(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,4 +1,4 @@
-Imports IXVINOR_ClassLib
+Imports MG2S_ClassLib
 
 Partial Module frmAssistantReintegration
     ''' <summary>
@@ -425,10 +425,10 @@ Partial Module frmAssistantReintegration
                 For Each ContractIDX In oColCtrts
                     IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : Traitement du contrat " & ContractIDX.ToString, 5)
                     If oContrat.GetByKey(ContractIDX) Then
-                        If Not oContrat.Status = SAPbobsCOM.BoSvcContractStatus.bcs_Finished Then
+                        If Not oContrat.Status = SAPbobsCOM.BoSvcContractStatus.scs_Terminated Then
                             objStatus.Add(ContractIDX.ToString, oContrat.Status)
                             objTermDate.Add(ContractIDX.ToString(), oContrat.TerminationDate)
-                            oContrat.Status = SAPbobsCOM.BoSvcContractStatus.bcs_Finished
+                            oContrat.Status = SAPbobsCOM.BoSvcContractStatus.scs_Terminated
                             oContrat.TerminationDate = oContrat.EndDate
                             oContrat.Update()
                             ' The return of Update is not tested here. A nonzero last error code
@@ -793,7 +793,7 @@ Partial Module frmAssistantReintegration
                             IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationFE : Le contrat " & ContractIDX.ToString & " n'a plus de FE =>Passage au status terminé", 4)
                             objStatus.Add(oContrat.ContractID.ToString, oContrat.Status)
                             objTermDate.Add(oContrat.ContractID.ToString(), oContrat.TerminationDate)
-                            oContrat.Status = SAPbobsCOM.BoSvcContractStatus.bcs_Finished
+                            oContrat.Status = SAPbobsCOM.BoSvcContractStatus.scs_Terminated
 
                             oContrat.TerminationDate = oContrat.EndDate
                             oContrat.Update()
@@ -940,4 +940,11 @@ Partial Module frmAssistantReintegration
     End Sub
 
 
+
+    Public Sub frmAssistantReintegration_LoadSelect(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantReintegration_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 
 Partial Module frmAssistantRenouvellement
 

@@ -1,5 +1,5 @@
-Imports IXVINOR_ClassLib
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib
+Imports MG2S_SBOClass.SBOTools
 
 Partial Module frmAssistantRenouvellement
     ''' <summary>

@@ -1,5 +1,5 @@
 Imports System.Xml
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantRenouvellement
     'Declarations

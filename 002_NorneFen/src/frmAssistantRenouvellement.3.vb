@@ -1,7 +1,7 @@
 Imports System.IO.Ports
 Imports System.Windows
-Imports IXVINOR_WordLibrary
-Imports IXVINOR_SBOClass
+Imports MG2S_WordLibrary
+Imports MG2S_SBOClass
 Imports SAPbouiCOM
 
 Partial Module frmAssistantRenouvellement

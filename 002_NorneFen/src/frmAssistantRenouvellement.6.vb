@@ -1,5 +1,5 @@
 Imports System.Windows.Forms
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantRenouvellement
 

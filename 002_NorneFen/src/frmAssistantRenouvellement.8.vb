@@ -1,7 +1,7 @@
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 
 Partial Module frmAssistantRenouvellement
 
@@ -216,7 +216,7 @@ Partial Module frmAssistantRenouvellement
                     oNewContract.Remarks = "Renouvellement du contrat n°" & SBOTools.GetValDataSource(pFormUID, "NumContrat", True) & vbCr & SBOTools.GetValDataSource(pFormUID, "Remarques", True)
                     oNewContract.ContractTemplate = SBOTools.GetValDataSource(pFormUID, "ModeleCon", True)
 
-                    oNewContract.ServiceType = BoServiceTypes.st_Regular
+                    oNewContract.ServiceType = BoServiceTypes.bst_Regular
                     oNewContract.Status = BoSvcContractStatus.scs_Approved
                     oNewContract.StartDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateDeb"))
                     oNewContract.EndDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))

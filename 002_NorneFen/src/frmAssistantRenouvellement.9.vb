@@ -2,10 +2,10 @@ Imports SAPbobsCOM
 Imports SAPbouiCOM
 
 
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_WordLibrary
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
+Imports MG2S_WordLibrary
 Imports NorneFen.modDeal
 Partial Module frmAssistantRenouvellement
 
@@ -242,7 +242,7 @@ Partial Module frmAssistantRenouvellement
                 oContract = SBOcomp.GetBusinessObject(BoObjectTypes.oServiceContracts)
 
                 oContract.ContractTemplate = GetValDataSource(pFormUID, "ModeleCon", True)
-                oContract.ServiceType = BoServiceTypes.srvcRegular
+                oContract.ServiceType = BoServiceTypes.bst_Regular
 
                 clsAnnul.BaseContractID = GetValDataSource(pFormUID, "NumContrat", True)
                 clsAnnul.AncienSuiviRen = frmAssistantRenouvellement_AncienSuiviRen

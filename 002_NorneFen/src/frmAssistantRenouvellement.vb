@@ -203,4 +203,26 @@ Partial Module frmAssistantRenouvellement
         End Select
     End Sub
 
+
+    Public Sub frmAssistantRenouvellement_LoadTab1(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRenouvellement_LoadTab2(ByVal pFormUID As String, ByVal pReload As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRenouvellement_LoadTab3(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Function frmAssistantRenouvellement_VerifTab5(ByVal pFormUID As String) As Boolean
+            Throw New NotImplementedException()
+    End Function
+    Public Sub frmAssistantRenouvellement_ValidationCS(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Function frmAssistantRenouvellement_GenereDevisModele(ByVal pFormUID As String) As Boolean
+            Throw New NotImplementedException()
+    End Function
+    Public Sub frmAssistantRenouvellement_bPrevisu_Click(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,8 +1,8 @@
 Imports System.Runtime.CompilerServices
-Imports IXVINOR_ClassLib
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
 
 Partial Module frmAssistantRuptureContrat
 
@@ -456,4 +456,14 @@ Partial Module frmAssistantRuptureContrat
         End Try
     End Sub
 
+
+    Public Sub frmAssistantRuptureContrat_Load(ByVal pTypeContrat As enTypeContrat)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRuptureContrat_bSuivant_Click(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantRuptureContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

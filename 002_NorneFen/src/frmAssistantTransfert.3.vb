@@ -3,10 +3,10 @@ Imports SAPbobsCOM
 Imports System.Xml.Serialization
 Imports System.Runtime.Serialization.Formatters.Soap.SoapFormatter
 Imports IXVINOR_Waiter.frmWaiter
-Imports IXVINOR_ClassLib
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_SBOClass.SBOTools
 Imports Microsoft.VisualBasic.FileIO
 
 

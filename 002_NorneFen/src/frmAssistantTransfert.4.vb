@@ -1,5 +1,5 @@
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 Imports SAPbouiCOM
 
 Partial Module frmAssistantTransfert
@@ -313,7 +313,7 @@ Partial Module frmAssistantTransfert
                                         ' Only a regular service type gets the original end date
                                         ' back. Any other type keeps the one-day span set before
                                         ' the add, and the re-dating below starts from that span.
-                                        If oCS.ServiceType = SAPbobsCOM.BoServiceTypes.srt_Regular Then
+                                        If oCS.ServiceType = SAPbobsCOM.BoServiceTypes.bst_Regular Then
 
                                             oNewCS.EndDate = oCS.EndDate
                                         End If

@@ -143,7 +143,7 @@ Partial Module frmAssistantTransfert
                 End If
 
                 ''MAJ des infos du nouveau contrat : ajout de la date de fin
-                If objDSCTR.ServiceType = SAPbobsCOM.BoServiceTypes.st_Regular Then
+                If objDSCTR.ServiceType = SAPbobsCOM.BoServiceTypes.bst_Regular Then
                     objDSNewCTR.EndDate = objDSCTR.EndDate
                 End If
                 ' Line dates are aligned to the header so that no line falls outside the contract

@@ -1,10 +1,10 @@
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 
 Imports NorneFen.modNorneFen
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantTransfert
 

@@ -1,4 +1,4 @@
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantTransfert
 

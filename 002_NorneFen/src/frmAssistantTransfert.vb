@@ -1,5 +1,5 @@
 Imports IXVINOR_Waiter
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Partial Module frmAssistantTransfert
 
@@ -333,4 +333,14 @@ Partial Module frmAssistantTransfert
         End Try
     End Sub
 
+
+    Public Sub frmAssistantTransfert_Load(ByVal pTypeContrat As enTypeContrat)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantTransfert_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub frmAssistantTransfert_LoadFE(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -425,4 +425,8 @@ Module frmAssistantTransfertDepot
     End Function
 
 
+
+    Public Sub frmAssistantTransfertDepot_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -2,8 +2,8 @@ Option Strict Off
 Option Explicit On
 Imports SAPbouiCOM
 Imports System.Xml
-Imports IXVINOR_ClassLib.Objets
-Imports IXVINOR_SBOClass.SBOTools
+Imports MG2S_ClassLib.Objets
+Imports MG2S_SBOClass.SBOTools
 
 Module frmChantiers
 

@@ -4,7 +4,7 @@ Option Explicit On
 #End Region
 
 Imports System.Xml
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Module frmContratDeService
 #Region " _____/ FORM EVENTS \_____ "
@@ -532,7 +532,7 @@ Module frmContratDeService
             Dim DocEntryDevis As String = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "IXVINOR_TNDoc", True)
             Dim ContratService As String = IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "10")
             _DocEntryDep = GetDocEntryDevisModele(DocEntryDevis, ContratService, "")
-            SBOapp.OpenForm(SAPbouiCOM.BoFormObjectEnum.fo_Quotations, "", _DocEntryDep)
+            SBOapp.OpenForm(SAPbouiCOM.BoFormObjectEnum.fo_Quotation, "", _DocEntryDep)
         Catch ex As Exception
             SBOTools.StatusBarSetText("NorneFen : IXVINOR_FNDoc_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
             If Form IsNot Nothing Then Form.Freeze(False)
@@ -591,4 +591,17 @@ Module frmContratDeService
         End Try
     End Sub
 
+
+    Public Sub ContratDeService_Load(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub ContratDeService_LoadDocOfHisto(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub GridHisto_LoadData(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub IXVINOR_BPrev_Click(ByVal pFormUID As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1005,4 +1005,26 @@ Module frmGenereDocs
         Return Res
     End Function
 
+
+    Public Sub GenereDocs_Load(ByVal pPrevisu As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub GenereDocs_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub TraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub TraiteContrat_V3(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub TraiteContrat_V4(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub oldTraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
+            Throw New NotImplementedException()
+    End Sub
+    Public Sub oldoldTraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
+            Throw New NotImplementedException()
+    End Sub
 End Module

@@ -1,4 +1,4 @@
-Imports IXVINOR_SBOClass
+Imports MG2S_SBOClass
 
 Module frmRemplaceSouche
     Public IXVINOR_RemplSouche_Count As Integer = 0

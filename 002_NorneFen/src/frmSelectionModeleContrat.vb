@@ -2,8 +2,8 @@ Option Explicit On
 Imports System.Xml
 Imports System.IO
 Imports NorneFen.modNorneFen
-Imports IXVINOR_SBOClass
-Imports IXVINOR_ClassLib.Objets
+Imports MG2S_SBOClass
+Imports MG2S_ClassLib.Objets
 
 ''' <summary>
 ''' Module state shared by the selection form and the fusion subs. Callers set CardCode, PrefixDoc,
@@ -348,7 +348,7 @@ Module frmSelectionModeleContrat
     ''' leaves Word and the document open.
     ''' </summary>
     Public Sub DoFusion(ByVal pCheminFichierWordModele As String, Optional ByVal IdFe As Integer = 0)
-        Dim myLib As New IXVINOR_WordLibrary.IXVINOR_WordLibrary
+        Dim myLib As New MG2S_WordLibrary.MG2S_WordLibrary
         Dim NomFichierSortie As String
         Dim appWord As Microsoft.Office.Interop.Word.Application
         Dim docCourant As Microsoft.Office.Interop.Word.Document
@@ -455,7 +455,7 @@ Module frmSelectionModeleContrat
 
             'Fusion fiche société
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
             ' Fill creates a table the first time a name is used and appends rows to it
             ' afterwards. myDs is new for each call, so tables never carry rows over from an
             ' earlier fusion.
@@ -490,17 +490,17 @@ Module frmSelectionModeleContrat
                        "[DspIITMDoc]" & _
                        "FROM [ADM1] "
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "ADM1")
             ' V_RCS is the first nine characters of AddID; shorter values come back whole.
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OCRD")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and address in (select billtodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and address in (select billtodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
             ADOda.Fill(myDs, "CRD1")
             ' CRD1 and CRD1B hold the same rows: the billing address whose name equals the
             ' customer's BillToDef.
             ADOda.Fill(myDs, "CRD1B")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and address in (select shiptodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and address in (select shiptodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
             ' CRD1S is the ship-to address named by ShipToDef.
             ADOda.Fill(myDs, "CRD1S")
 
@@ -511,32 +511,32 @@ Module frmSelectionModeleContrat
             ' CRD1D and EVTFE always come from the equipment.
             If IdFe <> 0 Then
                 adm1 = "SELECT * FROM dbo.IXVINOR_fnNorneFen_FusionOINSbyInsID(" & IdFe.ToString & ")"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 ADOda.Fill(myDs, "OINS")
 
                 adm1 = "SELECT * FROM dbo.IXVINOR_fnNorneFen_FusionOCTRbyFE(" & IdFe.ToString & ")"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 'Forcelecture des infos en provenance du Contrat de Service
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "OCTR")
 
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R'", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R'", ADOcnSBO)
                 'Forcelecture des infos en provenance du Contrat de Service
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "CTR1")
 
                 ' CRD1L is the customer's ship-to address whose name equals the equipment's
                 ' U_IXVINOR_Agence.
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and Address IN (select U_IXVINOR_Agence from OINS where InsID=" & IdFe.ToString & ")", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and Address IN (select U_IXVINOR_Agence from OINS where InsID=" & IdFe.ToString & ")", ADOcnSBO)
                 ADOda.Fill(myDs, "CRD1L")
 
                 ' CRD1D is the ship-to address named on the quote of each rental contract of the
                 ' equipment. The ContractID block fills it again without a Contains check, so with
                 ' both ids set it can hold rows from both queries.
                 adm1 = "select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and Address IN (select ShipToCode FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code WHERE t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')  )"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 ADOda.Fill(myDs, "CRD1D")
 
                 'Ajout requette contrat service
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot'  from [@IXVINOR_NORNEFEN_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14' where T1.U_insID=" & IdFe.ToString & " order by cast(T1.code as int) desc", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot'  from [@IXVINOR_NORNEFEN_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14' where T1.U_insID=" & IdFe.ToString & " order by cast(T1.code as int) desc", ADOcnSBO)
                 ' Code is text, so it is cast to int for ordering: codes '9' and '10' sort '9'
                 ' first as text but 10 first as numbers. A non-numeric code makes the query fail.
                 ' AncienEntrepot holds the agency name only for nature '14' events, otherwise ''.
@@ -553,12 +553,12 @@ Module frmSelectionModeleContrat
                 ' sums every line of the contract(s). The filter reads OINS row 0. If the OINS
                 ' function returns no row, Rows(0) throws and the fusion ends in the Catch with
                 ' Word already open.
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "LOY")
 
                 'Fiche de rattachement à partir de modifs de rattachement
                 'Ajout requette contrat service
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTFE] where U_insID=" & IdFe.ToString & " order by cast(code as int) desc", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTFE] where U_insID=" & IdFe.ToString & " order by cast(code as int) desc", ADOcnSBO)
                 ' Same table name as the query above, and Fill appends to an existing table. EVTFE
                 ' then holds up to two rows: row 0 from the previous query with AncienEntrepot,
                 ' and row 1 from this one, where AncienEntrepot is null.
@@ -569,19 +569,19 @@ Module frmSelectionModeleContrat
                 adm1 = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code In (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R') "
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "LOYBRUT")
 
                 adm1 = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "SRV")
 
                 adm1 = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID =" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "SRVBRUT")
 
                 ' RA covers FA90000 only. A zero sum becomes the text 'Non Souscrite'. Otherwise
@@ -590,13 +590,13 @@ Module frmSelectionModeleContrat
                 adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "RA")
 
                 adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "RABRUT")
 
                 ' 1ER covers every quote line, FA90000 included, under the fixed label "du 1er au
@@ -604,13 +604,13 @@ Module frmSelectionModeleContrat
                 adm1 = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "1ER")
 
                 adm1 = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "1ERBRUT")
                 ' 2ND leaves FA90000 out. Its label runs to the contract length in months,
                 ' DATEDIFF(m, start, end + 1 day): a contract starting on the 1st and ending on
@@ -619,13 +619,13 @@ Module frmSelectionModeleContrat
                 adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "2ND")
 
                 adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
                 'Filtre sur l'ID SAP
                 If Not MultiRowsDoc Then adm1 &= " AND (U_IXVINOR_SERIAL='" & StrClean(myDs.Tables("OINS").Rows(0).Item("internalSN").ToString, False) & "') "
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "2NDBRUT")
 
                 ' ECH: NBECH is the contract length in the unit of U_FrequUnite (M months, A
@@ -635,14 +635,14 @@ Module frmSelectionModeleContrat
                 ' AN 1200.00, TOTECH 3600.00. U_frequQTE 0 raises a divide-by-zero error; any
                 ' other unit gives NULL.
                 adm1 = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) AS MENS,CAST(((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE)*12 as Numeric(19,2)) AS AN,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC from [@ixviNor_ContratService] t0 inner join octr on octr.contractid=t0.code inner join oqut on oqut.docnum=t0.U_numdevis AND OQUT.U_IXVINOR_ContractID=T0.Code where t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "ECH")
 
                 ' ECHBRUT rebuilds the quote totals from QUT1 before discount. TTC adds VatPrcnt
                 ' per line: 100.00 at 20 gives 120.00.
                 adm1 = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) AS NBECH,  CAST((oqutbrut.TotalHTBefDI) as Numeric(19,2)) AS MNTECH, CAST((oqutbrut.TotalTTCBefDI) as Numeric(19,2)) AS MNTECHTTC, CAST((oqutbrut.TotalHTBefDI) / U_frequQTE as Numeric(19,2)) AS MENS,CAST(((oqutbrut.TotalHTBefDI) / U_frequQTE)*12 as Numeric(19,2)) AS AN,CAST((oqutbrut.TotalHTBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, CAST((oqutbrut.TotalTTCBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC from [@ixviNor_ContratService] t0 inner join octr on octr.contractid=t0.code inner join (select qut1.docentry, docnum, sum(PriceBefDi*Quantity) as TotalHTBefDI, sum(LineTotal) as TotalHT, sum(PriceBefDi*Quantity*(1+(VatPrcnt/100))) as TotalTTCBefDI, sum(LineTotal*(1+(VatPrcnt/100))) as TotalTTC, oqut.U_IXVINOR_ContractID from qut1 inner join oqut on oqut.docentry=qut1.docentry group by qut1.docentry, docnum, oqut.U_IXVINOR_ContractID) oqutbrut on oqutbrut.docnum=t0.U_numdevis AND OQUTbrut.U_IXVINOR_ContractID=T0.Code where t0.code  in (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & IdFe.ToString & " AND SrvcType='R')"
 
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "ECHBRUT")
 
                 ' ModePaiement joins the payment method description with the payment terms name,
@@ -651,7 +651,7 @@ Module frmSelectionModeleContrat
                 ' otherwise the main one. The INNER JOINs drop quotes without payment terms or
                 ' main payment method.
                 adm1 = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@IXVINOR_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_IXVINOR_PCLI_DST WHERE T0.Code IN (SELECT OCTR.ContractID FROM CTR1 LEFT JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE CTR1.insID=" & IdFe.ToString & " AND SrvcType='R')"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not ForceLectureInfosCS Then ADOda.Fill(myDs, "OQUT")
             End If
 
@@ -659,84 +659,84 @@ Module frmSelectionModeleContrat
             ' created that table; CRD1D is the exception.
             If ContractID <> 0 Then
                 adm1 = "SELECT * FROM dbo.IXVINOR_fnNorneFen_FusionOCTRbyContractID(" & ContractID.ToString & ")"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("OCTR") Then ADOda.Fill(myDs, "OCTR")
 
                 adm1 = "select * from ctr1 where ctr1.contractid=" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("CTR1") Then ADOda.Fill(myDs, "CTR1")
 
                 adm1 = "SELECT * FROM dbo.IXVINOR_fnNorneFen_FusionOINSbyContractID(" & ContractID.ToString & ")"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("OINS") Then ADOda.Fill(myDs, "OINS")
 
                 adm1 = "select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and Address IN (select U_IXVINOR_Agence from OINS left join ctr1 on ctr1.insID=OINS.InsId where ctr1.contractid=" & ContractID.ToString & ")"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("CRD1L") Then ADOda.Fill(myDs, "CRD1L")
 
                 adm1 = "select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and Address IN (select ShipToCode FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code WHERE t0.code =" & ContractID.ToString & " )"
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 ADOda.Fill(myDs, "CRD1D")
 
                 'Ajout requette contrat service
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTCS] where U_ContractID=" & ContractID.ToString & " order by cast(code as int) desc", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTCS] where U_ContractID=" & ContractID.ToString & " order by cast(code as int) desc", ADOcnSBO)
                 If Not myDs.Tables.Contains("EVTCS") Then ADOda.Fill(myDs, "EVTCS")
 
                 'Fiche de rattachement à partir de modifs de rattachement
                 'Ajout requette contrat service
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot'  from [@IXVINOR_NORNEFEN_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14' where T1.U_insID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(T1.code as int) desc", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select top 1 T1.*, convert(varchar,T1.U_Date1,103) as SmallDate1, convert(varchar,T1.U_Date2,103) as SmallDate2, isnull(T2.Name,'') as 'AncienEntrepot'  from [@IXVINOR_NORNEFEN_EVTFE] T1 left Join [@IXVINOR_AgencesInt] T2 on T2.Code=T1.U_Libelle1 and T1.U_Nature='14' where T1.U_insID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(T1.code as int) desc", ADOcnSBO)
                 If Not myDs.Tables.Contains("EVTFE") Then ADOda.Fill(myDs, "EVTFE")
 
                 adm1 = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) AS MENS,CAST(((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE)*12 as Numeric(19,2)) AS AN,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC from [@ixviNor_ContratService] t0 inner join octr on octr.contractid=t0.code inner join oqut on oqut.docnum=t0.U_numdevis AND OQUT.U_IXVINOR_ContractID=T0.Code where t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("ECH") Then ADOda.Fill(myDs, "ECH")
 
                 adm1 = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) AS NBECH,  CAST((oqutbrut.TotalHTBefDI) as Numeric(19,2)) AS MNTECH, CAST((oqutbrut.TotalTTCBefDI) as Numeric(19,2)) AS MNTECHTTC, CAST((oqutbrut.TotalHTBefDI) / U_frequQTE as Numeric(19,2)) AS MENS,CAST(((oqutbrut.TotalHTBefDI) / U_frequQTE)*12 as Numeric(19,2)) AS AN,CAST((oqutbrut.TotalHTBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, CAST((oqutbrut.TotalTTCBefDI) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC from [@ixviNor_ContratService] t0 inner join octr on octr.contractid=t0.code inner join (select qut1.docentry, docnum, sum(PriceBefDi*Quantity) as TotalHTBefDI, sum(LineTotal) as TotalHT, sum(PriceBefDi*Quantity*(1+(VatPrcnt/100))) as TotalTTCBefDI, sum(LineTotal*(1+(VatPrcnt/100))) as TotalTTC, oqut.U_IXVINOR_ContractID from qut1 inner join oqut on oqut.docentry=qut1.docentry group by qut1.docentry, docnum, oqut.U_IXVINOR_ContractID) oqutbrut on oqutbrut.docnum=t0.U_numdevis AND OQUTbrut.U_IXVINOR_ContractID=T0.Code where t0.code  =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
 
                 'Ajout requette contrat service
                 adm1 = "SELECT CAST(SUM(LineTotal) AS Numeric(19,2)) AS Total, CAST(SUM(LineTotal/Quantity) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("LOY") Then ADOda.Fill(myDs, "LOY")
 
                 adm1 = "SELECT CAST(SUM(PriceBefDi*Quantity) AS Numeric(19,2)) AS Total, CAST(SUM(PriceBefDi) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("LOYBRUT") Then ADOda.Fill(myDs, "LOYBRUT")
 
                 adm1 = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("SRV") Then ADOda.Fill(myDs, "SRV")
 
                 adm1 = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("SRVBRUT") Then ADOda.Fill(myDs, "SRVBRUT")
 
                 adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("RA") Then ADOda.Fill(myDs, "RA")
 
                 adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("RABRUT") Then ADOda.Fill(myDs, "RABRUT")
 
                 adm1 = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("1ER") Then ADOda.Fill(myDs, "1ER")
 
                 adm1 = "SELECT N'du 1er au 24ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("1ERBRUT") Then ADOda.Fill(myDs, "1ERBRUT")
 
                 adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code =" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("2ND") Then ADOda.Fill(myDs, "2ND")
                 adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Total, REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code =" & ContractID.ToString
 
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("2NDBRUT") Then ADOda.Fill(myDs, "2NDBRUT")
 
                 adm1 = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@IXVINOR_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_IXVINOR_PCLI_DST WHERE T0.Code = " & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("OQUT") Then ADOda.Fill(myDs, "OQUT")
             End If
 
@@ -757,7 +757,7 @@ Module frmSelectionModeleContrat
                         ' Drops the trailing ", ", so {12, 15} gives "... in (12, 15)". Zero
                         ' entries of insID stay in the list.
                         adm1 = Microsoft.VisualBasic.Left(adm1, adm1.Length - 2) & ")"
-                        ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                        ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                         ADOda.Fill(myDs, "CTR1")
                     End If
                 End With
@@ -773,7 +773,7 @@ Module frmSelectionModeleContrat
                             adm1 &= insID(i).ToString & ", "
                         Next
                         adm1 = Microsoft.VisualBasic.Left(adm1, adm1.Length - 2) & ")"
-                        ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                        ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                         ADOda.Fill(myDs, "OINS")
                     End If
                 End With
@@ -835,11 +835,11 @@ Module frmSelectionModeleContrat
             Else
                 adm1 &= ", '' AS Observation, '' AS NBFE"
             End If
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "INFOS")
 
             SBOTools.AddLog("NorneFen : DoFusion>Start", 5)
-            IXVINOR_WordLibrary.IXVINOR_WordLibrary.FusionWord(docCourant, myDs)
+            MG2S_WordLibrary.MG2S_WordLibrary.FusionWord(docCourant, myDs)
             SBOTools.AddLog("NorneFen : DoFusion>Done", 5)
             myDs.Clear()
 
@@ -1095,7 +1095,7 @@ Module frmSelectionModeleContrat
     ''' looked up from an equipment.
     ''' </summary>
     Public Sub DoFusionDemande(ByVal pCheminFichierWordModele As String)
-        Dim myLib As New IXVINOR_WordLibrary.IXVINOR_WordLibrary
+        Dim myLib As New MG2S_WordLibrary.MG2S_WordLibrary
         Dim NomFichierSortie As String
         Dim appWord As Microsoft.Office.Interop.Word.Application
         Dim docCourant As Microsoft.Office.Interop.Word.Document
@@ -1144,7 +1144,7 @@ Module frmSelectionModeleContrat
 
             'Fusion fiche société
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
             ADOda.Fill(myDs, "OADM")
 
             Dim adm1 As String
@@ -1176,20 +1176,20 @@ Module frmSelectionModeleContrat
                        "[DspIITMDoc]" & _
                        "FROM [ADM1] "
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "ADM1")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OCRD")
             ' Here CRD1 is the billing address whose street equals the customer's Address field.
             ' DoFusion instead matches the address name BillToDef, and fills CRD1B and CRD1S,
             ' which are not filled here.
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and street in (select address from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and street in (select address from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
             ADOda.Fill(myDs, "CRD1")
             ' OITM and CHANTIER come from the module-level itemCode and chantier. ResetParam
             ' clears itemCode but not chantier.
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from OITM where ItemCode='" & StrClean(itemCode, False) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from OITM where ItemCode='" & StrClean(itemCode, False) & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OITM")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from [@IXVINOR_CHANTIERS] where U_Nom='" & StrClean(chantier, False) & "' and U_CodeCli='" & StrClean(CardCode, False) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from [@IXVINOR_CHANTIERS] where U_Nom='" & StrClean(chantier, False) & "' and U_CodeCli='" & StrClean(CardCode, False) & "'", ADOcnSBO)
             ADOda.Fill(myDs, "CHANTIER")
 
             If ContractID <> 0 Then
@@ -1198,19 +1198,19 @@ Module frmSelectionModeleContrat
                 ' Bimestrielle or Trimestrielle, and M with 6 gives "6 mois". A, S and J give
                 ' Annuelle, Hebdomadaire and Journalière. M with U_FrequQTE 0 or less gives NULL.
                 adm1 = "select *, convert(varchar,U_N_VISITE_1,103) as SmallU_N_VISITE_1, convert(varchar,U_N_VISITE_2,103) as SmallU_N_VISITE_2, convert(varchar,U_N_VISITE_3,103) as SmallU_N_VISITE_3, convert(varchar,U_N_VISITE_4,103) as SmallU_N_VISITE_4, convert(varchar,U_N1_VISITE_1,103) as SmallU_N1_VISITE_1, convert(varchar,U_N1_VISITE_2,103) as SmallU_N1_VISITE_2, convert(varchar,U_N1_VISITE_3,103) as SmallU_N1_VISITE_3, convert(varchar,U_N1_VISITE_4,103) as SmallU_N1_VISITE_4, convert(varchar,U_N2_VISITE_1,103) as SmallU_N2_VISITE_1, convert(varchar,U_N2_VISITE_2,103) as SmallU_N2_VISITE_2, convert(varchar,U_N2_VISITE_3,103) as SmallU_N2_VISITE_3, convert(varchar,U_N2_VISITE_4,103) as SmallU_N2_VISITE_4, convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_IXVINOR_FININIT,103) as SmallU_IXVINOR_FININIT, convert(varchar,U_IXVINOR_FINCTR,103) as SmallU_IXVINOR_FINCTR,DATEDIFF(m,startdate,DATEADD(d,1,enddate)) AS NBMOIS, CASE when U_FrequUnite='M' and U_FrequQTE=1 then 'Mensuelle' when U_FrequUnite='M' and U_FrequQTE=2 then 'Bimestrielle' when U_FrequUnite='M' and U_FrequQTE=3 then 'Trimestrielle' when U_FrequUnite='M' and U_FrequQTE>3 then cast(U_FrequQTE as varchar(3))+' mois' when U_FrequUnite='A' then 'Annuelle' when U_FrequUnite='S' then 'Hebdomadaire' when U_FrequUnite='J' then 'Journalière'END as Periodicite from octr LEFT JOIN [@IXVINOR_ContratService] ON [@IXVINOR_ContratService].Code=octr.ContractID where octr.contractid=" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("OCTR") Then ADOda.Fill(myDs, "OCTR")
 
                 adm1 = "select * from ctr1 where ctr1.contractid=" & ContractID.ToString
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                 If Not myDs.Tables.Contains("EVTCS") Then ADOda.Fill(myDs, "EVTCS")
 
                 'Fiche de rattachement à partir de modifs de rattachement
-                ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTFE] where U_InsID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(code as int) desc", ADOcnSBO)
+                ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select top 1 *, convert(varchar,U_Date1,103) as SmallDate1, convert(varchar,U_Date2,103) as SmallDate2 from [@IXVINOR_NORNEFEN_EVTFE] where U_InsID IN (select InsID from ctr1 where contractid=" & ContractID.ToString & ") order by cast(code as int) desc", ADOcnSBO)
             End If
 
 
-            IXVINOR_WordLibrary.IXVINOR_WordLibrary.FusionWord(docCourant, myDs)
+            MG2S_WordLibrary.MG2S_WordLibrary.FusionWord(docCourant, myDs)
             myDs.Clear()
 
             If TypeModele = EnumTypeModele.Avenant Then
@@ -1330,7 +1330,7 @@ Module frmSelectionModeleContrat
     ''' </summary>
     Public Sub DoFusionEch(ByVal pCheminFichierWord As String)
 
-        Dim myLib As New IXVINOR_WordLibrary.IXVINOR_WordLibrary
+        Dim myLib As New MG2S_WordLibrary.MG2S_WordLibrary
         Dim NomFichierSortie As String
         Dim appWord As Microsoft.Office.Interop.Word.Application
         Dim docCourant As Microsoft.Office.Interop.Word.Document
@@ -1375,7 +1375,7 @@ Module frmSelectionModeleContrat
 
             'Fusion fiche société
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from oadm", ADOcnSBO)
             ADOda.Fill(myDs, "OADM")
 
             Dim adm1 As String
@@ -1407,84 +1407,84 @@ Module frmSelectionModeleContrat
                        "[DspIITMDoc]" & _
                        "FROM [ADM1] "
 
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "ADM1")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select LEFT(AddID,9) as V_RCS, * from ocrd where cardcode='" & StrClean(CardCode, False) & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OCRD")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and address in (select billtodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='B' and address in (select billtodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
             ADOda.Fill(myDs, "CRD1")
             ADOda.Fill(myDs, "CRD1B")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and address in (select shiptodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from crd1 where cardcode='" & StrClean(CardCode, False) & "' and adrestype='S' and address in (select shiptodef from ocrd where cardcode='" & StrClean(CardCode, False) & "')", ADOcnSBO)
             ADOda.Fill(myDs, "CRD1S")
             ' insID is passed as quoted text, which SQL Server converts to the column type.
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from oins oins1 where insID='" & insID(0).ToString & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from oins oins1 where insID='" & insID(0).ToString & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OINS1")
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select * from oins oins2 where insID='" & insID(1).ToString & "'", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select * from oins oins2 where insID='" & insID(1).ToString & "'", ADOcnSBO)
             ADOda.Fill(myDs, "OINS2")
 
             adm1 = "select *,  convert(varchar,U_N_VISITE_1,103) as SmallU_N_VISITE_1, convert(varchar,U_N_VISITE_2,103) as SmallU_N_VISITE_2, convert(varchar,U_N_VISITE_3,103) as SmallU_N_VISITE_3, convert(varchar,U_N_VISITE_4,103) as SmallU_N_VISITE_4, convert(varchar,U_N1_VISITE_1,103) as SmallU_N1_VISITE_1, convert(varchar,U_N1_VISITE_2,103) as SmallU_N1_VISITE_2, convert(varchar,U_N1_VISITE_3,103) as SmallU_N1_VISITE_3, convert(varchar,U_N1_VISITE_4,103) as SmallU_N1_VISITE_4, convert(varchar,U_N2_VISITE_1,103) as SmallU_N2_VISITE_1, convert(varchar,U_N2_VISITE_2,103) as SmallU_N2_VISITE_2, convert(varchar,U_N2_VISITE_3,103) as SmallU_N2_VISITE_3, convert(varchar,U_N2_VISITE_4,103) as SmallU_N2_VISITE_4, convert(varchar,startdate,103) as SmallStartDate, convert(varchar,enddate,103) as SmallEndDate, convert(varchar,U_IXVINOR_FININIT,103) as SmallU_IXVINOR_FININIT, convert(varchar,U_IXVINOR_FINCTR,103) as SmallU_IXVINOR_FINCTR,DATEDIFF(m,startdate,DATEADD(d,1,enddate)) AS NBMOIS, CASE when U_FrequUnite='M' and U_FrequQTE=1 then 'Mensuelle' when U_FrequUnite='M' and U_FrequQTE=2 then 'Bimestrielle' when U_FrequUnite='M' and U_FrequQTE=3 then 'Trimestrielle' when U_FrequUnite='M' and U_FrequQTE>3 then cast(U_FrequQTE as varchar(3))+' mois' when U_FrequUnite='A' then 'Annuelle' when U_FrequUnite='S' then 'Hebdomadaire' when U_FrequUnite='J' then 'Journalière'END as Periodicite from octr LEFT JOIN [@IXVINOR_ContratService] ON [@IXVINOR_ContratService].Code=octr.ContractID where octr.contractid=(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
             ' The subquery is compared with "=". If insID(1) has several rental contract lines SQL
             ' Server raises an error and the fusion stops; with none, OCTR and the contract-based
             ' tables come back empty.
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "OCTR")
 
             adm1 = "select * from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R'"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "CTR1")
 
             'Fiche de rattachement à partir de modifs de rattachement
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand("select convert(varchar,U_date1,103) as Ope from [@IXVINOR_NORNEFEN_EVTFE] where U_Nature=6 and code=(select max(cast(code as integer)) from [@IXVINOR_NORNEFEN_EVTFE] where U_Nature=6)", ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand("select convert(varchar,U_date1,103) as Ope from [@IXVINOR_NORNEFEN_EVTFE] where U_Nature=6 and code=(select max(cast(code as integer)) from [@IXVINOR_NORNEFEN_EVTFE] where U_Nature=6)", ADOcnSBO)
             ' DATE is the latest nature 6 event by numeric code across the whole EVTFE table, with
             ' no filter on insID.
             ADOda.Fill(myDs, "DATE")
 
 
             adm1 = "select (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) AS NBECH,  CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECH, CAST((OQUT.DocTotal-OQUT.VatSum) as Numeric(19,2)) AS MNTECHTTC, CAST((OQUT.DocTotal-OQUT.VatSum) / U_frequQTE as Numeric(19,2)) AS MENS,CAST((OQUT.DocTotal-OQUT.VatSum) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECH, CAST((OQUT.DocTotal) * (case U_FrequUnite when 'M' then datediff(m,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'A' then datediff(yyyy,startdate,DATEADD(d,1,enddate))/U_frequQTE when 'S' then datediff(ww,startdate,DATEADD(d,1,enddate))/U_frequQTE  when 'J' then datediff(d,startdate,DATEADD(d,1,enddate))/U_frequQTE end) as Numeric(19,2)) as TOTECHTTC from [@ixviNor_ContratService] t0 inner join octr on octr.contractid=t0.code inner join oqut on oqut.docnum=t0.U_numdevis AND OQUT.U_IXVINOR_ContractID=T0.Code where t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "ECH")
 
             'Ajout requette contrat service
             adm1 = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "LOY")
 
             adm1 = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FA%') AND (ItemCode<>'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "LOYBRUT")
 
             adm1 = "SELECT CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "SRV")
 
             adm1 = "SELECT CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) AS Total, CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2)) AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode LIKE 'FE%') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "SRVBRUT")
 
             adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(LineTotal/Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "RA")
 
             adm1 = "SELECT CASE WHEN CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Total, CASE WHEN CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2))=0 THEN 'Non Souscrite' ELSE REPLACE(CAST(CAST(COALESCE(SUM(PriceBefDi),0) AS  numeric(19,2)) AS VARCHAR),'.',',')+N' € H.T.' END AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode = 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "RABRUT")
 
             ' These amounts keep the '.' decimal separator from the SQL cast and are limited to
             ' Varchar(15), unlike the comma format used in DoFusion.
             adm1 = "SELECT N'du 1er au 24ème mois' as Periode, cast (CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "1ER")
 
             adm1 = "SELECT N'du 1er au 24ème mois' as Periode, cast (CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "1ERBRUT")
 
             adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, cast (CAST(COALESCE(SUM(LineTotal),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(LineTotal/Quantity),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "2ND")
 
             adm1 = "SELECT N'du 25ème au '+Cast(MAX(DATEDIFF(m,T2.startdate,DATEADD(d,1,T2.enddate))) as varchar(2))+N'ème mois' as Periode, cast (CAST(COALESCE(SUM(PriceBefDi*Quantity),0) AS Numeric(19,2)) as Varchar(15))+N' € H.T.' AS Total, Cast (CAST(COALESCE(SUM(PriceBefDi),0) AS Numeric(19,2))  as Varchar(15))+N' € H.T.' AS Mens FROM [@IXVINOR_ContratService] T0 INNER JOIN OCTR T2 ON t0.code =T2.ContractID LEFT JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN QUT1 ON QUT1.DocEntry=OQUT.DocEntry WHERE (ItemCode <> 'FA90000') AND t0.code =(select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R')"
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             ADOda.Fill(myDs, "2NDBRUT")
 
             'Traitement pour vérifier dans le contrat d'échange reconduit que les périodes et les montants HT seront les mêmes
@@ -1506,7 +1506,7 @@ Module frmSelectionModeleContrat
 
 
             adm1 = "SELECT PymntGroup, OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' AS ModePaiement, OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' AS ModePaiement2, CASE WHEN OPYM2.Descript IS NULL THEN OPYM.Descript+' ('+Replace(Replace(PymntGroup,'Cl - ',''),'Fr - ','')+')' ELSE OPYM2.Descript+' ('+Replace(Replace(U_IXVINOR_CCLI_DST,'Cl - ',''),'Fr - ','')+')' END AS ModePaiementAuto, * FROM [@IXVINOR_ContratService] T0 INNER JOIN OQUT ON OQUT.DocNum=T0.U_NumDevis AND OQUT.U_IXVINOR_ContractID=T0.Code INNER JOIN OCTG ON OCTG.GroupNum=OQUT.GroupNum INNER JOIN OPYM ON OPYM.PayMethCod=OQUT.PeyMethod LEFT JOIN OPYM OPYM2 ON OPYM2.PayMethCod=OQUT.U_IXVINOR_PCLI_DST WHERE T0.Code = (select OCTR.ContractID from ctr1 left join octr on octr.ContractID=ctr1.ContractID where ctr1.insID=" & insID(1).ToString & " AND SrvcType='R') "
-            ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+            ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
             If Not myDs.Tables.Contains("OQUT") Then ADOda.Fill(myDs, "OQUT")
 
             'Fusions Multi-Equipements pour les contrats de services
@@ -1524,7 +1524,7 @@ Module frmSelectionModeleContrat
                             adm1 &= insID(i).ToString & ", "
                         Next
                         adm1 = Microsoft.VisualBasic.Left(adm1, adm1.Length - 2) & ")"
-                        ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                        ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                         ADOda.Fill(myDs, "CTR1")
                     End If
                 End With
@@ -1540,13 +1540,13 @@ Module frmSelectionModeleContrat
                             adm1 &= insID(i).ToString & ", "
                         Next
                         adm1 = Microsoft.VisualBasic.Left(adm1, adm1.Length - 2) & ")"
-                        ADOda.SelectCommand = New System.Data.OleDb.OleDbCommand(adm1, ADOcnSBO)
+                        ADOda.SelectCommand = New StandIn.OleDb.OleDbCommand(adm1, ADOcnSBO)
                         ADOda.Fill(myDs, "OINS")
                     End If
                 End With
             End If
 
-            IXVINOR_WordLibrary.IXVINOR_WordLibrary.FusionWord(docCourant, myDs)
+            MG2S_WordLibrary.MG2S_WordLibrary.FusionWord(docCourant, myDs)
             myDs.Clear()
 
             'Traitement pour vérifier qu'un dossier des avenants spécifique a bien été paramétré

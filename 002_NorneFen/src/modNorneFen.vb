@@ -18,8 +18,8 @@ Module modNorneFen
 
     Private Const OFFSET_BOTTOMINSTANTMESSAGE As Integer = 30
 
-    Public ADOcnSBO As New System.Data.OleDb.OleDbConnection
-    Public ADOda As New System.Data.OleDb.OleDbDataAdapter
+    Public ADOcnSBO As New StandIn.OleDb.OleDbConnection
+    Public ADOda As New StandIn.OleDb.OleDbDataAdapter
     Public Const NORNEFEN_VERSION As String = "4.0.0.0"
 
     Public colSBOForms As New Collection
@@ -35,6 +35,48 @@ Module modNorneFen
         Dim Serial As String
     End Structure
 
+
+    ''' <summary>
+    ''' Start of the add-on, called by frmStart once loaded. Connects to the client with the
+    ''' connection string given on the command line, sets the globals, creates the user fields and
+    ''' formatted searches, adds the menus and the event filter, then returns so that frmStart's
+    ''' message loop carries the client's events.
+    ''' </summary>
+    Public Sub Main()
+        Try
+            fSplash = New frmMessageBulle
+            fSplash.Show()
+            fSplash.SetInfos("NorneFen " & NORNEFEN_VERSION & vbCrLf & "Connexion au client...")
+
+            ' AppPath is joined directly to file names, so it ends with a separator.
+            AppPath = System.Windows.Forms.Application.StartupPath & System.IO.Path.DirectorySeparatorChar
+            Dim Args() As String = Environment.GetCommandLineArgs()
+            If Args.Length < 2 Then Throw New Exception("Chaîne de connexion absente de la ligne de commande")
+            Dim oGUI As New SboGuiApi
+            oGUI.Connect(Args(1))
+            SBOapp = oGUI.GetApplication()
+            SBOcomp = SBOapp.Company.GetDICompany()
+            SBOforms = SBOapp.Forms
+            MG2S_SBOClass.SBOTools.Init(SBOapp, SBOcomp)
+            ADOcnSBO.ConnectionString = "Data Source=" & SBOcomp.CompanyDB
+            AddHandler SBOapp.MenuEvent, AddressOf MenuEvents
+
+            fSplash.SetInfos("NorneFen " & NORNEFEN_VERSION & vbCrLf & "Vérification de l'installation...")
+            CheckInstall_OINS()
+            CheckInstall_OITM()
+            CheckInstall_OCLG()
+            CheckInstall_QUT1()
+            BuildFMSActivites()
+
+            InitMenu()
+            ApplyFilterOnApplication()
+            SBOTools.StatusBarSetText("NorneFen " & NORNEFEN_VERSION & " : add-on connecté à " & SBOapp.Company.Name, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+            fSplash.GoAway()
+        Catch ex As Exception
+            If SBOapp Is Nothing Then DoUrgentQuit("NorneFen : connexion impossible : " & ex.Message)
+            Fatal(ex.Message)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Shows the message, then End stops the process at once. Nothing after a call to Fatal runs,
@@ -425,7 +467,7 @@ Module modNorneFen
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_Agence' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             ' The metadata object is released right after use, before the next one is requested,
             ' as the DI API expects.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
         If Not SBOTools.UDFExists("OINS", "MG2S_AgenceInt") Then
@@ -437,7 +479,7 @@ Module modNorneFen
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 8
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_AgenceInt' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -448,7 +490,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Historique Chantiers"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_HistoChantier' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -469,7 +511,7 @@ Module modNorneFen
             ' New equipment cards start with no return requested.
             oUserFieldsMD.DefaultValue = "N"
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_DmdRestitu' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -480,7 +522,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Date restitution prévue"
             oUserFieldsMD.Type = BoFieldTypes.db_Date
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_RestDate' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -492,7 +534,7 @@ Module modNorneFen
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 254
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_RestInfos' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -505,7 +547,7 @@ Module modNorneFen
             oUserFieldsMD.Size = 30
             oUserFieldsMD.LinkedTable = "MG2S_DealFE"
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_Deal' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -516,7 +558,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Remplacé par"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_RemplPar' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -529,7 +571,7 @@ Module modNorneFen
             oUserFieldsMD.EditSize = 30
             oUserFieldsMD.LinkedTable = "MG2S_NorneFen_MotPrl"
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_MotifPrl' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -546,7 +588,7 @@ Module modNorneFen
             oUserFieldsMD.ValidValues.Value = "N"
             oUserFieldsMD.ValidValues.Description = "Non"
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_EvtGel' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -557,7 +599,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Nb mois facturés"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_NbMoisFact' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -568,7 +610,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Nb mois gelés"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_NbMoisGel' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
         Return blnHasChanged
@@ -583,7 +625,7 @@ Module modNorneFen
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 100
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_ArtMaint' pour la table 'OITM' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
         Return blnHasChanged
@@ -597,7 +639,7 @@ Module modNorneFen
             oUserFieldsMD.Description = "Numéro d'opération"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_NORNEFEN_OPNUM' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -609,7 +651,7 @@ Module modNorneFen
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 8
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_NORNEFEN_OPTYP' pour la table 'OCLG' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
@@ -626,7 +668,7 @@ Module modNorneFen
             oUserFieldsMD.EditSize = 30
             oUserFieldsMD.LinkedTable = "MG2S_NorneFen_MotPrl"
             If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_NORNEFEN_MOTPR' pour la table 'QUT1' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
         Return blnHasChanged
@@ -941,7 +983,7 @@ Module modNorneFen
                 osvD.Status = osv.Status
                 ' A terminated contract carries its termination date onto the new header and,
                 ' further down, onto each new line.
-                If osvD.Status = BoSvcContractStatus.boscs_Terminated Then osvD.TerminationDate = osv.TerminationDate
+                If osvD.Status = BoSvcContractStatus.scs_Terminated Then osvD.TerminationDate = osv.TerminationDate
 
                 ' Term, renewal, bank and mandate fields are copied as they stand, so the new
                 ' contract keeps the same account and mandate number as the original.
@@ -974,7 +1016,7 @@ Module modNorneFen
                     If Not oRs.EoF Then
                         osvD.Lines.ItemCode = oRs.Fields.Item(0).Value.ToString
                         osvD.Lines.InternalSerialNum = oRs.Fields.Item(1).Value.ToString
-                        If osvD.Status = BoSvcContractStatus.boscs_Terminated Then osvD.Lines.TerminationDate = osv.TerminationDate
+                        If osvD.Status = BoSvcContractStatus.scs_Terminated Then osvD.Lines.TerminationDate = osv.TerminationDate
                         If ColFeScindees.Count > osvD.Lines.Count Then
                             osvD.Lines.Add()
                         End If

@@ -1,0 +1,33 @@
+Imports MG2S_SBOClass
+
+''' <summary>
+''' Undo record of a destruction.
+''' </summary>
+<Serializable()>
+Public Class clsAnnulDestruction
+    Inherits clsAnnulation
+    Implements Runtime.Serialization.ISerializable
+
+    Public IdFE As Integer
+
+    Public Sub New()
+        TypeOperation = enTypeOperation.Destruction
+    End Sub
+
+    Public Sub New(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
+        MyBase.New(info, context)
+    End Sub
+
+    Public Overrides Sub GetObjectData(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext) Implements Runtime.Serialization.ISerializable.GetObjectData
+        MyBase.GetObjectData(info, context)
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Throw New NotImplementedException()
+    End Function
+
+    Public Overrides Sub DoAnnulation()
+        Throw New NotImplementedException()
+    End Sub
+
+End Class
