@@ -123,7 +123,7 @@ Imports MG2S_ClassLib.Objets
 
         Dim vItems As SAPbouiCOM.Items
 
-        Dim sql As String = "SELECT DocNum, DocStatus FROM ODLN WHERE U_IXVINOR_ContractID=" & pContractID.ToString & " AND U_IXVINOR_DebPer='" & Date2SQL(pStartDate, False, False) & "' AND U_IXVINOR_FinPer='" & Date2SQL(pTermDate, False, False) & "' AND Series=" & vNumSerieBL.ToString
+        Dim sql As String = "SELECT DocNum, DocStatus FROM ODLN WHERE U_IXVINOR_ContractID=" & pContractID.ToString & " AND U_MG2S_DebPer='" & Date2SQL(pStartDate, False, False) & "' AND U_MG2S_FinPer='" & Date2SQL(pTermDate, False, False) & "' AND Series=" & vNumSerieBL.ToString
         AddLog(sql, LogLevel.Notify)
         RS.DoQuery(sql)
 

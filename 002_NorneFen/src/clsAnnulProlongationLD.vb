@@ -184,11 +184,11 @@ Imports SAPbobsCOM
             rs.MoveNext()
         Next
 
-        ' The header end date and U_MG2S_FINCTR both return to the date stored before the
+        ' The header end date and U_IXVINOR_FINCTR both return to the date stored before the
         ' extension.
         oServiceContracts.EndDate = Me.DatedeFin
-        oServiceContracts.UserFields.Fields.Item("U_MG2S_FINCTR").Value = Me.DatedeFin
-        oServiceContracts.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value = Me.AncienSuiviRen
+        oServiceContracts.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = Me.DatedeFin
+        oServiceContracts.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = Me.AncienSuiviRen
 
         ' Modif des date de fin de contrat pour chaque item
         For idxItems = 0 To oServiceContracts.Lines.Count - 1
@@ -214,7 +214,7 @@ Imports SAPbobsCOM
 
             ' The quotations of both the original and the new contract are closed before the
             ' initial one is brought back.
-            rs.DoQuery("Select U_NumDevis, Code from [@MG2S_CONTRATSERVICE] where code in('" & Replace(sQuery, "'", "''") & "','" & Replace(Me.NewContractID, "'", "''") & "')")
+            rs.DoQuery("Select U_NumDevis, Code from [@IXVINOR_CONTRATSERVICE] where code in('" & Replace(sQuery, "'", "''") & "','" & Replace(Me.NewContractID, "'", "''") & "')")
             While Not rs.EoF
                 SBOTools.AddLog("ProlongationLD_Annulation : Cloture du Devis (UI) " & rs.Fields.Item(0).Value.ToString(), enSeverity.INFO)
                 frmDevis.CloseDevis(rs.Fields.Item(0).Value.ToString(), rs.Fields.Item(0).Value.ToString(), "", -1)
@@ -225,8 +225,8 @@ Imports SAPbobsCOM
             NumDevisClotureApresProlongation = SBOTools.DuplicateClosedQuotations_ByDocEntry(GetDocEntryDevisModele(Me.AncienDevis, Me.ContractID, ""), GetSoucheDevisModele("U_Souche"), True)
             GetDocNumDevisModele(CInt(NumDevisClotureApresProlongation))
 
-            ' Maj de la table @MG2S_CONTRATSERVICE
-            rs.DoQuery("Update [@MG2S_CONTRATSERVICE] set U_NumDevis=(select docnum from OQUT where docEntry='" & Replace(NumDevisClotureApresProlongation, "'", "''") & "') where code='" & Replace(sQuery, "'", "''") & "'")
+            ' Maj de la table @IXVINOR_CONTRATSERVICE
+            rs.DoQuery("Update [@IXVINOR_CONTRATSERVICE] set U_NumDevis=(select docnum from OQUT where docEntry='" & Replace(NumDevisClotureApresProlongation, "'", "''") & "') where code='" & Replace(sQuery, "'", "''") & "'")
         End If
 
         ' ----------------------------------------------------------------------------------------------------------
@@ -234,7 +234,7 @@ Imports SAPbobsCOM
         ' ----------------------------------------------------------------------------------------------------------
         SBOTools.AddLog("ProlongationLD_Annulation : Modification de l'extention du CS", enSeverity.INFO)
 
-        rs.DoQuery("select * from [@MG2S_CONTRATSERVICE] where code='" & Replace(sQuery, "'", "''") & "'")
+        rs.DoQuery("select * from [@IXVINOR_CONTRATSERVICE] where code='" & Replace(sQuery, "'", "''") & "'")
 
         ' ----------------------------------------------------------------------------------------------------------
         If Not rs.EoF AndAlso Not (Me.U_FrequUnite Is Nothing And Me.U_FrequQte Is Nothing) Then
@@ -243,7 +243,7 @@ Imports SAPbobsCOM
             If Me.AncienDevis Is Nothing Then
                 frmDevis.OpenDevisUpdateByDocEntry(GetDocEntryDevisModele(rs.Fields.Item("U_numDevis").Value, sQuery, ""), "")
             End If
-            SQL = "Update [@MG2S_CONTRATSERVICE] set U_FrequUnite='" & Replace(Me.U_FrequUnite.ToString, "'", "''") & "',  U_FrequQte='" & Replace(Me.U_FrequQte.ToString, "'", "''") & "' where code='" & Replace(sQuery, "'", "''") & "'"
+            SQL = "Update [@IXVINOR_CONTRATSERVICE] set U_FrequUnite='" & Replace(Me.U_FrequUnite.ToString, "'", "''") & "',  U_FrequQte='" & Replace(Me.U_FrequQte.ToString, "'", "''") & "' where code='" & Replace(sQuery, "'", "''") & "'"
             SBOTools.AddLog("ProlongationLD_Annulation : " & SQL, enSeverity.TRACE)
             rs.DoQuery(SQL)
         End If

@@ -45,7 +45,7 @@ Friend Class clsAnnulTransfertLD_FE
             Me.Client = info.GetString("Client")
             Me.AncienDevis = info.GetString("AncienDevis")
             ' InfosDevis holds the quotation values restored during the undo: CardCode,
-            ' ShipToCode, U_MG2S_Chantier, Address2 and U_MARCHE.
+            ' ShipToCode, U_IXVINOR_Chantier, Address2 and U_MARCHE.
             Me.InfosDevis = info.GetValue("InfosDevis", System.Type.GetType("System.Collections.Hashtable"))
         Catch ex As Exception
 
@@ -163,7 +163,7 @@ Friend Class clsAnnulTransfertLD_FE
                 If cn.GetByKey(Me.AncienContractId) Then
                     ' The alert text and date are cleared on the old contract before the equipment
                     ' card is added back to it.
-                    recsTemp.DoQuery("Update [@MG2S_CONTRATSERVICE] set U_AlerteTxt='' , U_AlerteDate='' where Code='" & Me.AncienContractId.ToString & "'")
+                    recsTemp.DoQuery("Update [@IXVINOR_CONTRATSERVICE] set U_AlerteTxt='' , U_AlerteDate='' where Code='" & Me.AncienContractId.ToString & "'")
 
                     ' A filled current line means a new line is needed. An empty first line is
                     ' filled in place.
@@ -201,14 +201,14 @@ Friend Class clsAnnulTransfertLD_FE
             If Me.NewContractId IsNot Nothing Then
                 ' Only a quotation that differs from AncienDevis is closed. The original quotation
                 ' is handled below.
-                recs.DoQuery("SELECT Code, U_NUMDEVIS FROM [@MG2S_CONTRATSERVICE] WHERE Code=" & Me.NewContractId.ToString & " and U_NUMDEVIS<>'" & Me.AncienDevis.ToString & "'")
+                recs.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" & Me.NewContractId.ToString & " and U_NUMDEVIS<>'" & Me.AncienDevis.ToString & "'")
                 While Not recs.EoF
                     SBOTools.AddLog(lg & " : Nouveau devis créer : Clôture du devis modèle (UI)", SBOTools.l_Warning)
                     frmDevis.CloseDevis(CType(recs.Fields.Item("U_NUMDEVIS").Value, String), Me.NewContractId, "", -1)
                     recs.MoveNext()
                 End While
             End If
-            recs.DoQuery("SELECT Code, U_NUMDEVIS FROM [@MG2S_CONTRATSERVICE] WHERE Code=" & ContractIdOriginal.ToString)
+            recs.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" & ContractIdOriginal.ToString)
             While Not recs.EoF
                 If Me.AncienDevis <> recs.Fields.Item("U_NUMDEVIS").Value.ToString Then
                     SBOTools.AddLog(lg & " : Nouveau devis créer : Clôture du devis modèle (UI)", SBOTools.l_Warning)
@@ -240,7 +240,7 @@ Friend Class clsAnnulTransfertLD_FE
 
                 'Modification du devis
                 SBOTools.AddLog(lg & " : modification du devis", SBOTools.l_Warning)
-                Dim DocEntryNEW As String = SBOTools.QuotationSuperUpdate_ByDocEntry(_AncienDevisOriginal, Me.InfosDevis.Item("CardCode").ToString, True, True, Me.InfosDevis.Item("ShipToCode").ToString, "U_MG2S_Chantier", Me.InfosDevis.Item("U_MG2S_Chantier").ToString, GetSoucheDevisModele("U_Souche"), True, False, "", "")
+                Dim DocEntryNEW As String = SBOTools.QuotationSuperUpdate_ByDocEntry(_AncienDevisOriginal, Me.InfosDevis.Item("CardCode").ToString, True, True, Me.InfosDevis.Item("ShipToCode").ToString, "U_IXVINOR_Chantier", Me.InfosDevis.Item("U_IXVINOR_Chantier").ToString, GetSoucheDevisModele("U_Souche"), True, False, "", "")
                 ' OrElse stops the Integer conversion from running on an empty DocEntryNEW.
                 If DocEntryNEW = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CType(DocEntryNEW, Integer)) Then
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -270,7 +270,7 @@ Friend Class clsAnnulTransfertLD_FE
 
                 ' The contract row stores the quotation's DocNum, not its DocEntry, so DocNum is
                 ' looked up from DocEntryNEW.
-                recsTemp.DoQuery("UPDATE [@MG2S_CONTRATSERVICE] SET U_NUMDEVIS=(select DocNum from OQUT where DocEntry='" & DocEntryNEW & "') WHERE Code=" & recs.Fields.Item("Code").Value.ToString)
+                recsTemp.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=(select DocNum from OQUT where DocEntry='" & DocEntryNEW & "') WHERE Code=" & recs.Fields.Item("Code").Value.ToString)
                 recs.MoveNext()
             End While
         End If

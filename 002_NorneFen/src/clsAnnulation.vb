@@ -149,7 +149,7 @@ Public MustInherit Class clsAnnulation
         res = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
 
-        res.DoQuery("Select Max(Cast(U_IdOperation as integer)) from [@IXVINOR_DataAnnulation]")
+        res.DoQuery("Select Max(Cast(U_IdOperation as integer)) from [@MG2S_DataAnnulation]")
         If res.EoF = False Then
             NumOperation = Format(res.Fields.Item(0).Value + 1, "00000000")
         Else
@@ -158,7 +158,7 @@ Public MustInherit Class clsAnnulation
 
         IdOperationObjet = ToXML()
         Dim objAnnulation As UserTable
-        objAnnulation = SBOcomp.UserTables.Item("IXVINOR_DataAnnulation")
+        objAnnulation = SBOcomp.UserTables.Item("MG2S_DataAnnulation")
 
         objAnnulation.Code = NumOperation
         objAnnulation.Name = NumOperation
@@ -175,7 +175,7 @@ Public MustInherit Class clsAnnulation
             Throw New Exception("SaveData (Infos annulations) : " + SBOcomp.GetLastErrorDescription)
         End If
 
-        res.DoQuery("select max(cast(code as integer)) from [@IXVINOR_ElementsAnnule]")
+        res.DoQuery("select max(cast(code as integer)) from [@MG2S_ElementsAnnule]")
         If res.EoF = False Then
             IDElement = res.Fields.Item(0).Value + 1
         Else
@@ -184,11 +184,11 @@ Public MustInherit Class clsAnnulation
 
         'Sauvegarde des FE et CS traites (lignes ajoutées dans la table "ElementAnnule")
         For Each ff As Object In ColFE
-            res.DoQuery("Insert Into [@IXVINOR_ElementsAnnule] (Code,Name,U_IdOperation,U_Type,U_IDElement) values('" + IDElement.ToString + "', '" + IDElement.ToString + "','" + NumOperation + "','" + CInt(enTypeElement.FicheEquipement).ToString + "',  '" + Replace(ff.ToString, "'", "''") + "'  )")
+            res.DoQuery("Insert Into [@MG2S_ElementsAnnule] (Code,Name,U_IdOperation,U_Type,U_IDElement) values('" + IDElement.ToString + "', '" + IDElement.ToString + "','" + NumOperation + "','" + CInt(enTypeElement.FicheEquipement).ToString + "',  '" + Replace(ff.ToString, "'", "''") + "'  )")
             IDElement += 1
         Next
         For Each sc As Object In ColCS
-            res.DoQuery("Insert Into [@IXVINOR_ElementsAnnule] (Code,Name,U_IdOperation,U_Type,U_IDElement) values('" + IDElement.ToString + "', '" + IDElement.ToString + "','" + NumOperation + "','" + CInt(enTypeElement.ContratDeService).ToString + "',  '" + Replace(sc.ToString, "'", "''") + "'  )")
+            res.DoQuery("Insert Into [@MG2S_ElementsAnnule] (Code,Name,U_IdOperation,U_Type,U_IDElement) values('" + IDElement.ToString + "', '" + IDElement.ToString + "','" + NumOperation + "','" + CInt(enTypeElement.ContratDeService).ToString + "',  '" + Replace(sc.ToString, "'", "''") + "'  )")
             IDElement += 1
         Next
 
@@ -204,8 +204,8 @@ Public MustInherit Class clsAnnulation
         'Rollback des informations creent lors de la fonction "Save()"
         Dim res As Recordset
         res = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        res.DoQuery("Delete From [@IXVINOR_DataAnnulation] where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
-        res.DoQuery("Delete From [@IXVINOR_ElementsAnnule] where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
+        res.DoQuery("Delete From [@MG2S_DataAnnulation] where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
+        res.DoQuery("Delete From [@MG2S_ElementsAnnule] where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
 
     End Sub
 
@@ -493,7 +493,7 @@ Public MustInherit Class clsAnnulation
             res.City = .City
             res.CountryCode = .CountryCode
             res.StateCode = .StateCode
-            res.AgenceInt = .UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value
+            res.AgenceInt = .UserFields.Fields.Item("U_MG2S_AgenceInt").Value
             res.Agence = .UserFields.Fields.Item("U_IXVINOR_Agence").Value
 
             res.StatusOfSerialNumber = .StatusOfSerialNumber
@@ -531,7 +531,7 @@ Public MustInherit Class clsAnnulation
             .City = pInfosFE.City
             .CountryCode = pInfosFE.CountryCode
             .StateCode = pInfosFE.StateCode
-            .UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = pInfosFE.AgenceInt
+            .UserFields.Fields.Item("U_MG2S_AgenceInt").Value = pInfosFE.AgenceInt
             .UserFields.Fields.Item("U_IXVINOR_Agence").Value = pInfosFE.Agence
 
             .StatusOfSerialNumber = pInfosFE.StatusOfSerialNumber
@@ -663,7 +663,7 @@ Public MustInherit Class clsAnnulation
                                   .FinCtr = pCS.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value,
                                   .Status = pCS.Status,
                                   .Remarks = pCS.Remarks,
-                                  .Histo = pCS.UserFields.Fields.Item("U_IXVINOR_HISTO").Value,
+                                  .Histo = pCS.UserFields.Fields.Item("U_MG2S_HISTO").Value,
                                   .Description = pCS.Description
                                 }
     End Function
@@ -688,7 +688,7 @@ Public MustInherit Class clsAnnulation
                     .Remarks = pInfosCS.Remarks
                 End If
                 If pInfosCS.Histo IsNot Nothing Then
-                    .UserFields.Fields.Item("U_IXVINOR_HISTO").Value = pInfosCS.Histo
+                    .UserFields.Fields.Item("U_MG2S_HISTO").Value = pInfosCS.Histo
                 End If
                 If pInfosCS.Description IsNot Nothing Then
                     .Description = pInfosCS.Description
@@ -817,7 +817,7 @@ Public MustInherit Class clsAnnulation
 
     Protected Sub MarkAsUndone()
         Dim rst As Recordset = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
-        rst.DoQuery("Update [@IXVINOR_DataAnnulation] set U_Annule='Y' where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
+        rst.DoQuery("Update [@MG2S_DataAnnulation] set U_Annule='Y' where U_IdOperation='" + Replace(Me.NumOperation, "'", "''") + "'")
         Me.RemoveEvt()
     End Sub
 
@@ -908,13 +908,13 @@ Public MustInherit Class clsAnnulation
         objActivite = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oContacts)
         res = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-        res.DoQuery("SELECT ClgCode FROM OCLG WHERE U_IXVINOR_NORNEFEN_OPNUM=" & Me.NumOperation.ToString)
+        res.DoQuery("SELECT ClgCode FROM OCLG WHERE U_MG2S_NORNEFEN_OPNUM=" & Me.NumOperation.ToString)
         While Not res.EoF
 
             Dim ClgCode As Integer = res.Fields.Item(0).Value
             If objActivite.GetByKey(ClgCode) Then
-                objActivite.UserFields.Fields.Item("U_IXVINOR_NORNEFEN_OPNUM").Value = ""
-                objActivite.UserFields.Fields.Item("U_IXVINOR_NORNEFEN_OPTYP").Value = ""
+                objActivite.UserFields.Fields.Item("U_MG2S_NORNEFEN_OPNUM").Value = ""
+                objActivite.UserFields.Fields.Item("U_MG2S_NORNEFEN_OPTYP").Value = ""
                 If objActivite.Update <> 0 Then
                     Throw New Exception("RemoveOperationFromActivity : Echec de la mise à jour de l'activité N°" & ClgCode & " : " & SBOcomp.GetLastErrorDescription)
                 End If

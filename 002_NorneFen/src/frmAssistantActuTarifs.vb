@@ -44,7 +44,7 @@ Module frmAssistantActuTarifs
             ParsedXml.Load(AppPath & "frmAssATR.srf")
             ' The form file refers to its images by a fixed folder. That folder is replaced with
             ' AppPath.
-            ParsedXml.InnerXml = ParsedXml.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            ParsedXml.InnerXml = ParsedXml.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
             ParsedXml.SelectSingleNode("/Application/forms/action/form/@uid").Value = pFormUID
 
             ' Saved settings are applied to the XML before the form is created from it.
@@ -95,7 +95,7 @@ Module frmAssistantActuTarifs
         ' Contracts with status 'T' are excluded, and so are contracts with no linked quotation
         ' number.
         Dim Qry As String = "SELECT T0.contractid as 'Contrat', CstmrCode AS 'Code Client', CstmrName AS 'Nom Client', CntrcTmplt AS 'Type contrat', StartDate as 'Date début', T1.U_NumDevis AS 'Devis'" & _
-                            " FROM OCTR T0 LEFT JOIN [@MG2S_CONTRATSERVICE] T1 ON T1.Code=T0.ContractID" & _
+                            " FROM OCTR T0 LEFT JOIN [@IXVINOR_CONTRATSERVICE] T1 ON T1.Code=T0.ContractID" & _
                             " WHERE T0.[Status] <>'T' AND ISNULL(U_NumDevis,0)<>0 "
 
         ' CInt(Val(...)) turns the group into a number before it goes into the SQL. Non-numeric
@@ -298,12 +298,12 @@ Module frmAssistantActuTarifs
                         AddLog("Mise à jour des tarifs du devis " & NumDevis & " du contrat " & NumContrat & " suivant un facteur de " & Facteur.ToString & " par rapport à " & Base & " avec un arrondi " & MetArrond & " : Ok", 3)
 
                         'Création de l'evt client
-                        AddLog("frmAssistantActuTarifs_Validation : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
+                        AddLog("frmAssistantActuTarifs_Validation : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
                         ' The new code is computed as max(code)+1 inside the same statement, with
                         ' '0' when the table is empty. Code and name both get that value, and
                         ' nature 15 marks the entry. The event is written only when prices were
                         ' recalculated, not for a VAT-only change.
-                        Qry = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer)" & _
+                        Qry = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer)" & _
                                     " SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & NumContrat & ", "
                         Qry &= "'" & StrClean(CardCode, False) & "', "
                         Qry &= "'" & Format(DateTime.Now, "yyyyMMdd") & "',"
@@ -316,7 +316,7 @@ Module frmAssistantActuTarifs
                         Qry &= "'',"
                         Qry &= "'" & StrClean(SBOCOMP.UserName, False) & "',"
                         Qry &= "'" & StrClean(My.Computer.Name, False) & "'"
-                        Qry &= " FROM [@MG2S_NORNEFEN_EVTCS]"
+                        Qry &= " FROM [@IXVINOR_NORNEFEN_EVTCS]"
 
                         AddLog("frmAssistantActuTarifs_Validation : " & Qry, 6)
                         RSTmp.DoQuery(Qry)

@@ -67,8 +67,8 @@ Module frmAssistantAnnulations
         Try
             Dim myGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
 
-            SBOcomp.UserTables.Item("MG2S_NorneFen_Params").GetByKey("1")
-            Dim ClientInt As String = SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
+            Dim ClientInt As String = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString
 
             If pEvent.ColUID <> "RowsHeader" Then 'TRI SUR LE CLIC D'UNE COLONNE
                 If pEvent.Row = -1 Then 'SI AUCUNE LIGNE SELECTIONNE EN MEME TEMPS
@@ -200,8 +200,8 @@ Module frmAssistantAnnulations
         Dim oRecordset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         GetDocsEnCours = ""
         ' Only documents with status 'O' are listed. Style 103 prints the date as dd/mm/yyyy.
-        oRecordset.DoQuery("SELECT 'Facture '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM OINV WHERE DocStatus='O' AND U_MG2S_ContractID=" & StrClean(pContractID, False) & " " & _
-                           "SELECT 'BL '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM ODLN WHERE DocStatus='O' AND U_MG2S_ContractID=" & StrClean(pContractID, False))
+        oRecordset.DoQuery("SELECT 'Facture '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM OINV WHERE DocStatus='O' AND U_IXVINOR_ContractID=" & StrClean(pContractID, False) & " " & _
+                           "SELECT 'BL '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM ODLN WHERE DocStatus='O' AND U_IXVINOR_ContractID=" & StrClean(pContractID, False))
         If oRecordset.RecordCount > 0 Then
             ' The heading is plural when more than one document is listed.
             If oRecordset.RecordCount > 1 Then

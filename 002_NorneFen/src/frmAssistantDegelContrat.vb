@@ -630,9 +630,9 @@ Partial Module frmAssistantDegelContrat
         '******** ajout agence dans l'informations client **********
         nInfosFE.Agence = CType(CustomerEq.UserFields.Fields.Item("U_IXVINOR_Agence").Value, String)
         CustomerEq.UserFields.Fields.Item("U_IXVINOR_Agence").Value = SBOTools.GetValComboBox(pFormUID, "cAgence")
-        nInfosFE.AgenceInt = CType(CustomerEq.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value, String)
+        nInfosFE.AgenceInt = CType(CustomerEq.UserFields.Fields.Item("U_MG2S_AgenceInt").Value, String)
         ' The internal branch is always emptied, whatever the form shows.
-        CustomerEq.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
+        CustomerEq.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
         nInfosFE.Marche = CType(CustomerEq.UserFields.Fields.Item("U_MARCHE").Value, String)
         CustomerEq.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
 

@@ -79,15 +79,15 @@ Module frmAssistantDemandeLocPonc
     Public Sub frmAssistantDemandeLocPonc_Load()
         Dim xmlDoc As New Xml.XmlDocument
         Try
-            SBOcomp.UserTables.Item("MG2S_NorneFen_Params").GetByKey("1")
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
             ' A delink group of 0 means the parameter is unset. The form is never created in that
             ' case.
-            If SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+            If SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
                 SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.", 1, "Ok", "", "")
                 Exit Sub
             End If
 
-            SBOTools.oItemGroupsDeLink = CInt(SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value)
+            SBOTools.oItemGroupsDeLink = CInt(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value)
 
             ' Each opening gets its own form UID ("MG2S_FAsDLo0", then "MG2S_FAsDLo1", ...), so
             ' several wizards can be open at once. The counter is not advanced when the parameter
@@ -98,7 +98,7 @@ Module frmAssistantDemandeLocPonc
             xmlDoc.Load(AppPath & "frmAssDLoc.srf")
             ' The design-time image path in the .srf is replaced with AppPath, so images resolve
             ' on the installed machine.
-            xmlDoc.InnerXml = xmlDoc.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            xmlDoc.InnerXml = xmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
             xmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = NomForm
 
             ' Saved layout settings are applied to the XML before the form is created from it.
@@ -446,7 +446,7 @@ Module frmAssistantDemandeLocPonc
             ' There are two lookups: by site code when one is given, otherwise by exact client
             ' code and site name.
             If codeChantier IsNot Nothing Then
-                rs.DoQuery("select * from [@MG2S_Chantiers] where [code]='" & MG2S_ClassLib.Objets.StrClean(codeChantier) & "'")
+                rs.DoQuery("select * from [@IXVINOR_Chantiers] where [code]='" & MG2S_ClassLib.Objets.StrClean(codeChantier) & "'")
                 If Not rs.EoF Then
                     SBOforms.item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = rs.Fields.Item("U_Nom").Value
                     SBOforms.item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = rs.Fields.Item("U_Adr1").Value
@@ -460,7 +460,7 @@ Module frmAssistantDemandeLocPonc
                     End If
                 End If
             Else
-                rs.DoQuery("Select * from [@MG2S_Chantiers] where U_codecli='" & MG2S_ClassLib.Objets.StrClean(SBOforms.item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx) & "' and U_Nom = '" & MG2S_ClassLib.Objets.StrClean(CType(SBOforms.item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString) & "'")
+                rs.DoQuery("Select * from [@IXVINOR_Chantiers] where U_codecli='" & MG2S_ClassLib.Objets.StrClean(SBOforms.item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx) & "' and U_Nom = '" & MG2S_ClassLib.Objets.StrClean(CType(SBOforms.item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString) & "'")
                 If Not rs.EoF Then
                     SBOforms.item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = rs.Fields.Item("U_Nom").Value
                     SBOforms.item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = rs.Fields.Item("U_Adr1").Value
@@ -645,8 +645,8 @@ Module frmAssistantDemandeLocPonc
 
                 ' Both custom end-date fields receive the same end date on every save, including
                 ' updates.
-                contratLocation.UserFields.Fields.Item("U_MG2S_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
-                contratLocation.UserFields.Fields.Item("U_MG2S_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                contratLocation.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                contratLocation.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                 contratLocation.CustomerCode = SBOTools.GetValDataSource(pFormUID, "Client", True)
 
                 ' U_TypeLoc is always written as 'C', whatever the template's own type. Both the

@@ -309,8 +309,8 @@ Partial Module frmAssistantDemandeRestitution
             Dim mCardCode As String = mFicheEqp.CustomerCode
 
             mFicheEqp.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "Y"
-            mFicheEqp.UserFields.Fields.Item("U_IXVINOR_RestDate").Value = SBOTools.GetValDataSource(pFormUID, "RestDate", True)
-            mFicheEqp.UserFields.Fields.Item("U_IXVINOR_RestInfos").Value = SBOTools.GetValDataSource(pFormUID, "RestInfos", True)
+            mFicheEqp.UserFields.Fields.Item("U_MG2S_RestDate").Value = SBOTools.GetValDataSource(pFormUID, "RestDate", True)
+            mFicheEqp.UserFields.Fields.Item("U_MG2S_RestInfos").Value = SBOTools.GetValDataSource(pFormUID, "RestInfos", True)
 
             If mFicheEqp.Update <> 0 Then
                 Throw New Exception("Echec à la modification de la FE " & InsID.ToString & " : " & SBOcomp.GetLastErrorDescription)
@@ -476,8 +476,8 @@ Partial Module frmAssistantDemandeRestitution
                 End If
 
                 mFicheEqp.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "Y"
-                mFicheEqp.UserFields.Fields.Item("U_IXVINOR_RestDate").Value = SBOTools.GetValDataSource(pFormUID, "RestDate", True)
-                mFicheEqp.UserFields.Fields.Item("U_IXVINOR_RestInfos").Value = SBOTools.GetValDataSource(pFormUID, "RestInfos", True)
+                mFicheEqp.UserFields.Fields.Item("U_MG2S_RestDate").Value = SBOTools.GetValDataSource(pFormUID, "RestDate", True)
+                mFicheEqp.UserFields.Fields.Item("U_MG2S_RestInfos").Value = SBOTools.GetValDataSource(pFormUID, "RestInfos", True)
 
                 If mFicheEqp.Update <> 0 Then
                     Throw New Exception("Echec lors de la modification de la FE " & FE_InsID & " : " & SBOcomp.GetLastErrorDescription)

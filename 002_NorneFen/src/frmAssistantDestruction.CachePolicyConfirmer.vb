@@ -27,7 +27,7 @@ Module frmAssistantDestruction
 	''' with U_STATUT_FIN = '4'. The grid column order (0 = FE, 3 = serial, 5 = client code) is
 	''' relied on below.
 	''' </summary>
-	Private frmAssistantDestruction_ReqSql As String = "select insID as 'FE', itemCode as 'Code Article', itemName as 'Description article', internalSN as 'Numero de série', manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode where customer in (select U_ClientInt from [@MG2S_NORNEFEN_PARAMS]) and status<>'T' and U_STATUT_FIN='4'"
+	Private frmAssistantDestruction_ReqSql As String = "select insID as 'FE', itemCode as 'Code Article', itemName as 'Description article', internalSN as 'Numero de série', manufSN as 'Num. série fabric.', customer as 'Code Client', custmrName as 'Intitulé Client', GroupName as 'Groupe du client' FROM OINS LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode where customer in (select U_ClientInt from [@IXVINOR_NORNEFEN_PARAMS]) and status<>'T' and U_STATUT_FIN='4'"
 	''' <summary>
 	''' Customer fleet: cards of customers whose code starts with 'C' and in status 'A'. A card is
 	''' excluded if it is in any non-terminated contract of type 'S', or if its internal serial
@@ -315,7 +315,7 @@ Module frmAssistantDestruction
 				SBOTools.AddLog("Destruction_Validation_ParcClient : Traitement de la FE " & MyCard.ToString() & " : passage au statut ""Terminé"" réussie", 5)
 			End If
 
-			pStr = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
+			pStr = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
 			' The new code is max(code) + 1 over the whole table, and it is also used as the name.
 			' For example, max 41 gives '42'. An empty table gives '0'.
 			pStr &= "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & MyCard.ToString & ", "
@@ -335,7 +335,7 @@ Module frmAssistantDestruction
 			pStr &= "'" & MG2S_ClassLib.Objets.StrClean(SBOcomp.UserName, False) & "',"
 			pStr &= "'" & MG2S_ClassLib.Objets.StrClean(My.Computer.Name, False) & "',"
 			pStr &= "'" & ContractID_AssDest.ToString() & "' "
-			pStr &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+			pStr &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
 
 			SBOTools.AddLog("Destruction_Validation_ParcClient : " & pStr, 6)
 			pRs.DoQuery(pStr)
@@ -449,8 +449,8 @@ Module frmAssistantDestruction
 			ServiceContract = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
 
 			' Récupère le code client interne
-			CType(SBOcomp.UserTables.Item("MG2S_NorneFen_Params"), SAPbobsCOM.UserTable).GetByKey(1)
-			ClientInt = Trim(SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
+			CType(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params"), SAPbobsCOM.UserTable).GetByKey(1)
+			ClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
 			SBOTools.AddLog("Destruction_Validation : ClientInt=" & ClientInt, 4)
 
 			MyCard = MyGrid.DataTable.GetValue(0, MyGrid.GetDataTableRowIndex(MyGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
@@ -521,7 +521,7 @@ Module frmAssistantDestruction
 				SBOTools.AddLog("Destruction_Validation : Traitement de la FE " & MyCard.ToString & " : Reaffectation au client interne réussie", 5)
 			End If
 
-			pStr = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
+			pStr = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) "
 			pStr &= "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & MyCard.ToString & ", "
 			' CustomerCode now holds the internal client, so the event records the new holder, not
 			' the previous customer.
@@ -537,7 +537,7 @@ Module frmAssistantDestruction
 			pStr &= "'" & MG2S_ClassLib.Objets.StrClean(SBOcomp.UserName, False) & "',"
 			pStr &= "'" & MG2S_ClassLib.Objets.StrClean(My.Computer.Name, False) & "',"
 			pStr &= lastCSLoc.ToString
-			pStr &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+			pStr &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
 
 			SBOTools.AddLog("Destruction_Validation : " & pStr, 6)
 			pRs2.DoQuery(pStr)

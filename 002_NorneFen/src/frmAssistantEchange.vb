@@ -46,7 +46,7 @@ Module frmAssistantEchange
                                                                     & "INNER JOIN OCRD ON CardCode=customer " _
                                                                     & "INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode " _
                                                                     & "WHERE OINS.Status='A' and OCTR.U_TypeLoc='L' " _
-                                                                    & "AND ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
+                                                                    & "AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
 
     ''' <summary>
     ''' Lists any active unit not flagged for return, whether or not it is under a contract. The
@@ -63,7 +63,7 @@ Module frmAssistantEchange
                                                                     & "FROM OINS " _
                                                                     & "INNER JOIN OCRD ON CardCode=customer " _
                                                                     & "INNER JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode " _
-                                                                    & "WHERE OINS.Status='A' and ISNULL(OINS.U_MG2S_DmdRestitu,'')<>'Y'"
+                                                                    & "WHERE OINS.Status='A' and ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y'"
 
 #End Region
     ''' <summary>
@@ -359,7 +359,7 @@ Module frmAssistantEchange
             aCustomerEquipmentCards_Source.CustomerCode = frmAssistantEchange_ClientInt
 
             ' Enregistrement des modifs dans la table "événements commerciaux"
-            sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] " & _
+            sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] " & _
                    "([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
                    "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                           "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -375,7 +375,7 @@ Module frmAssistantEchange
             sSQL &= "'" & Objets.StrClean(aCustomerEquipmentCards_Remplacant.InternalSerialNum, False) & "',"
             sSQL &= "'" & Objets.StrClean(SBOcomp.UserName, False) & "',"
             sSQL &= "'" & Objets.StrClean(My.Computer.Name, False) & "'"
-            sSQL &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
             aRS.DoQuery(sSQL)
 
             aCustomerEquipmentCards_Source.Update()
@@ -391,7 +391,7 @@ Module frmAssistantEchange
 
             ' Saisie des événements dans la table commerciale
             aCustomerEquipmentCards_Remplacant.CustomerCode = OldCardCode
-            sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] " & _
+            sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] " & _
                    "([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
                    "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                           "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -407,7 +407,7 @@ Module frmAssistantEchange
             sSQL &= "'" & Objets.StrClean(aCustomerEquipmentCards_Remplacant.InternalSerialNum, False) & "',"
             sSQL &= "'" & Objets.StrClean(SBOcomp.UserName, False) & "',"
             sSQL &= "'" & Objets.StrClean(My.Computer.Name, False) & "'"
-            sSQL &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+            sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
             aRS.DoQuery(sSQL)
 
             aCustomerEquipmentCards_Remplacant.Update()
@@ -718,7 +718,7 @@ Module frmAssistantEchange
                 ' The customer, agency and site address of the replaced unit are captured before
                 ' its customer is overwritten. The replacing unit takes these values over.
                 CardCode_FEARemplacer = aCustomerEquipmentCards_Source.CustomerCode
-                Dim AgenceCode_FEARemplacer As String = CType(aCustomerEquipmentCards_Source.UserFields.Fields.Item("U_MG2S_Agence").Value, String)
+                Dim AgenceCode_FEARemplacer As String = CType(aCustomerEquipmentCards_Source.UserFields.Fields.Item("U_IXVINOR_Agence").Value, String)
                 InstallLocation_FEARemplacer = aCustomerEquipmentCards_Source.InstallLocation
                 Street_FEARemplacer = aCustomerEquipmentCards_Source.Street
                 Block_FEARemplacer = aCustomerEquipmentCards_Source.Block
@@ -735,11 +735,11 @@ Module frmAssistantEchange
                 If CType(aForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then aCustomerEquipmentCards_Source.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(aForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
 
                 ' Enregistrement des modifs dans la table "événements commerciaux"
-                SBOTools.AddLog("Echange_Validation : Création de l'événement dans MG2S_NORNEFEN_EVTFE", 5)
+                SBOTools.AddLog("Echange_Validation : Création de l'événement dans IXVINOR_NORNEFEN_EVTFE", 5)
                 ' The event code is computed inside the same INSERT as max(code)+1 over the table,
                 ' or 0 when the table is empty. With codes '1', '2' and '41' the new row gets
                 ' '42'. Every existing code must cast to an integer or the statement fails.
-                sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] " & _
+                sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] " & _
                        "([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
                        "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                               "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -759,7 +759,7 @@ Module frmAssistantEchange
                 sSQL &= "'" & Objets.StrClean(SBOcomp.UserName, False) & "',"
                 sSQL &= "'" & Objets.StrClean(My.Computer.Name, False) & "',"
                 sSQL &= ContractID_Location.ToString
-                sSQL &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+                sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
                 aRS.DoQuery(sSQL)
 
                 ' Kept directly after its INSERT so that no other event row is written in between.
@@ -818,11 +818,11 @@ Module frmAssistantEchange
                 End If
 
 
-                aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_MG2S_Agence").Value = AgenceCode_FEARemplacer
+                aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_IXVINOR_Agence").Value = AgenceCode_FEARemplacer
                 ' The replacing unit's previous install location is prepended to its site history
                 ' before that location is overwritten just below. With location "B" and history
                 ' "A" & vbCr, the result is "B" & vbCr & "A" & vbCr, newest first.
-                aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_MG2S_HistoChantier").Value = (aCustomerEquipmentCards_Remplacant.InstallLocation & vbCr) + aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_MG2S_HistoChantier").Value
+                aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = (aCustomerEquipmentCards_Remplacant.InstallLocation & vbCr) + aCustomerEquipmentCards_Remplacant.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
 
                 ' MAJ des Adresses de la FE celles de la FE équipée
                 aCustomerEquipmentCards_Remplacant.InstallLocation = InstallLocation_FEARemplacer
@@ -835,10 +835,10 @@ Module frmAssistantEchange
                 aCustomerEquipmentCards_Remplacant.StateCode = State_FEARemplacer
 
                 ' Enregistrement des modifs dans la table "événements commerciaux"
-                SBOTools.AddLog("Echange_Validation : Ajout de l'événement dans MG2S_NORNEFEN_EVTFE ", 5)
+                SBOTools.AddLog("Echange_Validation : Ajout de l'événement dans IXVINOR_NORNEFEN_EVTFE ", 5)
                 ' The event for the replacing unit also carries the replaced unit's former
                 ' customer, who leases the replacing unit from now on.
-                sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] " & _
+                sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] " & _
                        "([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " & _
                        "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                               "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -855,7 +855,7 @@ Module frmAssistantEchange
                 sSQL &= "'" & Objets.StrClean(SBOcomp.UserName, False) & "',"
                 sSQL &= "'" & Objets.StrClean(My.Computer.Name, False) & "',"
                 sSQL &= ContractID_Location.ToString
-                sSQL &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+                sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
                 aRS.DoQuery(sSQL)
 
                 aAnnul.AddLastEvtFE()
@@ -918,7 +918,7 @@ Module frmAssistantEchange
                 SBOTools.AddLog("frmAssistantEchange_Validation : Traitement du contrat " & ContractID_Location.ToString & " : Ajout de l'enregistrement dans la table évènement", 5)
                 ' This event statement is only built here. It runs after the rental contract
                 ' Update succeeds, so an event exists only for a contract that was actually saved.
-                sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] " & _
+                sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] " & _
                        "([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " & _
                        "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                               "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -934,7 +934,7 @@ Module frmAssistantEchange
                 sSQL &= "'" & Objets.StrClean(aCustomerEquipmentCards_Remplacant.InternalSerialNum, False) & "',"
                 sSQL &= "'" & Objets.StrClean(SBOcomp.UserName, False) & "',"
                 sSQL &= "'" & Objets.StrClean(My.Computer.Name, False) & "'"
-                sSQL &= " FROM [@MG2S_NORNEFEN_EVTCS]"
+                sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTCS]"
                 SBOTools.AddLog("Gel_Validation : " & sSQL, 6)
 
                 If aServiceContract_Location.Update Then
@@ -1167,7 +1167,7 @@ Module frmAssistantEchange
 
                 ' An empty result means the rental contract has no quote, and the quote step is
                 ' skipped.
-                Dim strNumDevis As String = SBOTools.GetSelect("SELECT U_NUMDEVIS FROM [@MG2S_CONTRATSERVICE] WHERE Code='" & ContractID_Location.ToString.Trim & "'")
+                Dim strNumDevis As String = SBOTools.GetSelect("SELECT U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='" & ContractID_Location.ToString.Trim & "'")
                 If strNumDevis <> "" Then
                     SBOTools.AddLog("Echange_Validation : Ouverture du devis " & strNumDevis & " du contrat " & ContractID_Location.ToString & " : message à l'utilisateur", 5)
                     SBOapp.MessageBox("Le devis " & strNumDevis & " associé au contrat de location " & ContractID_Location.ToString & " va maintenant être affiché pour que vous puissiez le modifier.", 1, "Ok")

@@ -269,7 +269,7 @@ Module frmAssistantFinContrat
                 FE.CustomerCode = clientInterne
                 ' gestion des agences internes
                 If CType(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
-                    FE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+                    FE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(oForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
                 End If
 
                 ' Each card adds one µ-terminated entry to TitreAlerte and to tmpSerial, in the
@@ -411,9 +411,9 @@ Module frmAssistantFinContrat
                 End Try
 
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, EditText).Value = (oRs.Fields.Item("ContractID").Value.ToString())
-                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_DebPer").Specific, EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
+                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_DebPer").Specific, EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
                 ' TermDate is read after the commit, so it holds the date just written.
-                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_FinPer").Specific, EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
+                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_FinPer").Specific, EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
                 oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_SoucheP").Value.ToString))
                 If Not oRs.EoF Then
                     Try

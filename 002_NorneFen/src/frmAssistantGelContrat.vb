@@ -234,7 +234,7 @@ Partial Module frmAssistantGelContrat
         ' The branch field is left unchanged when no branch is selected, which the validation
         ' allows only when internal branches are not in use.
         If Not (CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected Is Nothing) Then
-            SboCustomerEquipmentCards.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+            SboCustomerEquipmentCards.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(SBOForm.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
         End If
 
         If SboCustomerEquipmentCards.Update <> 0 Then

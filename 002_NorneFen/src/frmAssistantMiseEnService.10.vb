@@ -8,11 +8,11 @@ Partial Module frmAssistantMiseEnService
         Dim liste_champs_Obligatoires() As String
 
         Select Case SBOforms.Item(pformUid).TypeEx
-            Case "IXVINOR_FAssMESP"
+            Case "MG2S_FAssMESP"
                 liste_champs_Obligatoires = frmAssistantMiseEnService_Champs_Obligatoires_Ponctuelles
-            Case "IXVINOR_FAssMES"
+            Case "MG2S_FAssMES"
                 liste_champs_Obligatoires = frmAssistantMiseEnService_Champs_Obligatoires
-            Case "IXVINOR_FAssMESE"
+            Case "MG2S_FAssMESE"
                 liste_champs_Obligatoires = frmAssistantMiseEnService_Champs_Obligatoires_Entretien
             Case Else
                 liste_champs_Obligatoires = frmAssistantMiseEnService_Champs_Obligatoires
@@ -119,7 +119,7 @@ Partial Module frmAssistantMiseEnService
         If frmAssistantMiseEnService_CardCode = "" Then
             SBOforms.Item(pFormUID).Items.Item("lCardName").Specific.Value = ""
             SBOforms.Item(pFormUID).Items.Item("tCardCode").Enabled = True
-        ElseIf SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssMESE" Then
+        ElseIf SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssMESE" Then
             ' Focus and TAB run the form's leave-field handling for the preset code. This must
             ' happen before the item is disabled, because a disabled item cannot take focus.
             SBOforms.Item(pFormUID).Items.Item("tCardCode").Click(SAPbouiCOM.BoCellClickType.ct_Regular)

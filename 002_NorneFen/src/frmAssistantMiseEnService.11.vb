@@ -136,7 +136,7 @@ Partial Module frmAssistantMiseEnService
             End If
 
             '-- Ajout des articles
-            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
+            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
                 ' The rental and Rac columns are only hidden for this form type. The loop below
                 ' still writes values into them.
                 mDevis.Columns.Item("ArticleLoc").Visible = False
@@ -155,7 +155,7 @@ Partial Module frmAssistantMiseEnService
 
             ' frmAssistantMiseEnService_colListeFE must hold at least one number. The trim below
             ' drops the trailing ", ", so 12 and 15 give "IN (12, 15)".
-            sSQL = "SELECT OITM.ItemCode, InternalSN, U_IXVINOR_ArtLoc, U_IXVINOR_ArtEnt, U_IXVINOR_ArtRac, U_IXVINOR_ArtMaint FROM OINS INNER JOIN OITM ON OITM.ItemCode=OINS.ItemCode INNER JOIN OITB ON OITB.ItmsGrpCod=OITM.ItmsGrpCod WHERE InsID IN ("
+            sSQL = "SELECT OITM.ItemCode, InternalSN, U_IXVINOR_ArtLoc, U_IXVINOR_ArtEnt, U_IXVINOR_ArtRac, U_MG2S_ArtMaint FROM OINS INNER JOIN OITM ON OITM.ItemCode=OINS.ItemCode INNER JOIN OITB ON OITB.ItmsGrpCod=OITM.ItmsGrpCod WHERE InsID IN ("
             For Each Numero As Integer In frmAssistantMiseEnService_colListeFE
                 sSQL = sSQL & Numero.ToString & ", "
             Next
@@ -208,10 +208,10 @@ Partial Module frmAssistantMiseEnService
                     mDevis.Columns.Item("DesArtLoc").Cells.Item(mDevis.RowCount).Specific.Value = ""
                 End If
 
-                ' For the IXVINOR_FAssMESE form, the maintenance article fills the Ent columns
+                ' For the MG2S_FAssMESE form, the maintenance article fills the Ent columns
                 ' instead of U_IXVINOR_ArtEnt.
-                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
-                    Article = rs.Fields.Item("U_IXVINOR_ArtMaint").Value.ToString
+                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
+                    Article = rs.Fields.Item("U_MG2S_ArtMaint").Value.ToString
                 Else
                     Article = rs.Fields.Item("U_IXVINOR_ArtEnt").Value.ToString
                 End If

@@ -86,9 +86,9 @@ Partial Module frmAssistantMiseEnService
                             frmAssistantMiseEnService_CardCode = ""
                         End If
 
-                        ' Only the IXVINOR_FAssMESE form reads the customer (column 5) and name
+                        ' Only the MG2S_FAssMESE form reads the customer (column 5) and name
                         ' (column 6) from the grid and applies the group filter.
-                        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
+                        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
                             ' Concernera les appels depuis la mise en service
                             frmAssistantMiseEnService_CardCode = CStr(oGrid.DataTable.GetValue(5, iIndexDataTable))
                             SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("NomClient").Value = CStr(oGrid.DataTable.GetValue(6, iIndexDataTable))

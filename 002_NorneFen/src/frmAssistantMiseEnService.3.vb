@@ -34,14 +34,14 @@ Partial Module frmAssistantMiseEnService
             ' When OnlyDateFin is True, only the end date and rental type above are refreshed, and
             ' the billing fields keep their values.
             If oModele.GetByKey(IXVINOR_ClassLib.Objets.StrClean(oCombo.Selected.Value)) = True AndAlso OnlyDateFin = False Then
-                Dim ValFQte As String = oModele.UserFields.Fields.Item("U_IXVINOR_FQte").Value
+                Dim ValFQte As String = oModele.UserFields.Fields.Item("U_MG2S_FQte").Value
                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FrequQte").Value = ValFQte
 
-                ValFQte = oModele.UserFields.Fields.Item("U_IXVINOR_FUnite").Value
+                ValFQte = oModele.UserFields.Fields.Item("U_MG2S_FUnite").Value
                 If ValFQte <> "" Then CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox).Select(ValFQte, SAPbouiCOM.BoSearchKey.psk_ByValue)
 
 
-                ValFQte = oModele.UserFields.Fields.Item("U_IXVINOR_TypeDoc").Value
+                ValFQte = oModele.UserFields.Fields.Item("U_MG2S_TypeDoc").Value
                 SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeDoc").Value = ValFQte
                 ' The numbering series list depends on the document type, so it must be reloaded
                 ' here before the template's series is selected below. Otherwise the lookup would

@@ -180,8 +180,8 @@ Partial Module frmAssistantMiseEnService
         End If
 
         ' The internal agency is always cleared.
-        If pFE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value <> "" Then
-            pFE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
+        If pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value <> "" Then
+            pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
             bModif = True
         End If
 

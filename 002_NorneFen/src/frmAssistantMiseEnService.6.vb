@@ -12,7 +12,7 @@ Partial Module frmAssistantMiseEnService
         Try
             Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If Not codeChantier Is Nothing Then
-                oRecordSet.DoQuery("select * from [@MG2S_Chantiers] where [code]='" & StrClean(codeChantier, False) & "'")
+                oRecordSet.DoQuery("select * from [@IXVINOR_Chantiers] where [code]='" & StrClean(codeChantier, False) & "'")
                 If Not oRecordSet.EoF Then
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRecordSet.Fields.Item("U_Nom").Value
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = oRecordSet.Fields.Item("U_Adr1").Value
@@ -24,7 +24,7 @@ Partial Module frmAssistantMiseEnService
                     SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_RenseigneAdresse : Nom de chantier non valide", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                 End If
             Else
-                Dim Requete As String = "Select * from [@MG2S_Chantiers] where U_codecli='" & StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx, False) & "' and U_Nom = '" & StrClean(CType(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString(), False) & "'"
+                Dim Requete As String = "Select * from [@IXVINOR_Chantiers] where U_codecli='" & StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx, False) & "' and U_Nom = '" & StrClean(CType(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString(), False) & "'"
                 oRecordSet.DoQuery(Requete)
                 If Not oRecordSet.EoF Then
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = oRecordSet.Fields.Item("U_Nom").Value

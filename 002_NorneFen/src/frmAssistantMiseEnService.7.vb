@@ -39,15 +39,15 @@ Partial Module frmAssistantMiseEnService
         oItems = oForm.Items
         oGrid = oItems.Item("gSelection").Specific
 
-        ' Only IXVINOR_FAssMES carries on. The one-off and maintenance variants stop here, and any
+        ' Only MG2S_FAssMES carries on. The one-off and maintenance variants stop here, and any
         ' other TypeEx falls through without a log line.
         Select Case oForm.TypeEx
-            Case "IXVINOR_FAssMES"
+            Case "MG2S_FAssMES"
                 SBOTools.AddLog("MiseEnService_ValidationBL : Debut (Longue durée)", 3)
-            Case "IXVINOR_FAssMESP"
+            Case "MG2S_FAssMESP"
                 SBOTools.SetStatusBarMessage("Il n'est pas prévu de faire une mise en service ponctuelle depuis un BL.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Exit Sub
-            Case "IXVINOR_FAssMESE"
+            Case "MG2S_FAssMESE"
                 SBOTools.SetStatusBarMessage("Il n'est pas prévu de faire une mise en service de contrat d'entretien depuis un BL.", SAPbouiCOM.BoMessageTime.bmt_Short, True)
                 Exit Sub
         End Select
@@ -273,7 +273,7 @@ Partial Module frmAssistantMiseEnService
                     oServContract.CustomerCode = frmAssistantMiseEnService_CardCode
                     oServContract.Remarks = DirectCast(oItems.Item("tNom").Specific, EditText).Value.ToString
 
-                    oServContract.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu")
+                    oServContract.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu")
                     ' For the "PRE ENC" payment method of the model quote, U_AUTO_PRELVT is set to
                     ' "0".
                     If frmAssistantMiseEnService_DevisModele_PeyMethod = "PRE ENC" Then

@@ -34,13 +34,13 @@ Partial Module frmAssistantMiseEnService
         oItems = oForm.Items
         oGrid = oItems.Item("gSelection").Specific
         Select Case oForm.TypeEx
-            Case "IXVINOR_FAssMES" 'LD
+            Case "MG2S_FAssMES" 'LD
                 IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Longue durée)", 3)
                 oEvent = New clsAnnulMiseEnServiceLD_FE
-            Case "IXVINOR_FAssMESE" 'Entretien
+            Case "MG2S_FAssMESE" 'Entretien
                 IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Entretien)", 3)
                 oEvent = New clsAnnulMiseEnServiceCE_FE
-            Case "IXVINOR_FAssMESP" 'CD
+            Case "MG2S_FAssMESP" 'CD
                 IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Debut (Ponctuelle)", 3)
                 oEvent = New clsAnnulMiseEnServiceCD_FE
         End Select
@@ -72,8 +72,8 @@ Partial Module frmAssistantMiseEnService
                 ' Only the long-term and maintenance forms go through a model quote. For the
                 ' one-off form, _agence is "" instead of Nothing, so ModifFEetGarantie receives a
                 ' different value.
-                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMES" _
-                Or SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssMESE" Then
+                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMES" _
+                Or SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssMESE" Then
                     ' If the model quote cannot be generated, the transaction is rolled back
                     ' before any card or contract is touched.
                     If Not frmAssistantMiseEnService_GenereDevisModele(pFormUID) Then
@@ -171,7 +171,7 @@ Partial Module frmAssistantMiseEnService
                     oCS.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = IXVINOR_SBOClass.SBOTools.DStr2Date(IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                     oCS.CustomerCode = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "Client", True)
                     oCS.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
-                    oCS.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
+                    oCS.UserFields.Fields.Item("U_MG2S_TermEchu").Value = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
                 Else
                     'avenant au contrat LD annul LD
                     oEvent.Demande = True
@@ -183,7 +183,7 @@ Partial Module frmAssistantMiseEnService
                     oCS.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                     oCS.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber
                     oCS.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
-                    oCS.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
+                    oCS.UserFields.Fields.Item("U_MG2S_TermEchu").Value = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
                 End If
                 oCS.UserFields.Fields.Item("U_TypeLoc").Value = IXVINOR_SBOClass.SBOTools.GetValDataSource(pFormUID, "TypeLoc", True)
                 SaveRIBData(oCS, SBOTools.GetValDataSource(pFormUID, "RIB", True), SBOTools.GetValDataSource(pFormUID, "RUM", True))
@@ -194,7 +194,7 @@ Partial Module frmAssistantMiseEnService
                         oCS.Owner = CInt(CType(oItems.Item("cOwner").Specific, SAPbouiCOM.ComboBox).Selected.Value)
                     End If
                 End If
-                If oForm.TypeEx = "IXVINOR_FAssMESE" Then
+                If oForm.TypeEx = "MG2S_FAssMESE" Then
                     IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Ajout des FE au contrat d'entretien", 4)
                 Else
                     IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Ajout des FE au contrat de location", 4)
@@ -253,11 +253,11 @@ Partial Module frmAssistantMiseEnService
                 End If
 
                 Select Case oForm.TypeEx
-                    Case "IXVINOR_FAssMES" 'LD
+                    Case "MG2S_FAssMES" 'LD
                         CType(oEvent, clsAnnulMiseEnServiceLD_FE).ColNewCS.Add(_DocComplete)
-                    Case "IXVINOR_FAssMESP" 'CD
+                    Case "MG2S_FAssMESP" 'CD
                         CType(oEvent, clsAnnulMiseEnServiceCD_FE).ColNewCS.Add(_DocComplete)
-                    Case "IXVINOR_FAssMESE" 'Entretien
+                    Case "MG2S_FAssMESE" 'Entretien
                         CType(oEvent, clsAnnulMiseEnServiceCE_FE).ColNewCS.Add(_DocComplete)
                 End Select
 
@@ -365,7 +365,7 @@ Partial Module frmAssistantMiseEnService
                 ' For the one-off form the extension fields are blanked, with the frequency unit
                 ' fixed to "A" and the document type to "F". The other forms take these fields
                 ' from the wizard.
-                If oForm.TypeEx = "IXVINOR_FAssMESP" Then
+                If oForm.TypeEx = "MG2S_FAssMESP" Then
                     oTable.UserFields.Fields.Item("U_AlerteTxt").Value = ""
                     oTable.UserFields.Fields.Item("U_AlerteDate").Value = ""
                     oTable.UserFields.Fields.Item("U_FrequQte").Value = ""
@@ -418,7 +418,7 @@ Partial Module frmAssistantMiseEnService
                 oCS.GetByKey(_DocComplete)
                 frmSelectionModeleContrat.Operation = oEvent.NumOperation
                 Select Case oForm.TypeEx
-                    Case "IXVINOR_FAssMESP"
+                    Case "MG2S_FAssMESP"
                         If SBOapp.MessageBox("Voulez-vous générer le document ""Contrat de location ponctuelle""?", 1, "Oui", "Non") = 1 Then
                             IXVINOR_SBOClass.SBOTools.AddLog("MiseEnService_ValidationFE : Impression de document (Contrat de location ponctuelle)", 4)
                             frmSelectionModeleContrat.insID = ocEvent
@@ -429,7 +429,7 @@ Partial Module frmAssistantMiseEnService
                             frmSelectionModeleContrat.ContractID = oCS.ContractID
                             frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
                         End If
-                    Case "IXVINOR_FAssMES"
+                    Case "MG2S_FAssMES"
                         ' A second question decides whether the direct-debit authorisation is
                         ' printed together with the amendment, via Load(True). If the first
                         ' question is declined, the authorisation alone is offered.
@@ -459,7 +459,7 @@ Partial Module frmAssistantMiseEnService
                             frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'autorisation de prélèvement"
                             frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
                         End If
-                    Case "IXVINOR_FAssMESE"
+                    Case "MG2S_FAssMESE"
                         ' Same two-step choice as the long-term case, using the maintenance
                         ' contract prefix.
                         If SBOapp.MessageBox("Voulez-vous générer le(s) document(s) ""Contrat d'entretien""?", 1, "Oui", "Non") = 1 Then

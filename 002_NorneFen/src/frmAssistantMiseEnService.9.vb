@@ -83,12 +83,12 @@ Partial Module frmAssistantMiseEnService
                 If oRS.EoF = False Then
                     oDoc = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
                     If oDoc.GetByKey(oRS.Fields.Item("DocEntry").Value.ToString) Then
-                        ' The current U_MG2S_Chantier value is captured before the next line
+                        ' The current U_IXVINOR_Chantier value is captured before the next line
                         ' overwrites it with the form name. The operation record therefore keeps
                         ' the value it had before commissioning.
                         oClsCE_CS.DevisModele = oDoc.DocEntry
-                        oClsCE_CS.Chantier = oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value
-                        oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
+                        oClsCE_CS.Chantier = oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value
+                        oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
                         oDoc.DocDate = Now()
                         oDoc.DocDueDate = Now()
                         If oDoc.Update <> 0 Then
@@ -158,9 +158,9 @@ Partial Module frmAssistantMiseEnService
                 oSC.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                 oSC.StartDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateDeb"))
                 oSC.EndDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
-                'Ajout u_MG2S_FINCTR
-                oSC.UserFields.Fields.Item("U_MG2S_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
-                oSC.UserFields.Fields.Item("U_MG2S_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                'Ajout u_IXVINOR_FINCTR
+                oSC.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+                oSC.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                 oSC.CustomerCode = frmAssistantMiseEnService_CardCode
                 oSC.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
                 oSC.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
@@ -241,14 +241,14 @@ Partial Module frmAssistantMiseEnService
                     AddHistoCtr(NewCode)
                     oClsCE_CS.ColNewCS.Add(NewCode, Nothing, Nothing, Nothing)
                     For i As Integer = 0 To cpt - 1
-                        AddLog("MiseEnService_ValidationCS : Création d'un enregistrement dans MG2S_NORNEFEN_EVTFE", 4)
+                        AddLog("MiseEnService_ValidationCS : Création d'un enregistrement dans IXVINOR_NORNEFEN_EVTFE", 4)
 
                         ' The new code is max(code) + 1, computed inside the same INSERT … SELECT.
                         ' An empty table gives '0', and a table whose highest code is 41 gives
                         ' '42'. The code column is cast to integer, so every existing code must be
                         ' numeric. One row is inserted per equipment card, each taking the next
                         ' number.
-                        sQuery = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] " &
+                        sQuery = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] " &
                         "([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " &
                          "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & insIDs(i).ToString & ", "
                         sQuery = sQuery & "'" & Objets.StrClean(frmAssistantMiseEnService_CardCode) & "', "
@@ -265,7 +265,7 @@ Partial Module frmAssistantMiseEnService
                         sQuery = sQuery & "'" & Objets.StrClean(SBOcomp.UserName) & "',"
                         sQuery = sQuery & "'" & Objets.StrClean(My.Computer.Name) & "',"
                         sQuery = sQuery & NewCode.ToString
-                        sQuery = sQuery & " FROM [@MG2S_NORNEFEN_EVTFE]"
+                        sQuery = sQuery & " FROM [@IXVINOR_NORNEFEN_EVTFE]"
 
                         AddLog("MiseEnService_ValidationCS : " & sQuery, 6)
                         oRS.DoQuery(sQuery)
@@ -273,8 +273,8 @@ Partial Module frmAssistantMiseEnService
                         oClsCE_CS.AddLastEvtFE()
                     Next
 
-                    AddLog("MiseEnService_ValidationCS : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
-                    sQuery = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] " &
+                    AddLog("MiseEnService_ValidationCS : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
+                    sQuery = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] " &
                     "([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " &
                      "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & NewCode.ToString & ", "
                     sQuery = sQuery & "'" & Objets.StrClean(frmAssistantMiseEnService_CardCode) & "', "
@@ -288,7 +288,7 @@ Partial Module frmAssistantMiseEnService
                     sQuery = sQuery & "'',"
                     sQuery = sQuery & "'" & Objets.StrClean(SBOcomp.UserName) & "',"
                     sQuery = sQuery & "'" & Objets.StrClean(My.Computer.Name) & "'"
-                    sQuery = sQuery & " FROM [@MG2S_NORNEFEN_EVTCS]"
+                    sQuery = sQuery & " FROM [@IXVINOR_NORNEFEN_EVTCS]"
 
                     AddLog("MiseEnService_ValidationCS : " & sQuery, 6)
                     oRS.DoQuery(sQuery)
@@ -321,9 +321,9 @@ Partial Module frmAssistantMiseEnService
                 AddLog("MiseEnService_ValidationCS : Modification du contrat effectuée", 5)
 
                 'Création de l'extension SBO / ContractService 
-                AddLog("MiseEnService_ValidationCS : Ajout d'une extention de contrat dans MG2S_ContratService", 4)
+                AddLog("MiseEnService_ValidationCS : Ajout d'une extention de contrat dans IXVINOR_ContratService", 4)
                 Dim oUserTable As SAPbobsCOM.UserTable
-                oUserTable = SBOcomp.UserTables.Item("MG2S_ContratService")
+                oUserTable = SBOcomp.UserTables.Item("IXVINOR_ContratService")
                 ' The extension row is keyed by the contract ID, so there is one row per contract.
                 ' If Add fails, for example because the code already exists, the whole operation
                 ' is rolled back.
@@ -343,7 +343,7 @@ Partial Module frmAssistantMiseEnService
                     AddLog("frmAssistantMiseEnService_ValidationCS : RollBack effectué", 3)
                     Exit Sub
                 End If
-                AddLog("MiseEnService_ValidationCS : Ajout d'une extention de contrat dans MG2S_ContratService effectuée", 5)
+                AddLog("MiseEnService_ValidationCS : Ajout d'une extention de contrat dans IXVINOR_ContratService effectuée", 5)
 
                 'Create a last CE_CES object container
                 frmAssistantMiseEnService_NumOp = oClsCE_CS.Save()

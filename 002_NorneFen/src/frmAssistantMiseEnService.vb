@@ -106,14 +106,14 @@ Partial Module frmAssistantMiseEnService
 
             ' Reads parameter row "1". The wizard cannot run until the delink group in that row is
             ' set.
-            SBOcomp.UserTables.Item("MG2S_NorneFen_Params").GetByKey("1")
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
             ' A value of 0 means the group is not set. The method leaves before any form is built
             ' or the counter is incremented.
-            If SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+            If SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
                 SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.")
                 Exit Sub
             Else
-                SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value
+                SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value
             End If
 
             ' The counter makes each opened wizard's UID distinct: 0 gives "MG2S_FAsMES0" and the
@@ -125,7 +125,7 @@ Partial Module frmAssistantMiseEnService
             xMlFA.Load(AppPath & "frmAssMES.srf")
             ' Points the image paths in the template at AppPath so the form's images load from the
             ' install folder.
-            xMlFA.InnerXml = xMlFA.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            xMlFA.InnerXml = xMlFA.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
             ' The UID is written into the XML before the form is created, because that is where
             ' the form gets its identity.
             xMlFA.SelectSingleNode("/Application/forms/action/form/@uid").Value = xFormUID

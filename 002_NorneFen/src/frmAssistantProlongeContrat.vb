@@ -72,11 +72,11 @@ Partial Module frmAssistantProlongeContrat
         Try
             [Type] = SBOforms.Item(pFormUID).TypeEx
             Select Case [Type]
-                Case "IXVINOR_FAssPRL"
+                Case "MG2S_FAssPRL"
                     CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantProlongeContrat_ReqSqlLD)
-                Case "IXVINOR_FAssPRLE"
+                Case "MG2S_FAssPRLE"
                     CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantProlongeContrat_ReqSqlCE)
-                Case "IXVINOR_FAssPRLC"
+                Case "MG2S_FAssPRLC"
                     CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantProlongeContrat_ReqSqlCD)
             End Select
 
@@ -113,7 +113,7 @@ Partial Module frmAssistantProlongeContrat
                 oForm.Items.Item("bSuivant").Enabled = True
                 ' The FAssPRLC form extends every line of the contract and never reads the
                 ' equipment grid, so neither the cards nor the frequency are loaded for it.
-                If oForm.TypeEx <> "IXVINOR_FAssPRLC" Then
+                If oForm.TypeEx <> "MG2S_FAssPRLC" Then
                     frmAssistantProlongeContrat_LoadFE(pFormUID)
                 End If
                 '
@@ -128,7 +128,7 @@ Partial Module frmAssistantProlongeContrat
                 If .Count Then
                     oEditText.Value = GetInfosContrat(CInt(oGridSel.DataTable.GetValue(0, .Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
-                    If oForm.TypeEx <> "IXVINOR_FAssPRLC" Then
+                    If oForm.TypeEx <> "MG2S_FAssPRLC" Then
                         oRs.DoQuery("select * from [@IXVINOR_ContratService] where code='" & oGridSel.DataTable.GetValue(0, .Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & "'")
                         If Not oRs.EoF Then
                             oCombo = CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox)
@@ -177,7 +177,7 @@ Partial Module frmAssistantProlongeContrat
             _NumContrat = _NumContrat & "n°" & oGrid.DataTable.GetValue(0, oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ?"
 
             If SBOApp.MessageBox(_NumContrat, 1, "Oui", "Non", "") = 1 Then
-                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssPRLC" Then
+                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssPRLC" Then
                     frmAssistantProlongeContrat_ValidationCD(pFormUID)
                 Else
                     frmAssistantProlongeContrat_Validation(pFormUID)
@@ -283,7 +283,7 @@ Partial Module frmAssistantProlongeContrat
 
         Dim _obj As Object
         Dim _desc As String
-        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssPRL" Then
+        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssPRL" Then
             _obj = New clsAnnulProlongationLD()
             _desc = "de location"
         Else
@@ -541,7 +541,7 @@ Partial Module frmAssistantProlongeContrat
                 ' carry the same contract ID. If no quote is found, nothing is updated.
                 oRs.DoQuery("Select T0.U_NumDevis,T1.docentry from [@IXVINOR_CONTRATSERVICE] T0 inner join OQUT T1 on T0.U_NumDevis=T1.DocNum AND T1.U_IXVINOR_ContractID=T0.Code where T0.code='" & NumContrat & "'")
                 If Not oRs.EoF Then
-                    oRs.DoQuery("UPDATE QUT1 SET U_IXVINOR_NorneFen_MotPr='" & StrClean(MotifContrat, False) & "' WHERE DocEntry=" & oRs.Fields.Item(1).Value.ToString)
+                    oRs.DoQuery("UPDATE QUT1 SET U_MG2S_NorneFen_MotPr='" & StrClean(MotifContrat, False) & "' WHERE DocEntry=" & oRs.Fields.Item(1).Value.ToString)
                 End If
                 '============================================================================================
             Else
@@ -588,7 +588,7 @@ Partial Module frmAssistantProlongeContrat
                     End If
                     SBOTools.AddLog("ProlongeContrat_Validation : Modification des Devis : Devis nouveau contrat (DocEntry): " & devis & " : Affectation motif prélèvement '" & MotifContrat & "'", 4)
                     'MODIF 17 01 ==============================================================
-                    oRs.DoQuery("UPDATE QUT1 SET U_IXVINOR_NorneFen_MotPr='" & StrClean(MotifContrat, False) & "' WHERE DocEntry=" & devis.ToString)
+                    oRs.DoQuery("UPDATE QUT1 SET U_MG2S_NorneFen_MotPr='" & StrClean(MotifContrat, False) & "' WHERE DocEntry=" & devis.ToString)
 
                     'modification pour utilisation des RTE sur la partie des articles 19012021
                     SBOTools.AddLog("ProlongeContrat_Validation : Modification des extentions des CS avec les nouveaux devis", 4)
@@ -606,7 +606,7 @@ Partial Module frmAssistantProlongeContrat
             Dim ModifDeviseModele As Boolean = False
             Dim DocEntryDevisModele As String = ""
 
-            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssPRL" Then
+            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssPRL" Then
                 SBOTools.AddLog("ProlongeContrat_Validation : Modification de l'extention du CS", 4)
                 oRs.DoQuery("select * from [@IXVINOR_CONTRATSERVICE] where code='" & NewContractID & "'")
                 If Not oRs.EoF Then
@@ -850,8 +850,8 @@ Partial Module frmAssistantProlongeContrat
                 ' The header user fields receive the contract ID and its StartDate and TermDate as
                 ' yyyyMMdd.
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, SAPbouiCOM.EditText).Value = oRs.Fields.Item("ContractID").Value.ToString
-                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_DebPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
-                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
+                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_DebPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
+                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
 
                 oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_SoucheP").Value.ToString))
                 If Not oRs.EoF Then

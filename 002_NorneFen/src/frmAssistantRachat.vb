@@ -24,8 +24,8 @@ Module frmAssistantRachat
     "LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode  " &
     "left join OSRI ON OSRI.intrSerial=OINS.internalSN " &
     "left join SRI1 ON OSRI.SysSerial=SRI1.SysSerial and OSRI.itemCode=SRI1.ItemCode " &
-    "left join PDN1 on  PDN1.U_MG2S_Serial=OINS.internalSN " &
-    "left join PCH1 on  PCH1.U_MG2S_Serial=OINS.internalSN " &
+    "left join PDN1 on  PDN1.U_IXVINOR_Serial=OINS.internalSN " &
+    "left join PCH1 on  PCH1.U_IXVINOR_Serial=OINS.internalSN " &
     "where OINS.U_STATUT_FIN=1  and ( SRI1.BaseType in (18,20)" &
     "or PDN1.docentry is not null or PCh1.docentry is not null) "
 
@@ -95,8 +95,8 @@ Module frmAssistantRachat
         Try
             gride = CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
             Dim MG2S_CLIENTINT As String
-            SBOcomp.UserTables.Item("MG2S_NorneFen_Params").GetByKey("1")
-            MG2S_CLIENTINT = SBOcomp.UserTables.Item("MG2S_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString()
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
+            MG2S_CLIENTINT = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString()
 
             If pEvent.ColUID <> "RowsHeader" Then
                 ' Row -1 is the column header. Pressing it re-filters on that column instead of
@@ -258,12 +258,12 @@ Module frmAssistantRachat
                     SBOTools.AddLog("frmAssistantRachat_Validation : Rollback effectué", 3)
                     Return
                 End If
-                SBOTools.AddLog("Rachat_Validation : Ajout d'une événement dans MG2S_NORNEFEN_EVTFE", 4)
+                SBOTools.AddLog("Rachat_Validation : Ajout d'une événement dans IXVINOR_NORNEFEN_EVTFE", 4)
                 ' The new code is max(code) + 1, computed in the same statement. With an existing
                 ' max of "41" the row gets "42". On an empty table COALESCE yields '0'. Every
                 ' existing code must cast to integer, or the insert fails and the catch rolls
                 ' back.
-                sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, " &
+                sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, " &
                 "U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) " &
                 "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " &
                 "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & CInt(numFE).ToString & ", "
@@ -286,7 +286,7 @@ Module frmAssistantRachat
                 sSQL &= "'" & (StrClean(My.Computer.Name)) & "'"
 
 
-                sSQL &= " FROM [@MG2S_NORNEFEN_EVTFE]"
+                sSQL &= " FROM [@IXVINOR_NORNEFEN_EVTFE]"
                 SBOTools.AddLog("Rachat_Validation : " & sSQL, 6)
                 oRecordSet.DoQuery(sSQL)
                 ' Runs only after the insert so the undo data can reference the row just added.

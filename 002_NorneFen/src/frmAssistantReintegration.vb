@@ -379,7 +379,7 @@ Partial Module frmAssistantReintegration
                     oEquip.GetByKey(InsIDX)
                     oEquip.CustomerCode = CustIntX
                     If CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
-                        oEquip.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+                        oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
                     End If
                     oEquip.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "N"
                     If oEquip.Update() <> 0 Then
@@ -748,7 +748,7 @@ Partial Module frmAssistantReintegration
                     IXVINOR_SBOClass.SBOTools.colBackupLinkCustomerEquipmentCard.Remove(InsIDX.ToString)
                     oEquip.CustomerCode = CustIntX
                     If CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
-                        oEquip.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
+                        oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
                     End If
                     oEquip.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "N"
                     If oEquip.Update() <> 0 Then

@@ -173,14 +173,14 @@ Partial Module frmAssistantRenouvellement
 
         Select Case SBOforms.Item(pformUid).TypeEx
 
-            Case "IXVINOR_FAssRENP"
+            Case "MG2S_FAssRENP"
                 Controles = frmAssistantRenouvellement_Champs_Obligatoires_Ponctuelles
 
-            Case "IXVINOR_FAssREN"
+            Case "MG2S_FAssREN"
                 Controles = frmAssistantRenouvellement_Champs_Obligatoires
 
 
-            Case "IXVINOR_FAssRENE"
+            Case "MG2S_FAssRENE"
                 Controles = frmAssistantRenouvellement_Champs_Obligatoires_Entretien
 
 
@@ -266,9 +266,9 @@ Partial Module frmAssistantRenouvellement
             oCond.Relationship = SAPbouiCOM.BoConditionRelationship.cr_AND
             oCond = oConds.Add()
             oCond.Alias = "Status"
-            ' Only the IXVINOR_FAssREND form lists status 'A' contracts; every other form excludes
+            ' Only the MG2S_FAssREND form lists status 'A' contracts; every other form excludes
             ' them.
-            If pForm.TypeEx = "IXVINOR_FAssREND" Then
+            If pForm.TypeEx = "MG2S_FAssREND" Then
                 oCond.Operation = SAPbouiCOM.BoConditionOperation.co_EQUAL
             Else
                 oCond.Operation = SAPbouiCOM.BoConditionOperation.co_NOT_EQUAL

@@ -52,7 +52,7 @@ Partial Module frmAssistantRenouvellement
             frmAssistantRenouvellement_DevisPreRempli = True
 
             'IXVINOR030811 : possibilité de renouveler depuis la selection
-            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
+            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
                 Dim oGridCREnd As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 ' Reads the contract code from column 0 of the first selected grid row. With no
                 ' row selected this throws, and the flag above is already set.
@@ -174,7 +174,7 @@ Partial Module frmAssistantRenouvellement
 
             ' On this form the rental and buyback columns are only hidden; their cells are still
             ' filled in the loop below.
-            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRENE" Then
+            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRENE" Then
                 oMatrix.Columns.Item("ArticleLoc").Visible = False
                 oMatrix.Columns.Item("PrixLoc").Visible = False
                 oMatrix.Columns.Item("OptionRac").Visible = False

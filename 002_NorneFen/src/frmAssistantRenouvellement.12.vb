@@ -6,10 +6,10 @@ Partial Module frmAssistantRenouvellement
     ''' Form type identifiers for each renewal kind.
     ''' </summary>
     Public Structure TypeREN
-        Const LLD As String = "IXVINOR_FAssREN"
-        Const LCD As String = "IXVINOR_FAssRENP"
-        Const Entretien As String = "IXVINOR_FAssRENE"
-        Const DEAL As String = "IXVINOR_FAssREND"
+        Const LLD As String = "MG2S_FAssREN"
+        Const LCD As String = "MG2S_FAssRENP"
+        Const Entretien As String = "MG2S_FAssRENE"
+        Const DEAL As String = "MG2S_FAssREND"
         Dim EnumNew As String
     End Structure
     Public Sub frmAssistantRenouvellement_cAdrLiv_ComboSelect(ByVal pFormUID As String)

@@ -3,7 +3,6 @@ Imports MG2S_SBOClass
 
 Partial Module frmAssistantRenouvellement
     'Declarations
-    Public IXVINOR_FAssREN_Count As Integer
 
 #Region "Declarations composants frmAssistantRenouvellement"
 
@@ -30,8 +29,8 @@ Partial Module frmAssistantRenouvellement
 
             ' Each opening gets its own form UID from the counter, so several wizards can be open
             ' at once. The counter only ever increases.
-            lCptLocal = "IXVINOR_FAsREN" & IXVINOR_FAssREN_Count.ToString
-            IXVINOR_FAssREN_Count += 1
+            lCptLocal = "IXVINOR_FAsREN" & MG2S_FAssREN_Count.ToString
+            MG2S_FAssREN_Count += 1
             lXML.Load(AppPath + "frmAssREN.srf")
             ' Image paths saved in the .srf point to the design-time folder and are redirected to
             ' the application folder.
@@ -41,7 +40,7 @@ Partial Module frmAssistantRenouvellement
 
             frmAssistantRenouvellement_NbEcran = 5
             If pRenewDEAL Then
-                lXML.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "IXVINOR_FAssREND"
+                lXML.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssREND"
                 lXML.SelectSingleNode("/Application/forms/action/form/@title").Value = "Renouvellement matériel engagé"
                 frmAssistantRenouvellement_NbEcran = 5
             End If
@@ -78,9 +77,9 @@ Partial Module frmAssistantRenouvellement
 
             If pRenewDEAL Then
                 lcTypeSelec = frmNewAssistantRenouvellement.Items.Item("cTypeEng").Specific
-                Call SBOTools.UI.ComboBox.LoadValidValuesByInLine(lcTypeSelec, "Select Code, Name from [@IXVINOR_DEALFE]", False)
+                Call SBOTools.UI.ComboBox.LoadValidValuesByInLine(lcTypeSelec, "Select Code, Name from [@MG2S_DEALFE]", False)
                 lcTypeSelec.ExpandType = SAPbouiCOM.BoExpandType.et_ValueDescription
-                ' The first engagement type becomes the default. If [@IXVINOR_DEALFE] returns no
+                ' The first engagement type becomes the default. If [@MG2S_DEALFE] returns no
                 ' rows, Item(0) throws and the rest of the setup is skipped.
                 frmNewAssistantRenouvellement.DataSources.UserDataSources.Item("TypeEng").ValueEx = lcTypeSelec.ValidValues.Item(0).Value
                 frmNewAssistantRenouvellement.Items.Item("cTypeEng").Visible = True

@@ -46,18 +46,18 @@ Partial Module frmAssistantRenouvellement
                 End If
             End If
 
-            ' Forms other than IXVINOR_FAssREND skip pane 3 and go from 2 straight to 4. The
+            ' Forms other than MG2S_FAssREND skip pane 3 and go from 2 straight to 4. The
             ' Previous button mirrors this by going back from 4 to 2.
             If SBOforms.Item(pFormUID).PaneLevel = 2 Then
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssREND" Then
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssREND" Then
                     SBOforms.Item(pFormUID).PaneLevel += 2
                 Else
                     frmAssistantRenouvellement_LoadTab3(pFormUID)
                 End If
             Else
                 ' Because OrElse short-circuits, VerifTab3 runs only on pane 3 of
-                ' IXVINOR_FAssREND. There the pane advances only if it returns True.
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssREND" OrElse SBOforms.Item(pFormUID).PaneLevel <> 3 OrElse frmAssistantRenouvellement_VerifTab3(pFormUID) Then
+                ' MG2S_FAssREND. There the pane advances only if it returns True.
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssREND" OrElse SBOforms.Item(pFormUID).PaneLevel <> 3 OrElse frmAssistantRenouvellement_VerifTab3(pFormUID) Then
                     SBOforms.Item(pFormUID).PaneLevel += 1
                 End If
             End If
@@ -143,8 +143,8 @@ Partial Module frmAssistantRenouvellement
     Public Sub frmAssistantRenouvellement_bPrecedent_Click(ByVal pFormUID As String)
         If SBOforms.Item(pFormUID).PaneLevel > 1 Then
 
-            ' Only IXVINOR_FAssREND uses pane 3, so other forms step back over it.
-            If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssREND" Then
+            ' Only MG2S_FAssREND uses pane 3, so other forms step back over it.
+            If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssREND" Then
                 If SBOforms.Item(pFormUID).PaneLevel = 4 Then
                     SBOforms.Item(pFormUID).PaneLevel -= 2
 

@@ -103,7 +103,7 @@ Partial Module frmAssistantRenouvellement
                     frmAssistantRenouvellement_cTypeDoc_Select(pFormUID)
                 End If
 
-                sValue = oContTemplate.UserFields.Fields.Item("U_MG2S_Souche").Value
+                sValue = oContTemplate.UserFields.Fields.Item("U_IXVINOR_Souche").Value
                 CType(SBOforms.Item(pFormUID).Items.Item("cSouche").Specific, SAPbouiCOM.ComboBox).Select(sValue, SAPbouiCOM.BoSearchKey.psk_ByValue)
 
 

@@ -27,14 +27,14 @@ Partial Module frmAssistantRenouvellement
                     oRSTmp.DoQuery("SELECT TOP 1 CTR1.insID 'FE No', CTR1.internalSN 'No Série', CTR1.ItemName as 'Nom article', coalesce(CONVERT(VARCHAR(10),CAST(SUM(V.Quantity) AS FLOAT)), 0) as 'Mois facturés', ISNULL([@MG2S_DealFE].Name,'') as 'Engagement' " + vbCrLf _
                    + "FROM CTR1  " + vbCrLf _
                    + "LEFT JOIN " + vbCrLf _
-                   + " ( SELECT CTR1.InsID , INV1.Quantity FROM CTR1 INNER JOIN INV1 ON INV1.U_MG2S_SERIAL = CTR1.InternalSN  " + vbCrLf _
+                   + " ( SELECT CTR1.InsID , INV1.Quantity FROM CTR1 INNER JOIN INV1 ON INV1.U_IXVINOR_SERIAL = CTR1.InternalSN  " + vbCrLf _
                    + "  WHERE INV1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE", "FE", "FA") & "%') and CTR1.contractid ='" & Replace(cContrat, "'", "''") & "'" & vbCrLf _
                    + "  UNION ALL " + vbCrLf _
-                   + "  SELECT CTR1.InsID , -RIN1.Quantity FROM CTR1 INNER JOIN RIN1 ON RIN1.U_MG2S_SERIAL = CTR1.InternalSN  " + vbCrLf _
+                   + "  SELECT CTR1.InsID , -RIN1.Quantity FROM CTR1 INNER JOIN RIN1 ON RIN1.U_IXVINOR_SERIAL = CTR1.InternalSN  " + vbCrLf _
                    + "  WHERE RIN1.ItemCode like('" & IIf(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE", "FE", "FA") & "%') AND  CTR1.contractid = '" & Replace(cContrat, "'", "''") & "'" & vbCrLf _
                    + "  ) V ON V.InsID = CTR1.insID  " + vbCrLf _
                    + "LEFT JOIN OINS ON OINS.InsID=CTR1.insID " + vbCrLf _
-                   + "LEFT JOIN [@MG2S_DealFE] ON [@MG2S_DealFE].Code=OINS.U_MG2S_Deal " + vbCrLf _
+                   + "LEFT JOIN [@MG2S_DealFE] ON [@MG2S_DealFE].Code=OINS.U_IXVINOR_Deal " + vbCrLf _
                    + "WHERE CTR1.contractid ='" & Replace(cContrat, "'", "''") & "'" & vbCrLf _
                    + "GROUP BY CTR1.InsID, CTR1.internalSN, CTR1.ItemName, ISNULL([@MG2S_DealFE].Name,'') ")
 
@@ -55,14 +55,14 @@ Partial Module frmAssistantRenouvellement
                     ' and replaces cContrat, so the service-contract query below reads that
                     ' contract too. If no row is selected, the call raises and the outer handler
                     ' reports it.
-                    oRSTmp.DoQuery("Select OCTR.*, OCTR.StartDate as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@MG2S_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" + Replace(cContrat, "'", "''") + "'")
+                    oRSTmp.DoQuery("Select OCTR.*, OCTR.StartDate as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@IXVINOR_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" + Replace(cContrat, "'", "''") + "'")
                 Else
                     ' The renewal starts the day after the old contract ends; an end date of the
                     ' 31st gives a start on the 1st of the next month.
-                    oRSTmp.DoQuery("Select OCTR.*, DateAdd(dd, 1, OCTR.EndDate) as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@MG2S_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" + Replace(cContrat, "'", "''") + "'")
+                    oRSTmp.DoQuery("Select OCTR.*, DateAdd(dd, 1, OCTR.EndDate) as NewStartDate, T2.U_NumDevis from OCTR Inner Join [@IXVINOR_ContratService] T2 on OCTR.ContractId=T2.Code where OCTR.contractID='" + Replace(cContrat, "'", "''") + "'")
                 End If
 
-                ' The inner join means a contract with no [@MG2S_ContratService] row loads none of
+                ' The inner join means a contract with no [@IXVINOR_ContratService] row loads none of
                 ' these fields.
                 If oRSTmp.EoF = False Then
                     With oRSTmp.Fields
@@ -76,7 +76,7 @@ Partial Module frmAssistantRenouvellement
                         frmAssistantRenouvellement_cModeleCon_ComboSelect(pFormUID)
                         SBOTools.SetValDataSource(pFormUID, "TermEchu", .Item("U_MG2S_TermEchu").Value, True)
                         SBOTools.SetValDataSource(pFormUID, "Owner", .Item("Owner").Value, True)
-                        frmAssistantRenouvellement_AncienSuiviRen = .Item("U_MG2S_SUIVIREN").Value.ToString
+                        frmAssistantRenouvellement_AncienSuiviRen = .Item("U_IXVINOR_SUIVIREN").Value.ToString
 
                         ' Bank details are reloaded for this customer before the combo selection
                         ' handler runs.
@@ -87,7 +87,7 @@ Partial Module frmAssistantRenouvellement
                     End With
                 End If
 
-                oRSTmp.DoQuery("Select * from [@MG2S_CONTRATSERVICE] where code='" + Replace(cContrat, "'", "''") + "'")
+                oRSTmp.DoQuery("Select * from [@IXVINOR_CONTRATSERVICE] where code='" + Replace(cContrat, "'", "''") + "'")
                 If oRSTmp.EoF = False Then
                     With oRSTmp.Fields
                         SBOTools.SetValDataSource(pFormUID, "FrequQte", .Item("U_FrequQte").Value, True)

@@ -14,11 +14,11 @@ Partial Module frmAssistantRenouvellement
             ' Each form type maps to a U_TypeLoc filter: 'L' for the REN and REND forms, 'C' or
             ' 'P' for RENP, anything else or NULL for RENE.
             Select Case SBOforms.Item(pFormUID).TypeEx
-                Case "IXVINOR_FAssREN", "IXVINOR_FAssREND"
+                Case "MG2S_FAssREN", "MG2S_FAssREND"
                     strSQL = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and U_TypeLoc='L'"
-                Case "IXVINOR_FAssRENP"
+                Case "MG2S_FAssRENP"
                     strSQL = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc='C' or U_TypeLoc='P')"
-                Case "IXVINOR_FAssRENE"
+                Case "MG2S_FAssRENE"
                     strSQL = "SELECT TmpltName FROM OCTT WHERE Deleted='N' and (U_TypeLoc IS NULL OR (U_TypeLoc<>'C' and U_TypeLoc<>'L' and U_TypeLoc<>'P'))"
                 Case Else
                     ' This query has no TmpltName column, so the fill loop throws and the combo is
@@ -211,7 +211,7 @@ Partial Module frmAssistantRenouvellement
         End If
 
         ' The internal branch is always cleared on renewal.
-        pFE.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
+        pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
         If pFE.UserFields.Fields.Item("U_MARCHE").Value.ToString <> SBOTools.GetValComboBox(pFormUID, "cMarche") Then
             pFE.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
         Else

@@ -21,8 +21,8 @@ Partial Module frmAssistantRenouvellement
             If NumDevis IsNot Nothing Then
 
                 ' The quote is matched on DocNum. The site is found through the quote's customer
-                ' and its U_MG2S_Chantier name, not through a site code.
-                Dim sql As String = "Select T1.* from [@MG2S_Chantiers] T1 Inner Join OQUT T2 on T1.U_codecli=T2.CardCode and T1.U_Nom = T2.U_MG2S_Chantier where T2.DocNum='" & MG2S_ClassLib.Objets.StrClean(NumDevis, False) & "'"
+                ' and its U_IXVINOR_Chantier name, not through a site code.
+                Dim sql As String = "Select T1.* from [@IXVINOR_Chantiers] T1 Inner Join OQUT T2 on T1.U_codecli=T2.CardCode and T1.U_Nom = T2.U_IXVINOR_Chantier where T2.DocNum='" & MG2S_ClassLib.Objets.StrClean(NumDevis, False) & "'"
                 rsAdr.DoQuery(sql)
 
                 ' Only the first row is read. If the quote has no matching site, the fields keep
@@ -39,7 +39,7 @@ Partial Module frmAssistantRenouvellement
             ElseIf codeChantier IsNot Nothing Then
                 ' A site code with no match clears all six fields and shows a status-bar warning,
                 ' unlike the quote branch.
-                rsAdr.DoQuery("select * from [@MG2S_Chantiers] where [code]='" & MG2S_ClassLib.Objets.StrClean(codeChantier, False) & "'")
+                rsAdr.DoQuery("select * from [@IXVINOR_Chantiers] where [code]='" & MG2S_ClassLib.Objets.StrClean(codeChantier, False) & "'")
                 If Not rsAdr.EoF Then
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Nom").ValueEx = rsAdr.Fields.Item("U_Nom").Value
                     SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Adresse1").ValueEx = rsAdr.Fields.Item("U_Adr1").Value
@@ -59,7 +59,7 @@ Partial Module frmAssistantRenouvellement
 
             Else
                 ' Redressement nom de chantier
-                Dim sql As String = "Select * from [@MG2S_Chantiers] where U_codecli='" & MG2S_ClassLib.Objets.StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx, False) & "' and U_Nom = '" & MG2S_ClassLib.Objets.StrClean(CType(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString, False) & "'"
+                Dim sql As String = "Select * from [@IXVINOR_Chantiers] where U_codecli='" & MG2S_ClassLib.Objets.StrClean(SBOforms.Item(pformUID).DataSources.UserDataSources.Item("Client").ValueEx, False) & "' and U_Nom = '" & MG2S_ClassLib.Objets.StrClean(CType(SBOforms.Item(pformUID).Items.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString, False) & "'"
 
                 ' This lookup rereads the name from the tNom edit text, so a name typed by the
                 ' user is replaced by the stored one when a site matches.

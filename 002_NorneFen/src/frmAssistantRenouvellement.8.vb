@@ -34,9 +34,9 @@ Partial Module frmAssistantRenouvellement
         ' The form type picks the mode. Only the long-term form flags the tracking object as a
         ' deal renewal.
         Select Case oForm.TypeEx
-            Case "IXVINOR_FAssREN"                     ' Renouvellement Classique
+            Case "MG2S_FAssREN"                     ' Renouvellement Classique
                 SBOTools.AddLog("Renouvellement_ValidationBL : Debut (Classique)", LogLevel.Infos)
-            Case "IXVINOR_FAssREND"                    ' Renouvellement longue durée
+            Case "MG2S_FAssREND"                    ' Renouvellement longue durée
                 SBOTools.AddLog("Renouvellement_ValidationBL : Debut (Longue durée)", LogLevel.Infos)
                 oParentContractCompo.IsDealRenew = True
 
@@ -148,7 +148,7 @@ Partial Module frmAssistantRenouvellement
                 End If
                 If CType(oItems.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "L" Then
 
-                    If oForm.TypeEx = "IXVINOR_FAssREND" Then
+                    If oForm.TypeEx = "MG2S_FAssREND" Then
                         Dim intRows As Integer
                         For i As Integer = 0 To oGridFE.Rows.Count - 1
                             intRows = CType(oGridFE.DataTable.GetValue("Ancien équipement", i), Integer)
@@ -225,7 +225,7 @@ Partial Module frmAssistantRenouvellement
                     oNewContract.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                     oNewContract.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
                     oNewContract.CustomerCode = frmAssistantRenouvellement_CardCode
-                    oNewContract.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
+                    oNewContract.UserFields.Fields.Item("U_MG2S_TermEchu").Value = SBOTools.GetValDataSource(pFormUID, "TermEchu", True)
                     SaveRIBData(oNewContract, SBOTools.GetValDataSource(pFormUID, "RIB", True), SBOTools.GetValDataSource(pFormUID, "RUM", True))
                     oNewContract.UserFields.Fields.Item("U_TypeLoc").Value = SBOTools.GetValDataSource(pFormUID, "TypeLoc", True)
                     If CType(oForm.Items.Item("cOwner").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
@@ -372,11 +372,11 @@ Partial Module frmAssistantRenouvellement
                     ' The contract is reloaded after its Add so that the end date and description
                     ' can be rewritten through Update.
                     oNewContract.GetByKey(CType(ContractID, Integer))
-                    If oForm.TypeEx = "IXVINOR_FAssREND" Then
+                    If oForm.TypeEx = "MG2S_FAssREND" Then
                         ' Missing durations come back as 0 through isnull, and both durations are
                         ' read from the engagement type chosen on the form.
-                        Dim extDureeTotale As Integer = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
-                        Dim extDureeInit As Integer = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
+                        Dim extDureeTotale As Integer = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
+                        Dim extDureeInit As Integer = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
                         Dim Duree As Integer = CInt(oForm.DataSources.UserDataSources.Item("Duree").Value)
                         Dim ModifDuree As Integer = Duree
                         'Si on dépasse la durée totale si on applique la nouvelle durée
@@ -476,7 +476,7 @@ Partial Module frmAssistantRenouvellement
 
                     SBOTools.AddLog("Renouvellement_ValidationBL : Ajout d'une extention de contrat dans IXVINOR_ContratService effectuée", LogLevel.Trace)
 
-                    If oForm.TypeEx = "IXVINOR_FAssREND" Then
+                    If oForm.TypeEx = "MG2S_FAssREND" Then
                         ' The old contract is closed only for the long-term form, and this happens
                         ' inside the transaction, so a failure here also undoes the new contract.
                         If frmAssistantRenouvellement_CloseOldContrat_ISS_DEAL(pFormUID, ContractID, oParentContractCompo) = False Then

@@ -46,16 +46,16 @@ Partial Module frmAssistantRenouvellement
         GridHW = oItms.Item("gSelection").Specific
         GridSel = oItms.Item("gSelFE").Specific
 
-        ' For IXVINOR_FAssREND the cancellation object is flagged as a deal renewal. Other checks
-        ' below also compare TypeEx against IXVINOR_FAssREND.
+        ' For MG2S_FAssREND the cancellation object is flagged as a deal renewal. Other checks
+        ' below also compare TypeEx against MG2S_FAssREND.
         Select Case SBOformPreferences.TypeEx
-            Case "IXVINOR_FAssREN"
+            Case "MG2S_FAssREN"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : Debut (Longue durée)", enuLogType.logInfo)
 
                 clsAnnul = New clsAnnulRenouvellementLD_FE
 
-            Case "IXVINOR_FAssREND"
+            Case "MG2S_FAssREND"
 
                 SBOTools.AddLog("Renouvellement_ValidationFE : Debut (Longue durée)", enuLogType.logInfo)
 
@@ -101,7 +101,7 @@ Partial Module frmAssistantRenouvellement
                 ' ship-to code (agence), not a contract number. It is Nothing when that code is
                 ' empty or the quote row is not found, and an empty string for any other form
                 ' type. ModifFEetGarantie receives it in that form.
-                If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREND" Or SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssREN" Or SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRENE" Then
+                If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" Or SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREN" Or SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRENE" Then
                     '-- creation du nouvel élément 
                     If frmAssistantRenouvellement_GenereDevisModele(pFormUID) = False Then
                         SBOTools.AddLog("Renouvellement_ValidationFE : Abandon du renouvellement suite à un échec de la génération du devis", enuLogType.logWarning)
@@ -167,7 +167,7 @@ Partial Module frmAssistantRenouvellement
 
                 Dim l As Integer
 
-                If SBOformPreferences.TypeEx = "IXVINOR_FAssREND" Then
+                If SBOformPreferences.TypeEx = "MG2S_FAssREND" Then
 
                     For l = 0 To GridSel.Rows.Count - 1
 
@@ -262,7 +262,7 @@ Partial Module frmAssistantRenouvellement
 
                 oContract.CustomerCode = GetValDataSource(pFormUID, "Client", True)
 
-                oContract.UserFields.Fields.Item("U_IXVINOR_TermEchu").Value = GetValDataSource(pFormUID, "TermEchu", True)
+                oContract.UserFields.Fields.Item("U_MG2S_TermEchu").Value = GetValDataSource(pFormUID, "TermEchu", True)
 
                 SaveRIBData(oContract, GetValDataSource(pFormUID, "RIB", True), GetValDataSource(pFormUID, "RUM", True))
 
@@ -273,7 +273,7 @@ Partial Module frmAssistantRenouvellement
                         oContract.Owner = CInt(DirectCast(oItms.Item("cOwner").Specific, SAPbouiCOM.ComboBox).Selected.Value)
                     End If
                 End If
-                If SBOformPreferences.TypeEx = "IXVINOR_FAssRENE" Then
+                If SBOformPreferences.TypeEx = "MG2S_FAssRENE" Then
                     SBOTools.AddLog("Renouvellement_ValidationFE : Ajout des FE au contrat d'entretien", enuLogType.logDebug)
                 Else
                     SBOTools.AddLog("Renouvellement_ValidationFE : Ajout des FE au contrat de location", enuLogType.logDebug)
@@ -356,7 +356,7 @@ Partial Module frmAssistantRenouvellement
                     ' Only a deal renewal closes the old contract. It happens after the new
                     ' contract exists and inside the same transaction, so a failure also removes
                     ' the new contract.
-                    If SBOformPreferences.TypeEx = "IXVINOR_FAssREND" Then
+                    If SBOformPreferences.TypeEx = "MG2S_FAssREND" Then
                         If frmAssistantRenouvellement_CloseOldContrat_ISS_DEAL(pFormUID, ContractID, clsAnnul) = False Then
 
                             SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -463,10 +463,10 @@ Partial Module frmAssistantRenouvellement
                     Dim DureeFact As Integer
                     Dim DureeNonFact As Integer
 
-                    If SBOformPreferences.TypeEx = "IXVINOR_FAssREND" Then
+                    If SBOformPreferences.TypeEx = "MG2S_FAssREND" Then
 
-                        DureeTotale = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
-                        DureeInitiale = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@IXVINOR_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
+                        DureeTotale = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
+                        DureeInitiale = SBOTools.GetSelect("Select isnull(U_DureeInitiale, 0) FROM [@MG2S_DEALFE] where Code = '" & StrClean(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
 
                         DureeFact = SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Duree").Value
                         DureeNonFact = DureeFact
@@ -561,7 +561,7 @@ Partial Module frmAssistantRenouvellement
                 frmSelectionModeleContrat.Operation = clsAnnul.NumOperation
 
                 Select Case SBOformPreferences.TypeEx
-                    Case "IXVINOR_FAssREN", "IXVINOR_FAssREND"
+                    Case "MG2S_FAssREN", "MG2S_FAssREND"
                         ' MessageBox returns 1 for the first button ("Oui"). Accepting the
                         ' amendment leads to a second question that decides whether the
                         ' direct-debit document is generated in the same run.

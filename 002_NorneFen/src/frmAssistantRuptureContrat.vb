@@ -71,10 +71,10 @@ Partial Module frmAssistantRuptureContrat
 
     Public Sub frmAssistantRuptureContrat_LoadSelect(ByVal pFormUID As String)
         Try
-            ' IXVINOR_FAssRUPT lists rental contracts (U_TypeLoc 'L'), and any other type lists
+            ' MG2S_FAssRUPT lists rental contracts (U_TypeLoc 'L'), and any other type lists
             ' the 'A' and 'E' contracts. Both queries return only active ('A') contracts with
             ' SrvcType 'R' and CntrcType 'S'.
-            If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPT" Then
+            If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPT" Then
                 CType(CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).ExecuteQuery(frmAssistantRuptureContrat_ReqSql)
             Else
                 CType(CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable, SAPbouiCOM.DataTable).ExecuteQuery(frmAssistantRuptureContratEntretien_ReqSql)
@@ -162,7 +162,7 @@ Partial Module frmAssistantRuptureContrat
 
         ' This object is late-bound, so both classes must expose every member used below, such as
         ' ContractID, AddElements, LastMarche, Save and NumOperation.
-        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssRUPTE" Then
+        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPTE" Then
             annulationOperation = New clsAnnulRuptureCE
         Else
             annulationOperation = New clsAnnulRuptureLD
@@ -420,7 +420,7 @@ Partial Module frmAssistantRuptureContrat
 
                 ' The maintenance wizard uses U_SoucheE and the rental wizard uses U_Souche. If
                 ' the series cannot be selected, the form keeps its default series.
-                If oForm.TypeEx = "IXVINOR_FAssRUPTE" Then
+                If oForm.TypeEx = "MG2S_FAssRUPTE" Then
                     oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_SoucheE").Value.ToString))
                 Else
                     oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_Souche").Value.ToString))

@@ -131,7 +131,7 @@ Partial Module frmAssistantTransfert
                 oCSTcards.City = SBOTools.GetValEditText(pFormUID, "Ville")
             End If
             ' The internal branch is always cleared, whatever the chosen branch.
-            oCSTcards.UserFields.Fields.Item("U_IXVINOR_AgenceInt").Value = ""
+            oCSTcards.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
             oCSTcards.UserFields.Fields.Item("U_IXVINOR_Agence").Value = SBOTools.GetValComboBox(pFormUID, "cAgence")
             ' Mise à jour du marché si renseigne
             If SBOTools.GetValComboBox(pFormUID, "cMarche") <> "" Then

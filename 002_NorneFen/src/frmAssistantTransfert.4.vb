@@ -42,10 +42,10 @@ Partial Module frmAssistantTransfert
 
         Dim CGTransfertObject As Object
 
-        ' The IXVINOR_FAssTRFW form type picks a different undo class and contract lookup,
+        ' The MG2S_FAssTRFW form type picks a different undo class and contract lookup,
         ' re-dates contracts from tDateDeb, and skips both the quote update and the amendment
         ' prompt. Every other type of this wizard takes the other branch.
-        If SBOforms.Item(pFormUID).TypeEx = "IXVINOR_FAssTRFW" Then
+        If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssTRFW" Then
             CGTransfertObject = New clsAnnulTransfertCG_FE
         Else
             CGTransfertObject = New clsAnnulTransfertLD_FE
@@ -78,7 +78,7 @@ Partial Module frmAssistantTransfert
                 SBOTools.StartTransaction("")
 
                 ' Récupération du contrat d'origine de la fiche équipement
-                If currentForm.TypeEx = "IXVINOR_FAssTRFW" Then
+                If currentForm.TypeEx = "MG2S_FAssTRFW" Then
                     OrigCSID = GetCSWarantyFromFE(resID)
                 Else
                     OrigCSID = GetCSLocFromFE(resID)
@@ -114,7 +114,7 @@ Partial Module frmAssistantTransfert
                         ' and a repeated key throws into the Catch.
                         GrpCSIDToDelink.Add(True, CSID.ToString)
 
-                        If currentForm.TypeEx = "IXVINOR_FAssTRFW" Then
+                        If currentForm.TypeEx = "MG2S_FAssTRFW" Then
                             If oCS.GetByKey(CSID) Then
 
                                 CGTransfertObject.ancienneDate = oCS.StartDate
@@ -317,7 +317,7 @@ Partial Module frmAssistantTransfert
 
                                             oNewCS.EndDate = oCS.EndDate
                                         End If
-                                        If currentForm.TypeEx = "IXVINOR_FAssTRFW" Then
+                                        If currentForm.TypeEx = "MG2S_FAssTRFW" Then
                                             Dim dureContrat As Integer = DateDiff(DateInterval.Day, oNewCS.StartDate, oNewCS.EndDate)
 
                                             oNewCS.StartDate = SBOTools.DStr2Date(currentItems.Item("tDateDeb").Specific.Value)
@@ -568,7 +568,7 @@ Partial Module frmAssistantTransfert
                 Dim dividomande As Boolean = False
                 ' Quotes are updated only for the other form type. Each contract still linked to
                 ' the card with a non-empty U_NUMDEVIS is processed once.
-                If Not currentForm.TypeEx = "IXVINOR_FAssTRFW" Then
+                If Not currentForm.TypeEx = "MG2S_FAssTRFW" Then
                     SBOTools.AddLog("frmAssistantTransfert_DoValidationFE : Modification du devis", LogState.Information)
                     FE.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code IN (SELECT ContractID FROM CTR1 WHERE InsId=" & resID.ToString & ") AND U_NUMDEVIS<>'' AND U_NUMDEVIS IS NOT NULL")
                     While Not FE.EoF
@@ -687,7 +687,7 @@ Partial Module frmAssistantTransfert
                 End If
 
                 frmSelectionModeleContrat.ResetParam()
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
 
                     SBOTools.AddLog("frmAssistantTransfert_DoValidationFE : Proposition d'édition de document", LogState.Debugging)
                     If SBOapp.MessageBox("Voulez-vous générer le(s) document(s) ""Avenant de transfert de fiche d'équipement""?", 1, "Oui", "Non", "") = 1 Then

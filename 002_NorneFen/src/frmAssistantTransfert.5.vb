@@ -168,12 +168,12 @@ Partial Module frmAssistantTransfert
 
                 ''Ajout d'un evènement pour le nouveau contrat
                 sCardCode = objDSCTR.CustomerCode
-                AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
+                AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
                 ' The event code is max(code)+1 computed inside the same INSERT, so codes 1 to 41
                 ' give 42, and an empty table gives '0'. Code and name receive the same value.
                 ' This row is filed under the old contract, with the old customer in U_Libelle3
                 ' and the new one in U_Libelle4.
-                sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & sOldContractID.ToString & ", "
+                sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & sOldContractID.ToString & ", "
                 sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "', "
                 sSQL = sSQL & "'" & Format(System.DateTime.Now, "yyyyMMdd") & "',"
                 sSQL = sSQL & "'" & Format(System.DateTime.Now, "HHmm") & "',"
@@ -185,7 +185,7 @@ Partial Module frmAssistantTransfert
                 sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "',"
                 sSQL = sSQL & "'" & StrClean(SBOcomp.UserName, False) & "',"
                 sSQL = sSQL & "'" & StrClean(My.Computer.Name, False) & "'"
-                sSQL = sSQL & " FROM [@MG2S_NORNEFEN_EVTCS]"
+                sSQL = sSQL & " FROM [@IXVINOR_NORNEFEN_EVTCS]"
                 AddLog("frmAssistantTransfert_DoValidationCS : " & sSQL, 6)
                 objRecordset.DoQuery(sSQL)
 
@@ -310,11 +310,11 @@ Partial Module frmAssistantTransfert
 
                     ''Ajout d'un evènement dans la table pour le contrat désigné
                     cST.AddElements(SBOcomp.GetNewObjectKey, clsAnnulation.enTypeElement.ContratDeService)
-                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
+                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
 
                     ' This event is filed under the original contract and carries that contract's
                     ' customer in U_Libelle3.
-                    sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & contrat & ", "
+                    sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & contrat & ", "
                     sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "', "
                     sSQL = sSQL & "'" & Format(System.DateTime.Now, "yyyyMMdd") & "',"
                     sSQL = sSQL & "'" & Format(System.DateTime.Now, "HHmm") & "',"
@@ -326,7 +326,7 @@ Partial Module frmAssistantTransfert
                     sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "',"
                     sSQL = sSQL & "'" & StrClean(SBOcomp.UserName, False) & "',"
                     sSQL = sSQL & "'" & StrClean(My.Computer.Name, False) & "'"
-                    sSQL = sSQL & " FROM [@MG2S_NORNEFEN_EVTCS]"
+                    sSQL = sSQL & " FROM [@IXVINOR_NORNEFEN_EVTCS]"
 
                     objRecordset.DoQuery(sSQL)
                     AddLog("frmAssistantTransfert_DoValidationCS : " & sSQL, 6)
@@ -386,8 +386,8 @@ Partial Module frmAssistantTransfert
                     AddHistoCtr(sContract)
 
 
-                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
-                    sSQL = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & sContract.ToString & ", "
+                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
+                    sSQL = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer) SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & sContract.ToString & ", "
                     sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "', "
                     sSQL = sSQL & "'" & Format(System.DateTime.Now, "yyyyMMdd") & "',"
                     sSQL = sSQL & "'" & Format(System.DateTime.Now, "HHmm") & "',"
@@ -399,7 +399,7 @@ Partial Module frmAssistantTransfert
                     sSQL = sSQL & "'" & StrClean(objForm.DataSources.UserDataSources.Item("CardCode").Value.ToString.Trim, False) & "',"
                     sSQL = sSQL & "'" & StrClean(SBOcomp.UserName, False) & "',"
                     sSQL = sSQL & "'" & StrClean(My.Computer.Name, False) & "'"
-                    sSQL = sSQL & " FROM [@MG2S_NORNEFEN_EVTCS]"
+                    sSQL = sSQL & " FROM [@IXVINOR_NORNEFEN_EVTCS]"
                     AddLog("frmAssistantTransfert_DoValidationCS : " & sSQL, 6)
                     objRecordset.DoQuery(sSQL)
 
@@ -417,7 +417,7 @@ Partial Module frmAssistantTransfert
 
                 ' The alert text and date entered in the wizard are written to every affected
                 ' contract's user table row.
-                objRecordset.DoQuery("Update [@MG2S_CONTRATSERVICE] set U_AlerteTxt='" & StrClean(GetValEditText(pFormUID, "tAlerteTex"), False) & "' , " & _
+                objRecordset.DoQuery("Update [@IXVINOR_CONTRATSERVICE] set U_AlerteTxt='" & StrClean(GetValEditText(pFormUID, "tAlerteTex"), False) & "' , " & _
                 "U_AlerteDate='" & StrClean(GetValEditText(pFormUID, "tAlerteDat"), False) & "' " & _
                 "where Code='" & sContract.ToString & "'")
 
@@ -501,7 +501,7 @@ Partial Module frmAssistantTransfert
             ' Quotations are handled only for forms other than MG2S_FAssTRFW. That form instead
             ' shifts the dates of the warranty contract.
             If Not (CType(SBOforms.Item(pFormUID), SAPbouiCOM.Form)).TypeEx = "MG2S_FAssTRFW" Then
-                objRecordset.DoQuery("SELECT Code, U_NUMDEVIS FROM [@MG2S_CONTRATSERVICE] WHERE Code=" & sOldContractID)
+                objRecordset.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" & sOldContractID)
                 While Not objRecordset.EoF
                     sNumDevis = objRecordset.Fields("U_NUMDEVIS").Value
 
@@ -520,11 +520,11 @@ Partial Module frmAssistantTransfert
                             ' Hashtable.Add throws on a duplicate key, which is why the later add
                             ' checks ContainsKey first.
                             colDevisACloturer.add(docEntryNew, "ancien contrat n°" & sOldContractID)
-                            objRecordset1.DoQuery("UPDATE [@MG2S_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sOldContractID)
+                            objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sOldContractID)
                         End If
 
 
-                        sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_MG2S_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
+                        sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_IXVINOR_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
                         sNumernoDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
                         If sNumDevisNew = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CInt(sNumDevisNew)) Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
@@ -535,13 +535,13 @@ Partial Module frmAssistantTransfert
 
                         colDevisACloturer.add(sNumDevisNew, "nouveau contrat n°" & sNewContractID)
 
-                        objRecordset1.DoQuery("UPDATE [@MG2S_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
+                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
                         SBOapp.MessageBox(
                             "Le transfert du/des équipement(s) du contrat " & sOldContractID _
                             & " a généré un nouveau contrat (" & sNewContractID & "). Les devis modèles doivent être modifiés manuellement.")
 
                     Else 'cas où il n'y a pas eu de scindage
-                        sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_MG2S_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
+                        sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_IXVINOR_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
                         If sNumDevisNew = "" Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -553,7 +553,7 @@ Partial Module frmAssistantTransfert
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             Exit Sub
                         End If
-                        objRecordset1.DoQuery("UPDATE [@MG2S_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
+                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
                     End If
 
                     Dim sMrc As String
@@ -661,7 +661,7 @@ Partial Module frmAssistantTransfert
 
                 ' This finds the old quotation when it still carries a contract ID that no
                 ' contract row links to as its current quotation. Only then is it closed.
-                objRecordset1.DoQuery("SELECT DocEntry, CNT.Code FROM OQUT LEFT JOIN [@MG2S_CONTRATSERVICE] CNT ON CNT.U_NumDevis=OQUT.DocNum AND CNT.Code=OQUT.U_MG2S_ContractID WHERE COALESCE(OQUT.U_MG2S_ContractID,'')<>'' AND CNT.Code IS NULL AND OQUT.DocNum='" & StrClean(sNumDevis, False) & "'")
+                objRecordset1.DoQuery("SELECT DocEntry, CNT.Code FROM OQUT LEFT JOIN [@IXVINOR_CONTRATSERVICE] CNT ON CNT.U_NumDevis=OQUT.DocNum AND CNT.Code=OQUT.U_IXVINOR_ContractID WHERE COALESCE(OQUT.U_IXVINOR_ContractID,'')<>'' AND CNT.Code IS NULL AND OQUT.DocNum='" & StrClean(sNumDevis, False) & "'")
                 If Not objRecordset1.EoF Then
                     frmDevis.CloseDevis(sNumDevis, "", "", CInt(objRecordset1.Fields(0).Value))
                 End If

@@ -12,9 +12,9 @@ Partial Module frmAssistantTransfert
     Sub frmAssistantTransfert_Validation(ByVal pFormUID As String)
         SBOTools.AddLog("frmAssistantTransfert_Validation", 3)
 
-        ' Forms of type IXVINOR_FAssTRFW skip the site, customer and market checks; the date and
+        ' Forms of type MG2S_FAssTRFW skip the site, customer and market checks; the date and
         ' department checks below still apply.
-        If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+        If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
             If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Nom").ValueEx = "" _
           Or SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("cardCode").ValueEx = "" Then
                 SBOapp.MessageBox("Le chantier et/ou le client n'est pas renseigné. Validation Impossible")

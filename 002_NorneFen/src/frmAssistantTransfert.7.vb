@@ -23,8 +23,8 @@ Partial Module frmAssistantTransfert
             cAgence = SBOforms.Item(pFormUID).Items.Item("cAgence").Specific
 
             If ecard.GetByKey(itemId) Then
-                ' On the IXVINOR_FAssTRFW form type, nothing is filled from the equipment card.
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                ' On the MG2S_FAssTRFW form type, nothing is filled from the equipment card.
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("cardCode").ValueEx = ecard.CustomerCode
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("CardName").ValueEx = ecard.CustomerName
 
@@ -101,7 +101,7 @@ Partial Module frmAssistantTransfert
             cAgence = SBOforms.Item(pFormUID).Items.Item("cAgence").Specific
 
             If ocontract.GetByKey(itemId) Then
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("cardCode").ValueEx = ocontract.CustomerCode
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("CardName").ValueEx = ocontract.CustomerName
 

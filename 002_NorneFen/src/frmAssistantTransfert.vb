@@ -7,7 +7,7 @@ Partial Module frmAssistantTransfert
     ''' <summary>
     ''' Module-level Public fields are shared by every open instance of this wizard.
     ''' </summary>
-    Public IXVINOR_FAssMES_Count As Integer
+    Public MG2S_FAssMES_Count As Integer
     Const frmAssistantTransfert_NbEcran As Integer = 3
     Public frmAssistantTransfert_NumDoc As String
     Public frmAssistantTransfert_CardCode As String
@@ -211,9 +211,9 @@ Partial Module frmAssistantTransfert
             End If
 
             If MatrixSelection.Rows.SelectedRows.Count > 0 Then
-                ' Forms of type IXVINOR_FAssTRFW keep the customer lookup unrestricted and leave
+                ' Forms of type MG2S_FAssTRFW keep the customer lookup unrestricted and leave
                 ' the enabled state of cardCode untouched.
-                If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                     Dim oCons As SAPbouiCOM.Conditions
                     Dim oCon As SAPbouiCOM.Condition
                     oCons = SBOapp.CreateObject(SAPbouiCOM.BoCreatableObjectType.cot_Conditions)
@@ -258,7 +258,7 @@ Partial Module frmAssistantTransfert
                 ' E means the grid lists equipment cards. Any other value means it lists service
                 ' contracts, and each kind has its own loader.
                 If CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "E" Then
-                    If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                    If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                         ' Index 8 is 'Groupe du client' in the equipment card queries: FE, article
                         ' code, description, two serial numbers, location, customer code and name
                         ' come first. For that group, cardCode is locked.
@@ -270,7 +270,7 @@ Partial Module frmAssistantTransfert
                     End If
                     frmAssistantTransfert_LoadDataFromFE(pFormUID, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
                 Else
-                    If SBOforms.Item(pFormUID).TypeEx <> "IXVINOR_FAssTRFW" Then
+                    If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                         ' In the contract queries, 'Groupe du client' is column 1, right after
                         ' 'Contrat'.
                         If MatrixSelection.DataTable.GetValue(1, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.ToUpper = "0 - CLIENTS" Then

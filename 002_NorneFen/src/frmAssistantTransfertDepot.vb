@@ -30,13 +30,13 @@ Module frmAssistantTransfertDepot
 
             Dim UserTable As SAPbobsCOM.IUserTable
 
-            UserTable = SBOcomp.UserTables.Item("MG2S_NorneFen_Params")
+            UserTable = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params")
             UserTable.GetByKey("1")
             oXmlDoc.Load(AppPath & "frmAssTRFDep.srf")
 
             ' This rewrites the design-time image folder in the .srf to AppPath, so image
             ' references resolve where the add-on runs.
-            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\MG2S\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
             ' The UID must be set before LoadBatchActions. Otherwise a second load would clash
             ' with a form already open under the same UID.
             oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
@@ -273,7 +273,7 @@ Module frmAssistantTransfertDepot
                 ' INSERT itself. On an empty table coalesce gives '0'. With codes 0 to 41 present,
                 ' the new code and name are both '42'. Every existing code must cast to integer or
                 ' the insert fails.
-                Sql = "INSERT INTO [@MG2S_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID)" & _
+                Sql = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID)" & _
                       " SELECT " & _
                       "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                       "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -296,7 +296,7 @@ Module frmAssistantTransfertDepot
                 ' GetSelect returns a ContractID only for a rental ('R') contract on this
                 ' equipment. That value is written to U_ContractID of the equipment event.
                 Sql += "'" & SBOTools.GetSelect("SELECT CTR1.ContractID FROM CTR1 INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE CTR1.InsID = " & insID.ToString & " AND OCTR.SrvcType ='R'") & "' "
-                Sql += " FROM [@MG2S_NORNEFEN_EVTFE]"
+                Sql += " FROM [@IXVINOR_NORNEFEN_EVTFE]"
                 AddLog("frmAssistantTransfertDepot_Validation : " & Sql, 6)
 
                 tRecordset_InitEvt.DoQuery(Sql)
@@ -309,8 +309,8 @@ Module frmAssistantTransfertDepot
                 tRecordset.DoQuery("Select ContractId From CTR1 where InsID = '" & insID.ToString & "' ")
                 While (tRecordset.EoF = False)
 
-                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans MG2S_NORNEFEN_EVTCS", 4)
-                    Sql = "INSERT INTO [@MG2S_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer)" & _
+                    AddLog("frmAssistantTransfert_DoValidationCS : Création d'un événement dans IXVINOR_NORNEFEN_EVTCS", 4)
+                    Sql = "INSERT INTO [@IXVINOR_NORNEFEN_EVTCS] ([code],name,U_ContractID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer)" & _
                                   " SELECT " & _
                                   "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
                                   "cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), " & _
@@ -330,7 +330,7 @@ Module frmAssistantTransfertDepot
                     Sql += "'" & StrClean(SBOcomp.UserName) & "',"
                     Sql += "'" & StrClean(My.Computer.Name) & "'"
 
-                    Sql += " FROM [@MG2S_NORNEFEN_EVTCS]"
+                    Sql += " FROM [@IXVINOR_NORNEFEN_EVTCS]"
                     AddLog("frmAssistantTransfertDepot_Validation : " & Sql, 6)
 
                     tRecordset_InitEvt.DoQuery(Sql)

@@ -124,7 +124,7 @@ Module frmChantiers
             Dim tmp As String
             ' The counter makes each opened form's UID unique, so several site forms can be open
             ' at once.
-            tmp = "IXVINOR_Chant" & IXVINOR_FAssGEL_Count.ToString()
+            tmp = "MG2S_Chant" & IXVINOR_FAssGEL_Count.ToString()
 
             IXVINOR_FAssGEL_Count += 1
             xmlDoc.Load(AppPath & "frmChantiers.srf")
@@ -346,11 +346,11 @@ Module frmChantiers
                         ' The assistant form to notify is chosen from the prefix of the parent's
                         ' UID. Each one receives the new site's Code.
                         Select Case Parent_FormUID.Substring(0, 11)
-                            Case "IXVINOR_FAsTRF"
+                            Case "MG2S_FAsTRF"
                                 frmAssistantTransfert.frmAssistantTransfert_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
-                            Case "IXVINOR_FAsMES"
+                            Case "MG2S_FAsMES"
                                 frmAssistantMiseEnService.frmAssistantMiseEnService_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
-                            Case "IXVINOR_FAsDLo"
+                            Case "MG2S_FAsDLo"
                                 frmAssistantDemandeLocPonc.frmAssistantDemandeLocPonc_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
                             Case "IXVINOR_FAsDGE"
                                 frmAssistantDegelContrat.frmAssistantDegelContrat_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)

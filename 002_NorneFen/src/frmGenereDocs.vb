@@ -470,7 +470,7 @@ Module frmGenereDocs
             End If
             DocFactur.TaxDate = JourEch
 
-            DocFactur.UserFields.Fields.Item("U_MG2S_ContractID").Value = TbContrats.Fields.Item("ContractID").Value.ToString
+            DocFactur.UserFields.Fields.Item("U_IXVINOR_ContractID").Value = TbContrats.Fields.Item("ContractID").Value.ToString
 
             Dim NextSerieCM As Integer
 
@@ -493,16 +493,16 @@ Module frmGenereDocs
             DocFactur.UserFields.Fields.Item("U_MG2S_DebPer").Value = DateNext
             DocFactur.UserFields.Fields.Item("U_MG2S_FinPer").Value = FinPer
 
-            ' Renewal tracking is set only when the contract end is past U_MG2S_FINCTR and this
+            ' Renewal tracking is set only when the contract end is past U_IXVINOR_FINCTR and this
             ' document closes the period ending on endDate.
             If DocFactur.Add = 0 Then
                 'PROVISOIRE 16072012 : On teste que la date de fin de période du document généré est égale à la date de fin du contrat pour positionner le suivi du renouvellement
 
                 '22_08_2013 : 1322 : Si date de fin du document est supérieur à date de fin du contrat, c'est qu'on a généré une facture de régularisation.
                 '                      Il convient donc de le faire uniquement sur la dernière période facturée.
-                If TbContrats.Fields.Item("endDate").Value > TbContrats.Fields.Item("U_MG2S_FINCTR").Value Then
+                If TbContrats.Fields.Item("endDate").Value > TbContrats.Fields.Item("U_IXVINOR_FINCTR").Value Then
                     If FinPer = TbContrats.Fields.Item("endDate").Value Then
-                        SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset).DoQuery("UPDATE OCTR SET U_MG2S_SUIVIREN='FO' WHERE ContractID=" & TbContrats.Fields.Item("ContractID").Value.ToString)
+                        SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset).DoQuery("UPDATE OCTR SET U_IXVINOR_SUIVIREN='FO' WHERE ContractID=" & TbContrats.Fields.Item("ContractID").Value.ToString)
                     End If
                 End If
 
@@ -559,7 +559,7 @@ Module frmGenereDocs
         dt.Columns.Add("Debut", GetType(System.DateTime))
         dt.Columns.Add("Fin", GetType(System.DateTime))
 
-        TbEvts.DoQuery("SELECT U_Date1 FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=3 AND U_Annule<>'Y' ORDER BY U_Date1")
+        TbEvts.DoQuery("SELECT U_Date1 FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=3 AND U_Annule<>'Y' ORDER BY U_Date1")
         Do While Not TbEvts.EoF
 
             r = dt.Rows.Add
@@ -567,7 +567,7 @@ Module frmGenereDocs
             r("Debut") = TbEvts.Fields.Item("U_Date1").Value
 
             'Pour chaque période gelée identifiée, on recherche la date de fin
-            TbEvtsFin.DoQuery("SELECT Min(U_Date1) FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID _
+            TbEvtsFin.DoQuery("SELECT Min(U_Date1) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID _
                 & " AND U_Nature=4 AND U_Annule<>'Y' AND U_Date1>='" & Date2SQL(CDate(TbEvts.Fields.Item("U_Date1").Value), False, False) & "'")
 
             ' No end row, or an empty date read back as 30/12/1899, makes the freeze open-ended up
@@ -622,13 +622,13 @@ Module frmGenereDocs
 
         'S'il y a déjà eu une résia puis réactivation, on doit prendre la date d'effet de la dernière réactivation pour prochaine période +1jour...
         'Donc non, on prend en compte uniquement le dernier evt 1 lancé ET actif. Les suivants (annulés) seront pris en compte par la date de fin de la DERNIERE période facturée
-        TbEvts.DoQuery("SELECT MAX(U_Date1) FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=3 AND U_Annule<>'Y'")
+        TbEvts.DoQuery("SELECT MAX(U_Date1) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=3 AND U_Annule<>'Y'")
 
         ' Without a nature-3 event after 01/01/1980 the floor stays at 01/01/1980, so the start
         ' date comes from the billed periods alone.
         If Not TbEvts.EoF AndAlso TbEvts.Fields.Item(0).Value > CDate("01/01/1980") Then
 
-            TbEvtsResia.DoQuery("SELECT MAX(U_Date1) FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=4 AND U_Annule<>'Y'")
+            TbEvtsResia.DoQuery("SELECT MAX(U_Date1) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=4 AND U_Annule<>'Y'")
             If TbEvts.EoF OrElse TbEvts.Fields.Item(0).Value < CDate("01/01/1980") Then
                 MaxDateRésiationEffective = CDate("31/12/2099")
             Else
@@ -641,10 +641,10 @@ Module frmGenereDocs
 
         '----------------------------------------------------------
         Qry = "SELECT MAX(Fin) FROM (" & _
-            "SELECT MAX(U_MG2S_FinPer) AS Fin FROM " & pTableDoc & " T0 INNER JOIN " & CodeTbDoc & " T1 ON T1.DocEntry=T0.DocEntry WHERE U_MG2S_ContractID=" & pContractID & " AND CANCELED='N' AND ISNULL(TargetType,0)<>14"
+            "SELECT MAX(U_MG2S_FinPer) AS Fin FROM " & pTableDoc & " T0 INNER JOIN " & CodeTbDoc & " T1 ON T1.DocEntry=T0.DocEntry WHERE U_IXVINOR_ContractID=" & pContractID & " AND CANCELED='N' AND ISNULL(TargetType,0)<>14"
         ' Unlike Contrat_LoadDocs, closed drafts are excluded here.
         If pPreEnr Then Qry &= " UNION ALL " & _
-            "SELECT MAX(U_MG2S_FinPer) AS Fin FROM ODRF WHERE U_MG2S_ContractID=" & pContractID & " AND CANCELED='N' and DocStatus<>'C' "
+            "SELECT MAX(U_MG2S_FinPer) AS Fin FROM ODRF WHERE U_IXVINOR_ContractID=" & pContractID & " AND CANCELED='N' and DocStatus<>'C' "
 
         Qry &= ")v"
 
@@ -685,9 +685,9 @@ Module frmGenereDocs
         dt.Columns.Add("DebutPeriode", GetType(System.DateTime))
         dt.Columns.Add("FinPeriode", GetType(System.DateTime))
 
-        Qry = "SELECT U_MG2S_DebPer, U_MG2S_FinPer FROM " & pTableDoc & " WHERE U_MG2S_ContractID=" & pContractID & " AND CANCELED='N'"
+        Qry = "SELECT U_MG2S_DebPer, U_MG2S_FinPer FROM " & pTableDoc & " WHERE U_IXVINOR_ContractID=" & pContractID & " AND CANCELED='N'"
         If pPreEnr Then Qry &= " Union all " & _
-            "Select U_MG2S_DebPer, U_MG2S_FinPer FROM ODRF WHERE U_MG2S_ContractID=" & pContractID & " AND CANCELED='N'"
+            "Select U_MG2S_DebPer, U_MG2S_FinPer FROM ODRF WHERE U_IXVINOR_ContractID=" & pContractID & " AND CANCELED='N'"
         TbDocs.DoQuery(Qry)
 
         Do While Not TbDocs.EoF
@@ -731,19 +731,19 @@ Module frmGenereDocs
 
         ' Code is cast to an integer, so the highest numeric Code is the latest commissioning
         ' event. -1 means there is none.
-        TbEvt.DoQuery("SELECT ISNULL(Max(Cast(Code as Int)),-1) FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=1")
+        TbEvt.DoQuery("SELECT ISNULL(Max(Cast(Code as Int)),-1) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=1")
         If TbEvt.EoF Then Return False
 
         If TbEvt.Fields.Item(0).Value = -1 Then
             'Pas d'enregistrement de MES, donc on vérifie si on a un enr de remisage.
-            TbEvt.DoQuery("SELECT TOP 1 U_Annule, U_Date1 FROM [@MG2S_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=2 ORDER BY U_Annule, CAST(Code AS INT)")
+            TbEvt.DoQuery("SELECT TOP 1 U_Annule, U_Date1 FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_ContractID=" & pContractID & " AND U_Nature=2 ORDER BY U_Annule, CAST(Code AS INT)")
             If TbEvt.EoF Then Return False
 
             ' pDateTrfSiPasMES keeps 1/1/1899 unless this branch finds a record.
             pDateTrfSiPasMES = TbEvt.Fields.Item("U_Date1").Value
             Return TbEvt.Fields.Item("U_Annule").Value = "Y"
         Else
-            Qry = "SELECT U_Annule FROM [@MG2S_NorneFen_EvtCS] WHERE Code=" & TbEvt.Fields.Item(0).Value.ToString
+            Qry = "SELECT U_Annule FROM [@IXVINOR_NorneFen_EvtCS] WHERE Code=" & TbEvt.Fields.Item(0).Value.ToString
         End If
 
         TbEvt.DoQuery(Qry)
@@ -797,7 +797,7 @@ Module frmGenereDocs
             Tb = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
             TbWAitByMode = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
 
-            Qry = "SELECT * FROM OCTR LEFT JOIN [@MG2S_CONTRATSERVICE] ON Code=ContractID " &
+            Qry = "SELECT * FROM OCTR LEFT JOIN [@IXVINOR_CONTRATSERVICE] ON Code=ContractID " &
                 "WHERE U_NumDevis<>'' AND U_NumDevis IS NOT NULL AND SrvcType<>'W' AND Status in('A','T') "
             If GetValEditText(pFormUID, "DateDu").Trim <> "" Then
                 ' A contract is kept when it overlaps the requested range. Its end is TermDate

@@ -25,11 +25,11 @@ Module frmRemplaceSouche
         Try
             ' The counter gives every opened dialog its own form UID, so several copies can be
             ' open at once without a UID clash.
-            FormUID = "IXVINOR_RemplSouche" & IXVINOR_RemplSouche_Count.ToString
+            FormUID = "MG2S_RemplSouche" & IXVINOR_RemplSouche_Count.ToString
             IXVINOR_RemplSouche_Count = IXVINOR_RemplSouche_Count + 1
 
             XMLDoc.InnerXml = "<?xml version=""1.0"" encoding=""UTF-16"" ?><Application><forms>" & _
-                                     "<action type=""add""><form appformnumber=""-1"" FormType=""IXVINOR_RemplSouche"" type=""4"" BorderStyle=""4"" uid=""SBOFormEditor_13"" title=""Remplacement de souche"" visible=""1"" default_button="""" pane=""0"" color=""0"" left=""473"" top=""169"" width=""431"" height=""151"" client_width=""423"" client_height=""124"" " & _
+                                     "<action type=""add""><form appformnumber=""-1"" FormType=""MG2S_RemplSouche"" type=""4"" BorderStyle=""4"" uid=""SBOFormEditor_13"" title=""Remplacement de souche"" visible=""1"" default_button="""" pane=""0"" color=""0"" left=""473"" top=""169"" width=""431"" height=""151"" client_width=""423"" client_height=""124"" " & _
          "AutoManaged=""0"" SupportedModes=""15"" ObjectType=""""><datasources><dbdatasources><action type=""add""/></dbdatasources><userdatasources><action type=""add""/></userdatasources></datasources><Menus/><items><action type=""add"">" & _
            "<item uid=""img"" type=""117"" left=""27"" tab_order=""0"" width=""43"" top=""23"" height=""45"" visible=""1"" enabled=""1"" from_pane=""0"" to_pane=""0"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1""><AutoManagedAttribute/><specific picture=""" & AppPath & "flèches.jpg""><databind databound=""0"" table="""" alias=""""/></specific></item>" & _
            "<item uid=""label1"" type=""8"" left=""86"" tab_order=""0"" width=""180"" top=""29"" height=""14"" visible=""1"" enabled=""1"" from_pane=""0"" to_pane=""0"" disp_desc=""0"" right_just=""0"" description="""" linkto=""cSoucheIni"" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1""><AutoManagedAttribute/><specific caption=""Pour tous les contrats ayant la souche""/></item>" & _

@@ -457,14 +457,14 @@ Module modNorneFen
     Public Function CheckInstall_OINS() As Boolean
         Dim blnHasChanged As Boolean = False
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_Agence") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_Agence") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_Agence"
+            oUserFieldsMD.Name = "IXVINOR_Agence"
             oUserFieldsMD.Description = "Agence"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 100
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_Agence' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Agence' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             ' The metadata object is released right after use, before the next one is requested,
             ' as the DI API expects.
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
@@ -483,21 +483,21 @@ Module modNorneFen
             blnHasChanged = True
         End If
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_HistoChantier") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_HistoChantier") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_HistoChantier"
+            oUserFieldsMD.Name = "IXVINOR_HistoChantier"
             oUserFieldsMD.Description = "Historique Chantiers"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_HistoChantier' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_HistoChantier' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_DmdRestitu") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_DmdRestitu") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_DmdRestitu"
+            oUserFieldsMD.Name = "IXVINOR_DmdRestitu"
             oUserFieldsMD.Description = "Restitution demandée"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 1
@@ -510,7 +510,7 @@ Module modNorneFen
             oUserFieldsMD.ValidValues.Description = "Non"
             ' New equipment cards start with no return requested.
             oUserFieldsMD.DefaultValue = "N"
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_DmdRestitu' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_DmdRestitu' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
@@ -538,39 +538,39 @@ Module modNorneFen
             blnHasChanged = True
         End If
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_Deal") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_Deal") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_Deal"
+            oUserFieldsMD.Name = "IXVINOR_Deal"
             oUserFieldsMD.Description = "Engagements"
             oUserFieldsMD.Type = BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 30
             oUserFieldsMD.LinkedTable = "MG2S_DealFE"
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_Deal' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_Deal' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_RemplPar") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_RemplPar") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_RemplPar"
+            oUserFieldsMD.Name = "IXVINOR_RemplPar"
             oUserFieldsMD.Description = "Remplacé par"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_RemplPar' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_RemplPar' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
 
-        If Not SBOTools.UDFExists("OINS", "MG2S_MotifPrl") Then
+        If Not SBOTools.UDFExists("OINS", "IXVINOR_MotifPrl") Then
             Dim oUserFieldsMD As UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             oUserFieldsMD.TableName = "OINS"
-            oUserFieldsMD.Name = "MG2S_MotifPrl"
+            oUserFieldsMD.Name = "IXVINOR_MotifPrl"
             oUserFieldsMD.Description = "Motif dernière prolongation"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.EditSize = 30
             oUserFieldsMD.LinkedTable = "MG2S_NorneFen_MotPrl"
-            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'MG2S_MotifPrl' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
+            If oUserFieldsMD.Add() <> 0 Then Fatal("Impossible de créer le champ 'IXVINOR_MotifPrl' pour la table 'OINS' : " & SBOcomp.GetLastErrorDescription)
             If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
             blnHasChanged = True
         End If
@@ -892,9 +892,9 @@ Module modNorneFen
     ''' Reads one field from the parameter row with key "1", U_Souche by default, as an Integer.
     ''' </summary>
     Public Function GetSoucheDevisModele(Optional ByVal Champs As String = "U_Souche") As Integer
-        Dim oCfgParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("MG2S_NorneFen_Params")
+        Dim oCfgParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params")
         oCfgParams.GetByKey("1")
-        Return CInt(CType(SBOcomp.UserTables.Item("MG2S_NorneFen_Params"), SAPbobsCOM.UserTable).UserFields.Fields.Item(Champs).Value)
+        Return CInt(CType(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params"), SAPbobsCOM.UserTable).UserFields.Fields.Item(Champs).Value)
     End Function
     ''' <summary>
     ''' Returns the ID of a type R contract holding the card, or -1. With several, whichever row the
@@ -989,11 +989,11 @@ Module modNorneFen
                 ' contract keeps the same account and mandate number as the original.
                 osvD.UserFields.Fields.Item("U_MG2S_TermEchu").Value = osv.UserFields.Fields.Item("U_MG2S_TermEchu").Value
                 osvD.UserFields.Fields.Item("U_TypeLoc").Value = osv.UserFields.Fields.Item("U_TypeLoc").Value
-                osvD.UserFields.Fields.Item("U_MG2S_FININIT").Value = osv.UserFields.Fields.Item("U_MG2S_FININIT").Value
-                osvD.UserFields.Fields.Item("U_MG2S_FINCTR").Value = osv.UserFields.Fields.Item("U_MG2S_FINCTR").Value
+                osvD.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = osv.UserFields.Fields.Item("U_IXVINOR_FININIT").Value
+                osvD.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = osv.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value
 
-                osvD.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value = osv.UserFields.Fields.Item("U_MG2S_SUIVIREN").Value
-                osvD.UserFields.Fields.Item("U_MG2S_CTRREN").Value = osv.UserFields.Fields.Item("U_MG2S_CTRREN").Value
+                osvD.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = osv.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value
+                osvD.UserFields.Fields.Item("U_IXVINOR_CTRREN").Value = osv.UserFields.Fields.Item("U_IXVINOR_CTRREN").Value
 
                 osvD.UserFields.Fields.Item("U_MG2S_RIB_ID").Value = osv.UserFields.Fields.Item("U_MG2S_RIB_ID").Value
                 osvD.UserFields.Fields.Item("U_MG2S_RIB_NAME").Value = osv.UserFields.Fields.Item("U_MG2S_RIB_NAME").Value
@@ -1048,12 +1048,12 @@ Module modNorneFen
                     If osvD.Update() <> 0 Then Return ""
                     SBOTools.AddLog("ScindeContrat : contrat : " & ContractID & " : Création du nouveau contrat effectuée (Contrat : " & NewContractID & ")", 5)
 
-                    SBOTools.AddLog("ScindeContrat : Ajout d'une extention du nouveau contrat (" & NewContractID & ") dans MG2S_ContratService", 4)
-                    ' The extension row in @MG2S_ContratService is copied only when the original
+                    SBOTools.AddLog("ScindeContrat : Ajout d'une extention du nouveau contrat (" & NewContractID & ") dans IXVINOR_ContratService", 4)
+                    ' The extension row in @IXVINOR_ContratService is copied only when the original
                     ' contract has one. Its Code and Name both become the new contract ID.
-                    oRs.DoQuery(" select * from [@MG2S_ContratService] where code=" & osv.ContractID.ToString)
+                    oRs.DoQuery(" select * from [@IXVINOR_ContratService] where code=" & osv.ContractID.ToString)
                     If Not oRs.EoF Then
-                        Dim oUt As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("MG2S_ContratService")
+                        Dim oUt As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_ContratService")
                         oUt.Code = NewContractID
                         oUt.Name = NewContractID
 
@@ -1067,7 +1067,7 @@ Module modNorneFen
                         oUt.UserFields.Fields.Item("U_Souche").Value = oRs.Fields.Item("U_Souche").Value
 
                         If oUt.Add() <> 0 Then Return ""
-                        SBOTools.AddLog("ScindeContrat :  Ajout d'une extention du nouveau contrat (" & NewContractID & ")  dans MG2S_ContratService effectuée", 5)
+                        SBOTools.AddLog("ScindeContrat :  Ajout d'une extention du nouveau contrat (" & NewContractID & ")  dans IXVINOR_ContratService effectuée", 5)
                     End If
 
 
@@ -1113,7 +1113,7 @@ Module modNorneFen
     ''' <summary>
     ''' Rewrites the first site line of a quotation. A line with item code "-" whose description
     ''' starts with "chantier" or "site", in any case, becomes "SITE : " plus the header's
-    ''' U_MG2S_Chantier. Returns False when the quotation is missing or the update fails. Returns
+    ''' U_IXVINOR_Chantier. Returns False when the quotation is missing or the update fails. Returns
     ''' True when the line is updated or when no such line exists.
     ''' </summary>
     Public Function UpdateQuotationLineChantierByDocEntry(ByVal docentry As Integer) As Boolean
@@ -1122,7 +1122,7 @@ Module modNorneFen
         For i As Integer = 0 To oDoc.Lines.Count - 1
             oDoc.Lines.SetCurrentLine(i)
             If oDoc.Lines.ItemCode = "-" AndAlso (oDoc.Lines.ItemDescription.ToLower.StartsWith("chantier") Or oDoc.Lines.ItemDescription.ToLower.StartsWith("site")) Then
-                oDoc.Lines.ItemDescription = "SITE : " & oDoc.UserFields.Fields.Item("U_MG2S_Chantier").Value.ToString
+                oDoc.Lines.ItemDescription = "SITE : " & oDoc.UserFields.Fields.Item("U_IXVINOR_Chantier").Value.ToString
                 If oDoc.Update() = 0 Then
                     Return True
                 Else
@@ -1137,7 +1137,7 @@ Module modNorneFen
         Dim oRS As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         ' Rows in the extension table are keyed by a text Code, hence the quoted contract ID. Rows
         ' whose U_NumDevis is null or 0 are ignored.
-        oRS.DoQuery("SELECT U_NumDevis from [@MG2S_CONTRATSERVICE] where Code ='" & pContractid.ToString & "' and COALESCE(U_NumDevis,0) <>0")
+        oRS.DoQuery("SELECT U_NumDevis from [@IXVINOR_CONTRATSERVICE] where Code ='" & pContractid.ToString & "' and COALESCE(U_NumDevis,0) <>0")
         Dim DocNum As Integer = CType(oRS.Fields.Item(0).Value, Integer)
         oRS.DoQuery("SELECT CstmrCode FROM OCTR WHERE ContractID=" & pContractid.ToString)
 
@@ -1150,7 +1150,7 @@ Module modNorneFen
         DocEntry = oRS.Fields.Item(0).Value
 
         If oRS.EoF = False Then
-            oRS.DoQuery("Update OQUT SET U_MG2S_ContractID = " & pContractid.ToString & " where DocEntry=" & DocEntry.ToString)
+            oRS.DoQuery("Update OQUT SET U_IXVINOR_ContractID = " & pContractid.ToString & " where DocEntry=" & DocEntry.ToString)
         End If
     End Sub
 
@@ -1170,7 +1170,7 @@ Module modNorneFen
             ' For an Integer, comparing with Nothing means comparing with 0. A contract ID of 0
             ' therefore counts as not given, and the customer code is used instead.
             If Not pContractID = Nothing Then
-                request &= " AND U_MG2S_ContractID=" & pContractID.ToString
+                request &= " AND U_IXVINOR_ContractID=" & pContractID.ToString
             Else
                 If Not pCardCode = "" Then request &= " AND CardCode='" & StrClean(pCardCode, False) & "' "
             End If

@@ -727,7 +727,10 @@ namespace SAPbobsCOM
             string name = Convert.ToString(Index);
             if (co.db.Scalar("SELECT 1 FROM sqlite_master WHERE type='table' AND name=@p0 COLLATE NOCASE", "@" + name.TrimStart('@')) == null)
                 throw new COMException("Table utilisateur introuvable : " + name);
-            return new UserTable(co, name);
+            // The same table object is handed out each time, as the data API does: a row found
+            // through one reference is the row read through the next.
+            if (!co.userTables.TryGetValue(name, out var t)) co.userTables[name] = t = new UserTable(co, name);
+            return t;
             }
         }
     }

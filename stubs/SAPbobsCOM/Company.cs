@@ -30,6 +30,7 @@ namespace SAPbobsCOM
         int lastErrorCode;
         string lastErrorDescription = "";
         string newObjectKey = "";
+        internal readonly Dictionary<string, UserTable> userTables = new Dictionary<string, UserTable>(StringComparer.OrdinalIgnoreCase);
         readonly Dictionary<string, Dictionary<string, string>> columns = new Dictionary<string, Dictionary<string, string>>(StringComparer.OrdinalIgnoreCase);
 
         public string CompanyDB { get; set; }
@@ -148,7 +149,13 @@ namespace SAPbobsCOM
             }
             set
             {
-                if (declared != null && declared.StartsWith("DATE") && value is string s) value = s == "" ? null : (object)(SqlEngine.ParseDate(s) ?? DateTime.Parse(s, CultureInfo.CurrentCulture));
+                if (declared != null && value is string s)
+                {
+                    // Texts given to date and number fields are read as the data API reads them.
+                    if (declared.StartsWith("DATE")) value = s == "" ? null : (object)(SqlEngine.ParseDate(s) ?? DateTime.Parse(s, CultureInfo.CurrentCulture));
+                    else if (declared.StartsWith("INT")) value = s.Trim() == "" ? null : (object)Convert.ToInt64(double.Parse(s.Replace(',', '.'), CultureInfo.InvariantCulture));
+                    else if (declared.StartsWith("NUMERIC") || declared.StartsWith("REAL")) value = s.Trim() == "" ? null : (object)double.Parse(s.Replace(',', '.'), CultureInfo.InvariantCulture);
+                }
                 row[Name] = value;
             }
         }

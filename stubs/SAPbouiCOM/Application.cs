@@ -44,7 +44,11 @@ namespace SAPbouiCOM
             if (co.Connect() != 0) throw new COMException("Connexion au client impossible : " + co.GetLastErrorDescription());
             app = new Application(co);
             Application.Current = app;
-            if (ConsoleInput) app.StartConsole();
+            if (ConsoleInput)
+            {
+                app.starter = new System.Diagnostics.StackFrame(1).GetMethod();
+                app.StartConsole();
+            }
         }
         public Application GetApplication(int ConnectionID = -1)
         {

@@ -50,9 +50,13 @@ namespace SAPbouiCOM
             reader.Start();
         }
 
+        /// <summary>The add-on's method that connected: no command runs while it is under way.</summary>
+        internal System.Reflection.MethodBase starter;
+
         void RunPending()
         {
             if (running || quitting) return;
+            if (starter != null && new System.Diagnostics.StackTrace().GetFrames().Any(f => f.GetMethod() == starter)) return;
             running = true;
             try
             {
