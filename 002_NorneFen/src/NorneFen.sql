@@ -25,7 +25,7 @@ INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_Chantiers', 7, 'Pays', 'Pays', 'A', 3);
 
 -- Evènements des fiches déquipement
-CREATE TABLE [@IXVINOR_NorneFen_EvtFE] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_insID] INTEGER, [U_CardCode] NVARCHAR(15) COLLATE NOCASE, [U_ContractID] INTEGER, [U_Date] DATE, [U_Heure] INTEGER, [U_Nature] INTEGER, [U_Date1] DATE, [U_Date2] DATE, [U_Libelle1] NVARCHAR(254) COLLATE NOCASE, [U_Libelle2] NVARCHAR(254) COLLATE NOCASE, [U_Libelle3] NVARCHAR(254) COLLATE NOCASE, [U_Libelle4] NVARCHAR(254) COLLATE NOCASE, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Computer] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE, [U_AnComm] NVARCHAR(254) COLLATE NOCASE);
+CREATE TABLE [@IXVINOR_NorneFen_EvtFE] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_insID] INTEGER, [U_CardCode] NVARCHAR(15) COLLATE NOCASE, [U_ContractID] INTEGER, [U_Date] DATE, [U_Heure] INTEGER, [U_Nature] INTEGER, [U_Date1] DATE, [U_Date2] DATE, [U_Libelle1] NVARCHAR(254) COLLATE NOCASE, [U_Libelle2] NVARCHAR(254) COLLATE NOCASE, [U_Libelle3] NVARCHAR(254) COLLATE NOCASE, [U_Libelle4] NVARCHAR(254) COLLATE NOCASE, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Computer] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE DEFAULT 'N', [U_AnComm] NVARCHAR(254) COLLATE NOCASE);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 0, 'insID', 'insID', 'N', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 1, 'CardCode', 'CardCode', 'A', 15);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 2, 'ContractID', 'ContractID', 'N', 0);
@@ -40,11 +40,11 @@ INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 11, 'Libelle4', 'Libelle4', 'A', 254);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 12, 'User', 'User', 'A', 50);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 13, 'Computer', 'Computer', 'A', 50);
-INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 14, 'Annule', 'Annule', 'A', 1);
+INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize, Dflt) VALUES ('@IXVINOR_NorneFen_EvtFE', 14, 'Annule', 'Annule', 'A', 1, 'N');
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtFE', 15, 'AnComm', 'AnComm', 'A', 254);
 
 -- Evènements des contrats de service
-CREATE TABLE [@IXVINOR_NorneFen_EvtCS] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_CardCode] NVARCHAR(15) COLLATE NOCASE, [U_ContractID] INTEGER, [U_Date] DATE, [U_Heure] INTEGER, [U_Nature] INTEGER, [U_Date1] DATE, [U_Date2] DATE, [U_Libelle1] NVARCHAR(254) COLLATE NOCASE, [U_Libelle2] NVARCHAR(254) COLLATE NOCASE, [U_Libelle3] NVARCHAR(254) COLLATE NOCASE, [U_Libelle4] NVARCHAR(254) COLLATE NOCASE, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Computer] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE, [U_AnComm] NVARCHAR(254) COLLATE NOCASE);
+CREATE TABLE [@IXVINOR_NorneFen_EvtCS] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_CardCode] NVARCHAR(15) COLLATE NOCASE, [U_ContractID] INTEGER, [U_Date] DATE, [U_Heure] INTEGER, [U_Nature] INTEGER, [U_Date1] DATE, [U_Date2] DATE, [U_Libelle1] NVARCHAR(254) COLLATE NOCASE, [U_Libelle2] NVARCHAR(254) COLLATE NOCASE, [U_Libelle3] NVARCHAR(254) COLLATE NOCASE, [U_Libelle4] NVARCHAR(254) COLLATE NOCASE, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Computer] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE DEFAULT 'N', [U_AnComm] NVARCHAR(254) COLLATE NOCASE);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 0, 'CardCode', 'CardCode', 'A', 15);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 1, 'ContractID', 'ContractID', 'N', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 2, 'Date', 'Date', 'D', 0);
@@ -58,7 +58,7 @@ INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 10, 'Libelle4', 'Libelle4', 'A', 254);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 11, 'User', 'User', 'A', 50);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 12, 'Computer', 'Computer', 'A', 50);
-INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 13, 'Annule', 'Annule', 'A', 1);
+INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize, Dflt) VALUES ('@IXVINOR_NorneFen_EvtCS', 13, 'Annule', 'Annule', 'A', 1, 'N');
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@IXVINOR_NorneFen_EvtCS', 14, 'AnComm', 'AnComm', 'A', 254);
 
 -- Paramètres NorneFen
@@ -89,14 +89,14 @@ INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@
 CREATE TABLE [@MG2S_AgencesInt] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE);
 
 -- Opérations enregistrées pour annulation
-CREATE TABLE [@MG2S_DataAnnulation] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_IdOperation] NVARCHAR(50) COLLATE NOCASE, [U_Type] INTEGER, [U_DateOperation] DATE, [U_HeureOperation] INTEGER, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Poste] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE, [U_DATA_XML] NTEXT, [U_Version_XML] NVARCHAR(20) COLLATE NOCASE);
+CREATE TABLE [@MG2S_DataAnnulation] (Code NVARCHAR(50) COLLATE NOCASE PRIMARY KEY, Name NVARCHAR(100) COLLATE NOCASE, [U_IdOperation] NVARCHAR(50) COLLATE NOCASE, [U_Type] INTEGER, [U_DateOperation] DATE, [U_HeureOperation] INTEGER, [U_User] NVARCHAR(50) COLLATE NOCASE, [U_Poste] NVARCHAR(50) COLLATE NOCASE, [U_Annule] NVARCHAR(1) COLLATE NOCASE DEFAULT 'N', [U_DATA_XML] NTEXT, [U_Version_XML] NVARCHAR(20) COLLATE NOCASE);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 0, 'IdOperation', 'IdOperation', 'A', 50);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 1, 'Type', 'Type', 'N', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 2, 'DateOperation', 'DateOperation', 'D', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 3, 'HeureOperation', 'HeureOperation', 'N', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 4, 'User', 'User', 'A', 50);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 5, 'Poste', 'Poste', 'A', 50);
-INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 6, 'Annule', 'Annule', 'A', 1);
+INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize, Dflt) VALUES ('@MG2S_DataAnnulation', 6, 'Annule', 'Annule', 'A', 1, 'N');
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 7, 'DATA_XML', 'DATA_XML', 'M', 0);
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('@MG2S_DataAnnulation', 8, 'Version_XML', 'Version_XML', 'A', 20);
 

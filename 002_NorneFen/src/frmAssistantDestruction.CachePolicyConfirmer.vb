@@ -591,10 +591,59 @@ Module frmAssistantDestruction
 	End Sub
 
 
-    Public Sub frmAssistantDestruction_Load(ByVal pTypeMateriel As enTypeMateriel)
-            Throw New NotImplementedException()
-    End Sub
-    Public Sub frmAssistantDestruction_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
-    End Sub
+	''' <summary>
+	''' Opens the destruction wizard for one fleet. The fleet is kept in the module, so the lists
+	''' and the validation follow it; the form type tells the two wizards apart.
+	''' </summary>
+	Public Sub frmAssistantDestruction_Load(ByVal pTypeMateriel As enTypeMateriel)
+		Dim oXmlDoc As New Xml.XmlDocument
+
+		Try
+			frmAssistantDestruction_TypeMateriel = pTypeMateriel
+			Dim strNewUniqueId As String = "MG2S_FAsDES" & MG2S_FAssDES_Count.ToString
+			MG2S_FAssDES_Count += 1
+
+			oXmlDoc.Load(AppPath & "frmAssDES.srf")
+			oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+			oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+			If pTypeMateriel = enTypeMateriel.ParcClient Then
+				oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssDESc"
+				oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Destruction de matériel client"
+			End If
+			MG2S_SBOClass.SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+
+			SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+			Dim oForm As SAPbouiCOM.Form = SBOforms.Item(strNewUniqueId)
+			frmAssistantDestruction_LoadSelect(strNewUniqueId)
+
+			oForm.Items.Item("bSuivant").Enabled = False
+			oForm.Items.Item("bPrecedent").Enabled = False
+			oForm.PaneLevel = 1
+		Catch ex As Exception
+			SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDestruction_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+		End Try
+	End Sub
+
+	''' <summary>
+	''' Fills the list of the wizard's fleet with the cards whose serial contains the text of
+	''' "numserie", sorted by the column whose title was pressed.
+	''' </summary>
+	Public Sub frmAssistantDestruction_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
+		Try
+			Dim Qry As String
+			If frmAssistantDestruction_TypeMateriel = enTypeMateriel.ParcSociete Then
+				Qry = frmAssistantDestruction_ReqSql
+			Else
+				Qry = frmAssistantDestruction_ParcClient_ReqSql
+			End If
+			Dim Filtre As String = SBOTools.GetValEditText(pFormUID, "numserie").Trim
+			If Filtre <> "" Then Qry &= " and internalSN like '%" & MG2S_ClassLib.Objets.StrClean(Filtre, False) & "%'"
+			If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+			CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+			SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+		Catch ex As Exception
+			SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDestruction_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+		End Try
+	End Sub
 End Module

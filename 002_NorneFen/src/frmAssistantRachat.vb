@@ -347,16 +347,96 @@ Module frmAssistantRachat
     End Function
 
 
+    ''' <summary>
+    ''' Opens the buy-back wizard on its first pane: the equipment cards that can be bought back.
+    ''' </summary>
     Public Sub frmAssistantRachat_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+
+        Try
+            ' The counter suffix gives every load its own form UID.
+            Dim strNewUniqueId As String = "MG2S_FAsRAC" & MG2S_FAssMES_Count.ToString
+            MG2S_FAssMES_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssRAC.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(strNewUniqueId)
+            frmAssistantRachat_bFiltre_Click(strNewUniqueId, Nothing)
+
+            oForm.Items.Item("bSuivant").Enabled = False
+            oForm.Items.Item("bPrecedent").Enabled = False
+            oForm.PaneLevel = 1
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRachat_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Fills the equipment list: the cards whose serial contains the text of "numserie", sorted by
+    ''' the column whose title was pressed.
+    ''' </summary>
     Public Sub frmAssistantRachat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantRachat_ReqSql
+            Dim Filtre As String = SBOTools.GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND internalSN LIKE '%" & StrClean(Filtre, False) & "%'"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
+            oGrid.DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRachat_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' One document at a time: "Terminer" is enabled while a document is selected.
+    ''' </summary>
     Public Sub frmAssistantRachat_gSelDoc_ItemPressed(ByVal pFormUID As String, ByVal pEvent As SAPbouiCOM.ItemEvent)
-            Throw New NotImplementedException()
+        Try
+            Dim oGrid As Grid = CType(SBOforms.Item(pFormUID).Items.Item("gSelDoc").Specific, Grid)
+            If pEvent.ColUID <> "RowsHeader" AndAlso pEvent.Row >= 0 Then
+                If oGrid.Rows.IsSelected(pEvent.Row) Then
+                    oGrid.Rows.SelectedRows.Clear()
+                Else
+                    oGrid.Rows.SelectedRows.Clear()
+                    oGrid.Rows.SelectedRows.Add(pEvent.Row)
+                End If
+            End If
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = (oGrid.Rows.SelectedRows.Count > 0)
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRachat_gSelDoc_ItemPressed : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the purchase documents of the selected card's item: deliveries ("BL") and invoices
+    ''' ("FA"), through their serial-number lines or the serial written on their lines. Column 1
+    ''' is the kind, 2 the number, 3 the label, 5 the date and 8 the serial.
+    ''' </summary>
     Public Sub frmAssistantRachat_gSelDoc_LoadDoc(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim oGridFE As Grid = CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
+            Dim nRowFE As Integer = oGridFE.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)
+            Dim ItemCode As String = StrClean(oGridFE.DataTable.GetValue(1, nRowFE), False)
+
+            frmAssistantRachat_CurSqlDocuments = "SELECT T0.DocEntry AS 'N° interne', 'BL' AS 'Type', T0.DocNum AS 'Numéro', 'Livraison fournisseur n° '+CAST(T0.DocNum AS VARCHAR(20)) AS 'Libellé', T0.CardCode AS 'Fournisseur', T0.DocDate AS 'Date', T1.ItemCode AS 'Article', T0.CardName AS 'Nom fournisseur', T1.U_IXVINOR_SERIAL AS 'Numéro de série' " &
+                "FROM OPDN T0 INNER JOIN PDN1 T1 ON T1.DocEntry=T0.DocEntry WHERE T1.ItemCode='" & ItemCode & "' AND ISNULL(T1.U_IXVINOR_SERIAL,'')<>'' " &
+                "UNION ALL SELECT T0.DocEntry, 'FA', T0.DocNum, 'Facture fournisseur n° '+CAST(T0.DocNum AS VARCHAR(20)), T0.CardCode, T0.DocDate, T1.ItemCode, T0.CardName, T1.U_IXVINOR_SERIAL " &
+                "FROM OPCH T0 INNER JOIN PCH1 T1 ON T1.DocEntry=T0.DocEntry WHERE T1.ItemCode='" & ItemCode & "' AND ISNULL(T1.U_IXVINOR_SERIAL,'')<>'' " &
+                "UNION ALL SELECT T0.DocEntry, 'BL', T0.DocNum, 'Livraison fournisseur n° '+CAST(T0.DocNum AS VARCHAR(20)), T0.CardCode, T0.DocDate, SRI1.ItemCode, T0.CardName, OSRI.IntrSerial " &
+                "FROM SRI1 INNER JOIN OSRI ON OSRI.ItemCode=SRI1.ItemCode AND OSRI.SysSerial=SRI1.SysSerial INNER JOIN OPDN T0 ON T0.DocEntry=SRI1.BaseEntry WHERE SRI1.BaseType=20 AND SRI1.ItemCode='" & ItemCode & "' " &
+                "UNION ALL SELECT T0.DocEntry, 'FA', T0.DocNum, 'Facture fournisseur n° '+CAST(T0.DocNum AS VARCHAR(20)), T0.CardCode, T0.DocDate, SRI1.ItemCode, T0.CardName, OSRI.IntrSerial " &
+                "FROM SRI1 INNER JOIN OSRI ON OSRI.ItemCode=SRI1.ItemCode AND OSRI.SysSerial=SRI1.SysSerial INNER JOIN OPCH T0 ON T0.DocEntry=SRI1.BaseEntry WHERE SRI1.BaseType=18 AND SRI1.ItemCode='" & ItemCode & "'"
+
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelDoc").Specific, Grid).DataTable.ExecuteQuery(frmAssistantRachat_CurSqlDocuments)
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRachat_gSelDoc_LoadDoc : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

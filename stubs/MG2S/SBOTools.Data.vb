@@ -9,6 +9,7 @@ Namespace MG2S_SBOClass
     Partial Public Class SBOTools
 
         Public Structure structBackupLinkServiceContract_Line
+            Dim ContractID As Integer
             Dim ItemCode As String
             Dim InternalSerialNum As String
             Dim StartDate As Date
@@ -24,8 +25,7 @@ Namespace MG2S_SBOClass
 
         Public Structure structBackupLinkCustomerEquipmentCard
             Dim InsID As Integer
-            Dim ContractID As Integer
-            Dim Line As structBackupLinkServiceContract_Line
+            Dim ContractLines As List(Of structBackupLinkServiceContract_Line)
         End Structure
 
 #Region "Form settings"

@@ -4,20 +4,116 @@ Namespace MG2S_SBOClass
 
     Partial Public Class SBOTools
 
+        Private Shared Function ReadLine(ByVal pCS As SAPbobsCOM.ServiceContracts, ByVal pContractID As Integer) As structBackupLinkServiceContract_Line
+            Return New structBackupLinkServiceContract_Line With {.ContractID = pContractID, .ItemCode = pCS.Lines.ItemCode, .InternalSerialNum = pCS.Lines.InternalSerialNum,
+                                                                  .StartDate = pCS.Lines.StartDate, .EndDate = pCS.Lines.EndDate, .TerminationDate = pCS.Lines.TerminationDate}
+        End Function
+
+        Private Shared Sub WriteLine(ByVal pCS As SAPbobsCOM.ServiceContracts, ByVal pLine As structBackupLinkServiceContract_Line)
+            If pCS.Lines.InternalSerialNum <> "" OrElse pCS.Lines.ItemGroup <> 0 Then pCS.Lines.Add()
+            pCS.Lines.ItemCode = pLine.ItemCode
+            pCS.Lines.InternalSerialNum = pLine.InternalSerialNum
+            pCS.Lines.StartDate = pLine.StartDate
+            pCS.Lines.EndDate = pLine.EndDate
+            If pLine.TerminationDate.Year > 1900 Then pCS.Lines.TerminationDate = pLine.TerminationDate
+        End Sub
+
+        Private Shared Function Failed(ByVal pMessage As String) As Boolean
+            LastErrorString = pMessage
+            AddLog(pMessage, 1)
+            Return False
+        End Function
+
+        ''' <summary>Detaches a contract from its equipment cards: its lines are kept aside (by
+        ''' contract number) and it becomes an item-group contract on oItemGroupsDeLink, so that
+        ''' its cards can be changed.</summary>
         Public Shared Function UnLinkServiceContract(ByVal pContractID As Object) As Boolean
-            Throw New NotImplementedException()
+            Dim key As String = CStr(pContractID)
+            If colBackupLinkServiceContract.Contains(key) Then Return Failed("Le contrat " & key & " est déjà délinké")
+            Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            If Not cs.GetByKey(CInt(pContractID)) Then Return Failed("Contrat " & key & " introuvable : " & oCompany.GetLastErrorDescription())
+            Dim backup As New structBackupLinkServiceContract With {.ContractID = cs.ContractID, .ContractType = cs.ContractType, .ContractLines = New List(Of structBackupLinkServiceContract_Line)}
+            If cs.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber Then
+                For i As Integer = 0 To cs.Lines.Count - 1
+                    cs.Lines.SetCurrentLine(i)
+                    If cs.Lines.InternalSerialNum <> "" Then backup.ContractLines.Add(ReadLine(cs, cs.ContractID))
+                Next
+            End If
+            For i As Integer = cs.Lines.Count - 1 To 1 Step -1
+                cs.Lines.SetCurrentLine(i)
+                cs.Lines.Delete()
+            Next
+            cs.Lines.SetCurrentLine(0)
+            cs.Lines.ItemCode = ""
+            cs.Lines.InternalSerialNum = ""
+            cs.Lines.ManufacturerSerialNum = ""
+            cs.Lines.ItemName = ""
+            cs.Lines.ItemGroup = oItemGroupsDeLink
+            cs.ContractType = SAPbobsCOM.BoContractTypes.ct_ItemGroup
+            If cs.Update() <> 0 Then Return Failed("Délinkage du contrat " & key & " : " & oCompany.GetLastErrorDescription())
+            colBackupLinkServiceContract.Add(backup, key)
+            Return True
         End Function
 
+        ''' <summary>Gives a contract back the type and lines UnLinkServiceContract kept aside.</summary>
         Public Shared Function ReLinkServiceContract(ByVal pContractID As Object) As Boolean
-            Throw New NotImplementedException()
+            Dim key As String = CStr(pContractID)
+            If Not colBackupLinkServiceContract.Contains(key) Then Return Failed("Le contrat " & key & " n'est pas délinké")
+            Dim backup As structBackupLinkServiceContract = colBackupLinkServiceContract(key)
+            Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            If Not cs.GetByKey(CInt(pContractID)) Then Return Failed("Contrat " & key & " introuvable : " & oCompany.GetLastErrorDescription())
+            cs.ContractType = backup.ContractType
+            If backup.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber Then
+                cs.Lines.SetCurrentLine(0)
+                cs.Lines.ItemGroup = 0
+                For Each l As structBackupLinkServiceContract_Line In backup.ContractLines
+                    WriteLine(cs, l)
+                Next
+            End If
+            If cs.Update() <> 0 Then Return Failed("Relinkage du contrat " & key & " : " & oCompany.GetLastErrorDescription())
+            colBackupLinkServiceContract.Remove(key)
+            Return True
         End Function
 
+        ''' <summary>Takes an equipment card off the contract lines that hold it, keeping them aside
+        ''' (by card number), so that the card can be changed.</summary>
         Public Shared Function UnLinkCustomerEquipmentCard(ByVal pInsID As Object) As Boolean
-            Throw New NotImplementedException()
+            Dim key As String = CStr(pInsID)
+            If colBackupLinkCustomerEquipmentCard.Contains(key) Then Return Failed("La fiche d'équipement " & key & " est déjà délinkée")
+            Dim backup As New structBackupLinkCustomerEquipmentCard With {.InsID = CInt(pInsID), .ContractLines = New List(Of structBackupLinkServiceContract_Line)}
+            Dim card As Object() = oCompany.Engine.Select("SELECT itemCode, internalSN FROM OINS WHERE insID=@p0", CInt(pInsID)).Rows.FirstOrDefault()
+            If card Is Nothing Then Return Failed("Fiche d'équipement " & key & " introuvable")
+            For Each r As Object() In oCompany.Engine.Select("SELECT DISTINCT ContractID FROM CTR1 WHERE InsID=@p0", CInt(pInsID)).Rows
+                Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+                If Not cs.GetByKey(Convert.ToInt32(r(0))) Then Return Failed("Contrat " & r(0).ToString() & " introuvable : " & oCompany.GetLastErrorDescription())
+                For i As Integer = cs.Lines.Count - 1 To 0 Step -1
+                    cs.Lines.SetCurrentLine(i)
+                    If cs.Lines.InternalSerialNum = Convert.ToString(card(1)) AndAlso cs.Lines.ItemCode = Convert.ToString(card(0)) Then
+                        backup.ContractLines.Add(ReadLine(cs, cs.ContractID))
+                        cs.Lines.Delete()
+                    End If
+                Next
+                If cs.Update() <> 0 Then Return Failed("Délinkage de la fiche d'équipement " & key & " : " & oCompany.GetLastErrorDescription())
+            Next
+            colBackupLinkCustomerEquipmentCard.Add(backup, key)
+            Return True
         End Function
 
+        ''' <summary>Puts an equipment card back on the contract lines UnLinkCustomerEquipmentCard took
+        ''' it off.</summary>
         Public Shared Function ReLinkCustomerEquipmentCard(ByVal pInsID As Object) As Boolean
-            Throw New NotImplementedException()
+            Dim key As String = CStr(pInsID)
+            If Not colBackupLinkCustomerEquipmentCard.Contains(key) Then Return Failed("La fiche d'équipement " & key & " n'est pas délinkée")
+            Dim backup As structBackupLinkCustomerEquipmentCard = colBackupLinkCustomerEquipmentCard(key)
+            For Each l As structBackupLinkServiceContract_Line In backup.ContractLines
+                Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+                If Not cs.GetByKey(l.ContractID) Then Return Failed("Contrat " & l.ContractID & " introuvable : " & oCompany.GetLastErrorDescription())
+                cs.Lines.SetCurrentLine(cs.Lines.Count - 1)
+                WriteLine(cs, l)
+                If cs.Update() <> 0 Then Return Failed("Relinkage de la fiche d'équipement " & key & " : " & oCompany.GetLastErrorDescription())
+            Next
+            colBackupLinkCustomerEquipmentCard.Remove(key)
+            Return True
         End Function
 
         Public Shared Sub CopyInfosOfCS(ByVal pSource As SAPbobsCOM.ServiceContracts, ByVal pTarget As SAPbobsCOM.ServiceContracts)

@@ -149,6 +149,8 @@ namespace SAPbobsCOM
             }
             set
             {
+                // A time given to a number field is kept as HHmm, as the client keeps times.
+                if (declared != null && declared.StartsWith("INT") && value is DateTime t) value = t.Hour * 100 + t.Minute;
                 if (declared != null && value is string s)
                 {
                     // Texts given to date and number fields are read as the data API reads them.

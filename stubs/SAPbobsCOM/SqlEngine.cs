@@ -149,11 +149,21 @@ namespace SAPbobsCOM
                 while (rd.Read())
                 {
                     var row = new object[rd.FieldCount];
-                    for (int i = 0; i < rd.FieldCount; i++) row[i] = FromDb(rd.GetValue(i), r.Types[i]);
+                    for (int i = 0; i < rd.FieldCount; i++) row[i] = FromDb(rd.GetValue(i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
                     r.Rows.Add(row);
                 }
             }
             return r;
+        }
+
+        /// <summary>The type of an unnamed expression column, from its text: a number for counts,
+        /// sums and casts to numbers (so that an empty MAX gives 0, as the data API does).</summary>
+        static string ExpressionType(string name)
+        {
+            string n = name.ToUpperInvariant().Replace(" ", "");
+            if (n.StartsWith("COUNT(") || n.StartsWith("SUM(") || n.Contains("ASINTEGER)")) return "INT";
+            if (n.Contains("ASREAL)")) return "REAL";
+            return "";
         }
 
         /// <summary>A database value as the data API gives it: DateTime for DATE columns, Integer

@@ -129,7 +129,7 @@ namespace SAPbouiCOM
         void UserSet(Form f, string itemUID, string[] w, Func<int, string> rest)
         {
             var item = f.Find(itemUID) ?? throw new COMException("Élément introuvable : " + itemUID);
-            if (!item.Enabled) throw new COMException("L'élément n'est pas modifiable : " + itemUID);
+            if (!item.Enabled || !item.OnPane) throw new COMException("L'élément n'est pas modifiable : " + itemUID);
             f.ActiveItem = itemUID;
             if (item.specific is Matrix m)
             {
@@ -167,7 +167,7 @@ namespace SAPbouiCOM
         void UserSelect(Form f, string itemUID, string value)
         {
             var item = f.Find(itemUID) ?? throw new COMException("Élément introuvable : " + itemUID);
-            if (!item.Enabled) throw new COMException("L'élément n'est pas modifiable : " + itemUID);
+            if (!item.Enabled || !item.OnPane) throw new COMException("L'élément n'est pas modifiable : " + itemUID);
             if (!(item.specific is ComboBox cb)) throw new COMException("Pas une liste déroulante : " + itemUID);
             var vv = cb.ValidValues.list.FirstOrDefault(x => x.Value == value) ?? cb.ValidValues.list.FirstOrDefault(x => x.Description == value)
                      ?? throw new COMException("Valeur absente de la liste : " + value);
@@ -178,7 +178,7 @@ namespace SAPbouiCOM
         void UserClick(Form f, string itemUID, string col, int row, BoCellClickType type)
         {
             var item = f.Find(itemUID) ?? throw new COMException("Élément introuvable : " + itemUID);
-            if (!item.Enabled || !item.Visible) throw new COMException("L'élément n'est pas actif : " + itemUID);
+            if (!item.Enabled || !item.OnPane) throw new COMException("L'élément n'est pas actif : " + itemUID);
             f.ActiveItem = itemUID;
             if (item.specific is Matrix m && col != null) { f.activeCell = Tuple.Create(col, row); m.ClickCell(col, row, type); return; }
             if (item.specific is Grid g && col != null)
@@ -202,7 +202,7 @@ namespace SAPbouiCOM
                 string state = i.Enabled ? "" : " (inactif)";
                 switch (i.specific)
                 {
-                    case EditText e: Out("  " + i.UniqueID + " [saisie]" + state + " = " + e.String); break;
+                    case EditText e: Out("  " + i.UniqueID + " [saisie]" + state + " = " + Cell(e.String)); break;
                     case ComboBox c: Out("  " + i.UniqueID + " [liste]" + state + " = " + c.Value + (c.Selected != null && c.Selected.Description != c.Value ? " (" + c.Selected.Description + ")" : "") + "  {" + string.Join(", ", c.ValidValues.list.Select(v => v.Value == v.Description ? v.Value : v.Value + "=" + v.Description)) + "}"); break;
                     case CheckBox c: Out("  " + i.UniqueID + " [case]" + state + " = " + (c.Checked ? "cochée" : "non cochée") + " \"" + c.Caption + "\""); break;
                     case Button b: Out("  " + i.UniqueID + " [bouton]" + state + " \"" + b.Caption + "\""); break;
