@@ -57,6 +57,6 @@ Imports System.Runtime.Serialization.Formatters.Soap
         End Try
     End Sub
     Public Overrides Function ToString() As String
-
+        Return "Rachat de la fiche d'équipement " & IdFE
     End Function
 End Class

@@ -270,10 +270,50 @@ Module frmAssistantAnnulations
 
 
 
+    ''' <summary>
+    ''' Opens the undo wizard on the list of the operations that can be undone.
+    ''' </summary>
     Public Sub frmAssistantAnnulation_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsANN" & MG2S_FAssAnn_Count.ToString
+            MG2S_FAssAnn_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssANN.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(strNewUniqueId)
+            frmAssistantAnnulation_loadSelect(strNewUniqueId)
+            oForm.Items.Item("bSuivant").Enabled = False
+            oForm.Items.Item("bPrecedent").Enabled = False
+            oForm.PaneLevel = 1
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantAnnulation_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the operations that can be undone, once each, in the order of the column whose title
+    ''' was pressed last.
+    ''' </summary>
     Public Sub frmAssistantAnnulation_loadSelect(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = "SELECT DISTINCT * FROM (" & frmAssistantAnnulations_Reqsql_Load & ") Operations"
+            If frmAssistantAnnulation_OrderBy <> "" Then
+                Qry &= " ORDER BY [" & frmAssistantAnnulation_OrderBy.Replace("]", "]]") & "]" & IIf(frmAssistantAnnulation_OrderBy_ASC, " ASC", " DESC")
+            Else
+                Qry &= " ORDER BY [Numéro Opération] DESC"
+            End If
+            Dim myGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
+            myGrid.DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantAnnulation_loadSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

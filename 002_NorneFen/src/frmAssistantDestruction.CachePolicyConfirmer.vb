@@ -302,6 +302,8 @@ Module frmAssistantDestruction
 			' Read before the update. It is used in the event row and passed to the amendment
 			' document.
 			CardCode = CustomerEquipmentCards.CustomerCode
+			UnBind.IdFE = CInt(MyCard)
+			UnBind.SaveInfoFE(CInt(MyCard), CustomerEquipmentCards)
 
 			' on passe le statut à Terminé
 			CustomerEquipmentCards.StatusOfSerialNumber = SAPbobsCOM.BoSerialNumberStatus.sns_Terminated
