@@ -3,7 +3,7 @@ Imports MG2S_SBOClass.SBOTools
 
 ''' <summary>
 ''' Undo record of a destruction: the card gets back what SaveInfoFE kept of it (customer,
-''' agency, status) and goes back on the contracts that held it.
+''' agency, status), and the contracts that held it get back their cards.
 ''' </summary>
 <Serializable()>
 Public Class clsAnnulDestruction
@@ -11,6 +11,8 @@ Public Class clsAnnulDestruction
     Implements Runtime.Serialization.ISerializable
 
     Public IdFE As Integer
+    ''' <summary>Contract number → the InsIDs of its lines when it was recorded.</summary>
+    Public CardsOfCS As New Hashtable
 
     Public Sub New()
         TypeOperation = enTypeOperation.Destruction
@@ -20,6 +22,7 @@ Public Class clsAnnulDestruction
         MyBase.New(info, context)
         Try
             IdFE = info.GetInt32("IdFE")
+            CardsOfCS = info.GetValue("CardsOfCS", GetType(Hashtable))
         Catch ex As Exception
             Throw New System.Exception("Impossible de désérialiser l'objet")
         End Try
@@ -29,9 +32,25 @@ Public Class clsAnnulDestruction
         Try
             MyBase.GetObjectData(info, context)
             info.AddValue("IdFE", IdFE)
+            info.AddValue("CardsOfCS", CardsOfCS)
         Catch ex As Exception
             Throw New System.Exception("Impossible de sérialiser l'objet")
         End Try
+    End Sub
+
+    ''' <summary>A contract is recorded with its cards, read before the destruction unlinks it.</summary>
+    Public Shadows Sub AddElements(ByVal id As String, ByVal type As enTypeElement)
+        MyBase.AddElements(id, type)
+        If type = enTypeElement.ContratDeService AndAlso Not CardsOfCS.ContainsKey(id) Then
+            Dim oRs As Recordset = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
+            Dim Cards As New Collection
+            oRs.DoQuery("SELECT InsID FROM CTR1 WHERE InsID IS NOT NULL AND ContractID=" & CInt(id) & " ORDER BY Line")
+            Do Until oRs.EoF
+                Cards.Add(oRs.Fields.Item("InsID").Value.ToString)
+                oRs.MoveNext()
+            Loop
+            CardsOfCS.Add(id, Cards)
+        End If
     End Sub
 
     Public Overrides Function ToString() As String
@@ -44,25 +63,27 @@ Public Class clsAnnulDestruction
             StartTransaction("")
             RestaureFEetCS("Annulation Destruction")
 
-            ' The card goes back on each contract it was taken off, unless it is on it again.
-            Dim oFE As CustomerEquipmentCards = SBOcomp.GetBusinessObject(BoObjectTypes.oCustomerEquipmentCards)
+            ' A contract that no longer holds its cards (it was unlinked) is given them back.
             Dim oSC As ServiceContracts = SBOcomp.GetBusinessObject(BoObjectTypes.oServiceContracts)
-            If ColCS.Count > 0 AndAlso Not oFE.GetByKey(IdFE) Then Throw New ExceptionAnnulation("Annulation Destruction : Impossible d'acceder à l'équipement n°" & IdFE.ToString, False)
-            For Each numCS As String In ColCS
+            Dim oRs As Recordset = SBOcomp.GetBusinessObject(BoObjectTypes.BoRecordset)
+            For Each numCS As String In CardsOfCS.Keys
                 If Not oSC.GetByKey(CInt(numCS)) Then Throw New ExceptionAnnulation("Annulation Destruction : Impossible d'acceder au contrat n°" & numCS, False)
-                Dim OnContract As Boolean = False
-                For i As Integer = 0 To oSC.Lines.Count - 1
-                    oSC.Lines.SetCurrentLine(i)
-                    If oSC.Lines.ItemCode = oFE.ItemCode AndAlso oSC.Lines.InternalSerialNum = oFE.InternalSerialNum Then OnContract = True
+                If oSC.ContractType = BoContractTypes.ct_SerialNumber Then Continue For
+                oSC.ContractType = BoContractTypes.ct_SerialNumber
+                Dim IndexLine As Integer = 0
+                For Each InsID As String In CType(CardsOfCS(numCS), Collection)
+                    oRs.DoQuery("SELECT InternalSN, ItemCode, ItemName, ItemGroup, manufSN FROM OINS WHERE InsID=" & CInt(InsID))
+                    If oRs.EoF Then Continue For
+                    If IndexLine <> 0 Then oSC.Lines.Add()
+                    IndexLine += 1
+                    oSC.Lines.ItemCode = oRs.Fields.Item("ItemCode").Value.ToString
+                    oSC.Lines.ItemName = oRs.Fields.Item("ItemName").Value.ToString
+                    oSC.Lines.ItemGroup = CInt(oRs.Fields.Item("ItemGroup").Value)
+                    oSC.Lines.InternalSerialNum = oRs.Fields.Item("InternalSN").Value.ToString
+                    oSC.Lines.ManufacturerSerialNum = oRs.Fields.Item("manufSN").Value.ToString
                 Next
-                If Not OnContract Then
-                    If oSC.Lines.InternalSerialNum <> "" Then oSC.Lines.Add()
-                    oSC.Lines.ItemCode = oFE.ItemCode
-                    oSC.Lines.ItemName = oFE.ItemDescription
-                    oSC.Lines.InternalSerialNum = oFE.InternalSerialNum
-                    oSC.Lines.ManufacturerSerialNum = oFE.ManufacturerSerialNum
-                    If oSC.Update() <> 0 Then Throw New ExceptionAnnulation("Annulation Destruction : Impossible de modifier le contrat n°" & numCS & " : " & SBOcomp.GetLastErrorDescription, False)
-                End If
+                If oSC.Update() <> 0 Then Throw New ExceptionAnnulation("Annulation Destruction : Impossible de modifier le contrat n°" & numCS & " : " & SBOcomp.GetLastErrorDescription, False)
+                If colBackupLinkServiceContract.Contains(numCS) Then colBackupLinkServiceContract.Remove(numCS)
             Next
 
             EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")

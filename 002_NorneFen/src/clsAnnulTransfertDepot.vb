@@ -44,7 +44,7 @@ Public Class clsAnnulTransfertDepot
     End Sub
 
     Public Overrides Function ToString() As String
-
+        Return "Transfert de dépôt n°" & NumOperation
     End Function
 
     Public Overrides Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)

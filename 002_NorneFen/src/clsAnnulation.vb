@@ -85,9 +85,26 @@ Public MustInherit Class clsAnnulation
         Dim ms As New MemoryStream(buffer)
 
         bf.TypeFormat = Formatters.FormatterTypeStyle.XsdString
+        ' Mono rebuilds a date held in a collection through a constructor that fails without
+        ' data; the surrogate keeps the date already read.
+        Dim Surrogates As New SurrogateSelector
+        Surrogates.AddSurrogate(GetType(Date), New StreamingContext(StreamingContextStates.All), New DateSurrogate)
+        bf.SurrogateSelector = Surrogates
 
         Return DirectCast(bf.Deserialize(ms), clsAnnulation)
     End Function
+
+    Private Class DateSurrogate
+        Implements ISerializationSurrogate
+
+        Public Sub GetObjectData(ByVal obj As Object, ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializationSurrogate.GetObjectData
+            info.AddValue("Ticks", CDate(obj).Ticks)
+        End Sub
+
+        Public Function SetObjectData(ByVal obj As Object, ByVal info As SerializationInfo, ByVal context As StreamingContext, ByVal selector As ISurrogateSelector) As Object Implements ISerializationSurrogate.SetObjectData
+            Return obj
+        End Function
+    End Class
 
 #Region "Ajout des nouveaux elements qui ne sont pas serialisés"
 

@@ -104,7 +104,7 @@ Partial Module frmAssistantReintegration
 
                 CType(.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("CS", "Contrat de location")
                 CType(.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("FE", "Fiche équipement")
-                CType(.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Select("CS", SAPbouiCOM.BoSearchKey.psk_Index)
+                CType(.Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Select("CS", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
                 .Items().Item("bSuivant").Enabled = False
                 .Items().Item("bPrecedent").Enabled = False
@@ -941,10 +941,48 @@ Partial Module frmAssistantReintegration
 
 
 
+    ''' <summary>
+    ''' Lists what can be returned: the rental contracts whose cards are still at a customer (CS),
+    ''' or those cards themselves (FE), and loads the internal agencies.
+    ''' </summary>
     Public Sub frmAssistantReintegration_LoadSelect(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            If CType(SBOforms.Item(pFormUID).Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Selected.Value <> "FE" Then
+                frmAssistantReintegration_ReqSql = "SELECT ContractID AS 'Contrat', CstmrCode AS 'Code Client', CstmrCode AS 'Client', CstmrName AS 'Nom Client', Descriptio AS 'Description', StartDate AS 'Du', EndDate AS 'Au' " &
+                    "FROM OCTR WHERE SrvcType='R' AND CntrcType='S' AND U_TypeLoc='L' " &
+                    "AND ContractID IN (SELECT CTR1.ContractID FROM CTR1 INNER JOIN OINS ON OINS.insID=CTR1.InsID WHERE OINS.customer NOT IN (SELECT U_ClientInt FROM [@IXVINOR_NORNEFEN_PARAMS]))"
+            Else
+                frmAssistantReintegration_ReqSql = "SELECT insID AS 'FE', internalSN AS 'Numero de série', customer AS 'Code Client', custmrName AS 'Intitulé Client', itemCode AS 'Code Article', itemName AS 'Description article', manufSN AS 'Num. série fabric.', instLction AS 'Lieu d''installation' " &
+                    "FROM OINS WHERE status='A' AND customer NOT IN (SELECT U_ClientInt FROM [@IXVINOR_NORNEFEN_PARAMS]) " &
+                    "AND insID IN (SELECT CTR1.InsID FROM CTR1 INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE OCTR.SrvcType='R' AND OCTR.CntrcType='S' AND OCTR.U_TypeLoc='L')"
+            End If
+            frmAssistantReintegration_bFiltre_Click(pFormUID)
+            loadAgence(pFormUID, "cAgenceInt")
+        Catch ex As Exception
+            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("NorneFen : frmAssistantReintegration_LoadSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Runs the list of the chosen kind, restricted to the serial number typed in numserie and
+    ''' sorted on the pressed column.
+    ''' </summary>
     Public Sub frmAssistantReintegration_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantReintegration_ReqSql
+            Dim Filtre As String = IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then
+                If CType(SBOforms.Item(pFormUID).Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Selected.Value <> "FE" Then
+                    Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & Objets.StrClean(Filtre, False) & "%')"
+                Else
+                    Qry &= " AND internalSN LIKE '%" & Objets.StrClean(Filtre, False) & "%'"
+                End If
+            End If
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("NorneFen : frmAssistantReintegration_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

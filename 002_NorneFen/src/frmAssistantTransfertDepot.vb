@@ -321,8 +321,8 @@ Module frmAssistantTransfertDepot
                     Sql += "'" & Format(Now(), "yyyyMMdd") & "',"
                     Sql += "'" & Format(Now(), "HHmm") & "',"
                     Sql += "14,"
-                    ' The contract events format the DateTRF data source as yyyyMMdd.
-                    Sql += "'" & Format(CDate(oForm.DataSources.UserDataSources.Item("DateTRF").Value), "yyyyMMdd") & "',"
+                    ' The contract events format the DateTrf data source as yyyyMMdd.
+                    Sql += "'" & Format(CDate(oForm.DataSources.UserDataSources.Item("DateTrf").Value), "yyyyMMdd") & "',"
                     Sql += "'" & StrClean(tAgenceAct) & "',"
                     Sql += "'" & StrClean(AgenceNew) & "',"
                     Sql += "'" & StatutDuMateriel & "',"
@@ -426,7 +426,20 @@ Module frmAssistantTransfertDepot
 
 
 
+    ''' <summary>
+    ''' Lists the active cards, those of the agency chosen in cAgenceAct when one is, sorted on the
+    ''' pressed column.
+    ''' </summary>
     Public Sub frmAssistantTransfertDepot_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantTransfertDepot_ReqSql
+            Dim AgenceAct As String = SBOTools.GetValComboBox(pFormUID, "cAgenceAct")
+            If AgenceAct <> "" Then Qry &= "AND U_MG2S_AgenceInt='" & StrClean(AgenceAct, False) & "' "
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= "ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantTransfertDepot_RefreshList : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+        End Try
     End Sub
 End Module

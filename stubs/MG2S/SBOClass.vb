@@ -137,9 +137,15 @@ Namespace MG2S_SBOClass
         End Sub
 
         ''' <summary>Selects the row the event's click is on, alone.</summary>
+        ''' <summary>Selects the pressed row alone, or with Ctrl adds it to the selection or takes it out.</summary>
         Public Shared Sub SelectGridRow(ByVal pGrid As SAPbouiCOM.Grid, ByVal pEvent As SAPbouiCOM.ItemEvent)
             If pEvent.Row < 0 Then Return
-            pGrid.Rows.SelectedRows.Clear()
+            If pEvent.Modifiers <> SAPbouiCOM.BoModifiersEnum.mt_CTRL Then
+                pGrid.Rows.SelectedRows.Clear()
+            ElseIf pGrid.Rows.IsSelected(pEvent.Row) Then
+                pGrid.Rows.SelectedRows.Remove(pEvent.Row)
+                Return
+            End If
             pGrid.Rows.SelectedRows.Add(pEvent.Row)
         End Sub
 

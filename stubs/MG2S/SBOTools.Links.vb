@@ -75,42 +75,33 @@ Namespace MG2S_SBOClass
             Return True
         End Function
 
-        ''' <summary>Takes an equipment card off the contract lines that hold it, keeping them aside
-        ''' (by card number), so that the card can be changed.</summary>
+        ''' <summary>Frees an equipment card: every contract that holds it is unlinked
+        ''' (UnLinkServiceContract), and the lines of those contracts are kept aside by card number.</summary>
         Public Shared Function UnLinkCustomerEquipmentCard(ByVal pInsID As Object) As Boolean
             Dim key As String = CStr(pInsID)
             If colBackupLinkCustomerEquipmentCard.Contains(key) Then Return Failed("La fiche d'équipement " & key & " est déjà délinkée")
             Dim backup As New structBackupLinkCustomerEquipmentCard With {.InsID = CInt(pInsID), .ContractLines = New List(Of structBackupLinkServiceContract_Line)}
-            Dim card As Object() = oCompany.Engine.Select("SELECT itemCode, internalSN FROM OINS WHERE insID=@p0", CInt(pInsID)).Rows.FirstOrDefault()
-            If card Is Nothing Then Return Failed("Fiche d'équipement " & key & " introuvable")
             For Each r As Object() In oCompany.Engine.Select("SELECT DISTINCT ContractID FROM CTR1 WHERE InsID=@p0", CInt(pInsID)).Rows
                 Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
                 If Not cs.GetByKey(Convert.ToInt32(r(0))) Then Return Failed("Contrat " & r(0).ToString() & " introuvable : " & oCompany.GetLastErrorDescription())
-                For i As Integer = cs.Lines.Count - 1 To 0 Step -1
+                For i As Integer = 0 To cs.Lines.Count - 1
                     cs.Lines.SetCurrentLine(i)
-                    If cs.Lines.InternalSerialNum = Convert.ToString(card(1)) AndAlso cs.Lines.ItemCode = Convert.ToString(card(0)) Then
-                        backup.ContractLines.Add(ReadLine(cs, cs.ContractID))
-                        cs.Lines.Delete()
-                    End If
+                    If cs.Lines.InternalSerialNum <> "" Then backup.ContractLines.Add(ReadLine(cs, cs.ContractID))
                 Next
-                If cs.Update() <> 0 Then Return Failed("Délinkage de la fiche d'équipement " & key & " : " & oCompany.GetLastErrorDescription())
+                If Not colBackupLinkServiceContract.Contains(CStr(r(0))) AndAlso Not UnLinkServiceContract(r(0)) Then Return False
             Next
             colBackupLinkCustomerEquipmentCard.Add(backup, key)
             Return True
         End Function
 
-        ''' <summary>Puts an equipment card back on the contract lines UnLinkCustomerEquipmentCard took
-        ''' it off.</summary>
+        ''' <summary>Links back the contracts that UnLinkCustomerEquipmentCard unlinked and that are
+        ''' still unlinked.</summary>
         Public Shared Function ReLinkCustomerEquipmentCard(ByVal pInsID As Object) As Boolean
             Dim key As String = CStr(pInsID)
             If Not colBackupLinkCustomerEquipmentCard.Contains(key) Then Return Failed("La fiche d'équipement " & key & " n'est pas délinkée")
             Dim backup As structBackupLinkCustomerEquipmentCard = colBackupLinkCustomerEquipmentCard(key)
             For Each l As structBackupLinkServiceContract_Line In backup.ContractLines
-                Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
-                If Not cs.GetByKey(l.ContractID) Then Return Failed("Contrat " & l.ContractID & " introuvable : " & oCompany.GetLastErrorDescription())
-                cs.Lines.SetCurrentLine(cs.Lines.Count - 1)
-                WriteLine(cs, l)
-                If cs.Update() <> 0 Then Return Failed("Relinkage de la fiche d'équipement " & key & " : " & oCompany.GetLastErrorDescription())
+                If colBackupLinkServiceContract.Contains(CStr(l.ContractID)) AndAlso Not ReLinkServiceContract(l.ContractID) Then Return False
             Next
             colBackupLinkCustomerEquipmentCard.Remove(key)
             Return True

@@ -221,7 +221,7 @@ namespace SAPbobsCOM
         }
 
         // Lines are rewritten whole. A serial-number line takes its card (InsID, item name,
-        // manufacturer serial) from OINS by item code and internal serial.
+        // manufacturer serial) from OINS by item code and internal serial; other lines hold no card.
         void WriteLines(int id)
         {
             co.db.Exec("DELETE FROM CTR1 WHERE ContractID=@p0", id);
@@ -239,6 +239,7 @@ namespace SAPbobsCOM
                     if (string.IsNullOrEmpty(Convert.ToString(v.TryGetValue("ItemName", out var n) ? n : null))) v["ItemName"] = card.Rows[0][1];
                     if (string.IsNullOrEmpty(Convert.ToString(v.TryGetValue("ManufSN", out var m) ? m : null))) v["ManufSN"] = card.Rows[0][2];
                 }
+                else v["InsID"] = null;
                 if (!v.ContainsKey("StartDate") || v["StartDate"] == null) v["StartDate"] = row.TryGetValue("StartDate", out var sd) ? sd : null;
                 if (!v.ContainsKey("EndDate") || v["EndDate"] == null) v["EndDate"] = row.TryGetValue("EndDate", out var ed) ? ed : null;
                 WriteRow(v, "CTR1", true, null);

@@ -1,7 +1,7 @@
 // Stand-in for the ERP client's UI API (SAPbouiCOM): the console through which a user drives the
 // client, one command a line on standard input, each run on the add-on's UI thread:
 //   menu UID | menus | set FORM ITEM VALUE | set FORM ITEM COL ROW VALUE | select FORM ITEM VALUE
-//   click FORM ITEM [COL ROW] | dblclick FORM ITEM [COL ROW] | link FORM ITEM COL ROW
+//   click FORM ITEM [COL ROW [ctrl]] | dblclick FORM ITEM [COL ROW] | link FORM ITEM COL ROW
 //   close FORM | show FORM | forms | open TYPE [KEY] | quit
 // FORM is a form's UID or type (the last one opened). A message box takes the next line as the
 // number of the button chosen.
@@ -86,7 +86,8 @@ namespace SAPbouiCOM
                     case "open": SystemForms.Open(this, w[1], w.Length > 2 ? Rest(2) : null); break;
                     case "set": UserSet(FormOf(w[1]), w[2], w, Rest); break;
                     case "select": UserSelect(FormOf(w[1]), w[2], Rest(3)); break;
-                    case "click": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Regular); break;
+                    case "click": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Regular,
+                                            w.Length > 5 && w[5].Equals("ctrl", StringComparison.OrdinalIgnoreCase) ? BoModifiersEnum.mt_CTRL : BoModifiersEnum.mt_None); break;
                     case "dblclick": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Double); break;
                     case "link": UserClick(FormOf(w[1]), w[2], w[3], int.Parse(w[4]), BoCellClickType.ct_Linked); break;
                     case "quit":
@@ -172,10 +173,10 @@ namespace SAPbouiCOM
             var vv = cb.ValidValues.list.FirstOrDefault(x => x.Value == value) ?? cb.ValidValues.list.FirstOrDefault(x => x.Description == value)
                      ?? throw new COMException("Valeur absente de la liste : " + value);
             f.ActiveItem = itemUID;
-            RaiseItem(f, BoEventTypes.et_COMBO_SELECT, itemUID, action: () => { cb.Select(vv.Value, BoSearchKey.psk_ByValue); f.Touched(item); });
+            RaiseItem(f, BoEventTypes.et_COMBO_SELECT, itemUID, action: () => { cb.SetValue(vv.Value); f.Touched(item); });
         }
 
-        void UserClick(Form f, string itemUID, string col, int row, BoCellClickType type)
+        void UserClick(Form f, string itemUID, string col, int row, BoCellClickType type, BoModifiersEnum modifiers = BoModifiersEnum.mt_None)
         {
             var item = f.Find(itemUID) ?? throw new COMException("Élément introuvable : " + itemUID);
             if (!item.Enabled || !item.OnPane) throw new COMException("L'élément n'est pas actif : " + itemUID);
@@ -185,8 +186,9 @@ namespace SAPbouiCOM
             {
                 if (type == BoCellClickType.ct_Double) { RaiseItem(f, BoEventTypes.et_DOUBLE_CLICK, itemUID, col, row); return; }
                 if (type == BoCellClickType.ct_Linked) { RaiseItem(f, BoEventTypes.et_MATRIX_LINK_PRESSED, itemUID, col, row); return; }
-                if (!RaiseItem(f, BoEventTypes.et_CLICK, itemUID, col, row, action: () => g.ClickRow(row, col, BoModifiersEnum.mt_None))) return;
-                RaiseItem(f, BoEventTypes.et_ITEM_PRESSED, itemUID, col, row);
+                var pressed = new ItemEvent { Modifiers = modifiers };
+                if (!RaiseItem(f, BoEventTypes.et_CLICK, itemUID, col, row, action: () => g.ClickRow(row, col, modifiers), template: pressed)) return;
+                RaiseItem(f, BoEventTypes.et_ITEM_PRESSED, itemUID, col, row, template: pressed);
                 return;
             }
             item.Click(type);

@@ -554,14 +554,22 @@ namespace SAPbouiCOM
         readonly Func<string> get;
         readonly Action<string> set;
         public ValidValues ValidValues { get; }
-        internal ComboBox(Item item) : this(item, () => item.Raw, v => item.Raw = v, new ValidValues()) { }
+        readonly bool ownItem;
+        internal ComboBox(Item item) : this(item, () => item.Raw, v => item.Raw = v, new ValidValues()) { ownItem = true; }
         internal ComboBox(Item item, Func<string> get, Action<string> set, ValidValues values) { this.item = item; this.get = get; this.set = set; ValidValues = values; }
         public DataBind DataBind => item.bind;
         public BoExpandType ExpandType { get; set; } = BoExpandType.et_DescriptionOnly;
         public string Value => get();
         public ValidValue Selected => ValidValues.list.FirstOrDefault(v => v.Value == get());
-        public void Select(object Index, BoSearchKey SearchKey = BoSearchKey.psk_Index) => set(ValidValues.Find(Index, SearchKey).Value);
-        public void SelectExclusive(object Index, BoSearchKey SearchKey = BoSearchKey.psk_Index) => Select(Index, SearchKey);
+        /// <summary>Simulates the user's choice: the combo of an item raises et_COMBO_SELECT.</summary>
+        public void Select(object Index, BoSearchKey SearchKey = BoSearchKey.psk_ByValue)
+        {
+            var v = ValidValues.Find(Index, SearchKey).Value;
+            if (ownItem) item.form.app.RaiseItem(item.form, BoEventTypes.et_COMBO_SELECT, item.UniqueID, action: () => set(v));
+            else set(v);
+        }
+        public void SelectExclusive(object Index, BoSearchKey SearchKey = BoSearchKey.psk_ByValue) => Select(Index, SearchKey);
+        internal void SetValue(string v) => set(v);
         public void Load(XmlElement sp)
         {
             foreach (XmlElement v in sp.SelectNodes("ValidValues/action/ValidValue")) ValidValues.Add(v.GetAttribute("value"), v.GetAttribute("description"));
