@@ -352,7 +352,7 @@ Module frmChantiers
                                 frmAssistantMiseEnService.frmAssistantMiseEnService_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
                             Case "MG2S_FAsDLo"
                                 frmAssistantDemandeLocPonc.frmAssistantDemandeLocPonc_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
-                            Case "IXVINOR_FAsDGE"
+                            Case "MG2S_FAsDGE"
                                 frmAssistantDegelContrat.frmAssistantDegelContrat_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
                         End Select
                         ' The parent is cleared before closing, so a later creation does not

@@ -233,13 +233,13 @@ Namespace MG2S_SBOClass
             If TypeOf pShowMessage Is Boolean AndAlso CBool(pShowMessage) AndAlso pMessage <> "" Then SetStatusBarMessage(pMessage, SAPbouiCOM.BoMessageTime.bmt_Short, pOption = SAPbobsCOM.BoWfTransOpt.wf_RollBack)
         End Sub
 
-        ''' <summary>The first column of the query's first row, as text ("" when there is none).</summary>
+        ''' <summary>The first column of the query's first row, as text ("" when there is none; a
+        ''' date as the user's culture writes it).</summary>
         Public Shared Function GetSelect(ByVal pSQL As Object) As String
             Dim rs As SAPbobsCOM.Recordset = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             rs.DoQuery(CStr(pSQL))
             If rs.EoF Then Return ""
             Dim v As Object = rs.Fields.Item(0).Value
-            If TypeOf v Is Date Then Return CDate(v).ToString("yyyyMMdd", CultureInfo.InvariantCulture)
             If TypeOf v Is Double Then Return CDbl(v).ToString(CultureInfo.InvariantCulture)
             Return Convert.ToString(v)
         End Function
@@ -274,18 +274,19 @@ Namespace MG2S_SBOClass
         Public Class UI
             Public Class ComboBox
                 ''' <summary>Fills a form's combo box from a query: first column the value, second the description.</summary>
-                Public Shared Sub LoadValidValuesByXML(ByVal pFormUID As String, ByVal pItemUID As String, ByVal pSQL As String, Optional ByVal pClear As Boolean = False)
-                    LoadValidValuesByInLine(oApplication.Forms.Item(pFormUID).Items.Item(pItemUID).Specific, pSQL, pClear)
+                ''' <summary>Adds the rows of a query (value, description) to a combo box; with
+                ''' pSingleColumn, one column gives both.</summary>
+                Public Shared Sub LoadValidValuesByXML(ByVal pFormUID As String, ByVal pItemUID As String, ByVal pSQL As String, Optional ByVal pSingleColumn As Boolean = False)
+                    LoadValidValuesByInLine(oApplication.Forms.Item(pFormUID).Items.Item(pItemUID).Specific, pSQL, pSingleColumn)
                 End Sub
 
-                Public Shared Sub LoadValidValuesByInLine(ByVal pCombo As Object, ByVal pSQL As Object, Optional ByVal pClear As Boolean = False)
+                Public Shared Sub LoadValidValuesByInLine(ByVal pCombo As Object, ByVal pSQL As Object, Optional ByVal pSingleColumn As Boolean = False)
                     Dim c As SAPbouiCOM.ComboBox = pCombo
-                    If pClear Then ClearComboBox(c)
                     Dim rs As SAPbobsCOM.Recordset = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     rs.DoQuery(CStr(pSQL))
                     While Not rs.EoF
                         Dim value As String = Convert.ToString(rs.Fields.Item(0).Value)
-                        Dim description As String = If(rs.Fields.Count > 1, Convert.ToString(rs.Fields.Item(1).Value), value)
+                        Dim description As String = If(pSingleColumn OrElse rs.Fields.Count < 2, value, Convert.ToString(rs.Fields.Item(1).Value))
                         Dim exists As Boolean = False
                         For i As Integer = 0 To c.ValidValues.Count - 1
                             If c.ValidValues.Item(i).Value = value Then exists = True

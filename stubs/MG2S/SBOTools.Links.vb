@@ -125,23 +125,58 @@ Namespace MG2S_SBOClass
 
     End Class
 
-    ''' <summary>The maker's selection dialog: a client form listing a query's rows.</summary>
+    ''' <summary>The maker's selection dialog: a client form listing a query's rows; OK raises
+    ''' SelectCompleted with the KeyColumn values of the chosen rows.</summary>
     Public Class frmSelect
         Public Event SelectCompleted(ByVal ParentFormUid As String, ByVal Colselected As Collection)
         Public KeyColumn As String = ""
         Public title As String = ""
+        Private ReadOnly ParentFormUID As String
+        Private ReadOnly Multiple As Boolean
+        Private ReadOnly FormUID As String
+        Private Shared ReadOnly Opened As New Dictionary(Of String, frmSelect)
+        Private Shared Count As Integer
 
         Public Sub New(ByVal pParentFormUID As String, ByVal pMultiple As Boolean, ByVal pSuffix As String)
-            Throw New NotImplementedException()
+            ParentFormUID = pParentFormUID
+            Multiple = pMultiple
+            FormUID = "MG2S_Select" & pSuffix & Count.ToString()
+            Count += 1
         End Sub
 
+        ''' <summary>Opens the dialog on the query's rows.</summary>
         Public WriteOnly Property SQL_Select(ByVal pShow As Boolean, ByVal pParams As Object) As String
             Set(value As String)
-                Throw New NotImplementedException()
+                SBOTools.oApplication.LoadBatchActions("<Application><forms><action type=""add""><form FormType=""MG2S_Select"" type=""0"" uid=""" & FormUID & """ title=""" & Security.SecurityElement.Escape(title) & """ width=""420"" height=""320"">" &
+                    "<datasources><DataTables><DataTable Uid=""dtSel"" /></DataTables></datasources><items><action type=""add"">" &
+                    "<item uid=""gSelect"" type=""128"" left=""5"" top=""5"" width=""400"" height=""250""><specific DataTable=""dtSel"" SelectionMode=""" & If(Multiple, "2", "1") & """ /></item>" &
+                    "<item uid=""bOK"" type=""4"" left=""5"" top=""265"" width=""80"" height=""19""><specific caption=""OK"" /></item>" &
+                    "<item uid=""2"" type=""4"" left=""95"" top=""265"" width=""80"" height=""19""><specific caption=""Annuler"" /></item>" &
+                    "</action></items></form></action></forms></Application>")
+                Dim f As SAPbouiCOM.Form = SBOTools.oApplication.Forms.Item(FormUID)
+                f.DataSources.DataTables.Item("dtSel").ExecuteQuery(value)
+                f.Visible = pShow
+                Opened(FormUID) = Me
             End Set
         End Property
 
+        ''' <summary>The add-on hands on every item event; OK on a dialog ends it.</summary>
         Public Shared Sub ItemEvents(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
+            If pEvent.BeforeAction OrElse pEvent.EventType <> SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED OrElse pEvent.ItemUID <> "bOK" OrElse Not Opened.ContainsKey(pFormUID) Then Return
+            Dim dialog As frmSelect = Opened(pFormUID)
+            Dim f As SAPbouiCOM.Form = SBOTools.oApplication.Forms.Item(pFormUID)
+            Dim grid As SAPbouiCOM.Grid = f.Items.Item("gSelect").Specific
+            Dim chosen As New Collection
+            For i As Integer = 0 To grid.Rows.SelectedRows.Count - 1
+                chosen.Add(Convert.ToString(grid.DataTable.GetValue(dialog.KeyColumn, grid.GetDataTableRowIndex(grid.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))), Globalization.CultureInfo.InvariantCulture))
+            Next
+            Opened.Remove(pFormUID)
+            f.Close()
+            dialog.Complete(chosen)
+        End Sub
+
+        Private Sub Complete(ByVal pChosen As Collection)
+            RaiseEvent SelectCompleted(ParentFormUID, pChosen)
         End Sub
     End Class
 

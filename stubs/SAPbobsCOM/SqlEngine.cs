@@ -157,12 +157,14 @@ namespace SAPbobsCOM
         }
 
         /// <summary>The type of an unnamed expression column, from its text: a number for counts,
-        /// sums and casts to numbers (so that an empty MAX gives 0, as the data API does).</summary>
+        /// sums and casts to numbers (so that an empty MAX gives 0, as the data API does), a date for
+        /// the least or greatest of a date column.</summary>
         static string ExpressionType(string name)
         {
             string n = name.ToUpperInvariant().Replace(" ", "");
             if (n.StartsWith("COUNT(") || n.StartsWith("SUM(") || n.Contains("ASINTEGER)")) return "INT";
             if (n.Contains("ASREAL)")) return "REAL";
+            if ((n.StartsWith("MIN(") || n.StartsWith("MAX(")) && n.Contains("DATE")) return "DATE";
             return "";
         }
 

@@ -19,6 +19,7 @@ namespace SAPbouiCOM
         public UserDataSources UserDataSources => new UserDataSources(this);
         public DBDataSources DBDataSources => new DBDataSources(this);
         public DataTables DataTables => new DataTables(this);
+        internal DataTable Table(string uid) => dts.FirstOrDefault(t => t.UniqueID == uid);
     }
 
     public class UserDataSources
@@ -309,8 +310,9 @@ namespace SAPbouiCOM
         public object GetValue(object Column, int rowIndex)
         {
             int c = Col(Column);
-            if (rowIndex < 0 || rowIndex >= rows.Count) throw new COMException("Ligne invalide : " + rowIndex);
-            var v = rows[rowIndex][c];
+            // A table no query filled still reads as one empty row, as in the client.
+            if (rowIndex < 0 || rowIndex >= Math.Max(rows.Count, 1)) throw new COMException("Ligne invalide : " + rowIndex);
+            var v = rows.Count == 0 ? null : rows[rowIndex][c];
             if (v == null || v is DBNull) return columns[c].Type == BoFieldsType.ft_Date ? (object)new DateTime(1899, 12, 30) : columns[c].Type == BoFieldsType.ft_Integer ? 0 : columns[c].Type == BoFieldsType.ft_Float ? (object)0.0 : "";
             return v;
         }
@@ -319,8 +321,18 @@ namespace SAPbouiCOM
         {
             int c = Col(Column);
             if (columns[c].Type == BoFieldsType.ft_Date && Value is string s) Value = s == "" ? null : (object)UserDataSource.ParseData(s);
+            if (rowIndex == 0 && rows.Count == 0) rows.Add(columns.Select(x => (object)null).ToList());
             rows[rowIndex][c] = Value;
         }
+
+        // The first row of a column, for an item bound to it: in data format, as a data source gives it.
+        internal string DataValue(string column)
+        {
+            var v = GetValue(column, 0);
+            return v is DateTime d ? (d.Year <= 1899 ? "" : UserDataSource.DateToData(d)) : v is double f ? f.ToString(CultureInfo.InvariantCulture) : Convert.ToString(v, CultureInfo.InvariantCulture);
+        }
+
+        internal BoDataType DataType(string column) => columns[Col(column)].Type == BoFieldsType.ft_Date ? BoDataType.dt_DATE : BoDataType.dt_SHORT_TEXT;
     }
 
     // ------------------------------------------------------------------ conditions and choose-from-lists

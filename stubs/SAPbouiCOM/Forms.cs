@@ -230,7 +230,7 @@ namespace SAPbouiCOM
         public void SetBound(bool Bound, string TableName = "", string Alias = "")
         {
             DataBound = Bound; this.TableName = TableName ?? ""; this.Alias = Alias ?? "";
-            if (Bound && this.TableName != "" && !item.form.dataSources.dbs.Any(d => d.TableName == this.TableName)) item.form.dataSources.DBDataSources.Add(this.TableName);
+            if (Bound && this.TableName != "" && item.form.dataSources.Table(this.TableName) == null && !item.form.dataSources.dbs.Any(d => d.TableName == this.TableName)) item.form.dataSources.DBDataSources.Add(this.TableName);
         }
     }
 
@@ -318,12 +318,15 @@ namespace SAPbouiCOM
             {
                 if (!bind.DataBound) return value;
                 if (bind.TableName == "") return form.dataSources.UserDataSources[bind.Alias].ValueEx;
+                var t = form.dataSources.Table(bind.TableName);
+                if (t != null) return t.DataValue(bind.Alias);
                 return form.dataSources.DBDataSources[bind.TableName].GetValue(bind.Alias, form.dataSources.DBDataSources[bind.TableName].Offset);
             }
             set
             {
                 if (!bind.DataBound) { this.value = value ?? ""; return; }
                 if (bind.TableName == "") form.dataSources.UserDataSources[bind.Alias].ValueEx = value;
+                else if (form.dataSources.Table(bind.TableName) != null) form.dataSources.Table(bind.TableName).SetValue(bind.Alias, 0, value);
                 else { var d = form.dataSources.DBDataSources[bind.TableName]; d.SetValue(bind.Alias, d.Offset, value); }
             }
         }
@@ -334,6 +337,7 @@ namespace SAPbouiCOM
             {
                 if (!bind.DataBound) return BoDataType.dt_SHORT_TEXT;
                 if (bind.TableName == "") return form.dataSources.UserDataSources[bind.Alias].DataType;
+                if (form.dataSources.Table(bind.TableName) != null) return form.dataSources.Table(bind.TableName).DataType(bind.Alias);
                 return form.dataSources.DBDataSources[bind.TableName].TypeOf(bind.Alias);
             }
         }
@@ -392,11 +396,16 @@ namespace SAPbouiCOM
             set => Value = value;
         }
 
-        /// <summary>The picker button: opens the field's choose-from-list on what it holds.</summary>
+        /// <summary>The picker button: opens the field's choose-from-list; the user's pick is the
+        /// next console line (the key of the record), which the field then holds.</summary>
         public void ClickPicker()
         {
             var cfl = item.form.cfls.FirstOrDefault(c => c.UniqueID == item.cflUID);
             if (cfl == null) throw new COMException("Pas de liste de choix sur " + item.UniqueID);
+            item.form.app.Out("PICKER: " + item.UniqueID + " (" + cfl.ObjectType + ") [clé choisie ?]");
+            string key = item.form.app.Input.Next();
+            if (string.IsNullOrEmpty(key)) return;
+            item.Raw = key.Trim();
             cfl.Choose(item, null, -1, item.Raw, item.cflAlias);
         }
 
