@@ -190,15 +190,53 @@ End Namespace
 
 Namespace MG2S_WordLibrary
 
-    ''' <summary>The maker's merge of company data into a word-processor document.</summary>
+    ''' <summary>The maker's merge of company data into a word-processor document. A field is
+    ''' &lt;TABLE.Column&gt;, filled from the first row of that table of the DataSet; a block
+    ''' &lt;FOREACH:TABLE&gt; ... &lt;/FOREACH&gt; is written once for each row of the table, its
+    ''' &lt;TABLE.Column&gt; fields taken from that row. From a recordset a field is &lt;Column&gt;.
+    ''' A field without data is left empty.</summary>
     Public Class MG2S_WordLibrary
+        Private Shared ReadOnly Block As New Text.RegularExpressions.Regex("<FOREACH:(\w+)>(.*?)</FOREACH>", Text.RegularExpressions.RegexOptions.Singleline)
+        Private Shared ReadOnly TableField As New Text.RegularExpressions.Regex("<(\w+)\.(\w+)>")
+        Private Shared ReadOnly PlainField As New Text.RegularExpressions.Regex("<(\w+)>")
+
         Public Shared Sub FusionWord(ByVal pDocument As Microsoft.Office.Interop.Word.Document, ByVal pData As System.Data.DataSet)
-            Throw New NotImplementedException()
+            Dim text As String = Block.Replace(pDocument.Content.Text,
+                Function(b)
+                    Dim table As System.Data.DataTable = If(pData.Tables.Contains(b.Groups(1).Value), pData.Tables(b.Groups(1).Value), Nothing)
+                    Dim rows As New Text.StringBuilder
+                    If table IsNot Nothing Then
+                        For Each row As System.Data.DataRow In table.Rows
+                            rows.Append(TableField.Replace(b.Groups(2).Value, Function(f) If(String.Equals(f.Groups(1).Value, table.TableName, StringComparison.OrdinalIgnoreCase), ValueOf(row, f.Groups(2).Value), f.Value)))
+                        Next
+                    End If
+                    Return rows.ToString()
+                End Function)
+            text = TableField.Replace(text,
+                Function(f)
+                    If Not pData.Tables.Contains(f.Groups(1).Value) OrElse pData.Tables(f.Groups(1).Value).Rows.Count = 0 Then Return ""
+                    Return ValueOf(pData.Tables(f.Groups(1).Value).Rows(0), f.Groups(2).Value)
+                End Function)
+            pDocument.Content.Text = text
         End Sub
 
         Public Shared Sub FusionWord(ByVal pDocument As Microsoft.Office.Interop.Word.Document, ByVal pData As SAPbobsCOM.Recordset)
-            Throw New NotImplementedException()
+            Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            For i As Integer = 0 To pData.Fields.Count - 1
+                If Not values.ContainsKey(pData.Fields.Item(i).Name) Then values(pData.Fields.Item(i).Name) = pData.Fields.Item(i).Value
+            Next
+            pDocument.Content.Text = PlainField.Replace(pDocument.Content.Text, Function(f) If(values.ContainsKey(f.Groups(1).Value), Format(values(f.Groups(1).Value)), ""))
         End Sub
+
+        Private Shared Function ValueOf(ByVal pRow As System.Data.DataRow, ByVal pColumn As String) As String
+            Return If(pRow.Table.Columns.Contains(pColumn), Format(pRow(pColumn)), "")
+        End Function
+
+        Private Shared Function Format(ByVal pValue As Object) As String
+            If pValue Is Nothing OrElse IsDBNull(pValue) Then Return ""
+            If TypeOf pValue Is Date Then Return If(CDate(pValue).Year <= 1899, "", CDate(pValue).ToString("dd/MM/yyyy"))
+            Return Convert.ToString(pValue, Globalization.CultureInfo.CurrentCulture)
+        End Function
     End Class
 
 End Namespace

@@ -35,7 +35,15 @@ namespace SAPbobsCOM
         public SqliteTransaction Transaction;
         public readonly string Path;
         // Table functions of the company database: name -> SELECT with @p1.. for the arguments.
-        public static readonly Dictionary<string, string> TableFunctions = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+        // The add-on's document merge reads a card, its rental contracts, a contract and its
+        // cards through these (NBMOIS: the contract's length in months).
+        public static readonly Dictionary<string, string> TableFunctions = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
+        {
+            { "IXVINOR_fnNorneFen_FusionOINSbyInsID", "SELECT * FROM OINS WHERE insID=@p1" },
+            { "IXVINOR_fnNorneFen_FusionOINSbyContractID", "SELECT OINS.* FROM OINS INNER JOIN CTR1 ON CTR1.InsID=OINS.insID WHERE CTR1.ContractID=@p1" },
+            { "IXVINOR_fnNorneFen_FusionOCTRbyContractID", "SELECT OCTR.*, DATEDIFF(m, StartDate, DATEADD(d, 1, EndDate)) AS NBMOIS FROM OCTR WHERE ContractID=@p1" },
+            { "IXVINOR_fnNorneFen_FusionOCTRbyFE", "SELECT OCTR.*, DATEDIFF(m, StartDate, DATEADD(d, 1, EndDate)) AS NBMOIS FROM OCTR WHERE SrvcType='R' AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InsID=@p1)" }
+        };
 
         static bool registered;
         static readonly Dictionary<string, SqlEngine> open = new Dictionary<string, SqlEngine>();
