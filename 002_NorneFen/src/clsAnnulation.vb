@@ -80,22 +80,37 @@ Public MustInherit Class clsAnnulation
     Public Shared Function FromXML(ByVal sXML As String) As clsAnnulation
 
         Dim bf As New SoapFormatter
+        ' Mono's SOAP reader cannot read back the dates of an undo record: those it types as
+        ' dates are read as text (and converted back where the record reads them), the others
+        ' go through DateSurrogate.
+        sXML = sXML.Replace("xsi:type=""xsd:dateTime""", "xsi:type=""xsd:string""")
         Dim buffer(sXML.Length * 2) As Byte
         Encoding.UTF8.GetBytes(sXML, 0, sXML.Length, buffer, 0)
         Dim ms As New MemoryStream(buffer)
 
         bf.TypeFormat = Formatters.FormatterTypeStyle.XsdString
-        ' Mono rebuilds a date held in a collection through a constructor that fails without
-        ' data; the surrogate keeps the date already read.
-        Dim Surrogates As New SurrogateSelector
-        Surrogates.AddSurrogate(GetType(Date), New StreamingContext(StreamingContextStates.All), New DateSurrogate)
-        bf.SurrogateSelector = Surrogates
+        bf.SurrogateSelector = New DateSurrogate
 
         Return DirectCast(bf.Deserialize(ms), clsAnnulation)
     End Function
 
+    ''' <summary>Mono's object manager rebuilds the dates of the objects a collection holds through
+    ''' a constructor that fails without data: for it, the date already read is kept.</summary>
     Private Class DateSurrogate
-        Implements ISerializationSurrogate
+        Implements ISerializationSurrogate, ISurrogateSelector
+
+        Public Function GetSurrogate(ByVal type As Type, ByVal context As StreamingContext, ByRef selector As ISurrogateSelector) As ISerializationSurrogate Implements ISurrogateSelector.GetSurrogate
+            selector = Me
+            If type Is GetType(Date) AndAlso New Diagnostics.StackTrace().GetFrames().Any(Function(f) f.GetMethod().DeclaringType Is GetType(ObjectManager)) Then Return Me
+            Return Nothing
+        End Function
+
+        Public Sub ChainSelector(ByVal selector As ISurrogateSelector) Implements ISurrogateSelector.ChainSelector
+        End Sub
+
+        Public Function GetNextSelector() As ISurrogateSelector Implements ISurrogateSelector.GetNextSelector
+            Return Nothing
+        End Function
 
         Public Sub GetObjectData(ByVal obj As Object, ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializationSurrogate.GetObjectData
             info.AddValue("Ticks", CDate(obj).Ticks)

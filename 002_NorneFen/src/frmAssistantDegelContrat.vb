@@ -1150,9 +1150,47 @@ Partial Module frmAssistantDegelContrat
 #End Region
 
     Public Sub frmAssistantDegelContrat_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            ' Three letters after "MG2S_FAs", so that the sites form recognises this wizard when it
+            ' hands a new site back.
+            Dim strNewUniqueId As String = "MG2S_FAsDGE" & IXVINOR_FAssDegel_Count.ToString
+            IXVINOR_FAssDegel_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssDGEL.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                SBOTools.UI.ComboBox.LoadValidValuesByInLine(.Items.Item("cMarche").Specific, "Select Code, Name from [@MARCHE] union SELECT '' , 'Aucun' ", False)
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateSerial(Now.Year, Now.Month, 1), "ddMMyyyy")
+                frmAssistantDegelContrat_LoadSelect(strNewUniqueId)
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .Items.Item("bCreerCh").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDegelContrat_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the frozen contracts again, those holding the serial typed in numserie, sorted on the
+    ''' pressed column.
+    ''' </summary>
     Public Sub frmAssistantDegelContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantDegelContrat_ReqSql
+            Dim Filtre As String = SBOTools.GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & Objets.StrClean(Filtre, False) & "%')"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDegelContrat_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
+        End Try
     End Sub
 End Module

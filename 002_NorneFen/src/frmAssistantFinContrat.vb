@@ -478,9 +478,45 @@ Module frmAssistantFinContrat
 
 
     Public Sub frmAssistantFinContrat_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsFIN" & IXVINOR_FAssFIN_Count.ToString
+            IXVINOR_FAssFIN_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssFIN.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateAndTime.Now, "ddMMyyyy")
+                frmAssistantFinContrat_LoadSelect(strNewUniqueId)
+                ' One pane only: bSuivant ends the wizard.
+                CType(.Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : frmAssistantFinContrat_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the spot-rental contracts again, those holding the serial typed in numserie, sorted on
+    ''' the pressed column.
+    ''' </summary>
     Public Sub frmAssistantFinContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantFinContrat_ReqSql
+            Dim Filtre As String = GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & StrClean(Filtre, False) & "%')"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : frmAssistantFinContrat_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

@@ -585,9 +585,44 @@ Partial Module frmAssistantGelContrat
 
 
     Public Sub frmAssistantGelContrat_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            ' The counter is shared with the sites form, which borrows it for its own UIDs.
+            Dim strNewUniqueId As String = "MG2S_FAsGEL" & IXVINOR_FAssGEL_Count.ToString
+            IXVINOR_FAssGEL_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssGEL.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            IXVINOR_SBOClass.SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateAndTime.Now, "ddMMyyyy")
+                frmAssistantGelContrat_LoadSelect(strNewUniqueId)
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("NorneFen : frmAssistantGelContrat_Load : " + ex.Message + " (Stacktrace=" + ex.StackTrace + ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the contracts again, those holding the serial typed in numserie, sorted on the pressed
+    ''' column.
+    ''' </summary>
     Public Sub frmAssistantGelContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = frmAssistantGelContrat_ReqSql
+            Dim Filtre As String = IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & IXVINOR_ClassLib.Objets.StrClean(Filtre, False) & "%')"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            IXVINOR_SBOClass.SBOTools.SetStatusBarMessage("NorneFen : frmAssistantGelContrat_bFiltre_Click : " + ex.Message + " (Stacktrace=" + ex.StackTrace + ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

@@ -458,12 +458,73 @@ Partial Module frmAssistantRuptureContrat
 
 
     Public Sub frmAssistantRuptureContrat_Load(ByVal pTypeContrat As enTypeContrat)
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsRUP" & IXVINOR_FAssRUPT_Count.ToString
+            IXVINOR_FAssRUPT_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssRUPT.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            ' The maintenance contracts have their own form type, read by LoadSelect and Validation.
+            If pTypeContrat = enTypeContrat.Entretien Then
+                oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssRUPTE"
+                oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Rompre un contrat d'entretien"
+            End If
+            FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateAndTime.Now, "ddMMyyyy")
+                .DataSources.UserDataSources.Item("AntRupt").ValueEx = "N"
+                .DataSources.UserDataSources.Item("WithPen").ValueEx = "N"
+                .Items.Item("chWithPen").Visible = False
+                .Items.Item("lAntDet").Visible = False
+                .Items.Item("tCommAnt").Visible = False
+                frmAssistantRuptureContrat_LoadSelect(strNewUniqueId)
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : frmAssistantRuptureContrat_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Pane 1 to 2 shows the customer's special conditions; on pane 2 the termination is confirmed
+    ''' and validated.
+    ''' </summary>
     Public Sub frmAssistantRuptureContrat_bSuivant_Click(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        SBOforms.Item(pFormUID).Items.Item("bPrecedent").Enabled = True
+        If SBOforms.Item(pFormUID).PaneLevel < frmAssistantRuptureContrat_NbEcran Then
+            ShowContratsConditionsSpecifics(frmAssistantRuptureContrat_CardCode)
+            SBOforms.Item(pFormUID).PaneLevel += 1
+            If SBOforms.Item(pFormUID).PaneLevel = frmAssistantRuptureContrat_NbEcran Then
+                CType(SBOforms.Item(pFormUID).Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
+            End If
+        Else
+            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
+            If SBOapp.MessageBox("Confirmez-vous la rupture du contrat n°" & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ?", 1, "Oui", "Non") = 1 Then
+                frmAssistantRuptureContrat_Validation(pFormUID)
+            End If
+        End If
     End Sub
+
+    ''' <summary>
+    ''' Lists the contracts of the form's kind again, those holding the serial typed in numserie,
+    ''' sorted on the pressed column.
+    ''' </summary>
     Public Sub frmAssistantRuptureContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = If(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssRUPT", frmAssistantRuptureContrat_ReqSql, frmAssistantRuptureContratEntretien_ReqSql)
+            Dim Filtre As String = GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & StrClean(Filtre, False) & "%')"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : frmAssistantRuptureContrat_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

@@ -321,8 +321,8 @@ Module frmAssistantTransfertDepot
                     Sql += "'" & Format(Now(), "yyyyMMdd") & "',"
                     Sql += "'" & Format(Now(), "HHmm") & "',"
                     Sql += "14,"
-                    ' The contract events format the DateTrf data source as yyyyMMdd.
-                    Sql += "'" & Format(CDate(oForm.DataSources.UserDataSources.Item("DateTrf").Value), "yyyyMMdd") & "',"
+                    ' The contract events format the DateTRF data source as yyyyMMdd.
+                    Sql += "'" & Format(CDate(oForm.DataSources.UserDataSources.Item("DateTRF").Value), "yyyyMMdd") & "',"
                     Sql += "'" & StrClean(tAgenceAct) & "',"
                     Sql += "'" & StrClean(AgenceNew) & "',"
                     Sql += "'" & StatutDuMateriel & "',"

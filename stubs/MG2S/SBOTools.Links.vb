@@ -115,12 +115,56 @@ Namespace MG2S_SBOClass
             Throw New NotImplementedException()
         End Function
 
-        Public Shared Function DuplicateClosedQuotations_ByDocEntry(ByVal pDocEntry As Object, ByVal pSeries As Object, ByVal pClose As Boolean) As String
-            Throw New NotImplementedException()
+        ''' <summary>An open copy (in pSeries) of a closed model quotation, or the quotation itself
+        ''' while it is open. Returns its DocEntry, "" on failure.</summary>
+        Public Shared Function DuplicateClosedQuotations_ByDocEntry(ByVal pDocEntry As Object, ByVal pSeries As Object, ByVal pCopyUserFields As Boolean) As String
+            Dim q As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            If Not q.GetByKey(CInt(pDocEntry)) Then Return FailedText("Devis " & CStr(pDocEntry) & " introuvable")
+            If q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Open Then Return CStr(pDocEntry)
+            Dim copy As SAPbobsCOM.Documents = CopyOf(q, CInt(pSeries))
+            If Not pCopyUserFields Then
+                For i As Integer = 0 To copy.UserFields.Fields.Count - 1
+                    copy.UserFields.Fields.Item(i).SetNullValue()
+                Next
+            End If
+            If copy.Add() <> 0 Then Return FailedText("Duplication du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
+            Return oCompany.GetNewObjectKey()
         End Function
 
-        Public Shared Function QuotationSuperUpdate_ByDocEntry(ByVal pDocEntry As Object, ByVal pCardCode As Object, ByVal pUpdateCard As Boolean, ByVal pUpdateShipTo As Boolean, ByVal pShipToCode As Object, ByVal pUDFName As String, ByVal pUDFValue As Object, ByVal pSeries As Integer, ByVal pCloseOld As Boolean, ByVal pX As Boolean, ByVal pS1 As String, ByVal pS2 As Object) As String
-            Throw New NotImplementedException()
+        ''' <summary>Gives a model quotation another customer, ship-to address and user field values:
+        ''' in place while it is open and keeps its customer, else in a copy (in pSeries), the old
+        ''' one then closed when pCloseOld. pDuplicate asks for the copy in any case. Returns the
+        ''' DocEntry of the quotation that holds the new values, "" on failure.</summary>
+        Public Shared Function QuotationSuperUpdate_ByDocEntry(ByVal pDocEntry As Object, ByVal pCardCode As Object, ByVal pUpdateCard As Boolean, ByVal pUpdateShipTo As Boolean, ByVal pShipToCode As Object, ByVal pUDFName As String, ByVal pUDFValue As Object, ByVal pSeries As Integer, ByVal pCloseOld As Boolean, ByVal pDuplicate As Boolean, ByVal pUDFName2 As String, ByVal pUDFValue2 As Object) As String
+            Dim q As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            If Not q.GetByKey(CInt(pDocEntry)) Then Return FailedText("Devis " & CStr(pDocEntry) & " introuvable")
+            Dim target As SAPbobsCOM.Documents = q
+            If pDuplicate OrElse q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Close OrElse (pUpdateCard AndAlso CStr(pCardCode) <> q.CardCode) Then target = CopyOf(q, pSeries)
+            If pUpdateCard Then target.CardCode = CStr(pCardCode)
+            If pUpdateShipTo Then target.ShipToCode = CStr(pShipToCode)
+            If pUDFName <> "" Then target.UserFields.Fields.Item(pUDFName).Value = pUDFValue
+            If pUDFName2 <> "" Then target.UserFields.Fields.Item(pUDFName2).Value = pUDFValue2
+            If target Is q Then
+                If q.Update() <> 0 Then Return FailedText("Mise à jour du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
+                Return CStr(pDocEntry)
+            End If
+            If target.Add() <> 0 Then Return FailedText("Duplication du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
+            Dim newEntry As String = oCompany.GetNewObjectKey()
+            If pCloseOld AndAlso q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Open AndAlso q.Close() <> 0 Then Return FailedText("Clôture du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
+            Return newEntry
+        End Function
+
+        ' A new quotation holding the header, user fields and lines of another.
+        Private Shared Function CopyOf(ByVal pQuotation As SAPbobsCOM.Documents, ByVal pSeries As Integer) As SAPbobsCOM.Documents
+            Dim copy As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            copy.Browser.ReadXml(pQuotation.GetAsXML(), 0)
+            If pSeries > 0 Then copy.Series = pSeries
+            Return copy
+        End Function
+
+        Private Shared Function FailedText(ByVal pMessage As String) As String
+            Failed(pMessage)
+            Return ""
         End Function
 
     End Class

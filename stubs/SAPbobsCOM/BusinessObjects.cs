@@ -392,6 +392,7 @@ namespace SAPbobsCOM
         public DateTime TaxDate { get => GetDate("TaxDate"); set => Set("TaxDate", value); }
         public int Series { get => GetInt("Series"); set => Set("Series", value); }
         public string Address2 { get => GetStr("Address2"); set => Set("Address2", value); }
+        public string ShipToCode { get => GetStr("ShipToCode"); set => Set("ShipToCode", value); }
         public string NumAtCard { get => GetStr("NumAtCard"); set => Set("NumAtCard", value); }
         public string BPChannelCode { get => GetStr("BPChCode"); set => Set("BPChCode", value); }
         public string Comments { get => GetStr("Comments"); set => Set("Comments", value); }
@@ -526,9 +527,7 @@ namespace SAPbobsCOM
                            p.PropertyType == typeof(double) ? (object)double.Parse(el.Value, CultureInfo.InvariantCulture) :
                            p.PropertyType == typeof(int) ? (object)int.Parse(el.Value, CultureInfo.InvariantCulture) :
                            p.PropertyType.IsEnum ? Enum.Parse(p.PropertyType, el.Value) : el.Value;
-                var target = iface == typeof(IDocuments) ? (object)this : Lines;
-                var saved = iface == typeof(IDocuments) ? row : Lines.Row;
-                if (iface == typeof(IDocuments)) { row = r; p.SetValue(this, v); row = saved; }
+                if (iface == typeof(IDocuments)) { var saved = row; row = r; p.SetValue(this, v); row = saved; }
                 else { var keep = Lines.rows; Lines.rows = new List<Dictionary<string, object>> { r }; Lines.current = 0; p.SetValue(Lines, v); Lines.rows = keep; }
             }
         }

@@ -142,6 +142,13 @@ namespace SAPbobsCOM
             return t;
         }
 
+        // A date column holding a text that is no date (as '' written by a query) reads as that text.
+        static object Raw(SqliteDataReader rd, int i)
+        {
+            try { return rd.GetValue(i); }
+            catch (FormatException) { return rd.GetString(i); }
+        }
+
         QueryResult Read(SqliteCommand cmd)
         {
             var r = new QueryResult();
@@ -157,7 +164,7 @@ namespace SAPbobsCOM
                 while (rd.Read())
                 {
                     var row = new object[rd.FieldCount];
-                    for (int i = 0; i < rd.FieldCount; i++) row[i] = FromDb(rd.GetValue(i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
+                    for (int i = 0; i < rd.FieldCount; i++) row[i] = FromDb(Raw(rd, i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
                     r.Rows.Add(row);
                 }
             }

@@ -393,6 +393,7 @@ namespace SAPbouiCOM
             Add("1291", "Dernier enregistrement", "1280", () => ActiveForm()?.Navigate("1291"));
             Add("2048", "Ventes", "43520", null, BoMenuType.mt_POPUP);
             Add("2049", "Offre", "2048", () => SystemForms.Open(this, "149", null));
+            Add("2051", "Livraison", "2048", () => SystemForms.Open(this, "140", null));
             Add("2053", "Facture client", "2048", () => SystemForms.Open(this, "133", null));
             Add("3584", "Service", "43520", null, BoMenuType.mt_POPUP);
             Add("3585", "Contrat de service", "3584", () => SystemForms.Open(this, "60126", null));

@@ -31,7 +31,8 @@ namespace SAPbouiCOM
         {
             get
             {
-                if (Index is string s) return ds.uds.FirstOrDefault(u => u.UID == s) ?? throw new COMException("Source de données utilisateur introuvable : " + s);
+                // The client finds a user data source whatever the case of its name.
+                if (Index is string s) return ds.uds.FirstOrDefault(u => u.UID == s) ?? ds.uds.FirstOrDefault(u => string.Equals(u.UID, s, StringComparison.OrdinalIgnoreCase)) ?? throw new COMException("Source de données utilisateur introuvable : " + s);
                 return ds.uds[Convert.ToInt32(Index)];
             }
         }

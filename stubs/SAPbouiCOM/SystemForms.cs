@@ -33,7 +33,37 @@ namespace SAPbouiCOM
             var form = app.AddForm(fe);
             if (form.Mode == BoFormMode.fm_ADD_MODE || form.Mode == BoFormMode.fm_FIND_MODE) form.ClearForNew(form.Mode);
             if (!string.IsNullOrEmpty(key)) form.LoadRecord(key);
+            UserFieldsForm(app, form);
             return form;
+        }
+
+        /// <summary>The side form of a record's user fields (type "-" + the form's type, same type
+        /// count): one field an item, on the form's own data.</summary>
+        static void UserFieldsForm(Application app, Form form)
+        {
+            var main = form.Main;
+            if (main == null) return;
+            var fields = app.DI.Columns(main.TableName).Keys.Where(k => k.StartsWith("U_", StringComparison.OrdinalIgnoreCase)).ToList();
+            if (fields.Count == 0) return;
+            var doc = new XmlDocument();
+            var fe = doc.CreateElement("form");
+            fe.SetAttribute("FormType", "-" + form.TypeEx);
+            fe.SetAttribute("title", "Champs utilisateur");
+            var items = (XmlElement)fe.AppendChild(doc.CreateElement("items")).AppendChild(doc.CreateElement("action"));
+            items.SetAttribute("type", "add");
+            int top = 5;
+            foreach (var f in fields)
+            {
+                var item = (XmlElement)items.AppendChild(doc.CreateElement("item"));
+                item.SetAttribute("uid", f); item.SetAttribute("type", "16"); item.SetAttribute("top", (top += 16).ToString(CultureInfo.InvariantCulture));
+                var bind = (XmlElement)item.AppendChild(doc.CreateElement("specific")).AppendChild(doc.CreateElement("databind"));
+                bind.SetAttribute("databound", "1"); bind.SetAttribute("table", main.TableName); bind.SetAttribute("alias", f);
+            }
+            var udf = app.AddForm(fe);
+            udf.dataSources.dbs.Clear();
+            udf.dataSources.dbs.Add(main);
+            udf.TypeCount = form.TypeCount;
+            form.Select();
         }
 
         internal static Form OpenObject(Application app, string objectType, string key)
@@ -54,13 +84,20 @@ namespace SAPbouiCOM
 
     public partial class Form
     {
-        DBDataSource Main => dataSources.dbs.FirstOrDefault();
+        internal DBDataSource Main => dataSources.dbs.FirstOrDefault();
         string KeyColumn => browseBy != "" ? Find(browseBy)?.bind.Alias ?? browseBy : Main?.Types.Keys.First();
 
         internal void ClearForNew(BoFormMode m)
         {
             var main = Main;
             if (main != null && objectType != "") { main.Clear(); main.rows.Add(main.EmptyRow()); }
+            // A new document starts with one empty line.
+            foreach (var lines in dataSources.dbs.Skip(1).Where(d => d.TableName.Length == 4 && d.TableName.EndsWith("1")))
+            {
+                lines.Clear();
+                if (m == BoFormMode.fm_ADD_MODE) lines.rows.Add(lines.EmptyRow());
+            }
+            foreach (var x in items.Select(i => i.specific).OfType<Matrix>()) x.LoadFromDataSource();
             mode = m;
         }
 
