@@ -865,7 +865,7 @@ Public MustInherit Class clsAnnulation
             Throw New ExceptionAnnulation(pAnnStr & " : Suppression du CS " & pContractID.ToString + " : Une erreur s'est produite lors du délinkage du CS " + pContractID.ToString + " : " + SBOcomp.GetLastErrorDescription, False)
         End If
 
-        If SBOTools.colBackupLinkServiceContract.Contains(pContractID) Then SBOTools.colBackupLinkServiceContract.Remove(pContractID)
+        If SBOTools.colBackupLinkServiceContract.Contains(pContractID) Then SBOTools.colBackupLinkServiceContract.Remove(CStr(pContractID))
 
         objCS.GetByKey(pContractID)
 

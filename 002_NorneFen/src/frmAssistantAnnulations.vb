@@ -200,7 +200,7 @@ Module frmAssistantAnnulations
         Dim oRecordset As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         GetDocsEnCours = ""
         ' Only documents with status 'O' are listed. Style 103 prints the date as dd/mm/yyyy.
-        oRecordset.DoQuery("SELECT 'Facture '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM OINV WHERE DocStatus='O' AND U_IXVINOR_ContractID=" & StrClean(pContractID, False) & " " & _
+        oRecordset.DoQuery("SELECT 'Facture '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM OINV WHERE DocStatus='O' AND U_IXVINOR_ContractID=" & StrClean(pContractID, False) & " UNION ALL " & _
                            "SELECT 'BL '+CAST(DocNum AS VARCHAR(20))+' du '+CONVERT(VARCHAR(50),DocDate,103) FROM ODLN WHERE DocStatus='O' AND U_IXVINOR_ContractID=" & StrClean(pContractID, False))
         If oRecordset.RecordCount > 0 Then
             ' The heading is plural when more than one document is listed.

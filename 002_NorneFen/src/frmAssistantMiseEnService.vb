@@ -214,7 +214,7 @@ Partial Module frmAssistantMiseEnService
 
             oComboBox.ValidValues.Add("Y", "Oui")
             oComboBox.ValidValues.Add("N", "Non")
-            oComboBox.SelectExclusive("N", SAPbouiCOM.BoSearchKey.psk_Index)
+            oComboBox.SelectExclusive("N", SAPbouiCOM.BoSearchKey.psk_ByValue)
             '##############################################################################
 
             ModifConditionOnCFL(oForm)
@@ -287,7 +287,7 @@ Partial Module frmAssistantMiseEnService
                     cb = oForm.Items.Item("cTypeSelec").Specific
                     ' Equipment is preselected, which relies on "E" always having been added to
                     ' this combo.
-                    cb.Select("E", SAPbouiCOM.BoSearchKey.psk_Index)
+                    cb.Select("E", SAPbouiCOM.BoSearchKey.psk_ByValue)
 
                     ' Puts focus on the filter so the user can type straight away.
                     oForm.Items.Item("tFiltre").Click()
@@ -307,24 +307,253 @@ Partial Module frmAssistantMiseEnService
 
 
     Public Sub frmAssistantMiseEnService_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
-            Throw New NotImplementedException()
+        Select Case pEvent.EventType
+            Case SAPbouiCOM.BoEventTypes.et_COMBO_SELECT
+                Select Case pEvent.ItemUID
+                    Case "cTypeSelec"
+                        frmAssistantMiseEnService_ReqSql_OrderBy = ""
+                        frmAssistantMiseEnService_LoadSelect(pFormUID, True)
+                    Case "cModeleCon"
+                        frmAssistantMiseEnService_cModeleCon_ComboSelect(pFormUID)
+                    Case "cTermEchu"
+                        frmAssistantMiseEnService_cTermEchu_ComboSelect(pFormUID)
+                    Case "cSouche"
+                        frmAssistantMiseEnService_cSouche_ComboSelect(pFormUID, pEvent)
+                    Case "cTypeDoc"
+                        frmAssistantMiseEnService_cTypeDoc_Select(pFormUID)
+                    Case "cAdrLiv"
+                        frmAssistantMiseEnService_cAdrLiv_ComboSelect(pFormUID)
+                    Case "cRIB"
+                        frmAssistantMiseEnService_cRIB_ComboSelect(pFormUID)
+                End Select
+            Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+                Select Case pEvent.ItemUID
+                    Case "bCreerCh"
+                        frmAssistantMiseEnService_bCreer_Click(pFormUID)
+                    Case "gSelection"
+                        frmAssistantMiseEnService_gSelection_ItemPressed(pFormUID, pEvent)
+                    Case "bSuivant"
+                        frmAssistantMiseEnService_bSuivant_Click(pFormUID)
+                    Case "bPrecedent"
+                        frmAssistantMiseEnService_bPrecedent_Click(pFormUID)
+                    Case "bActualise"
+                        frmAssistantMiseEnService_LoadSelect(pFormUID, False)
+                End Select
+            Case SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK
+                If pEvent.ItemUID = "gSelection" AndAlso SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled Then
+                    frmAssistantMiseEnService_bSuivant_Click(pFormUID)
+                End If
+            Case SAPbouiCOM.BoEventTypes.et_LOST_FOCUS
+                Select Case pEvent.ItemUID
+                    Case "tNom"
+                        frmAssistantMiseEnService_RenseigneAdresse(Nothing, pFormUID, Nothing)
+                    Case "tDateDeb"
+                        ' A new start date moves the end date along the chosen template's length.
+                        If CType(SBOforms.Item(pFormUID).Items.Item("cModeleCon").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then frmAssistantMiseEnService_cModeleCon_ComboSelect(pFormUID, True)
+                    Case "mDevis"
+                        ' A price or discount typed in the quotation pane gives its line's net price and
+                        ' the totals.
+                        frmAssistantMiseEnService_mDevis = CType(SBOforms.Item(pFormUID).Items.Item("mDevis").Specific, SAPbouiCOM.Matrix)
+                        Select Case pEvent.ColUID
+                            Case "PrixLoc", "RemiseLoc"
+                                frmAssistantMiseEnService_DevisModel_ColPrixLoc = frmAssistantMiseEnService_mDevis.Columns.Item("PrixLoc")
+                                frmAssistantMiseEnService_DevisModel_ColRemiseLoc = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseLoc")
+                                frmAssistantMiseEnService_DevisModel_ColPrixNetLoc = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetLoc")
+                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
+                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetLoc, SBOforms.Item(pFormUID).Items.Item("tTotalLoc").Specific)
+                            Case "PrixEnt", "RemiseEnt"
+                                frmAssistantMiseEnService_DevisModel_ColPrixEnt = frmAssistantMiseEnService_mDevis.Columns.Item("PrixEnt")
+                                frmAssistantMiseEnService_DevisModel_ColRemiseEnt = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseEnt")
+                                frmAssistantMiseEnService_DevisModel_ColPrixNetEnt = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetEnt")
+                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
+                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetEnt, SBOforms.Item(pFormUID).Items.Item("tTotalEnt").Specific)
+                            Case "PrixRac", "RemiseRac"
+                                frmAssistantMiseEnService_DevisModel_ColPrixRac = frmAssistantMiseEnService_mDevis.Columns.Item("PrixRac")
+                                frmAssistantMiseEnService_DevisModel_ColRemiseRac = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseRac")
+                                frmAssistantMiseEnService_DevisModel_ColPrixNetRac = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetRac")
+                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
+                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetRac, SBOforms.Item(pFormUID).Items.Item("tTotalRA").Specific)
+                            Case Else
+                                Exit Select
+                        End Select
+                        frmAssistantMiseEnService_CalcTotalDoc(SBOforms.Item(pFormUID).Items)
+                End Select
+            Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
+                frmAssistantMiseEnService_ChooseFromList(pFormUID, pEvent)
+            Case SAPbouiCOM.BoEventTypes.et_FORM_CLOSE
+                SBOTools.FormSaveSettings("NorneFen", pFormUID, True, False, "")
+        End Select
     End Sub
+
+    ''' <summary>
+    ''' Lists what can be commissioned, by cTypeSelec: delivery notes not yet commissioned (L),
+    ''' warranty contracts (G) or equipment cards (E: the company's own, or the customers' for a
+    ''' maintenance contract), restricted by tFiltre unless pAll and sorted as the last title press
+    ''' asked.
+    ''' </summary>
     Public Sub frmAssistantMiseEnService_LoadSelect(ByVal pFormUID As String, ByVal pAll As Boolean)
-            Throw New NotImplementedException()
+        Try
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
+            Dim oCombo As SAPbouiCOM.ComboBox = oForm.Items.Item("cTypeSelec").Specific
+            If oCombo.Selected Is Nothing Then Exit Sub
+            If pAll Then SBOTools.SetValDataSource(pFormUID, "Filtre", "", True)
+            Dim Filtre As String = Objets.StrClean(SBOTools.GetValDataSource(pFormUID, "Filtre", True).Trim, False)
+            Dim ClientInt As String = "(SELECT U_ClientInt FROM [@IXVINOR_NorneFen_Params] WHERE Code='1')"
+            Select Case oCombo.Selected.Value
+                Case "L"
+                    CType(oForm.Items.Item("lNomFiltre").Specific, SAPbouiCOM.StaticText).Caption = "N° BL ou client"
+                    frmAssistantMiseEnService_ReqSql = "SELECT DocEntry AS 'Clé', DocNum AS 'N° BL', DocDate AS 'Date', CardCode AS 'Code Client', CardName AS 'Nom Client' FROM ODLN WHERE CANCELED='N' AND ISNULL(U_IXVINOR_MES,'')<>'O'"
+                    If Filtre <> "" Then frmAssistantMiseEnService_ReqSql &= " AND (CAST(DocNum AS VARCHAR(20)) LIKE '%" & Filtre & "%' OR CardCode LIKE '%" & Filtre & "%' OR CardName LIKE '%" & Filtre & "%')"
+                Case "G"
+                    CType(oForm.Items.Item("lNomFiltre").Specific, SAPbouiCOM.StaticText).Caption = "Client"
+                    frmAssistantMiseEnService_ReqSql = "SELECT ContractID AS 'Clé', ContractID AS 'Contrat', CstmrCode AS 'Code Client', CstmrName AS 'Nom Client', StartDate AS 'Du', EndDate AS 'Au' FROM OCTR WHERE SrvcType='W' AND Status='A'"
+                    If Filtre <> "" Then frmAssistantMiseEnService_ReqSql &= " AND (CstmrCode LIKE '%" & Filtre & "%' OR CstmrName LIKE '%" & Filtre & "%')"
+                Case Else
+                    CType(oForm.Items.Item("lNomFiltre").Specific, SAPbouiCOM.StaticText).Caption = "N° de série"
+                    frmAssistantMiseEnService_ReqSql = "SELECT insID AS 'FE', internalSN AS 'N° de série', itemCode AS 'Article', itemName AS 'Description', manufSN AS 'N° série fabricant', customer AS 'Code Client', custmrName AS 'Nom Client' FROM OINS WHERE status='A'" &
+                        " AND insID NOT IN (SELECT CTR1.InsID FROM CTR1 INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE OCTR.Status='A' AND OCTR.SrvcType<>'W' AND OCTR.CntrcType='S' AND CTR1.InsID IS NOT NULL)"
+                    If oForm.TypeEx = "MG2S_FAssMESE" Then
+                        frmAssistantMiseEnService_ReqSql &= " AND customer<>" & ClientInt
+                    Else
+                        frmAssistantMiseEnService_ReqSql &= " AND customer=" & ClientInt
+                    End If
+                    If Filtre <> "" Then frmAssistantMiseEnService_ReqSql &= " AND internalSN LIKE '%" & Filtre & "%'"
+            End Select
+            CType(oForm.Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantMiseEnService_ReqSql & frmAssistantMiseEnService_ReqSql_OrderBy)
+            oForm.Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_LoadSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Pane 3, filled once a selection: the option fields of the cards to commission, which the
+    ''' card update copies back.
+    ''' </summary>
     Public Sub frmAssistantMiseEnService_LoadTab3(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            If frmAssistantMiseEnService_Tab3PreRempli Then Exit Sub
+            frmAssistantMiseEnService_Tab3PreRempli = True
+            Dim InsIDs As String = "-1"
+            For Each InsID As String In frmAssistantMiseEnService_colListeFE
+                InsIDs &= "," & CInt(InsID).ToString
+            Next
+            CType(SBOforms.Item(pFormUID).Items.Item("gDataFE").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery("SELECT itemCode AS 'Article', internalSN AS 'No Série', U_CABINE, U_ECOFLEX, U_AUTRES_OPTIONS, U_AUTRES_OPT_TXT, U_TARIF_SPECIAL, U_TARIF_SPEC_TXT, U_SANS_COND_SPEC FROM OINS WHERE insID IN (" & InsIDs & ")")
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_LoadTab3 : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' The billing fields of pane 3 (periodicity, generation day, document type, series, term)
+    ''' must be filled as CheckSaisie requires; otherwise the wizard stays on pane 3.
+    ''' </summary>
     Public Function frmAssistantMiseEnService_VerifTab3(ByVal pFormUID As String) As Boolean
-            Throw New NotImplementedException()
+        Dim Champ As String = frmAssistantMiseEnService_CheckSaisie(pFormUID)
+        Select Case Champ.Replace("(Err)", "")
+            Case "Périodicité", "Jour de génération", "Type de document", "Souche", "Term Echu"
+                If Champ.Contains("(Err)") Then
+                    SBOapp.MessageBox("Veuillez renseigner une information correcte dans le champ " & Champ.Replace("(Err)", ""))
+                Else
+                    SBOapp.MessageBox("Veuillez renseigner une information dans le champ " & Champ)
+                End If
+                SBOforms.Item(pFormUID).PaneLevel = 3
+                Return False
+        End Select
+        Return True
     End Function
+
+    ''' <summary>
+    ''' The quotation pane must hold at least one article, with the payment terms; a spot rental has
+    ''' no such pane.
+    ''' </summary>
     Public Function frmAssistantMiseEnService_VerifTab4(ByVal pFormUID As String) As Boolean
-            Throw New NotImplementedException()
+        If frmAssistantMiseEnService_NbEcran < 4 Then Return True
+        Dim mDevis As SAPbouiCOM.Matrix = SBOforms.Item(pFormUID).Items.Item("mDevis").Specific
+        For i As Integer = 1 To mDevis.RowCount
+            For Each Col As String In {"ArticleLoc", "ArticleEnt", "ArticleRac"}
+                If CType(mDevis.Columns.Item(Col).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value <> "" Then
+                    If SBOTools.GetValComboBox(pFormUID, "cCdtPay") = "" Then
+                        SBOapp.MessageBox("Veuillez renseigner une information dans le champ Conditions de paiement")
+                        SBOforms.Item(pFormUID).PaneLevel = 4
+                        Return False
+                    End If
+                    Return True
+                End If
+            Next
+        Next
+        SBOapp.MessageBox("Veuillez renseigner au moins un article dans le devis modèle")
+        SBOforms.Item(pFormUID).PaneLevel = 4
+        Return False
     End Function
+
+    ''' <summary>
+    ''' Creates the model quotation of the contract from the quotation pane, inside the open
+    ''' transaction: a site line, then for each machine the articles of its shown columns (rental,
+    ''' maintenance and, when chosen, buy-back) at their net price, with the machine's serial.
+    ''' </summary>
     Public Function frmAssistantMiseEnService_GenereDevisModele(ByVal pFormUID As String) As Boolean
-            Throw New NotImplementedException()
+        Try
+            Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            Dim mDevis As SAPbouiCOM.Matrix = SBOforms.Item(pFormUID).Items.Item("mDevis").Specific
+            oDevis.CardCode = frmAssistantMiseEnService_CardCode
+            If GetSoucheDevisModele("U_Souche") > 0 Then oDevis.Series = GetSoucheDevisModele("U_Souche")
+            oDevis.DocDate = Now
+            oDevis.DocDueDate = Now
+            If SBOTools.GetValComboBox(pFormUID, "cCommercia") <> "" Then oDevis.SalesPersonCode = CInt(SBOTools.GetValComboBox(pFormUID, "cCommercia"))
+            oDevis.ShipToCode = SBOTools.GetValComboBox(pFormUID, "cAdrLiv")
+            If SBOTools.GetValComboBox(pFormUID, "cCdtPay") <> "" Then oDevis.PaymentGroupCode = CInt(SBOTools.GetValComboBox(pFormUID, "cCdtPay"))
+            oDevis.PaymentMethod = SBOTools.GetValComboBox(pFormUID, "cModPay")
+            oDevis.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = SBOTools.GetValEditText(pFormUID, "tNom")
+            oDevis.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
+            If SBOforms.Item(pFormUID).Items.Item("cCdtPay2").Visible Then
+                oDevis.UserFields.Fields.Item("U_IXVINOR_CCLI_DST").Value = SBOTools.GetValComboBox(pFormUID, "cCdtPay2")
+                oDevis.UserFields.Fields.Item("U_IXVINOR_PCLI_DST").Value = SBOTools.GetValComboBox(pFormUID, "cModPay2")
+            End If
+            oDevis.Lines.ItemCode = "-"
+            oDevis.Lines.ItemDescription = "SITE : " & SBOTools.GetValEditText(pFormUID, "tNom")
+            For i As Integer = 1 To mDevis.RowCount
+                For Each Sorte As String In {"Loc", "Ent", "Rac"}
+                    Dim Article As String = CType(mDevis.Columns.Item("Article" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value
+                    If Article = "" OrElse Not mDevis.Columns.Item("Article" & Sorte).Visible OrElse (Sorte = "Rac" AndAlso Not CType(mDevis.Columns.Item("OptionRac").Cells.Item(i).Specific, SAPbouiCOM.CheckBox).Checked) Then Continue For
+                    Dim Prix As Double = SBOTools.SBOVal(CType(mDevis.Columns.Item("Prix" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value)
+                    oDevis.Lines.Add()
+                    oDevis.Lines.ItemCode = Article
+                    oDevis.Lines.Quantity = 1
+                    oDevis.Lines.UnitPrice = Prix - Prix * SBOTools.SBOVal(CType(mDevis.Columns.Item("Remise" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value) / 100
+                    oDevis.Lines.UserFields.Fields.Item("U_IXVINOR_SERIAL").Value = CType(mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific, SAPbouiCOM.EditText).Value
+                Next
+            Next
+            If oDevis.Add() <> 0 Then
+                SBOapp.MessageBox("Impossible de créer le devis modèle : " & SBOcomp.GetLastErrorDescription())
+                Return False
+            End If
+            frmAssistantMiseEnService_DevisModele_DocEntry = CInt(SBOcomp.GetNewObjectKey())
+            frmAssistantMiseEnService_DevisModele_DocNum = CInt(GetDocNumDevisModele(frmAssistantMiseEnService_DevisModele_DocEntry))
+            frmAssistantMiseEnService_DevisModele_PeyMethod = SBOTools.GetValComboBox(pFormUID, "cModPay")
+            Return True
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_GenereDevisModele : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+            Return False
+        End Try
     End Function
+
+    ''' <summary>
+    ''' Copies onto the contract the user data sources of the form named as one of its user
+    ''' fields.
+    ''' </summary>
     Public Sub frmAssistantMiseEnService_SetCSUserFields(ByVal pFormUID As String, ByVal pCS As SAPbobsCOM.ServiceContracts)
-            Throw New NotImplementedException()
+        Dim oSources As SAPbouiCOM.UserDataSources = SBOforms.Item(pFormUID).DataSources.UserDataSources
+        For i As Integer = 0 To pCS.UserFields.Fields.Count - 1
+            For j As Integer = 0 To oSources.Count - 1
+                If oSources.Item(j).UID = pCS.UserFields.Fields.Item(i).Name Then pCS.UserFields.Fields.Item(i).Value = oSources.Item(j).ValueEx
+            Next
+        Next
     End Sub
 End Module

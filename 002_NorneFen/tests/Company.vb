@@ -16,7 +16,7 @@ Public Class TestCompany
             For Each script As String In New String() {IO.Path.Combine(Folder, "company.sql"), IO.Path.Combine(Folder, "NorneFen.sql")}
                 If File.Exists(script) Then Run(cn, File.ReadAllText(script))
             Next
-            Run(cn, "INSERT INTO OADM (CompnyName) VALUES ('Société test'); INSERT INTO OUSR (USERID, USER_CODE, U_NAME) VALUES (1, 'manager', 'Gestionnaire');")
+            Run(cn, "INSERT INTO OADM (CompnyName) VALUES ('Société test'); INSERT INTO OUSR (USERID, INTERNAL_K, USER_CODE, U_NAME) VALUES (1, 1, 'manager', 'Gestionnaire');")
             For Each s As String In pStatements
                 Run(cn, s)
             Next

@@ -393,6 +393,9 @@ namespace SAPbobsCOM
         public int Series { get => GetInt("Series"); set => Set("Series", value); }
         public string Address2 { get => GetStr("Address2"); set => Set("Address2", value); }
         public string ShipToCode { get => GetStr("ShipToCode"); set => Set("ShipToCode", value); }
+        public int SalesPersonCode { get => GetInt("SlpCode"); set => Set("SlpCode", value); }
+        public int PaymentGroupCode { get => GetInt("GroupNum"); set => Set("GroupNum", value); }
+        public string PaymentMethod { get => GetStr("PeyMethod"); set => Set("PeyMethod", value); }
         public string NumAtCard { get => GetStr("NumAtCard"); set => Set("NumAtCard", value); }
         public string BPChannelCode { get => GetStr("BPChCode"); set => Set("BPChCode", value); }
         public string Comments { get => GetStr("Comments"); set => Set("Comments", value); }
@@ -444,6 +447,9 @@ namespace SAPbobsCOM
             double total = 0;
             foreach (var l in Lines.Filled)
             {
+                // A line without description takes its item's name.
+                if (string.IsNullOrEmpty(Convert.ToString(l.TryGetValue("Dscription", out var d) ? d : null)))
+                    l["Dscription"] = co.db.Scalar("SELECT ItemName FROM OITM WHERE ItemCode=@p0", Convert.ToString(l.TryGetValue("ItemCode", out var ic) ? ic : null));
                 double q = l.TryGetValue("Quantity", out var qv) && qv != null && !(qv is DBNull) ? Convert.ToDouble(qv) : 1;
                 double p = l.TryGetValue("Price", out var pv) && pv != null && !(pv is DBNull) ? Convert.ToDouble(pv) : 0;
                 l["Quantity"] = q; l["LineTotal"] = q * p; total += q * p;
