@@ -233,11 +233,11 @@ Module frmGenereDocs
 
         Try
 
-            ' Dates are restored only when stored. CDate reads them with the current culture.
-            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDu", "") <> "" Then SetValDataSource(pFormUID, "DateDu", Objets.Date2SQL(CDate(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDu", "")), False, False), True)
-            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateAu", "") <> "" Then SetValDataSource(pFormUID, "DateAu", Objets.Date2SQL(CDate(GetSetting("NorneFen", "GenereDocs_LastParams", "DateAu", "")), False, False), True)
-            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocDu", "") <> "" Then SetValDataSource(pFormUID, "DateDocDu", Objets.Date2SQL(CDate(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocDu", "")), False, False), True)
-            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocAu", "") <> "" Then SetValDataSource(pFormUID, "DateDocAu", Objets.Date2SQL(CDate(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocAu", "")), False, False), True)
+            ' Dates are restored only when stored. They are stored as yyyyMMdd (ValueEx).
+            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDu", "") <> "" Then SetValDataSource(pFormUID, "DateDu", Objets.Date2SQL(DStr2Date(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDu", "")), False, False), True)
+            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateAu", "") <> "" Then SetValDataSource(pFormUID, "DateAu", Objets.Date2SQL(DStr2Date(GetSetting("NorneFen", "GenereDocs_LastParams", "DateAu", "")), False, False), True)
+            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocDu", "") <> "" Then SetValDataSource(pFormUID, "DateDocDu", Objets.Date2SQL(DStr2Date(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocDu", "")), False, False), True)
+            If GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocAu", "") <> "" Then SetValDataSource(pFormUID, "DateDocAu", Objets.Date2SQL(DStr2Date(GetSetting("NorneFen", "GenereDocs_LastParams", "DateDocAu", "")), False, False), True)
 
             ' Other values are restored even when empty, so an empty stored value replaces what
             ' the form held.
@@ -1006,25 +1006,183 @@ Module frmGenereDocs
     End Function
 
 
+    ''' <summary>
+    ''' Opens the generation form with the last settings used. The menu passes False; the flag is
+    ''' not read.
+    ''' </summary>
     Public Sub GenereDocs_Load(ByVal pPrevisu As Boolean)
-            Throw New NotImplementedException()
+        Dim ParsedXml As New Xml.XmlDocument
+        Try
+            Dim pFormUID As String = "MG2S_GenDoc" & MG2S_GenDoc_Count.ToString : MG2S_GenDoc_Count += 1
+
+            ParsedXml.Load(AppPath & "frmGenDoc.srf")
+            ParsedXml.InnerXml = ParsedXml.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            ParsedXml.SelectSingleNode("/Application/forms/action/form/@uid").Value = pFormUID
+
+            FormXMLLoadSettings("NorneFen", ParsedXml, True, False, "")
+            SBOapp.LoadBatchActions(ParsedXml.InnerXml)
+
+            With SBOforms.Item(pFormUID)
+                CType(.Items.Item("cModeleCon").Specific, SAPbouiCOM.ComboBox).ValidValues.Add("(tous)", "(tous)")
+                UI.ComboBox.LoadValidValuesByXML(pFormUID, "cModeleCon", "SELECT TmpltName FROM OCTT", True)
+
+                ' The engines Genere can run; V5 is the current one.
+                For Each sMoteur As String In New String() {"V1", "V2", "V3", "V4", "V5"}
+                    CType(.Items.Item("cMoteur").Specific, SAPbouiCOM.ComboBox).ValidValues.Add(sMoteur, "Moteur " & sMoteur)
+                Next
+
+                .DataSources.UserDataSources.Item("CarNames").ValueEx = "(Toutes)"
+
+                LoadSettings(pFormUID)
+
+                If GetValDataSource(pFormUID, "cModeleCon", False) = "" Then SetValDataSource(pFormUID, "cModeleCon", "(tous)", False)
+                SetValDataSource(pFormUID, "Moteur", "V5", True)
+            End With
+
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : GenereDocs_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Routes the form's buttons, the customer pickers, the link arrows of the matrix, the resize and
+    ''' the selection of customer properties.
+    ''' </summary>
     Public Sub GenereDocs_ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
-            Throw New NotImplementedException()
+        Try
+            Select Case pEvent.EventType
+                Case SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED
+                    Select Case pEvent.ItemUID
+                        Case "bPrevisu" : Previsu_Click(pFormUID)
+                        Case "bGenerer", "bGenererS" : bGenerer_Click(pFormUID)
+                        Case "bSelCaract"
+                            FrmSelect = New MG2S_SBOClass.frmSelect(pFormUID, True, "")
+                            FrmSelect.KeyColumn = "Caractéristique No"
+                            FrmSelect.title = "Sélection de caractéristique(s)"
+                            FrmSelect.SQL_Select(True, Nothing) = "select GroupCode 'Caractéristique No',GroupName 'Nom'  from OCQG "
+                    End Select
+                Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
+                    ChooseFromList(pFormUID, pEvent)
+                Case SAPbouiCOM.BoEventTypes.et_MATRIX_LINK_PRESSED
+                    If pEvent.ItemUID = "Matrix" Then mcDevisMod_LinkPressed(pFormUID, pEvent)
+                Case SAPbouiCOM.BoEventTypes.et_FORM_RESIZE
+                    GenereDocs_FormResize(pFormUID)
+            End Select
+        Catch ex As Exception
+            SetStatusBarMessage("NorneFen : GenereDocs_ItemEvent : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Engine V5. Lists in the matrix the contract's periods from its next period start up to the
+    ''' period end (DateAu) and the document date (DateDocAu) asked, leaving out the frozen periods and
+    ''' those a document already covers; unless previewing, generates the document of each one and
+    ''' shows its result. The contract's alert is added to pMsg once its date is within the generation.
+    ''' </summary>
     Public Sub TraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
-            Throw New NotImplementedException()
+        Try
+            Dim MaMatrix As SAPbouiCOM.Matrix = CType(SBOforms.Item(pFormUID).Items.Item("Matrix").Specific, SAPbouiCOM.Matrix)
+            Dim oUDS As SAPbouiCOM.UserDataSources = SBOforms.Item(pFormUID).DataSources.UserDataSources
+            Dim DateAu As String = GetValEditText(pFormUID, "DateAu").Trim
+            Dim DateDocAu As String = GetValEditText(pFormUID, "DateDocAu").Trim
+            Dim PreEnr As Boolean = GetValCheckBox(pFormUID, "oPre")
+            Dim TableDoc As String
+            Dim DateTrf As DateTime
+            Dim Res As String
+
+            Select Case pTypeDoc.ToString
+                Case "C"
+                    TableDoc = "ORDR"
+                Case "L"
+                    TableDoc = "ODLN"
+                Case Else
+                    TableDoc = "OINV"
+            End Select
+
+            Dim DateLimite As Date = DStr2Date(IIf(DateAu <> "", DateAu, DateDocAu))
+            If pAlerteTxt <> "" AndAlso CDate(pAlerteDate) > #12/31/1899# AndAlso CDate(pAlerteDate) <= DateLimite Then
+                pMsg &= "Contrat " & pContractID.ToString & " (" & pCardName.ToString & ") : " & pAlerteTxt & " (" & pAlerteDate & ")" & vbNewLine
+            End If
+
+            ' A contract whose commissioning was cancelled is not billed.
+            If Contrat_IsMiseEnServiceAnnulée(pContractID.ToString, DateTrf) Then Exit Sub
+
+            Dim dtGels As System.Data.DataTable = Contrat_LoadGels(pContractID.ToString)
+            Dim dtDocs As System.Data.DataTable = Contrat_LoadDocs(pContractID.ToString, TableDoc, PreEnr)
+
+            Dim DateDeb As Date = Contrat_GetNextPeriodeDateDeb(pContractID.ToString, TableDoc, PreEnr)
+            If DateDeb < CDate(pStartDate) Then DateDeb = CDate(pStartDate)
+
+            ' The contract ends on its termination date when it has one, as Genere selects it.
+            Dim DateFinContrat As Date = CDate(pEndDate)
+            If CDate(pTermDate) > #1/1/1900# Then DateFinContrat = CDate(pTermDate)
+
+            Do While DateDeb <= DateFinContrat
+                If DateAu <> "" AndAlso DateDeb > DStr2Date(DateAu) Then Exit Do
+
+                Dim DateSuiv As Date = NextPeriode(DateDeb, pFrequUnite.ToString, CDbl(pFrequQte))
+                ' Without a frequency the periods do not move on.
+                If DateSuiv <= DateDeb Then Exit Do
+                Dim DateFin As Date = DateSuiv.AddDays(-1)
+                Dim DateDoc As Date = DatePiece(DateDeb, DateFin, CInt(pJourGen), pTermeEchu)
+                If DateDocAu <> "" AndAlso DateDoc > DStr2Date(DateDocAu) Then Exit Do
+
+                If Not (Contrat_IsPeriodeTotallementGelée(dtGels, DateDeb, DateFin) OrElse Contrat_IsPeriodePartiellementGelée(dtGels, DateDeb, DateFin) _
+                        OrElse Contrat_ExistsDoc(dtDocs, DateDeb, DateFin) OrElse Contrat_ExistsDocPartiel(dtDocs, DateDeb, DateFin)) Then
+
+                    Res = ""
+                    If Not pPrevisu Then Res = GenereDoc(pTb, DateDeb, PreEnr)
+
+                    oUDS.Item("mContrat").ValueEx = pContractID.ToString
+                    oUDS.Item("mClient").ValueEx = pCardCode.ToString
+                    oUDS.Item("mNomCli").ValueEx = pCardName.ToString
+                    oUDS.Item("mChantier").ValueEx = GetStr(pInstallLocation, False)
+                    oUDS.Item("mDescr").ValueEx = pDescription.ToString
+                    oUDS.Item("mTypeDoc").ValueEx = pTypeDoc.ToString
+                    oUDS.Item("mDevis").ValueEx = pNumDevis.ToString
+                    oUDS.Item("mDebPer").ValueEx = Date2SQL(DateDeb, False, False)
+                    oUDS.Item("mFinPer").ValueEx = Date2SQL(DateFin, False, False)
+                    oUDS.Item("mDateDoc").ValueEx = Date2SQL(DateDoc, False, False)
+                    oUDS.Item("mResultat").ValueEx = Res
+                    MaMatrix.AddRow()
+                End If
+
+                DateDeb = DateSuiv
+            Loop
+
+        Catch ex As Exception
+            StatusBarSetText("NorneFen : TraiteContrat : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", _
+                             5, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' The date of a period's document, as GenereDoc dates it: the generation day of the month
+    ''' that follows the start, or the period end for a term billed in arrears.
+    ''' </summary>
+    Private Function DatePiece(ByVal pDateDeb As Date, ByVal pDateFin As Date, ByVal pJourGen As Integer, ByVal pTermeEchu As Boolean) As Date
+        If pTermeEchu Then Return pDateFin
+
+        Dim JourEch As Date = pDateDeb
+        If JourEch.Day > pJourGen Then JourEch = JourEch.AddMonths(1)
+        JourEch = JourEch.AddDays(pJourGen - JourEch.Day)
+        If JourEch.Day < pJourGen Then JourEch = JourEch.AddDays(-JourEch.Day)
+        Return JourEch
+    End Function
+
+    ''' <summary>
+    ''' Engines V1 to V4 run the current engine.
+    ''' </summary>
     Public Sub TraiteContrat_V3(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
-            Throw New NotImplementedException()
+        TraiteContrat(pFormUID, pContractID, pCardCode, pCardName, pInstallLocation, pDescription, pTypeDoc, pStartDate, pEndDate, pTermDate, pFrequQte, pFrequUnite, pJourGen, pNumDevis, pTermeEchu, pPrevisu, pTb, pAlerteDate, pAlerteTxt, pMsg)
     End Sub
     Public Sub TraiteContrat_V4(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
-            Throw New NotImplementedException()
+        TraiteContrat(pFormUID, pContractID, pCardCode, pCardName, pInstallLocation, pDescription, pTypeDoc, pStartDate, pEndDate, pTermDate, pFrequQte, pFrequUnite, pJourGen, pNumDevis, pTermeEchu, pPrevisu, pTb, pAlerteDate, pAlerteTxt, pMsg)
     End Sub
     Public Sub oldTraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
-            Throw New NotImplementedException()
+        TraiteContrat(pFormUID, pContractID, pCardCode, pCardName, pInstallLocation, pDescription, pTypeDoc, pStartDate, pEndDate, pTermDate, pFrequQte, pFrequUnite, pJourGen, pNumDevis, pTermeEchu, pPrevisu, pTb, pAlerteDate, pAlerteTxt, pMsg)
     End Sub
     Public Sub oldoldTraiteContrat(ByVal pFormUID As String, ByVal pContractID As Object, ByVal pCardCode As Object, ByVal pCardName As Object, ByVal pInstallLocation As Object, ByVal pDescription As Object, ByVal pTypeDoc As Object, ByVal pStartDate As Object, ByVal pEndDate As Object, ByVal pTermDate As Object, ByVal pFrequQte As Object, ByVal pFrequUnite As Object, ByVal pJourGen As Object, ByVal pNumDevis As Object, ByVal pTermeEchu As Boolean, ByVal pPrevisu As Boolean, ByVal pTb As SAPbobsCOM.Recordset, ByVal pAlerteDate As String, ByVal pAlerteTxt As String, ByRef pMsg As String)
-            Throw New NotImplementedException()
+        TraiteContrat(pFormUID, pContractID, pCardCode, pCardName, pInstallLocation, pDescription, pTypeDoc, pStartDate, pEndDate, pTermDate, pFrequQte, pFrequUnite, pJourGen, pNumDevis, pTermeEchu, pPrevisu, pTb, pAlerteDate, pAlerteTxt, pMsg)
     End Sub
 End Module

@@ -343,7 +343,7 @@ namespace SAPbobsCOM
     public interface IDocuments
     {
         int DocEntry { get; }
-        int DocNum { get; }
+        int DocNum { get; set; }
         string CardCode { get; set; }
         string CardName { get; set; }
         DateTime DocDate { get; set; }
@@ -384,7 +384,7 @@ namespace SAPbobsCOM
         internal string LineTable => table.Substring(1) + "1";
 
         public int DocEntry => GetInt("DocEntry");
-        public int DocNum => GetInt("DocNum");
+        public int DocNum { get => GetInt("DocNum"); set => Set("DocNum", value); }
         public string CardCode { get => GetStr("CardCode"); set => Set("CardCode", value); }
         public string CardName { get => GetStr("CardName"); set => Set("CardName", value); }
         public DateTime DocDate { get => GetDate("DocDate"); set => Set("DocDate", value); }
