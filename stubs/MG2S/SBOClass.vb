@@ -202,10 +202,12 @@ Namespace MG2S_SBOClass
             Return pDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
         End Function
 
-        ''' <summary>A date read from a form: yyyyMMdd or as shown (dd/MM/yyyy).</summary>
+        ''' <summary>A date read from a form: yyyyMMdd or as shown (dd/MM/yyyy); an empty field gives
+        ''' no date (Date's zero value).</summary>
         Public Shared Function DStr2Date(ByVal pValue As Object) As Date
             If TypeOf pValue Is Date Then Return CDate(pValue)
             Dim s As String = Convert.ToString(pValue).Trim()
+            If s = "" Then Return Nothing
             Dim d As Date
             If Date.TryParseExact(s, "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d
             If Date.TryParseExact(s, New String() {"dd/MM/yyyy", "ddMMyyyy", "dd.MM.yy", "dd.MM.yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d

@@ -236,6 +236,9 @@ namespace SAPbobsCOM
                     var d = new Dictionary<string, object>();
                     if (pos < result.Rows.Count)
                         for (int i = 0; i < result.Columns.Count; i++) d[ColumnKey(i)] = result.Rows[pos][i];
+                    // Past the last row (an empty result) a field reads as its type's empty value.
+                    else
+                        for (int i = 0; i < result.Columns.Count; i++) d[ColumnKey(i)] = SqlEngine.FromDb(null, result.Types[i] ?? "");
                     return d;
                 }, Enumerable.Range(0, result.Columns.Count).Select(ColumnKey).ToList(), n => null);
             }

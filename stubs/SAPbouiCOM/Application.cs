@@ -282,14 +282,16 @@ namespace SAPbouiCOM
             return bubble || !e.BeforeAction;
         }
 
-        internal bool RaiseFormData(Form form, BoEventTypes type, string objectKey, string objectType, Action action = null)
+        /// <summary>The after event carries the record's key as the action left it (afterKey), as
+        /// an add or update gives the saved record's key.</summary>
+        internal bool RaiseFormData(Form form, BoEventTypes type, string objectKey, string objectType, Action action = null, Func<string> afterKey = null)
         {
             bool bubble = true;
             var before = new BusinessObjectInfo { FormUID = form.UniqueID, FormTypeEx = form.TypeEx, EventType = type, BeforeAction = true, ObjectKey = objectKey, Type = objectType };
             if (FormDataEvent != null && Passes(type, form.TypeEx)) FormDataEvent(ref before, ref bubble);
             if (!bubble) return false;
             action?.Invoke();
-            var after = new BusinessObjectInfo { FormUID = form.UniqueID, FormTypeEx = form.TypeEx, EventType = type, BeforeAction = false, ObjectKey = objectKey, Type = objectType };
+            var after = new BusinessObjectInfo { FormUID = form.UniqueID, FormTypeEx = form.TypeEx, EventType = type, BeforeAction = false, ObjectKey = afterKey?.Invoke() ?? objectKey, Type = objectType };
             bool b2 = true;
             if (FormDataEvent != null && Passes(type, form.TypeEx)) FormDataEvent(ref after, ref b2);
             return true;
@@ -400,6 +402,8 @@ namespace SAPbouiCOM
             Add("3591", "Fiche d'équipement client", "3584", () => SystemForms.Open(this, "60150", null));
             Add("43524", "Affichage", "", null, BoMenuType.mt_POPUP);
             Add("6913", "Champs utilisateur", "43524", () => { var m = menus["6913"]; m.Checked = !m.Checked; });
+            Add("2560", "Partenaires", "43520", null, BoMenuType.mt_POPUP);
+            Add("2561", "Données de base partenaire", "2560", () => SystemForms.Open(this, "134", null));
         }
 
         internal Form ActiveForm() => forms.LastOrDefault(f => f.Visible) ?? forms.LastOrDefault();

@@ -67,6 +67,13 @@ namespace SAPbouiCOM
         public int Width { get; set; } = 80;
     }
 
+    /// <summary>A grid column of text cells; its link arrow opens a record of LinkedObjectType.</summary>
+    public class EditTextColumn : GridColumn
+    {
+        internal EditTextColumn(Grid grid, string uid) : base(grid, uid) { }
+        public string LinkedObjectType { get; set; } = "";
+    }
+
     public class GridColumns
     {
         readonly Grid grid;
@@ -105,7 +112,7 @@ namespace SAPbouiCOM
             {
                 var t = DataTable;
                 if (t != null && (cols.Count != t.columns.Count || cols.Where((c, i) => c.UniqueID != t.columns[i].Name).Any()))
-                    cols = t.columns.Select(c => cols.FirstOrDefault(x => x.UniqueID == c.Name) ?? new GridColumn(this, c.Name)).ToList();
+                    cols = t.columns.Select(c => cols.FirstOrDefault(x => x.UniqueID == c.Name) ?? new EditTextColumn(this, c.Name)).ToList();
                 return cols;
             }
         }

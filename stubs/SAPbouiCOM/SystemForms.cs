@@ -34,6 +34,8 @@ namespace SAPbouiCOM
             if (form.Mode == BoFormMode.fm_ADD_MODE || form.Mode == BoFormMode.fm_FIND_MODE) form.ClearForNew(form.Mode);
             if (!string.IsNullOrEmpty(key)) form.LoadRecord(key);
             UserFieldsForm(app, form);
+            // Shown on the screen at its size: the client raises FORM_RESIZE once it is drawn.
+            form.Resize(0, 0);
             return form;
         }
 
@@ -183,7 +185,7 @@ namespace SAPbouiCOM
                     bool ok = app.RaiseFormData(this, adding ? BoEventTypes.et_FORM_DATA_ADD : BoEventTypes.et_FORM_DATA_UPDATE, "", objectType, () =>
                     {
                         key = ObjectWriter.Save(this, main, adding);
-                    });
+                    }, () => key == "" ? "" : ObjectKeyXml(key));
                     if (ok && key != "")
                     {
                         mode = adding ? BoFormMode.fm_ADD_MODE : BoFormMode.fm_OK_MODE;
