@@ -592,16 +592,171 @@ Module frmContratDeService
     End Sub
 
 
+    ''' <summary>
+    ''' Adds the NorneFen part of the contract form once it is loaded: the sales tab (pane 8) with
+    ''' the fields of [@IXVINOR_ContratService] and the model quotation field with its
+    ''' choose-from-list, the history tab (pane 9) with its grid, and the buttons. The items are
+    ''' added bare; CorrigePositions then places and binds them. A new contract (add mode) gets the
+    ''' defaults of ContratDeService_MenuNouveau_Click.
+    ''' </summary>
     Public Sub ContratDeService_Load(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Dim sXML As String
+
+        Try
+            sXML = "<?xml version=""1.0"" encoding=""UTF-16"" ?>" & _
+                     "<Application>" & _
+                       "<forms>" & _
+                         "<action type=""update"">" & _
+                           "<form uid=""" & pFormUID & """ >" & _
+                             "<datasources>" & _
+                               "<dbdatasources><action type=""add""><datasource tablename=""@IXVINOR_CONTRATSERVICE"" /></action></dbdatasources>" & _
+                               "<userdatasources><action type=""add""><datasource uid=""IXVINOR_TNDoc"" type=""9"" size=""11"" /></action></userdatasources>" & _
+                               "<DataTables><DataTable Uid=""IXVINOR_DTHis"" /></DataTables>" & _
+                             "</datasources>" & _
+                             "<ChooseFromListCollection><action type=""add""><ChooseFromList UniqueID=""IXVINOR_CFLDev"" ObjectType=""23"" MultiSelection=""0"" IsSystem=""0"" /></action></ChooseFromListCollection>" & _
+                             "<items>" & _
+                               "<action type=""add"">" & _
+                                 "<item uid=""IXVINOR_Vtes"" type=""99"" left=""115"" width=""100"" top=""100"" height=""19"" AffectsFormMode=""0""><specific caption=""Ventes"" pane=""8"" /></item>" & _
+                                 "<item uid=""IXVINOR_Hist"" type=""99"" left=""220"" width=""100"" top=""100"" height=""19"" AffectsFormMode=""0""><specific caption=""Historique"" pane=""9"" /></item>" & _
+                                 "<item uid=""IXVINOR_GHis"" type=""128"" left=""24"" width=""600"" top=""130"" height=""180"" from_pane=""9"" to_pane=""9""><specific DataTable=""IXVINOR_DTHis"" SelectionMode=""1"" /></item>" & _
+                                 "<item uid=""IXVINOR_Avt"" type=""4"" left=""110"" width=""90"" top=""370"" height=""19"" AffectsFormMode=""0""><specific caption=""Avenant"" /></item>" & _
+                                 "<item uid=""IXVINOR_BNDoc"" type=""4"" left=""230"" width=""100"" top=""158"" height=""19"" from_pane=""8"" to_pane=""8"" AffectsFormMode=""0""><specific caption=""Nouveau devis"" /></item>" & _
+                                 "<item uid=""IXVINOR_AjL"" type=""4"" visible=""0"" from_pane=""8"" to_pane=""8""><specific caption=""Ajouter ligne"" /></item>" & _
+                                 "<item uid=""IXVINOR_SuL"" type=""4"" visible=""0"" from_pane=""8"" to_pane=""8""><specific caption=""Supprimer ligne"" /></item>" & _
+                                 "<item uid=""IXVINOR_F01"" type=""100"" /><item uid=""IXVINOR_F01L"" type=""8"" />" & _
+                                 "<item uid=""IXVINOR_TNDoc"" type=""16"" /><item uid=""IXVINOR_FNDoc"" type=""116"" /><item uid=""IXVINOR_BSDoc"" type=""4"" />" & _
+                                 "<item uid=""IXVINOR_LFrq"" type=""8"" /><item uid=""IXVINOR_FQte"" type=""16"" />" & _
+                                 "<item uid=""IXVINOR_FUnt"" type=""113""><specific><ValidValues><action type=""add"">" & _
+                                   "<ValidValue value=""J"" description=""Jour(s)"" /><ValidValue value=""S"" description=""Semaine(s)"" /><ValidValue value=""M"" description=""Mois"" /><ValidValue value=""A"" description=""Année(s)"" />" & _
+                                 "</action></ValidValues></specific></item>" & _
+                                 "<item uid=""IXVINOR_LJG"" type=""8"" /><item uid=""IXVINOR_TJG"" type=""16"" /><item uid=""IXVINOR_LDoc"" type=""8"" />" & _
+                                 "<item uid=""IXVINOR_TDoc"" type=""113""><specific><ValidValues><action type=""add"">" & _
+                                   "<ValidValue value=""F"" description=""Facture"" /><ValidValue value=""L"" description=""Bon de livraison"" /><ValidValue value=""C"" description=""Commande"" />" & _
+                                 "</action></ValidValues></specific></item>" & _
+                                 "<item uid=""IXVINOR_LSou"" type=""8"" /><item uid=""IXVINOR_TSou"" type=""113"" />" & _
+                                 "<item uid=""IXVINOR_LAltT"" type=""8"" /><item uid=""IXVINOR_AltT"" type=""16"" /><item uid=""IXVINOR_LAltD"" type=""8"" /><item uid=""IXVINOR_AltD"" type=""16"" />" & _
+                                 "<item uid=""IXVINOR_BPrev"" type=""4"" />" & _
+                               "</action>" & _
+                             "</items>" & _
+                           "</form>" & _
+                         "</action>" & _
+                       "</forms>" & _
+                     "</Application>"
+            SBOapp.LoadBatchActions(sXML)
+            CorrigePositions(pFormUID)
+
+            If SBOforms.Item(pFormUID).Mode = SAPbouiCOM.BoFormMode.fm_ADD_MODE Then
+                ContratDeService_MenuNouveau_Click(pFormUID)
+            End If
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : ContratDeService_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Opens the document of the history row whose link was pressed, on the form of the row's
+    ''' object type (invoice, delivery or order). The client's own link is cancelled, because the
+    ''' rows of the grid are of several types.
+    ''' </summary>
     Public Sub ContratDeService_LoadDocOfHisto(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
-            Throw New NotImplementedException()
+        Dim oGrid As SAPbouiCOM.Grid
+        Dim Row As Integer
+
+        Try
+            pBubbleEvent = False
+            oGrid = SBOforms.Item(pFormUID).Items.Item("IXVINOR_GHis").Specific
+            Row = oGrid.GetDataTableRowIndex(pEvent.Row)
+            SBOapp.OpenForm(CType(oGrid.DataTable.GetValue("ObjType", Row), SAPbouiCOM.BoFormObjectEnum), "", oGrid.DataTable.GetValue("DocEntry", Row).ToString)
+        Catch ex As Exception
+            SBOTools.StatusBarSetText("NorneFen : ContratDeService_LoadDocOfHisto : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Fills the history grid with the documents generated from the contract in item "10", one
+    ''' SELECT a kind of document (U_TypeDoc F, L and C), with the periods they cover. The object
+    ''' type and the entry stay hidden: ContratDeService_LoadDocOfHisto opens the document from
+    ''' them.
+    ''' </summary>
     Public Sub GridHisto_LoadData(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Dim oGrid As SAPbouiCOM.Grid
+        Dim ContractID As String
+        Dim SQLQuery As String = ""
+
+        Try
+            oGrid = SBOforms.Item(pFormUID).Items.Item("IXVINOR_GHis").Specific
+            ContractID = IXVINOR_ClassLib.Objets.StrClean(IXVINOR_SBOClass.SBOTools.GetValEditText(pFormUID, "10"), True)
+
+            For Each TbDoc As String() In New String()() {New String() {"OINV", "13", "Facture"}, New String() {"ODLN", "15", "Bon de livraison"}, New String() {"ORDR", "17", "Commande"}}
+                If SQLQuery <> "" Then SQLQuery &= " UNION ALL "
+                SQLQuery &= "SELECT '" & TbDoc(2) & "' AS Document, DocNum, DocDate, U_MG2S_DebPer AS DebPer, U_MG2S_FinPer AS FinPer, DocTotal, " & TbDoc(1) & " AS ObjType, DocEntry" & _
+                            " FROM " & TbDoc(0) & " WHERE U_IXVINOR_ContractID='" & ContractID & "' AND CANCELED='N'"
+            Next
+            SQLQuery &= " ORDER BY DocDate, DocNum"
+            oGrid.DataTable.ExecuteQuery(SQLQuery)
+
+            oGrid.Columns.Item("DocNum").TitleObject.Caption = "N°"
+            oGrid.Columns.Item("DocDate").TitleObject.Caption = "Date"
+            oGrid.Columns.Item("DebPer").TitleObject.Caption = "Début de période"
+            oGrid.Columns.Item("FinPer").TitleObject.Caption = "Fin de période"
+            oGrid.Columns.Item("DocTotal").TitleObject.Caption = "Total"
+            ' The link arrow of the number; its object is replaced by the row's own type when pressed.
+            CType(oGrid.Columns.Item("DocNum"), SAPbouiCOM.EditTextColumn).LinkedObjectType = "13"
+            oGrid.Columns.Item("ObjType").Visible = False
+            oGrid.Columns.Item("DocEntry").Visible = False
+            For i As Integer = 0 To oGrid.Columns.Count - 1
+                oGrid.Columns.Item(i).Editable = False
+            Next
+        Catch ex As Exception
+            SBOTools.StatusBarSetText("NorneFen : GridHisto_LoadData : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the periods the contract's documents will cover, from its start date to its end date
+    ''' (or its termination date when earlier), cut with the periodicity on the form as
+    ''' frmGenereDocs.NextPeriode steps it. The last period stops at the end of the contract.
+    ''' </summary>
     Public Sub IXVINOR_BPrev_Click(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Dim SBOForm As SAPbouiCOM.Form
+        Dim DTContrat As SAPbouiCOM.DBDataSource
+        Dim DTSource As SAPbouiCOM.DBDataSource
+        Dim DateDeb, DateFin, DateRes, DebPer, FinPer As Date
+        Dim FrequQte As Double
+        Dim FrequUnite As String
+        Dim Liste As String = ""
+        Dim i As Integer = 0
+
+        Try
+            SBOForm = SBOforms.Item(pFormUID)
+            DTContrat = SBOForm.DataSources.DBDataSources.Item("OCTR")
+            DTSource = SBOForm.DataSources.DBDataSources.Item("@IXVINOR_CONTRATSERVICE")
+
+            DateDeb = SBOTools.DStr2Date(DTContrat.GetValue("StartDate", DTContrat.Offset))
+            DateFin = SBOTools.DStr2Date(DTContrat.GetValue("EndDate", DTContrat.Offset))
+            DateRes = SBOTools.DStr2Date(DTContrat.GetValue("TermDate", DTContrat.Offset))
+            If DateRes <> Nothing AndAlso DateRes < DateFin Then DateFin = DateRes
+            FrequQte = IXVINOR_ClassLib.Objets.xVal(DTSource.GetValue("U_FrequQte", DTSource.Offset))
+            FrequUnite = DTSource.GetValue("U_FrequUnite", DTSource.Offset).Trim
+
+            ' Without both dates or with no quantity there is nothing to cut (and no end to the loop).
+            If DateDeb = Nothing OrElse DateFin = Nothing OrElse FrequQte <= 0 Then
+                SBOapp.MessageBox("Renseignez les dates de début et de fin du contrat et sa périodicité pour prévisualiser les périodes.")
+                Exit Sub
+            End If
+
+            DebPer = DateDeb
+            While DebPer <= DateFin
+                FinPer = frmGenereDocs.NextPeriode(DebPer, FrequUnite, FrequQte).AddDays(-1)
+                If FinPer > DateFin Then FinPer = DateFin
+                i += 1
+                Liste &= vbCrLf & "Période " & i.ToString & " : du " & Format(DebPer, "dd/MM/yyyy") & " au " & Format(FinPer, "dd/MM/yyyy")
+                DebPer = FinPer.AddDays(1)
+            End While
+
+            SBOapp.MessageBox("Périodes du contrat :" & Liste)
+        Catch ex As Exception
+            SBOTools.StatusBarSetText("NorneFen : IXVINOR_BPrev_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        End Try
     End Sub
 End Module

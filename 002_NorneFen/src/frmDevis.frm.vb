@@ -113,10 +113,10 @@ Public Class frmDevis
             Dim xmlDoc As New System.Xml.XmlDocument
             xmlDoc.InnerXml = BusinessObjectInfo.ObjectKey
 
-            ' Only an add event from this quotation form (type 149), on this window and this
+            ' Only the save (update) of this quotation form (type 149), on this window and this
             ' DocEntry, marks it updated; DocEntry is compared as text with the key in the event's
             ' XML.
-            If BusinessObjectInfo.FormTypeEx = "149" AndAlso BusinessObjectInfo.FormUID = FormUID AndAlso xmlDoc.SelectSingleNode("//DocumentParams//DocEntry").InnerText = DocEntry AndAlso BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD Then
+            If BusinessObjectInfo.FormTypeEx = "149" AndAlso BusinessObjectInfo.FormUID = FormUID AndAlso xmlDoc.SelectSingleNode("//DocumentParams//DocEntry").InnerText = DocEntry AndAlso BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE Then
                 _Updated = True
             End If
         Catch ex As Exception
