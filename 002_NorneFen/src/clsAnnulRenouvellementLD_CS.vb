@@ -86,6 +86,18 @@ Friend Class clsAnnulRenouvellementLD_CS
         SupprimeCScréés(FuncName)
         RestaureFEetCS(FuncName)
 
+        ' The contract that carried on gets its former model quotation back.
+        If DevisModeleOfUpdatedCtr IsNot Nothing Then
+            Dim oExtension As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_ContratService")
+            If oExtension.GetByKey(UpdatedContractID) Then
+                oExtension.UserFields.Fields.Item("U_NumDevis").Value = DevisModeleOfUpdatedCtr
+                If oExtension.Update() <> 0 Then
+                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                    Throw New ExceptionAnnulation("Impossible de rétablir le devis modèle du contrat " + UpdatedContractID + " : " + SBOcomp.GetLastErrorDescription, False)
+                End If
+            End If
+        End If
+
         ' Nothing or "NULL" is stored as an empty tracking value, and the renewal link is cleared.
         If AncienSuiviRen Is Nothing OrElse AncienSuiviRen.ToUpper = "NULL" Then AncienSuiviRen = ""
         Rs1.DoQuery("UPDATE OCTR SET U_IXVINOR_CTRREN='', U_IXVINOR_SUIVIREN='" & Objets.StrClean(AncienSuiviRen, False) & "' WHERE ContractID=" & CInt(BaseContractID).ToString())

@@ -475,73 +475,18 @@ Partial Module frmAssistantMiseEnService
     ''' </summary>
     Public Function frmAssistantMiseEnService_VerifTab4(ByVal pFormUID As String) As Boolean
         If frmAssistantMiseEnService_NbEcran < 4 Then Return True
-        Dim mDevis As SAPbouiCOM.Matrix = SBOforms.Item(pFormUID).Items.Item("mDevis").Specific
-        For i As Integer = 1 To mDevis.RowCount
-            For Each Col As String In {"ArticleLoc", "ArticleEnt", "ArticleRac"}
-                If CType(mDevis.Columns.Item(Col).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value <> "" Then
-                    If SBOTools.GetValComboBox(pFormUID, "cCdtPay") = "" Then
-                        SBOapp.MessageBox("Veuillez renseigner une information dans le champ Conditions de paiement")
-                        SBOforms.Item(pFormUID).PaneLevel = 4
-                        Return False
-                    End If
-                    Return True
-                End If
-            Next
-        Next
-        SBOapp.MessageBox("Veuillez renseigner au moins un article dans le devis modèle")
-        SBOforms.Item(pFormUID).PaneLevel = 4
-        Return False
+        Return VerifDevisAssistant(pFormUID, 4)
     End Function
 
     ''' <summary>
-    ''' Creates the model quotation of the contract from the quotation pane, inside the open
-    ''' transaction: a site line, then for each machine the articles of its shown columns (rental,
-    ''' maintenance and, when chosen, buy-back) at their net price, with the machine's serial.
+    ''' Creates the model quotation of the contract from the quotation pane, with the intragroup
+    ''' terms when they are shown.
     ''' </summary>
     Public Function frmAssistantMiseEnService_GenereDevisModele(ByVal pFormUID As String) As Boolean
-        Try
-            Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
-            Dim mDevis As SAPbouiCOM.Matrix = SBOforms.Item(pFormUID).Items.Item("mDevis").Specific
-            oDevis.CardCode = frmAssistantMiseEnService_CardCode
-            If GetSoucheDevisModele("U_Souche") > 0 Then oDevis.Series = GetSoucheDevisModele("U_Souche")
-            oDevis.DocDate = Now
-            oDevis.DocDueDate = Now
-            If SBOTools.GetValComboBox(pFormUID, "cCommercia") <> "" Then oDevis.SalesPersonCode = CInt(SBOTools.GetValComboBox(pFormUID, "cCommercia"))
-            oDevis.ShipToCode = SBOTools.GetValComboBox(pFormUID, "cAdrLiv")
-            If SBOTools.GetValComboBox(pFormUID, "cCdtPay") <> "" Then oDevis.PaymentGroupCode = CInt(SBOTools.GetValComboBox(pFormUID, "cCdtPay"))
-            oDevis.PaymentMethod = SBOTools.GetValComboBox(pFormUID, "cModPay")
-            oDevis.UserFields.Fields.Item("U_IXVINOR_Chantier").Value = SBOTools.GetValEditText(pFormUID, "tNom")
-            oDevis.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
-            If SBOforms.Item(pFormUID).Items.Item("cCdtPay2").Visible Then
-                oDevis.UserFields.Fields.Item("U_IXVINOR_CCLI_DST").Value = SBOTools.GetValComboBox(pFormUID, "cCdtPay2")
-                oDevis.UserFields.Fields.Item("U_IXVINOR_PCLI_DST").Value = SBOTools.GetValComboBox(pFormUID, "cModPay2")
-            End If
-            oDevis.Lines.ItemCode = "-"
-            oDevis.Lines.ItemDescription = "SITE : " & SBOTools.GetValEditText(pFormUID, "tNom")
-            For i As Integer = 1 To mDevis.RowCount
-                For Each Sorte As String In {"Loc", "Ent", "Rac"}
-                    Dim Article As String = CType(mDevis.Columns.Item("Article" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value
-                    If Article = "" OrElse Not mDevis.Columns.Item("Article" & Sorte).Visible OrElse (Sorte = "Rac" AndAlso Not CType(mDevis.Columns.Item("OptionRac").Cells.Item(i).Specific, SAPbouiCOM.CheckBox).Checked) Then Continue For
-                    Dim Prix As Double = SBOTools.SBOVal(CType(mDevis.Columns.Item("Prix" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value)
-                    oDevis.Lines.Add()
-                    oDevis.Lines.ItemCode = Article
-                    oDevis.Lines.Quantity = 1
-                    oDevis.Lines.UnitPrice = Prix - Prix * SBOTools.SBOVal(CType(mDevis.Columns.Item("Remise" & Sorte).Cells.Item(i).Specific, SAPbouiCOM.EditText).Value) / 100
-                    oDevis.Lines.UserFields.Fields.Item("U_IXVINOR_SERIAL").Value = CType(mDevis.Columns.Item("NumSerie").Cells.Item(i).Specific, SAPbouiCOM.EditText).Value
-                Next
-            Next
-            If oDevis.Add() <> 0 Then
-                SBOapp.MessageBox("Impossible de créer le devis modèle : " & SBOcomp.GetLastErrorDescription())
-                Return False
-            End If
-            frmAssistantMiseEnService_DevisModele_DocEntry = CInt(SBOcomp.GetNewObjectKey())
-            frmAssistantMiseEnService_DevisModele_DocNum = CInt(GetDocNumDevisModele(frmAssistantMiseEnService_DevisModele_DocEntry))
-            frmAssistantMiseEnService_DevisModele_PeyMethod = SBOTools.GetValComboBox(pFormUID, "cModPay")
-            Return True
-        Catch ex As Exception
-            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_GenereDevisModele : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
-            Return False
-        End Try
+        If Not GenereDevisModeleAssistant(pFormUID, frmAssistantMiseEnService_CardCode, SBOforms.Item(pFormUID).Items.Item("cCdtPay2").Visible, Nothing, frmAssistantMiseEnService_DevisModele_DocEntry) Then Return False
+        frmAssistantMiseEnService_DevisModele_DocNum = CInt(GetDocNumDevisModele(frmAssistantMiseEnService_DevisModele_DocEntry))
+        frmAssistantMiseEnService_DevisModele_PeyMethod = SBOTools.GetValComboBox(pFormUID, "cModPay")
+        Return True
     End Function
 
     ''' <summary>

@@ -83,7 +83,7 @@ Partial Module frmAssistantRenouvellement
 
             Try
                 ' A failed selection is ignored, and the combo keeps whatever it held before.
-                oCmbMarche.SelectExclusive(SBOTools.GetSelect("Select U_MARCHE from OQUT where DocNum = '" & Objets.StrClean(NumDevis, False) & "'"), SAPbouiCOM.BoSearchKey.psk_Index)
+                oCmbMarche.SelectExclusive(SBOTools.GetSelect("Select U_MARCHE from OQUT where DocNum = '" & Objets.StrClean(NumDevis, False) & "'"), SAPbouiCOM.BoSearchKey.psk_ByValue)
             Catch ex As Exception
                 ' valeur non mise à jour!
             End Try
@@ -96,7 +96,7 @@ Partial Module frmAssistantRenouvellement
             End If
             If oRecordSet.EoF = False Then
                 Try
-                    oCmbCommerc.Select(oRecordSet.Fields.Item("SlpCode").Value.ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    oCmbCommerc.Select(oRecordSet.Fields.Item("SlpCode").Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Catch ex As Exception
                     ' valeur non mise à jour!
                 End Try
@@ -122,7 +122,7 @@ Partial Module frmAssistantRenouvellement
                 iPriceList = Objets.GetStr(oRecordSet.Fields.Item(1).Value, False)
                 SBOTools.SetValEditText(pFormUID, "tNumAtCard", oRecordSet.Fields.Item(2).Value, False)
                 Try
-                    oCmbAdrLiv.Select(oRecordSet.Fields.Item(0).Value.ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    oCmbAdrLiv.Select(oRecordSet.Fields.Item(0).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Catch ex As Exception
                     ' valeur non mise à jour!
                 End Try
@@ -145,7 +145,7 @@ Partial Module frmAssistantRenouvellement
             ' default applies only when the customer field is empty or null.
             If oRecordSet.EoF = False Then
                 Try
-                    oCmbModPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    oCmbModPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Catch ex As Exception
                     ' valeur non mise à jour!
                 End Try
@@ -166,7 +166,7 @@ Partial Module frmAssistantRenouvellement
             ' Same rule as the payment method: a non-empty customer value wins over U_DfCdtPay.
             If oRecordSet.EoF = False Then
                 Try
-                    oCmbCdtPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_Index)
+                    oCmbCdtPay.Select(oRecordSet.Fields.Item(1).Value.ToString, SAPbouiCOM.BoSearchKey.psk_ByValue)
                 Catch ex As Exception
                     ' valeur non mise à jour!
                 End Try

@@ -204,25 +204,220 @@ Partial Module frmAssistantRenouvellement
     End Sub
 
 
+    ''' <summary>
+    ''' Pane 1: the contracts that can be renewed, as CFL_CTR offers them (long-term rentals not yet
+    ''' renewed: ended ones, or running ones for engaged equipment), sorted by the column pressed.
+    ''' </summary>
     Public Sub frmAssistantRenouvellement_LoadTab1(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim ReqSql As String = "SELECT ContractID AS 'Contrat', CstmrCode AS 'Code Client', CstmrName AS 'Nom Client', CntrcTmplt AS 'Modèle', StartDate AS 'Du', EndDate AS 'Au' FROM OCTR" &
+                " WHERE U_TypeLoc='L' AND CntrcType='S' AND ISNULL(U_IXVINOR_CTRREN,'')=''" & IIf(SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND", " AND Status='A'", " AND Status<>'A'")
+            If pOrderBy IsNot Nothing Then ReqSql &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelCTR").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(ReqSql)
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_LoadTab1 : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Pane 2: what the contract is renewed from, for the renewed contract's customer, by
+    ''' cTypeSelec: delivery notes not yet commissioned (L), the customer's other running contracts
+    ''' (C) or equipment cards on no running contract (E); restricted by tFiltre unless pReload and
+    ''' sorted as the last title press asked.
+    ''' </summary>
     Public Sub frmAssistantRenouvellement_LoadTab2(ByVal pFormUID As String, ByVal pReload As Boolean)
-            Throw New NotImplementedException()
+        Try
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
+            Dim oCombo As SAPbouiCOM.ComboBox = oForm.Items.Item("cTypeSelec").Specific
+            If oCombo.Selected Is Nothing Then Exit Sub
+            If pReload Then SBOTools.SetValDataSource(pFormUID, "Filtre", "", True)
+            Dim Filtre As String = MG2S_ClassLib.Objets.StrClean(SBOTools.GetValDataSource(pFormUID, "Filtre", True).Trim, False)
+            Dim NumContrat As String = CInt(Val(SBOTools.GetValDataSource(pFormUID, "NumContrat", True))).ToString
+            Dim Client As String = "(SELECT CstmrCode FROM OCTR WHERE ContractID=" & NumContrat & ")"
+            Select Case oCombo.Selected.Value
+                Case "L"
+                    lNomFiltre.Caption = "N° BL"
+                    frmAssistantRenouvellement_ReqSql = "SELECT DocEntry AS 'Clé', DocNum AS 'N° BL', DocDate AS 'Date', CardCode AS 'Code Client', CardName AS 'Nom Client' FROM ODLN WHERE CANCELED='N' AND ISNULL(U_IXVINOR_MES,'')<>'O' AND CardCode=" & Client
+                    If Filtre <> "" Then frmAssistantRenouvellement_ReqSql &= " AND CAST(DocNum AS VARCHAR(20)) LIKE '%" & Filtre & "%'"
+                Case "C"
+                    lNomFiltre.Caption = "N° de contrat"
+                    frmAssistantRenouvellement_ReqSql = "SELECT ContractID AS 'Clé', ContractID AS 'Contrat', CstmrCode AS 'Code Client', CstmrName AS 'Nom Client', CntrcTmplt AS 'Modèle', StartDate AS 'Du', EndDate AS 'Au' FROM OCTR" &
+                        " WHERE Status='A' AND CntrcType='S' AND U_TypeLoc='L' AND ContractID<>" & NumContrat & " AND CstmrCode=" & Client
+                    If Filtre <> "" Then frmAssistantRenouvellement_ReqSql &= " AND CAST(ContractID AS VARCHAR(20)) LIKE '%" & Filtre & "%'"
+                Case Else
+                    lNomFiltre.Caption = "N° de série"
+                    frmAssistantRenouvellement_ReqSql = "SELECT insID AS 'FE', internalSN AS 'N° de série', itemCode AS 'Article', itemName AS 'Description', manufSN AS 'N° série fabricant', customer AS 'Code Client', custmrName AS 'Nom Client' FROM OINS WHERE status='A' AND customer=" & Client &
+                        " AND insID NOT IN (SELECT CTR1.InsID FROM CTR1 INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE OCTR.Status='A' AND OCTR.SrvcType<>'W' AND OCTR.CntrcType='S' AND CTR1.InsID IS NOT NULL)"
+                    If Filtre <> "" Then frmAssistantRenouvellement_ReqSql &= " AND internalSN LIKE '%" & Filtre & "%'"
+            End Select
+            CType(oForm.Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(frmAssistantRenouvellement_ReqSql & frmAssistantRenouvellement_ReqSql_OrderBy)
+            oForm.Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_LoadTab2 : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Pane 3 of a renewal of engaged equipment: each new card selected, with the old card it
+    ''' replaces to be typed in "Ancien équipement".
+    ''' </summary>
     Public Sub frmAssistantRenouvellement_LoadTab3(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim InsIDs As String = "-1"
+            For Each InsID As String In frmAssistantRenouvellement_colListeFE
+                InsIDs &= "," & CInt(InsID).ToString
+            Next
+            SBOforms.Item(pFormUID).PaneLevel = 3
+            Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelFE").Specific
+            oGrid.DataTable.ExecuteQuery("SELECT insID AS 'FE', '' AS 'Ancien équipement', internalSN AS 'Numéro de Série', itemCode AS 'Ref. Article' FROM OINS WHERE insID IN (" & InsIDs & ")")
+            For i As Integer = 0 To oGrid.Columns.Count - 1
+                oGrid.Columns.Item(i).Editable = (oGrid.Columns.Item(i).UniqueID = "Ancien équipement")
+            Next
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_LoadTab3 : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
     Public Function frmAssistantRenouvellement_VerifTab5(ByVal pFormUID As String) As Boolean
-            Throw New NotImplementedException()
+        Return VerifDevisAssistant(pFormUID, 5)
     End Function
+
+    ''' <summary>
+    ''' Renewal of engaged equipment from a running contract of the customer: the new cards take
+    ''' the place of the old ones, the chosen contract gets the renewal's end date and model
+    ''' quotation, and the renewed contract is terminated.
+    ''' </summary>
     Public Sub frmAssistantRenouvellement_ValidationCS(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Dim oForm As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
+        Dim GridSel As SAPbouiCOM.Grid = oForm.Items.Item("gSelection").Specific
+        Dim GridFE As SAPbouiCOM.Grid = oForm.Items.Item("gSelFE").Specific
+        Dim clsAnnul As New clsAnnulRenouvellementLD_CS With {.IsDealRenew = (oForm.TypeEx = "MG2S_FAssREND")}
+        Dim WChoice As New IXVINOR_Waiter.clsWaiter
+        Dim NumContrat As String = SBOTools.GetValDataSource(pFormUID, "NumContrat", True)
+
+        If frmAssistantRenouvellement_Key Is Nothing Then
+            SBOapp.MessageBox("Une erreur est survenue, veuillez relancer l'assistant")
+            Exit Sub
+        End If
+        Dim retChk As String = frmAssistantRenouvellement_CheckSaisie(pFormUID)
+        If retChk <> String.Empty Then
+            If retChk.Contains("(Err)") Then
+                SBOapp.MessageBox("Veuillez renseigner une information correcte dans le champ " & retChk.Replace("(Err)", ""))
+            Else
+                SBOapp.MessageBox("Veuillez renseigner une information dans le champ " & retChk)
+            End If
+            Exit Sub
+        End If
+
+        Try
+            WChoice.Show("Traitement en cours..." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
+            SBOTools.StartTransaction("")
+            If Not frmAssistantRenouvellement_GenereDevisModele(pFormUID) Then Throw New Exception("Echec de la génération du devis modèle")
+            Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
+            oDevis.GetByKey(frmAssistantRenouvellement_DevisModele_DocEntry)
+            clsAnnul.DevisModele = frmAssistantRenouvellement_DevisModele_DocEntry.ToString
+            clsAnnul.Chantier = oDevis.UserFields.Fields.Item("U_IXVINOR_Chantier").Value
+            Dim Agence As String = IIf(oDevis.ShipToCode = "", Nothing, oDevis.ShipToCode)
+
+            For i As Integer = 0 To GridFE.Rows.Count - 1
+                If Not ModifFEetGarantie(pFormUID, CInt(GridFE.DataTable.GetValue(0, i)), Agence, clsAnnul, CInt(GridFE.DataTable.GetValue("Ancien équipement", i))) Then
+                    Throw New Exception(SBOTools.LastErrorString & " (source=" & SBOTools.LastErrorSource & ")")
+                End If
+            Next
+
+            ' The chosen contract carries on with the renewal's end, remarks and description.
+            clsAnnul.BaseContractID = NumContrat
+            clsAnnul.AncienSuiviRen = frmAssistantRenouvellement_AncienSuiviRen
+            clsAnnul.UpdatedContractID = GridSel.DataTable.GetValue(0, GridSel.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString
+            Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            oContract.GetByKey(CInt(clsAnnul.UpdatedContractID))
+            clsAnnul.SaveInfoCS(oContract)
+            oContract.Remarks = "Renouvellement du contrat n°" & NumContrat & vbCr & SBOTools.GetValDataSource(pFormUID, "Remarques", True)
+            oContract.EndDate = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN"))
+            oContract.UserFields.Fields.Item("U_IXVINOR_FININIT").Value = oContract.EndDate
+            oContract.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = oContract.EndDate
+            If clsAnnul.IsDealRenew Then
+                Dim DureeTotale As Integer = SBOTools.GetSelect("Select isnull(U_DureeTotale, 0) FROM [@MG2S_DEALFE] where Code = '" & MG2S_ClassLib.Objets.StrClean(oForm.DataSources.UserDataSources.Item("TypeEng").ValueEx, False) & "'")
+                Dim Duree As Integer = CInt(oForm.DataSources.UserDataSources.Item("Duree").Value)
+                Dim DureeFact As Integer = CInt(MG2S_ClassLib.Objets.xVal(oForm.DataSources.UserDataSources.Item("DureeFact").Value))
+                If DureeFact + Duree > DureeTotale Then
+                    oContract.Description = "Location full service " & Duree.ToString & " mois dont " & (DureeTotale - DureeFact).ToString & " mois fermes (Renouvellement)"
+                Else
+                    oContract.Description = "Location full service " & Duree.ToString & " mois fermes (Renouvellement)"
+                End If
+            End If
+            For i As Integer = 0 To oContract.Lines.Count - 1
+                oContract.Lines.SetCurrentLine(i)
+                If oContract.Lines.EndDate > oContract.EndDate Then oContract.Lines.EndDate = oContract.EndDate
+            Next
+            If oContract.Update() <> 0 Then Throw New Exception("Impossible de modifier le contrat " & clsAnnul.UpdatedContractID & " : " & SBOcomp.GetLastErrorDescription)
+
+            ' Its model quotation becomes the renewal's; the undo gives it back the former one.
+            Dim oExtension As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_ContratService")
+            If oExtension.GetByKey(clsAnnul.UpdatedContractID) Then
+                clsAnnul.DevisModeleOfUpdatedCtr = oExtension.UserFields.Fields.Item("U_NumDevis").Value.ToString
+                oExtension.UserFields.Fields.Item("U_NumDevis").Value = frmAssistantRenouvellement_DevisModele_DocNum.ToString
+                If oExtension.Update() <> 0 Then Throw New Exception(SBOcomp.GetLastErrorDescription)
+            End If
+
+            Dim oAncien As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            oAncien.GetByKey(CInt(NumContrat))
+            oAncien.UserFields.Fields.Item("U_IXVINOR_CTRREN").Value = CInt(clsAnnul.UpdatedContractID)
+            If oAncien.Update() <> 0 Then Throw New Exception("Impossible de modifier le contrat " & NumContrat & " : " & SBOcomp.GetLastErrorDescription)
+            If clsAnnul.IsDealRenew AndAlso Not frmAssistantRenouvellement_CloseOldContrat_ISS_DEAL(pFormUID, clsAnnul.UpdatedContractID, clsAnnul) Then Throw New Exception("Rupture du contrat " & NumContrat & " impossible")
+
+            For i As Integer = 0 To GridFE.Rows.Count - 1
+                frmAssistantRenouvellement_AjouteEvt("IXVINOR_NORNEFEN_EVTFE", CInt(GridFE.DataTable.GetValue(0, i)), clsAnnul.UpdatedContractID, "")
+                clsAnnul.AddLastEvtFE()
+            Next
+            frmAssistantRenouvellement_AjouteEvt("IXVINOR_NORNEFEN_EVTCS", -1, clsAnnul.UpdatedContractID, NumContrat)
+            clsAnnul.AddLastEvtCS()
+
+            frmAssistantRenouvellement_NumOp = clsAnnul.Save()
+            UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
+            SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+            UpdateDevisModeleContractID(CInt(clsAnnul.UpdatedContractID))
+            WChoice.Close()
+            SBOapp.MessageBox("Renouvellement effectuée.")
+            oForm.Close()
+        Catch ex As Exception
+            If SBOTools.InTransaction Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_ValidationCS : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
+            WChoice.Close()
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Records a renewal event (nature 11) of a card (pInsID) or, with -1, of a contract, on the
+    ''' contract it now belongs to; pLibelle1 names the renewed contract.
+    ''' </summary>
+    Private Sub frmAssistantRenouvellement_AjouteEvt(ByVal pTable As String, ByVal pInsID As Integer, ByVal pContractID As String, ByVal pLibelle1 As String)
+        Dim oEvt As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item(pTable)
+        oEvt.Code = CStr(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INTEGER)),-1)+1 FROM [@" & pTable & "]")))
+        oEvt.Name = oEvt.Code
+        If pInsID >= 0 Then oEvt.UserFields.Fields.Item("U_insID").Value = pInsID
+        oEvt.UserFields.Fields.Item("U_CardCode").Value = frmAssistantRenouvellement_CardCode
+        oEvt.UserFields.Fields.Item("U_ContractID").Value = CInt(pContractID)
+        oEvt.UserFields.Fields.Item("U_Date").Value = Date.Today
+        oEvt.UserFields.Fields.Item("U_Heure").Value = CInt(Format(Date.Now, "HHmm"))
+        oEvt.UserFields.Fields.Item("U_Nature").Value = 11
+        oEvt.UserFields.Fields.Item("U_Libelle1").Value = pLibelle1
+        oEvt.UserFields.Fields.Item("U_User").Value = SBOcomp.UserName
+        oEvt.UserFields.Fields.Item("U_Computer").Value = My.Computer.Name
+        If oEvt.Add() <> 0 Then Throw New Exception(SBOcomp.GetLastErrorDescription)
+    End Sub
+
     Public Function frmAssistantRenouvellement_GenereDevisModele(ByVal pFormUID As String) As Boolean
-            Throw New NotImplementedException()
+        If Not GenereDevisModeleAssistant(pFormUID, frmAssistantRenouvellement_CardCode, False, SBOTools.GetValEditText(pFormUID, "tNumAtCard"), frmAssistantRenouvellement_DevisModele_DocEntry) Then Return False
+        frmAssistantRenouvellement_DevisModele_DocNum = CInt(GetDocNumDevisModele(frmAssistantRenouvellement_DevisModele_DocEntry))
+        Return True
     End Function
+
+    ''' <summary>
+    ''' Shows the periods the new contract's documents will cover, with the periodicity of the form.
+    ''' </summary>
     Public Sub frmAssistantRenouvellement_bPrevisu_Click(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        frmGenereDocs.AffichePeriodes(SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateDeb")), SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "tDateFIN")),
+                                      SBOTools.GetValComboBox(pFormUID, "cFrequUnit"), Val(SBOTools.GetValEditText(pFormUID, "tFrequQte")))
     End Sub
 End Module

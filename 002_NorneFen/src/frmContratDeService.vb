@@ -714,47 +714,23 @@ Module frmContratDeService
 
     ''' <summary>
     ''' Lists the periods the contract's documents will cover, from its start date to its end date
-    ''' (or its termination date when earlier), cut with the periodicity on the form as
-    ''' frmGenereDocs.NextPeriode steps it. The last period stops at the end of the contract.
+    ''' (or its termination date when earlier), cut with the periodicity on the form.
     ''' </summary>
     Public Sub IXVINOR_BPrev_Click(ByVal pFormUID As String)
         Dim SBOForm As SAPbouiCOM.Form
         Dim DTContrat As SAPbouiCOM.DBDataSource
         Dim DTSource As SAPbouiCOM.DBDataSource
-        Dim DateDeb, DateFin, DateRes, DebPer, FinPer As Date
-        Dim FrequQte As Double
-        Dim FrequUnite As String
-        Dim Liste As String = ""
-        Dim i As Integer = 0
+        Dim DateFin, DateRes As Date
 
         Try
             SBOForm = SBOforms.Item(pFormUID)
             DTContrat = SBOForm.DataSources.DBDataSources.Item("OCTR")
             DTSource = SBOForm.DataSources.DBDataSources.Item("@IXVINOR_CONTRATSERVICE")
 
-            DateDeb = SBOTools.DStr2Date(DTContrat.GetValue("StartDate", DTContrat.Offset))
             DateFin = SBOTools.DStr2Date(DTContrat.GetValue("EndDate", DTContrat.Offset))
             DateRes = SBOTools.DStr2Date(DTContrat.GetValue("TermDate", DTContrat.Offset))
             If DateRes <> Nothing AndAlso DateRes < DateFin Then DateFin = DateRes
-            FrequQte = IXVINOR_ClassLib.Objets.xVal(DTSource.GetValue("U_FrequQte", DTSource.Offset))
-            FrequUnite = DTSource.GetValue("U_FrequUnite", DTSource.Offset).Trim
-
-            ' Without both dates or with no quantity there is nothing to cut (and no end to the loop).
-            If DateDeb = Nothing OrElse DateFin = Nothing OrElse FrequQte <= 0 Then
-                SBOapp.MessageBox("Renseignez les dates de début et de fin du contrat et sa périodicité pour prévisualiser les périodes.")
-                Exit Sub
-            End If
-
-            DebPer = DateDeb
-            While DebPer <= DateFin
-                FinPer = frmGenereDocs.NextPeriode(DebPer, FrequUnite, FrequQte).AddDays(-1)
-                If FinPer > DateFin Then FinPer = DateFin
-                i += 1
-                Liste &= vbCrLf & "Période " & i.ToString & " : du " & Format(DebPer, "dd/MM/yyyy") & " au " & Format(FinPer, "dd/MM/yyyy")
-                DebPer = FinPer.AddDays(1)
-            End While
-
-            SBOapp.MessageBox("Périodes du contrat :" & Liste)
+            frmGenereDocs.AffichePeriodes(SBOTools.DStr2Date(DTContrat.GetValue("StartDate", DTContrat.Offset)), DateFin, DTSource.GetValue("U_FrequUnite", DTSource.Offset).Trim, IXVINOR_ClassLib.Objets.xVal(DTSource.GetValue("U_FrequQte", DTSource.Offset)))
         Catch ex As Exception
             SBOTools.StatusBarSetText("NorneFen : IXVINOR_BPrev_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
         End Try

@@ -543,6 +543,33 @@ Module frmGenereDocs
     End Function
 
     ''' <summary>
+    ''' Shows the periods a contract's documents will cover, from pDateDeb to pDateFin cut with the
+    ''' periodicity as NextPeriode steps it; the last period stops at pDateFin.
+    ''' </summary>
+    Public Sub AffichePeriodes(ByVal pDateDeb As Date, ByVal pDateFin As Date, ByVal pFrequUnite As String, ByVal pFrequQte As Double)
+        Dim DebPer, FinPer As Date
+        Dim Liste As String = ""
+        Dim i As Integer = 0
+
+        ' Without both dates or with no quantity there is nothing to cut (and no end to the loop).
+        If pDateDeb = Nothing OrElse pDateFin = Nothing OrElse pFrequQte <= 0 Then
+            SBOapp.MessageBox("Renseignez les dates de début et de fin du contrat et sa périodicité pour prévisualiser les périodes.")
+            Exit Sub
+        End If
+
+        DebPer = pDateDeb
+        While DebPer <= pDateFin
+            FinPer = NextPeriode(DebPer, pFrequUnite, pFrequQte).AddDays(-1)
+            If FinPer > pDateFin Then FinPer = pDateFin
+            i += 1
+            Liste &= vbCrLf & "Période " & i.ToString & " : du " & Format(DebPer, "dd/MM/yyyy") & " au " & Format(FinPer, "dd/MM/yyyy")
+            DebPer = FinPer.AddDays(1)
+        End While
+
+        SBOapp.MessageBox("Périodes du contrat :" & Liste)
+    End Sub
+
+    ''' <summary>
     ''' Each uncancelled nature-3 event opens a freeze, and the earliest uncancelled nature-4 event
     ''' on or after it closes that freeze. Two starts before one end share the same end.
     ''' </summary>

@@ -35,7 +35,7 @@ namespace SAPbobsCOM
 
         internal bool LoadRow(object key)
         {
-            var r = co.db.Select("SELECT * FROM [" + table + "] WHERE " + keyColumn + "=@p0", key);
+            var r = co.db.SelectRaw("SELECT * FROM [" + table + "] WHERE " + keyColumn + "=@p0", key);
             loaded = r.Rows.Count > 0;
             row = NewRow();
             if (!loaded) { co.SetError(-2028, "Aucune donnée correspondante trouvée (" + table + " " + key + ")"); return false; }
@@ -114,7 +114,7 @@ namespace SAPbobsCOM
 
         internal void Load(string keyColumn, object key, string orderColumn)
         {
-            var r = owner.co.db.Select("SELECT * FROM [" + table + "] WHERE " + keyColumn + "=@p0 ORDER BY " + orderColumn, key);
+            var r = owner.co.db.SelectRaw("SELECT * FROM [" + table + "] WHERE " + keyColumn + "=@p0 ORDER BY " + orderColumn, key);
             rows = new List<Dictionary<string, object>>();
             foreach (var rr in r.Rows)
             {

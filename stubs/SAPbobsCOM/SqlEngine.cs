@@ -106,6 +106,17 @@ namespace SAPbobsCOM
             }
         }
 
+        /// <summary>A SELECT whose values stay as stored, nulls as null: an object's row keeps the
+        /// nulls it read, so that saving it again writes them back unchanged.</summary>
+        public QueryResult SelectRaw(string sql, params object[] args)
+        {
+            using (var cmd = Command(sql))
+            {
+                for (int i = 0; i < args.Length; i++) cmd.Parameters.AddWithValue("@p" + i, ToDb(args[i]));
+                return Read(cmd, true);
+            }
+        }
+
         public object Scalar(string sql, params object[] args)
         {
             var r = Select(sql, args);
@@ -149,7 +160,7 @@ namespace SAPbobsCOM
             catch (FormatException) { return rd.GetString(i); }
         }
 
-        QueryResult Read(SqliteCommand cmd)
+        QueryResult Read(SqliteCommand cmd, bool raw = false)
         {
             var r = new QueryResult();
             using (var rd = cmd.ExecuteReader())
@@ -164,7 +175,8 @@ namespace SAPbobsCOM
                 while (rd.Read())
                 {
                     var row = new object[rd.FieldCount];
-                    for (int i = 0; i < rd.FieldCount; i++) row[i] = FromDb(Raw(rd, i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
+                    for (int i = 0; i < rd.FieldCount; i++)
+                        row[i] = raw ? (Raw(rd, i) is DBNull ? null : Raw(rd, i)) : FromDb(Raw(rd, i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
                     r.Rows.Add(row);
                 }
             }

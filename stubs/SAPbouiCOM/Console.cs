@@ -148,7 +148,7 @@ namespace SAPbouiCOM
             if (item.specific is Grid g)
             {
                 string col = w[3]; int row = int.Parse(w[4]); string value = rest(5);
-                g.DataTable.SetValue(col, row, value);
+                g.DataTable.SetValue(int.TryParse(col, out var index) ? (object)index : col, row, value);
                 RaiseItem(f, BoEventTypes.et_VALIDATE, itemUID, col, row);
                 return;
             }
