@@ -307,7 +307,7 @@
         Dim DocEntryNewDevis As String
         Dim DocEntryReopenedDevis As String
 
-        If Me.TypeOperation = enTypeOperation.TransfertLD_CS Then
+        If Me.TypeOperation = enTypeOperation.TransfertCE_CS Then
             If InfosDevis IsNot Nothing Then
                 'Le nouveau contrat créer à été supprimé, il faut fermé le nouveau devis créé lors du transfert 
                 rs_InsIds.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" + NCID.ToString)

@@ -1,20 +1,13 @@
-Imports MG2S_SBOClass
-
 ''' <summary>
-''' Undo record of the transfer of a card under warranty.
+''' Undo record of the transfer of a card under warranty: the undo of a card's transfer, then the
+''' contract that was moved to the new start date gets its former dates back.
 ''' </summary>
 <Serializable()>
-Public Class clsAnnulTransfertCG_FE
-    Inherits clsAnnulation
+Friend Class clsAnnulTransfertCG_FE
+    Inherits clsAnnulTransfertLD_FE
     Implements Runtime.Serialization.ISerializable
 
-    Public IdFE As Integer
-    Public AncienContractId As String
-    Public NewContractId As String
-    Public Client As String
-    Public ancienneDate As Date
-    Public AncienDevis As String
-    Public InfosDevis As Hashtable
+    Public AncienneDate As Date
 
     Public Sub New()
         TypeOperation = enTypeOperation.TransfertCG_FE
@@ -22,18 +15,38 @@ Public Class clsAnnulTransfertCG_FE
 
     Public Sub New(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
+        Try
+            AncienneDate = info.GetDateTime("AncienneDate")
+        Catch ex As Exception
+            AncienneDate = Nothing
+        End Try
     End Sub
 
-    Public Overrides Sub GetObjectData(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext) Implements Runtime.Serialization.ISerializable.GetObjectData
+    Public Overrides Sub GetObjectData(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
         MyBase.GetObjectData(info, context)
+        info.AddValue("AncienneDate", AncienneDate)
     End Sub
-
-    Public Overrides Function ToString() As String
-        Throw New NotImplementedException()
-    End Function
 
     Public Overrides Sub DoAnnulation()
-        Throw New NotImplementedException()
+        MyBase.DoAnnulation()
+        ' Only a contract that held this card alone was moved to the new start date; a shared one
+        ' was copied, and the copy is gone with the base undo.
+        If NewContractId Is Nothing AndAlso AncienneDate <> Nothing Then
+            Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            If oContract.GetByKey(CInt(AncienContractId)) Then
+                Dim nDuree As Integer = DateDiff(DateInterval.Day, oContract.StartDate, oContract.EndDate)
+                oContract.StartDate = AncienneDate
+                oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
+                For i As Integer = 0 To oContract.Lines.Count - 1
+                    oContract.Lines.SetCurrentLine(i)
+                    oContract.Lines.StartDate = oContract.StartDate
+                    oContract.Lines.EndDate = oContract.EndDate
+                Next
+                If oContract.Update <> 0 Then
+                    Throw New ExceptionAnnulation("AnnulTransfertCG_FE : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(AncienneDate, "dd/MM/yyyy") & " ; Fin : " & Format(AncienneDate.AddDays(nDuree), "dd/MM/yyyy") & ")", True)
+                End If
+            End If
+        End If
     End Sub
 
 End Class

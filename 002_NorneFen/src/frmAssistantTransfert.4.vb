@@ -581,7 +581,7 @@ Partial Module frmAssistantTransfert
                         CGTransfertObject.AncienDevis = OldQuoteNo
                         Dim oldMarche As String = SBOTools.GetSelect("Select U_Marche from OQUT where DocEntry = '" + oldDocEntryDevis.ToString() + "'")
 
-                        RecSetDevisModele.DoQuery("select Address2, U_IXVINOR_Chantier,CardCode,DocDate, U_MARCHE from OQUT where DocEntry=" & oldDocEntryDevis.ToString)
+                        RecSetDevisModele.DoQuery("select Address2, U_IXVINOR_Chantier,CardCode,ShipToCode, U_DEP_LIV, U_MARCHE from OQUT where DocEntry=" & oldDocEntryDevis.ToString)
                         Dim dictInfosDevis As New Hashtable()
                         If FE.EoF = False Then
                             dictInfosDevis.Add("Address2", RecSetDevisModele.Fields.Item(0).Value.ToString)

@@ -39,7 +39,7 @@ Partial Module frmAssistantTransfert
                     ' the empty Catch also leaves the current choice.
                     If strAgence <> "" Then
                         Try
-                            cAgence.Select(strAgence, SAPbouiCOM.BoSearchKey.psk_Index)
+                            cAgence.Select(strAgence, SAPbouiCOM.BoSearchKey.psk_ByValue)
                         Catch
                         End Try
                     End If
@@ -50,7 +50,7 @@ Partial Module frmAssistantTransfert
                     If strMarche <> "" Then
                         Try
                             ocbMarche = CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox)
-                            ocbMarche.Select(strMarche, SAPbouiCOM.BoSearchKey.psk_Index)
+                            ocbMarche.Select(strMarche, SAPbouiCOM.BoSearchKey.psk_ByValue)
                         Catch
                         End Try
                     End If
@@ -123,7 +123,7 @@ Partial Module frmAssistantTransfert
 
                             If strAgence <> "" Then
                                 Try
-                                    cAgence.Select(strAgence, SAPbouiCOM.BoSearchKey.psk_Index)
+                                    cAgence.Select(strAgence, SAPbouiCOM.BoSearchKey.psk_ByValue)
                                 Catch
                                 End Try
                             End If
@@ -134,7 +134,7 @@ Partial Module frmAssistantTransfert
                             If strMarche <> "" Then
                                 Try
                                     ocbMarche = CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox)
-                                    ocbMarche.Select(strMarche, SAPbouiCOM.BoSearchKey.psk_Index)
+                                    ocbMarche.Select(strMarche, SAPbouiCOM.BoSearchKey.psk_ByValue)
                                 Catch
                                 End Try
                             End If

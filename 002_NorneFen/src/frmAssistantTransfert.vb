@@ -334,13 +334,99 @@ Partial Module frmAssistantTransfert
     End Sub
 
 
+    ''' <summary>
+    ''' Opens the transfer wizard for a contract type: long-term rental (MG2S_FAssTRF), warranty
+    ''' (MG2S_FAssTRFW, which also asks for the new start date) or maintenance (MG2S_FAssTRFE, by
+    ''' contract only), and lists what can be transferred.
+    ''' </summary>
     Public Sub frmAssistantTransfert_Load(ByVal pTypeContrat As enTypeContrat)
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsTRC" & MG2S_FAssMES_Count.ToString
+            MG2S_FAssMES_Count += 1
+            oXmlDoc.Load(AppPath & "frmAssTRF.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            Select Case pTypeContrat
+                Case enTypeContrat.Garantie
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssTRFW"
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Transfert de matériel sous garantie"
+                Case enTypeContrat.Entretien
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssTRFE"
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Transfert de contrat d'entretien"
+            End Select
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True)
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(strNewUniqueId)
+            Dim oCombo As SAPbouiCOM.ComboBox = oForm.Items.Item("cTypeSelec").Specific
+            If pTypeContrat <> enTypeContrat.Entretien Then oCombo.ValidValues.Add("E", "Fiche équipement")
+            oCombo.ValidValues.Add("C", "Contrat")
+            SBOTools.UI.ComboBox.LoadValidValuesByInLine(oForm.Items.Item("cMarche").Specific, "Select Code, Name from [@MARCHE] union SELECT '' , 'Aucun' ", False)
+            SBOTools.SetValDataSource(strNewUniqueId, "DateTRF", SBOTools.Date2Str(Now))
+            oForm.Items.Item("lDateDeb").Visible = (pTypeContrat = enTypeContrat.Garantie)
+            oForm.Items.Item("tDateDeb").Visible = (pTypeContrat = enTypeContrat.Garantie)
+            oForm.PaneLevel = 1
+            oForm.Items.Item("bPrecedent").Enabled = False
+            oForm.Items.Item("bSuivant").Enabled = False
+            oForm.Items.Item("bCreerCh").Enabled = False
+            ' Choosing the kind of selection lists it.
+            oCombo.Select(IIf(pTypeContrat = enTypeContrat.Entretien, "C", "E"), SAPbouiCOM.BoSearchKey.psk_ByValue)
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantTransfert_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the equipment cards (cTypeSelec E) or the contracts that the wizard's contract type can
+    ''' transfer, sorted on the pressed column.
+    ''' </summary>
     Public Sub frmAssistantTransfert_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim oForm As SAPbouiCOM.Form = SBOforms.Item(pFormUID)
+            Dim Qry As String
+            If SBOTools.GetValComboBox(pFormUID, "cTypeSelec") = "E" Then
+                Qry = IIf(oForm.TypeEx = "MG2S_FAssTRFW", frmAssistantTransfert_ReqSqlFE_Garantie, frmAssistantTransfert_ReqSqlFE)
+            Else
+                Select Case oForm.TypeEx
+                    Case "MG2S_FAssTRFW"
+                        Qry = frmAssistantTransfert_ReqSqlCS_Garantie
+                    Case "MG2S_FAssTRFE"
+                        Qry = frmAssistantTransfert_ReqSqlCS_Entretien
+                    Case Else
+                        Qry = frmAssistantTransfert_ReqSqlCS
+                End Select
+            End If
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(oForm.Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            oForm.Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantTransfert_RefreshList : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' The cards that go with the selection, all selected: the chosen card, or the chosen
+    ''' contract's cards, of which the user may leave some on a split contract.
+    ''' </summary>
     Public Sub frmAssistantTransfert_LoadFE(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim gSelection As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
+            Dim gSelFE As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelFe").Specific
+            Dim Key As Integer = CInt(gSelection.DataTable.GetValue(0, gSelection.GetDataTableRowIndex(gSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+            Dim Qry As String = "SELECT OINS.insID AS 'FE', OINS.internalSN AS 'Numero de serie', OINS.itemCode AS 'Code Article', OINS.itemName AS 'Description article' FROM OINS"
+            If SBOTools.GetValComboBox(pFormUID, "cTypeSelec") = "E" Then
+                Qry &= " WHERE OINS.insID=" & Key.ToString
+            Else
+                Qry &= " INNER JOIN CTR1 ON CTR1.InsID=OINS.insID WHERE CTR1.ContractID=" & Key.ToString & " ORDER BY CTR1.Line"
+            End If
+            gSelFE.DataTable.ExecuteQuery(Qry)
+            gSelFE.Rows.SelectedRows.Clear()
+            For i As Integer = 0 To gSelFE.Rows.Count - 1
+                gSelFE.Rows.SelectedRows.Add(i)
+            Next
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantTransfert_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
+        End Try
     End Sub
 End Module

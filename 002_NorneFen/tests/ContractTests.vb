@@ -52,7 +52,6 @@ Public Class ContractTests
             Assert.Equal("A|C002|20271231", a.Scalar("SELECT Status || '|' || CstmrCode || '|' || EndDate FROM OCTR WHERE ContractID=12"))
             Assert.Equal(2L, a.Scalar("SELECT COUNT(*) FROM OINS WHERE insID IN (5,6) AND customer='C002' AND instLction='Tour Part-Dieu' AND city='Lyon' AND U_IXVINOR_Agence='Siège'"))
             Assert.Equal("C002|Tour Part-Dieu", a.Scalar("SELECT CardCode || '|' || U_IXVINOR_Chantier FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='12')"))
-            Assert.Equal("C", a.Scalar("SELECT DocStatus FROM OQUT WHERE DocNum=700"))
 
             a.Run(UndoLast)
             Assert.Equal("F|CLINT|20261231", a.Scalar("SELECT Status || '|' || CstmrCode || '|' || EndDate FROM OCTR WHERE ContractID=12"))

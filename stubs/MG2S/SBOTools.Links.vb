@@ -26,10 +26,10 @@ Namespace MG2S_SBOClass
 
         ''' <summary>Detaches a contract from its equipment cards: its lines are kept aside (by
         ''' contract number) and it becomes an item-group contract on oItemGroupsDeLink, so that
-        ''' its cards can be changed.</summary>
+        ''' its cards can be changed. A contract already detached stays as it is.</summary>
         Public Shared Function UnLinkServiceContract(ByVal pContractID As Object) As Boolean
             Dim key As String = CStr(pContractID)
-            If colBackupLinkServiceContract.Contains(key) Then Return Failed("Le contrat " & key & " est déjà délinké")
+            If colBackupLinkServiceContract.Contains(key) Then Return True
             Dim cs As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
             If Not cs.GetByKey(CInt(pContractID)) Then Return Failed("Contrat " & key & " introuvable : " & oCompany.GetLastErrorDescription())
             Dim backup As New structBackupLinkServiceContract With {.ContractID = cs.ContractID, .ContractType = cs.ContractType, .ContractLines = New List(Of structBackupLinkServiceContract_Line)}
@@ -107,12 +107,31 @@ Namespace MG2S_SBOClass
             Return True
         End Function
 
+        ''' <summary>Gives a contract the header of another: customer, contact, dates, status, types,
+        ''' template, owner, description, remarks and the user fields that hold a value; no lines.</summary>
         Public Shared Sub CopyInfosOfCS(ByVal pSource As SAPbobsCOM.ServiceContracts, ByVal pTarget As SAPbobsCOM.ServiceContracts)
-            Throw New NotImplementedException()
+            pTarget.CustomerCode = pSource.CustomerCode
+            pTarget.ContactCode = pSource.ContactCode
+            pTarget.StartDate = pSource.StartDate
+            pTarget.EndDate = pSource.EndDate
+            pTarget.Status = pSource.Status
+            pTarget.ContractType = pSource.ContractType
+            pTarget.ServiceType = pSource.ServiceType
+            pTarget.ContractTemplate = pSource.ContractTemplate
+            pTarget.Owner = pSource.Owner
+            pTarget.Description = pSource.Description
+            pTarget.Remarks = pSource.Remarks
+            For i As Integer = 0 To pSource.UserFields.Fields.Count - 1
+                Dim v As Object = pSource.UserFields.Fields.Item(i).Value
+                If Not (TypeOf v Is String AndAlso CStr(v) = "") AndAlso Not (IsNumeric(v) AndAlso CDbl(v) = 0) Then pTarget.UserFields.Fields.Item(i).Value = v
+            Next
         End Sub
 
-        Public Function CopyServiceContracts(ByVal pSource As SAPbobsCOM.ServiceContracts) As SAPbobsCOM.ServiceContracts
-            Throw New NotImplementedException()
+        ''' <summary>A new, unsaved contract with the header of another (CopyInfosOfCS).</summary>
+        Public Shared Function CopyServiceContracts(ByVal pSource As SAPbobsCOM.ServiceContracts) As SAPbobsCOM.ServiceContracts
+            Dim copy As SAPbobsCOM.ServiceContracts = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+            CopyInfosOfCS(pSource, copy)
+            Return copy
         End Function
 
         ''' <summary>An open copy (in pSeries) of a closed model quotation, or the quotation itself
@@ -132,14 +151,22 @@ Namespace MG2S_SBOClass
         End Function
 
         ''' <summary>Gives a model quotation another customer, ship-to address and user field values:
-        ''' in place while it is open and keeps its customer, else in a copy (in pSeries), the old
-        ''' one then closed when pCloseOld. pDuplicate asks for the copy in any case. Returns the
-        ''' DocEntry of the quotation that holds the new values, "" on failure.</summary>
-        Public Shared Function QuotationSuperUpdate_ByDocEntry(ByVal pDocEntry As Object, ByVal pCardCode As Object, ByVal pUpdateCard As Boolean, ByVal pUpdateShipTo As Boolean, ByVal pShipToCode As Object, ByVal pUDFName As String, ByVal pUDFValue As Object, ByVal pSeries As Integer, ByVal pCloseOld As Boolean, ByVal pDuplicate As Boolean, ByVal pUDFName2 As String, ByVal pUDFValue2 As Object) As String
+        ''' in place while it is open and keeps its customer, else in a copy (in pSeries) that keeps
+        ''' the user fields when pCopyUserFields; the caller closes the one it replaces. pDuplicate
+        ''' asks for the copy in any case. Returns the DocEntry of the quotation that holds the new
+        ''' values, "" on failure.</summary>
+        Public Shared Function QuotationSuperUpdate_ByDocEntry(ByVal pDocEntry As Object, ByVal pCardCode As Object, ByVal pUpdateCard As Boolean, ByVal pUpdateShipTo As Boolean, ByVal pShipToCode As Object, ByVal pUDFName As String, ByVal pUDFValue As Object, ByVal pSeries As Integer, ByVal pCopyUserFields As Boolean, ByVal pDuplicate As Boolean, ByVal pUDFName2 As String, ByVal pUDFValue2 As Object) As String
             Dim q As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
             If Not q.GetByKey(CInt(pDocEntry)) Then Return FailedText("Devis " & CStr(pDocEntry) & " introuvable")
             Dim target As SAPbobsCOM.Documents = q
-            If pDuplicate OrElse q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Close OrElse (pUpdateCard AndAlso CStr(pCardCode) <> q.CardCode) Then target = CopyOf(q, pSeries)
+            If pDuplicate OrElse q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Close OrElse (pUpdateCard AndAlso CStr(pCardCode) <> q.CardCode) Then
+                target = CopyOf(q, pSeries)
+                If Not pCopyUserFields Then
+                    For i As Integer = 0 To target.UserFields.Fields.Count - 1
+                        target.UserFields.Fields.Item(i).SetNullValue()
+                    Next
+                End If
+            End If
             If pUpdateCard Then target.CardCode = CStr(pCardCode)
             If pUpdateShipTo Then target.ShipToCode = CStr(pShipToCode)
             If pUDFName <> "" Then target.UserFields.Fields.Item(pUDFName).Value = pUDFValue
@@ -149,9 +176,7 @@ Namespace MG2S_SBOClass
                 Return CStr(pDocEntry)
             End If
             If target.Add() <> 0 Then Return FailedText("Duplication du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
-            Dim newEntry As String = oCompany.GetNewObjectKey()
-            If pCloseOld AndAlso q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Open AndAlso q.Close() <> 0 Then Return FailedText("Clôture du devis " & CStr(pDocEntry) & " : " & oCompany.GetLastErrorDescription())
-            Return newEntry
+            Return oCompany.GetNewObjectKey()
         End Function
 
         ' A new quotation holding the header, user fields and lines of another.
