@@ -321,3 +321,9 @@ INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('P
 ALTER TABLE [PCH1] ADD COLUMN [U_IXVINOR_SERIAL] NVARCHAR(36) COLLATE NOCASE;
 INSERT INTO CUFD (TableID, FieldID, AliasID, Descr, TypeID, EditSize) VALUES ('PCH1', 0, 'IXVINOR_SERIAL', 'IXVINOR_SERIAL', 'A', 36);
 
+
+-- Requêtes enregistrées des listes (menus "Liste des matériels demandés en restitution" et
+-- "Demandes de locations ponctuelles en attente"), catégorie MG2S_NorneFen
+INSERT INTO OQCN (CatName) SELECT 'MG2S_NorneFen' WHERE NOT EXISTS (SELECT 1 FROM OQCN WHERE CatName='MG2S_NorneFen');
+INSERT INTO OUQR (QCategory, QName, QString) SELECT CategoryId, 'Liste_DemandeRestitutions', 'SELECT OINS.insID AS ''FE'', OINS.itemCode AS ''Article'', OINS.itemName AS ''Description'', OINS.internalSN AS ''N° de série'', OINS.customer AS ''Code client'', OINS.custmrName AS ''Nom client'', OINS.instLction AS ''Lieu d''''installation'', (SELECT MAX(CTR1.ContractID) FROM CTR1 INNER JOIN OCTR ON OCTR.ContractID=CTR1.ContractID WHERE CTR1.InsID=OINS.insID AND OCTR.SrvcType=''R'' AND OCTR.Status=''A'') AS ''Contrat'', OINS.U_MG2S_RestDate AS ''Restitution prévue'', OINS.U_MG2S_RestInfos AS ''Informations'' FROM OINS WHERE OINS.U_IXVINOR_DmdRestitu=''Y'' ORDER BY OINS.U_MG2S_RestDate, OINS.insID' FROM OQCN WHERE CatName='MG2S_NorneFen';
+INSERT INTO OUQR (QCategory, QName, QString) SELECT CategoryId, 'Liste_DemandeLP_EnAttente', 'SELECT OCTR.ContractID AS ''Demande'', OCTR.CstmrCode AS ''Code client'', OCTR.CstmrName AS ''Nom client'', REPLACE(OCTR.Remarks1, ''Chantier : '', '''') AS ''Chantier'', OCTR.CntrcTmplt AS ''Modèle de contrat'', OCTR.StartDate AS ''Début'', OCTR.EndDate AS ''Fin'', OCTR.U_MG2S_DMDMAT AS ''Matériel demandé'', OCTR.U_MG2S_DMDREM AS ''Remarques'' FROM OCTR WHERE OCTR.Status=''D'' AND (OCTR.U_TypeLoc=''C'' OR OCTR.U_TypeLoc=''P'') ORDER BY OCTR.StartDate, OCTR.ContractID' FROM OQCN WHERE CatName='MG2S_NorneFen';

@@ -1,7 +1,9 @@
-Imports MG2S_SBOClass
+Imports SAPbobsCOM
+Imports MG2S_SBOClass.SBOTools
 
 ''' <summary>
-''' Undo record of a return request.
+''' Undo record of a return request: the request fields of the recorded cards (ColFE) are cleared
+''' and the request's events cancelled.
 ''' </summary>
 <Serializable()>
 Public Class clsAnnulDemandeRestitution
@@ -21,11 +23,34 @@ Public Class clsAnnulDemandeRestitution
     End Sub
 
     Public Overrides Function ToString() As String
-        Throw New NotImplementedException()
+        Dim Texte As String = "Demande de restitution n°" & NumOperation & " : fiche(s) d'équipement "
+        For Each InsID As String In ColFE
+            Texte &= InsID & ", "
+        Next
+        Return Texte.Substring(0, Texte.Length - 2)
     End Function
 
     Public Overrides Sub DoAnnulation()
-        Throw New NotImplementedException()
+        Dim oFE As CustomerEquipmentCards = SBOcomp.GetBusinessObject(BoObjectTypes.oCustomerEquipmentCards)
+        Try
+            AddLog("Annulation Demande de restitution : Début", 3)
+            StartTransaction("")
+            For Each InsID As String In ColFE
+                If Not oFE.GetByKey(CInt(InsID)) Then Throw New ExceptionAnnulation("Annulation Demande de restitution : Impossible d'accéder à l'équipement n°" & InsID, False)
+                oFE.UserFields.Fields.Item("U_IXVINOR_DmdRestitu").Value = "N"
+                oFE.UserFields.Fields.Item("U_MG2S_RestDate").SetNullValue()
+                oFE.UserFields.Fields.Item("U_MG2S_RestInfos").Value = ""
+                If oFE.Update() <> 0 Then Throw New ExceptionAnnulation("Annulation Demande de restitution : Impossible de modifier l'équipement n°" & InsID & " : " & SBOcomp.GetLastErrorDescription, False)
+            Next
+            EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+            RemovePJ()
+            MarkAsUndone()
+            AddLog("Annulation Demande de restitution : Fin", 4)
+        Catch ex As Exception
+            If InTransaction Then EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+            If TypeOf ex Is ExceptionAnnulation Then Throw
+            Throw New ExceptionAnnulation(ex.Message, False)
+        End Try
     End Sub
 
 End Class

@@ -329,7 +329,7 @@ Module frmAssistantDemandeLocPonc
                         ' The columns are read by position below (0 = remark, 1 = customer, 2 =
                         ' template, 3 = start, 4 = end, 5 = name). Reordering this select list
                         ' changes what each field receives.
-                        rs.DoQuery("Select Remarks2, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName, U_MG2S_DMDMAT, U_MG2S_DMDREM from OCTR where ContractID='" & MG2S_ClassLib.Objets.StrClean(CFLEvent.SelectedObjects.GetValue(0, 0).ToString) & "'")
+                        rs.DoQuery("Select Remarks1, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName, U_MG2S_DMDMAT, U_MG2S_DMDREM from OCTR where ContractID='" & MG2S_ClassLib.Objets.StrClean(CFLEvent.SelectedObjects.GetValue(0, 0).ToString) & "'")
                         If Not rs.EoF Then
                             SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(matrixItem.DataBind.Alias).Value = CFLEvent.SelectedObjects.GetValue(0, 0).ToString
                             Dim remarque As String = rs.Fields.Item(0).Value.ToString

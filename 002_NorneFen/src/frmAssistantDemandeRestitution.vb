@@ -625,13 +625,86 @@ Partial Module frmAssistantDemandeRestitution
     End Function
 
 
+    ''' <summary>
+    ''' Opens the wizard on its first pane, listing the equipment cards ("E") of the long-term
+    ''' rental contracts; cTypeSelec switches to the contracts themselves.
+    ''' </summary>
     Public Sub frmAssistantDemandeRestitution_Load(ByVal pTypeContrat As enTypeContrat)
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsRES" & IXVINOR_FAssREST_Count.ToString
+            IXVINOR_FAssREST_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssRES.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                Dim mTypeSelec As SAPbouiCOM.ComboBox = .Items.Item("cTypeSelec").Specific
+                mTypeSelec.ValidValues.Add("E", "Fiche Equipement")
+                mTypeSelec.ValidValues.Add("C", "Contrat de location")
+                .DataSources.UserDataSources.Item("TypeSelec").Value = "E"
+                .DataSources.UserDataSources.Item("RestDate").Value = Format(Now, "ddMMyyyy")
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+            frmAssistantDemandeRestitution_RefreshList(strNewUniqueId)
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDemandeRestitution_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the cards or the contracts by cTypeSelec, those holding the serial typed in numserie,
+    ''' sorted on the pressed column. The selection is lost, so Next is disabled.
+    ''' </summary>
     Public Sub frmAssistantDemandeRestitution_RefreshList(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Filtre As String = Objets.StrClean(SBOTools.GetValEditText(pFormUID, "numserie").Trim, False)
+            Dim Qry As String
+            If SBOTools.GetValComboBox(pFormUID, "cTypeSelec") = "E" Then
+                Qry = frmAssistantDemandeRestitution_ReqSqlFE
+                If Filtre <> "" Then Qry &= " AND OINS.internalSN LIKE '%" & Filtre & "%'"
+            Else
+                Qry = frmAssistantDemandeRestitution_ReqSqlCS
+                If Filtre <> "" Then Qry &= " AND OCTR.ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & Filtre & "%')"
+            End If
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+            SBOforms.Item(pFormUID).Items.Item("tInfos").Visible = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDemandeRestitution_RefreshList : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Fills gSelFe with the cards of the selected row: the card itself ("E"), or the cards of the
+    ''' contract not yet flagged for return. All are selected: the request is total unless rows
+    ''' are taken out on pane 2.
+    ''' </summary>
     Public Sub frmAssistantDemandeRestitution_LoadFE(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim mgSelection As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
+            Dim mgSelFE As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelFe").Specific
+            Dim Cle As Integer = CInt(mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(mgSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+            Dim Qry As String = "SELECT OINS.insID as 'FE', OINS.itemCode as 'Code Article', OINS.itemName as 'Description article', " &
+                "OINS.internalSN as 'Numero de serie', OINS.manufSN as 'Num. série fabric.' FROM OINS "
+            If SBOTools.GetValComboBox(pFormUID, "cTypeSelec") = "E" Then
+                Qry &= "WHERE OINS.insID=" & Cle.ToString
+            Else
+                Qry &= "INNER JOIN CTR1 ON CTR1.InsID=OINS.insID WHERE CTR1.ContractID=" & Cle.ToString & " AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y' ORDER BY CTR1.Line"
+            End If
+            mgSelFE.DataTable.ExecuteQuery(Qry)
+            mgSelFE.Rows.SelectedRows.Clear()
+            For i As Integer = 0 To mgSelFE.Rows.Count - 1
+                mgSelFE.Rows.SelectedRows.Add(i)
+            Next
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDemandeRestitution_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

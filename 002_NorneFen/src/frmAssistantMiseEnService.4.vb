@@ -195,9 +195,9 @@ Partial Module frmAssistantMiseEnService
 
         'Lecture de la demande
         lRecordSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        ' Field indexes used below follow this column order: 0 Remarks2, 1 cstmrCode, 2
+        ' Field indexes used below follow this column order: 0 Remarks1, 1 cstmrCode, 2
         ' CntrcTmplt, 3 StartDate, 4 EndDate, 5 cstmrName.
-        lRecordSet.DoQuery("Select Remarks2, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName  from OCTR where ContractID='" & MG2S_ClassLib.Objets.StrClean(MG2S_SBOClass.SBOTools.GetValDataSource(pFormUID, "NumDemande")) & "'")
+        lRecordSet.DoQuery("Select Remarks1, cstmrCode, CntrcTmplt, StartDate, EndDate,cstmrName  from OCTR where ContractID='" & MG2S_ClassLib.Objets.StrClean(MG2S_SBOClass.SBOTools.GetValDataSource(pFormUID, "NumDemande")) & "'")
         If Not lRecordSet.EoF Then
             'Récupération du numéro de demande
             sText = lRecordSet.Fields.Item(0).Value.ToString()
