@@ -706,6 +706,7 @@ Module frmAssistantEchange
                 ' This card is loaded only after unlinking, so the undo snapshot taken next
                 ' reflects the unlinked state.
                 aCustomerEquipmentCards_Source.GetByKey(InsID_FERemplacee)
+                aCustomerEquipmentCards_Remplacant.GetByKey(InsID_FERemplacante)
 
                 ' LOG : FE RData
                 aAnnul.SaveInfoFE(InsID_FERemplacee, aCustomerEquipmentCards_Source)
@@ -1283,10 +1284,57 @@ Module frmAssistantEchange
 
 #End Region
 
+    ''' <summary>
+    ''' Opens the exchange wizard: the internal customer of the settings receives the replaced
+    ''' units, the internal agencies fill cAgenceInt, and both grids list their units.
+    ''' </summary>
     Public Sub frmAssistantEchange_Load()
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsECH" & MG2S_FAssECH_Count.ToString
+            MG2S_FAssECH_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssECH.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
+            frmAssistantEchange_ClientInt = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString
+
+            With SBOforms.Item(strNewUniqueId)
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateAndTime.Now, "ddMMyyyy")
+                loadAgence(strNewUniqueId, "cAgenceInt")
+                frmAssistantEchange_RefreshgSel(strNewUniqueId, 1)
+                frmAssistantEchange_RefreshgSel(strNewUniqueId, 2)
+                ' One pane only: bSuivant ends the wizard.
+                CType(.Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantEchange_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the units of grid pGrille again (1: unit to replace, 2: replacement), those whose
+    ''' serial holds the grid's filter, sorted on the grid's column and direction.
+    ''' </summary>
     Public Sub frmAssistantEchange_RefreshgSel(ByVal pFormUID As String, ByVal pGrille As Integer)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String = If(pGrille = 1, frmAssistantEchange_ReqSql1, frmAssistantEchange_ReqSql2)
+            Dim OrderBy As String = If(pGrille = 1, frmAssistantEchange_gSel1_OrderBy, frmAssistantEchange_gSel2_OrderBy)
+            Dim Desc As Boolean = If(pGrille = 1, frmAssistantEchange_gSel1_SensOrderBy, frmAssistantEchange_gSel2_SensOrderBy)
+            Dim Filtre As String = SBOTools.GetValEditText(pFormUID, "tFiltre" & pGrille.ToString).Trim
+            If Filtre <> "" Then Qry &= " AND OINS.internalSN LIKE '%" & Objets.StrClean(Filtre, False) & "%'"
+            If OrderBy <> "" Then Qry &= " ORDER BY [" & OrderBy.Replace("]", "]]") & "]" & If(Desc, " DESC", "")
+            CType(SBOforms.Item(pFormUID).Items.Item("gSel" & pGrille.ToString).Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantEchange_RefreshgSel : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

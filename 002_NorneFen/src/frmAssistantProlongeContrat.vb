@@ -132,9 +132,7 @@ Partial Module frmAssistantProlongeContrat
                         oRs.DoQuery("select * from [@IXVINOR_ContratService] where code='" & oGridSel.DataTable.GetValue(0, .Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & "'")
                         If Not oRs.EoF Then
                             oCombo = CType(SBOforms.Item(pFormUID).Items.Item("cFrequUnit").Specific, SAPbouiCOM.ComboBox)
-                            ' psk_Index selects the combo entry by position, so the stored
-                            ' U_FrequUnite must be that entry's index.
-                            oCombo.Select(oRs.Fields.Item("U_FrequUnite").Value, SAPbouiCOM.BoSearchKey.psk_Index)
+                            oCombo.Select(oRs.Fields.Item("U_FrequUnite").Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
                             SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("FreqQte").Value = CStr(oRs.Fields.Item("U_FrequQte").Value)
                         End If
                     End If
@@ -847,12 +845,13 @@ Partial Module frmAssistantProlongeContrat
                     SBOforms.Item(FrmIDbefore).Select()
                 End Try
 
-                ' The header user fields receive the contract ID and its StartDate and TermDate as
+                ' The header user fields receive the contract ID and its StartDate and EndDate as
                 ' yyyyMMdd.
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_IXVINOR_ContractID").Specific, SAPbouiCOM.EditText).Value = oRs.Fields.Item("ContractID").Value.ToString
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_DebPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
-                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
+                CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_FinPer").Specific, SAPbouiCOM.EditText).Value = Format(oRs.Fields.Item("EndDate").Value, "yyyyMMdd")
 
+                SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
                 oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_SoucheP").Value.ToString))
                 If Not oRs.EoF Then
                     ' If the series name from the U_SoucheP parameter cannot be selected, the
@@ -963,13 +962,107 @@ Partial Module frmAssistantProlongeContrat
 
     End Function
 
+    ''' <summary>
+    ''' Opens the extension wizard of long-term rentals (FAssPRL), spot rentals (FAssPRLC) or
+    ''' maintenance contracts (FAssPRLE): frequency units, extension motives, then the contracts of
+    ''' that kind. A spot rental extends every card without motive or frequency.
+    ''' </summary>
     Public Sub frmAssistantProlongeContrat_Load(ByVal pTypeContrat As enTypeContrat)
-            Throw New NotImplementedException()
+        Dim oXmlDoc As New Xml.XmlDocument
+        Try
+            Dim strNewUniqueId As String = "MG2S_FAsPRL" & IXVINOR_FAssPRL_Count.ToString
+            IXVINOR_FAssPRL_Count += 1
+
+            oXmlDoc.Load(AppPath & "frmAssPRL.srf")
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = strNewUniqueId
+            Select Case pTypeContrat
+                Case enTypeContrat.LocationCourteDuree
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssPRLC"
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Prolonger un contrat de location ponctuelle"
+                Case enTypeContrat.Entretien
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@FormType").Value = "MG2S_FAssPRLE"
+                    oXmlDoc.SelectSingleNode("/Application/forms/action/form/@title").Value = "Prolonger un contrat d'entretien"
+            End Select
+            SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
+
+            With SBOforms.Item(strNewUniqueId)
+                Dim oCombo As SAPbouiCOM.ComboBox = .Items.Item("cFrequUnit").Specific
+                oCombo.ValidValues.Add("J", "Jour(s)")
+                oCombo.ValidValues.Add("S", "Semaine(s)")
+                oCombo.ValidValues.Add("M", "Mois(s)")
+                oCombo.ValidValues.Add("A", "An(s)")
+
+                Dim oRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                oRs.DoQuery("SELECT Code, Name FROM [@MG2S_NorneFen_MotPrl]")
+                oCombo = .Items.Item("cMotif").Specific
+                While Not oRs.EoF
+                    oCombo.ValidValues.Add(oRs.Fields.Item(0).Value.ToString, oRs.Fields.Item(1).Value.ToString)
+                    oRs.MoveNext()
+                End While
+
+                If pTypeContrat = enTypeContrat.LocationCourteDuree Then
+                    For Each uid As String In New String() {"lTitre2", "gSelFE", "lMotif", "cMotif", "lFrequ", "tFreqQte", "cFrequUnit"}
+                        .Items.Item(uid).Visible = False
+                    Next
+                End If
+
+                .DataSources.UserDataSources.Item("Date").Value = Format(DateAndTime.Now, "ddMMyyyy")
+                frmAssistantProlongeContrat_LoadSelect(strNewUniqueId)
+                .Items.Item("bSuivant").Enabled = False
+                .Items.Item("bPrecedent").Enabled = False
+                .PaneLevel = 1
+            End With
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantProlongeContrat_Load : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the contracts of the form's kind again, those holding the serial typed in numserie,
+    ''' sorted on the pressed column.
+    ''' </summary>
     Public Sub frmAssistantProlongeContrat_bFiltre_Click(ByVal pFormUID As String, Optional ByVal pOrderBy As String = Nothing)
-            Throw New NotImplementedException()
+        Try
+            Dim Qry As String
+            Select Case SBOforms.Item(pFormUID).TypeEx
+                Case "MG2S_FAssPRLE"
+                    Qry = frmAssistantProlongeContrat_ReqSqlCE
+                Case "MG2S_FAssPRLC"
+                    Qry = frmAssistantProlongeContrat_ReqSqlCD
+                Case Else
+                    Qry = frmAssistantProlongeContrat_ReqSqlLD
+            End Select
+            Dim Filtre As String = SBOTools.GetValEditText(pFormUID, "numserie").Trim
+            If Filtre <> "" Then Qry &= " AND ContractID IN (SELECT ContractID FROM CTR1 WHERE InternalSN LIKE '%" & StrClean(Filtre, False) & "%')"
+            If pOrderBy IsNot Nothing AndAlso pOrderBy <> "" Then Qry &= " ORDER BY [" & pOrderBy.Replace("]", "]]") & "]"
+            CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid).DataTable.ExecuteQuery(Qry)
+            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantProlongeContrat_bFiltre_Click : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Lists the cards of the selected contract in gSelFE, all selected: the cards left unselected
+    ''' are split off onto a contract of their own, which keeps the current end date.
+    ''' </summary>
     Public Sub frmAssistantProlongeContrat_LoadFE(ByVal pFormUID As String)
-            Throw New NotImplementedException()
+        Try
+            Dim oGridSel As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
+            Dim oGridFE As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelFE").Specific
+            Dim NumContrat As Integer = CInt(oGridSel.DataTable.GetValue(0, oGridSel.GetDataTableRowIndex(oGridSel.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+
+            oGridFE.DataTable.ExecuteQuery("SELECT CTR1.InsID AS 'InsID', CTR1.ItemCode AS 'Code Article', OINS.itemName AS 'Description article', CTR1.InternalSN AS 'Numero de serie', " &
+                                           "OINS.U_IXVINOR_Deal AS 'Engagement', OINS.U_IXVINOR_MotifPrl AS 'Dernier motif' " &
+                                           "FROM CTR1 INNER JOIN OINS ON OINS.insID=CTR1.InsID WHERE CTR1.ContractID=" & NumContrat.ToString & " ORDER BY CTR1.Line")
+            oGridFE.Rows.SelectedRows.Clear()
+            For i As Integer = 0 To oGridFE.Rows.Count - 1
+                oGridFE.Rows.SelectedRows.Add(i)
+            Next
+        Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantProlongeContrat_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
     End Sub
 End Module

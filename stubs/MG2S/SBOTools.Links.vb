@@ -107,8 +107,22 @@ Namespace MG2S_SBOClass
             Return True
         End Function
 
+        ''' <summary>Gives a new contract the header of another: dates, template, service type,
+        ''' status, owner, remarks, description and user fields. Its customer, type and lines are
+        ''' the caller's to set.</summary>
         Public Shared Sub CopyInfosOfCS(ByVal pSource As SAPbobsCOM.ServiceContracts, ByVal pTarget As SAPbobsCOM.ServiceContracts)
-            Throw New NotImplementedException()
+            pTarget.StartDate = pSource.StartDate
+            pTarget.EndDate = pSource.EndDate
+            If pSource.TerminationDate.Year > 1900 Then pTarget.TerminationDate = pSource.TerminationDate
+            pTarget.ContractTemplate = pSource.ContractTemplate
+            pTarget.ServiceType = pSource.ServiceType
+            pTarget.Status = pSource.Status
+            pTarget.Owner = pSource.Owner
+            pTarget.Remarks = pSource.Remarks
+            pTarget.Description = pSource.Description
+            For i As Integer = 0 To pSource.UserFields.Fields.Count - 1
+                pTarget.UserFields.Fields.Item(pSource.UserFields.Fields.Item(i).Name).Value = pSource.UserFields.Fields.Item(i).Value
+            Next
         End Sub
 
         Public Function CopyServiceContracts(ByVal pSource As SAPbobsCOM.ServiceContracts) As SAPbobsCOM.ServiceContracts

@@ -146,7 +146,14 @@ namespace SAPbouiCOM
         readonly int row;
         internal Cell(Column column, int row) { this.column = column; this.row = row; }
         public object Specific => column.SpecificFor(row);
-        public void Click(BoCellClickType ClickType = BoCellClickType.ct_Regular, int Modifiers = 0) => column.matrix.ClickCell(column.UniqueID, row, ClickType);
+        /// <summary>The cell takes the focus (SendKeys types into it), then is clicked.</summary>
+        public void Click(BoCellClickType ClickType = BoCellClickType.ct_Regular, int Modifiers = 0)
+        {
+            var f = column.matrix.item.form;
+            f.ActiveItem = column.matrix.item.UniqueID;
+            f.activeCell = Tuple.Create(column.UniqueID, row);
+            column.matrix.ClickCell(column.UniqueID, row, ClickType);
+        }
     }
 
     public class Cells
