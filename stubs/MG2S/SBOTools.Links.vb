@@ -107,23 +107,22 @@ Namespace MG2S_SBOClass
             Return True
         End Function
 
-        ''' <summary>Gives a contract the header of another: customer, contact, dates, status, types,
-        ''' template, owner, description, remarks and the user fields that hold a value; no lines.</summary>
+        ''' <summary>Gives a new contract the header of another: dates, template, service type,
+        ''' status, owner, remarks, description and the user fields that hold a value. Its customer,
+        ''' type and lines are the caller's to set.</summary>
         Public Shared Sub CopyInfosOfCS(ByVal pSource As SAPbobsCOM.ServiceContracts, ByVal pTarget As SAPbobsCOM.ServiceContracts)
-            pTarget.CustomerCode = pSource.CustomerCode
-            pTarget.ContactCode = pSource.ContactCode
             pTarget.StartDate = pSource.StartDate
             pTarget.EndDate = pSource.EndDate
-            pTarget.Status = pSource.Status
-            pTarget.ContractType = pSource.ContractType
-            pTarget.ServiceType = pSource.ServiceType
+            If pSource.TerminationDate.Year > 1900 Then pTarget.TerminationDate = pSource.TerminationDate
             pTarget.ContractTemplate = pSource.ContractTemplate
+            pTarget.ServiceType = pSource.ServiceType
+            pTarget.Status = pSource.Status
             pTarget.Owner = pSource.Owner
-            pTarget.Description = pSource.Description
             pTarget.Remarks = pSource.Remarks
+            pTarget.Description = pSource.Description
             For i As Integer = 0 To pSource.UserFields.Fields.Count - 1
                 Dim v As Object = pSource.UserFields.Fields.Item(i).Value
-                If Not (TypeOf v Is String AndAlso CStr(v) = "") AndAlso Not (IsNumeric(v) AndAlso CDbl(v) = 0) Then pTarget.UserFields.Fields.Item(i).Value = v
+                If Not (TypeOf v Is String AndAlso CStr(v) = "") AndAlso Not (IsNumeric(v) AndAlso CDbl(v) = 0) Then pTarget.UserFields.Fields.Item(pSource.UserFields.Fields.Item(i).Name).Value = v
             Next
         End Sub
 
