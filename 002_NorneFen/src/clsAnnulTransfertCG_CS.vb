@@ -30,32 +30,39 @@ Imports SAPbobsCOM
         ' Dates are restored only if a separate new contract was created and an old start date is
         ' known. A Date left at Nothing (its default value) skips this step.
         If ContractID <> NewContractID And AncienneDate <> Nothing Then
-            Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
-            If oContract.GetByKey(ContractID) Then
-                ''Tout d'abord, nous allons apporter une petite modification aux dates : 
-                Dim nDuree As Integer = DateDiff(DateInterval.Day, oContract.StartDate, oContract.EndDate)
+            RetablitDebutContrat(CInt(ContractID), AncienneDate, "AnnulTransfertCG_CS")
+        End If
 
-                ' The length is measured before StartDate is overwritten, so this order matters.
-                ' For example, 1 Mar to 31 Mar gives 30 days, and an AncienneDate of 1 Jan then
-                ' gives an end date of 31 Jan.
-                oContract.StartDate = AncienneDate
-                oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
+    End Sub
 
-                ' Each line gets the header dates so that all lines cover the same period.
-                For i As Integer = 0 To oContract.Lines.Count - 1
-                    oContract.Lines.SetCurrentLine(i)
-                    oContract.Lines.StartDate = oContract.StartDate
-                    oContract.Lines.EndDate = oContract.EndDate
-                Next
+    ''' <summary>
+    ''' Moves a warranty contract back to pDebut, keeping its length, for the undo of a transfer that
+    ''' had moved it to a new start date.
+    ''' </summary>
+    Friend Shared Sub RetablitDebutContrat(ByVal pContractID As Integer, ByVal pDebut As Date, ByVal pSource As String)
+        Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
+        If oContract.GetByKey(pContractID) Then
+            ''Tout d'abord, nous allons apporter une petite modification aux dates : 
+            Dim nDuree As Integer = DateDiff(DateInterval.Day, oContract.StartDate, oContract.EndDate)
 
-                If oContract.Update <> 0 Then
-                    Throw New ExceptionAnnulation("AnnulTransfertCG_CS : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(AncienneDate, "dd/MM/yyyy") & " ; Fin : " & Format(AncienneDate.AddDays(nDuree), "dd/MM/yyyy") & ")", True)
-                End If
+            ' The length is measured before StartDate is overwritten, so this order matters.
+            ' For example, 1 Mar to 31 Mar gives 30 days, and a pDebut of 1 Jan then
+            ' gives an end date of 31 Jan.
+            oContract.StartDate = pDebut
+            oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
 
+            ' Each line gets the header dates so that all lines cover the same period.
+            For i As Integer = 0 To oContract.Lines.Count - 1
+                oContract.Lines.SetCurrentLine(i)
+                oContract.Lines.StartDate = oContract.StartDate
+                oContract.Lines.EndDate = oContract.EndDate
+            Next
+
+            If oContract.Update <> 0 Then
+                Throw New ExceptionAnnulation(pSource & " : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(pDebut, "dd/MM/yyyy") & " ; Fin : " & Format(pDebut.AddDays(nDuree), "dd/MM/yyyy") & ")", True)
             End If
 
         End If
-
     End Sub
 
     Public Sub New()

@@ -32,20 +32,7 @@ Friend Class clsAnnulTransfertCG_FE
         ' Only a contract that held this card alone was moved to the new start date; a shared one
         ' was copied, and the copy is gone with the base undo.
         If NewContractId Is Nothing AndAlso AncienneDate <> Nothing Then
-            Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
-            If oContract.GetByKey(CInt(AncienContractId)) Then
-                Dim nDuree As Integer = DateDiff(DateInterval.Day, oContract.StartDate, oContract.EndDate)
-                oContract.StartDate = AncienneDate
-                oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
-                For i As Integer = 0 To oContract.Lines.Count - 1
-                    oContract.Lines.SetCurrentLine(i)
-                    oContract.Lines.StartDate = oContract.StartDate
-                    oContract.Lines.EndDate = oContract.EndDate
-                Next
-                If oContract.Update <> 0 Then
-                    Throw New ExceptionAnnulation("AnnulTransfertCG_FE : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(AncienneDate, "dd/MM/yyyy") & " ; Fin : " & Format(AncienneDate.AddDays(nDuree), "dd/MM/yyyy") & ")", True)
-                End If
-            End If
+            clsAnnulTransfertCG_CS.RetablitDebutContrat(CInt(AncienContractId), AncienneDate, "AnnulTransfertCG_FE")
         End If
     End Sub
 

@@ -698,11 +698,7 @@ Partial Module frmAssistantDemandeRestitution
             Else
                 Qry &= "INNER JOIN CTR1 ON CTR1.InsID=OINS.insID WHERE CTR1.ContractID=" & Cle.ToString & " AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y' ORDER BY CTR1.Line"
             End If
-            mgSelFE.DataTable.ExecuteQuery(Qry)
-            mgSelFE.Rows.SelectedRows.Clear()
-            For i As Integer = 0 To mgSelFE.Rows.Count - 1
-                mgSelFE.Rows.SelectedRows.Add(i)
-            Next
+            ChargeFESelectionnees(mgSelFE, Qry)
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantDemandeRestitution_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try

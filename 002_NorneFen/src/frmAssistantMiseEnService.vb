@@ -353,35 +353,15 @@ Partial Module frmAssistantMiseEnService
                     Case "mDevis"
                         ' A price or discount typed in the quotation pane gives its line's net price and
                         ' the totals.
-                        frmAssistantMiseEnService_mDevis = CType(SBOforms.Item(pFormUID).Items.Item("mDevis").Specific, SAPbouiCOM.Matrix)
-                        Select Case pEvent.ColUID
-                            Case "PrixLoc", "RemiseLoc"
-                                frmAssistantMiseEnService_DevisModel_ColPrixLoc = frmAssistantMiseEnService_mDevis.Columns.Item("PrixLoc")
-                                frmAssistantMiseEnService_DevisModel_ColRemiseLoc = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseLoc")
-                                frmAssistantMiseEnService_DevisModel_ColPrixNetLoc = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetLoc")
-                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetLoc.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
-                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetLoc, SBOforms.Item(pFormUID).Items.Item("tTotalLoc").Specific)
-                            Case "PrixEnt", "RemiseEnt"
-                                frmAssistantMiseEnService_DevisModel_ColPrixEnt = frmAssistantMiseEnService_mDevis.Columns.Item("PrixEnt")
-                                frmAssistantMiseEnService_DevisModel_ColRemiseEnt = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseEnt")
-                                frmAssistantMiseEnService_DevisModel_ColPrixNetEnt = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetEnt")
-                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetEnt.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
-                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetEnt, SBOforms.Item(pFormUID).Items.Item("tTotalEnt").Specific)
-                            Case "PrixRac", "RemiseRac"
-                                frmAssistantMiseEnService_DevisModel_ColPrixRac = frmAssistantMiseEnService_mDevis.Columns.Item("PrixRac")
-                                frmAssistantMiseEnService_DevisModel_ColRemiseRac = frmAssistantMiseEnService_mDevis.Columns.Item("RemiseRac")
-                                frmAssistantMiseEnService_DevisModel_ColPrixNetRac = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNetRac")
-                                frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColPrixRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_DevisModel_ColRemiseRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
-                                CType(frmAssistantMiseEnService_DevisModel_ColPrixNetRac.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
-                                frmAssistantMiseEnService_DoSum(frmAssistantMiseEnService_DevisModel_ColPrixNetRac, SBOforms.Item(pFormUID).Items.Item("tTotalRA").Specific)
-                            Case Else
-                                Exit Select
-                        End Select
+                        Dim Sorte As String = pEvent.ColUID.Replace("Prix", "").Replace("Remise", "")
+                        If pEvent.ColUID <> Sorte AndAlso (Sorte = "Loc" OrElse Sorte = "Ent" OrElse Sorte = "Rac") Then
+                            frmAssistantMiseEnService_mDevis = CType(SBOforms.Item(pFormUID).Items.Item("mDevis").Specific, SAPbouiCOM.Matrix)
+                            Dim ColPrixNet As SAPbouiCOM.Column = frmAssistantMiseEnService_mDevis.Columns.Item("PrixNet" & Sorte)
+                            frmAssistantMiseEnService_DevisModel_wPrixBrut = SBOTools.SBOVal(CType(frmAssistantMiseEnService_mDevis.Columns.Item("Prix" & Sorte).Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                            frmAssistantMiseEnService_DevisModel_wRemise = SBOTools.SBOVal(CType(frmAssistantMiseEnService_mDevis.Columns.Item("Remise" & Sorte).Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value)
+                            CType(ColPrixNet.Cells.Item(pEvent.Row).Specific, SAPbouiCOM.EditText).Value = SBOTools.SBOStr(frmAssistantMiseEnService_DevisModel_wPrixBrut - (frmAssistantMiseEnService_DevisModel_wPrixBrut * frmAssistantMiseEnService_DevisModel_wRemise / 100))
+                            frmAssistantMiseEnService_DoSum(ColPrixNet, SBOforms.Item(pFormUID).Items.Item(IIf(Sorte = "Rac", "tTotalRA", "tTotal" & Sorte)).Specific)
+                        End If
                         frmAssistantMiseEnService_CalcTotalDoc(SBOforms.Item(pFormUID).Items)
                 End Select
             Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST

@@ -1054,13 +1054,9 @@ Partial Module frmAssistantProlongeContrat
             Dim oGridFE As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelFE").Specific
             Dim NumContrat As Integer = CInt(oGridSel.DataTable.GetValue(0, oGridSel.GetDataTableRowIndex(oGridSel.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
-            oGridFE.DataTable.ExecuteQuery("SELECT CTR1.InsID AS 'InsID', CTR1.ItemCode AS 'Code Article', OINS.itemName AS 'Description article', CTR1.InternalSN AS 'Numero de serie', " &
+            ChargeFESelectionnees(oGridFE, "SELECT CTR1.InsID AS 'InsID', CTR1.ItemCode AS 'Code Article', OINS.itemName AS 'Description article', CTR1.InternalSN AS 'Numero de serie', " &
                                            "OINS.U_IXVINOR_Deal AS 'Engagement', OINS.U_IXVINOR_MotifPrl AS 'Dernier motif' " &
                                            "FROM CTR1 INNER JOIN OINS ON OINS.insID=CTR1.InsID WHERE CTR1.ContractID=" & NumContrat.ToString & " ORDER BY CTR1.Line")
-            oGridFE.Rows.SelectedRows.Clear()
-            For i As Integer = 0 To oGridFE.Rows.Count - 1
-                oGridFE.Rows.SelectedRows.Add(i)
-            Next
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantProlongeContrat_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try

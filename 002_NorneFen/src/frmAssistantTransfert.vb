@@ -420,11 +420,7 @@ Partial Module frmAssistantTransfert
             Else
                 Qry &= " INNER JOIN CTR1 ON CTR1.InsID=OINS.insID WHERE CTR1.ContractID=" & Key.ToString & " ORDER BY CTR1.Line"
             End If
-            gSelFE.DataTable.ExecuteQuery(Qry)
-            gSelFE.Rows.SelectedRows.Clear()
-            For i As Integer = 0 To gSelFE.Rows.Count - 1
-                gSelFE.Rows.SelectedRows.Add(i)
-            Next
+            ChargeFESelectionnees(gSelFE, Qry)
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantTransfert_LoadFE : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
         End Try

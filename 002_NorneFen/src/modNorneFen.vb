@@ -1197,6 +1197,18 @@ Module modNorneFen
     End Function
 
     ''' <summary>
+    ''' Fills a wizard's card grid and selects every row: a card the user then unselects is one
+    ''' the operation leaves aside.
+    ''' </summary>
+    Public Sub ChargeFESelectionnees(ByVal pGrid As SAPbouiCOM.Grid, ByVal pQuery As String)
+        pGrid.DataTable.ExecuteQuery(pQuery)
+        pGrid.Rows.SelectedRows.Clear()
+        For i As Integer = 0 To pGrid.Rows.Count - 1
+            pGrid.Rows.SelectedRows.Add(i)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' The quotation pane of a wizard (on pPane) must hold at least one article, with the payment
     ''' terms; otherwise the wizard goes back to it.
     ''' </summary>
@@ -1230,7 +1242,8 @@ Module modNorneFen
             Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
             Dim mDevis As SAPbouiCOM.Matrix = SBOforms.Item(pFormUID).Items.Item("mDevis").Specific
             oDevis.CardCode = pCardCode
-            If GetSoucheDevisModele("U_Souche") > 0 Then oDevis.Series = GetSoucheDevisModele("U_Souche")
+            Dim Souche As Integer = GetSoucheDevisModele("U_Souche")
+            If Souche > 0 Then oDevis.Series = Souche
             oDevis.DocDate = Now
             oDevis.DocDueDate = Now
             If pNumAtCard IsNot Nothing Then oDevis.NumAtCard = pNumAtCard

@@ -176,7 +176,10 @@ namespace SAPbobsCOM
                 {
                     var row = new object[rd.FieldCount];
                     for (int i = 0; i < rd.FieldCount; i++)
-                        row[i] = raw ? (Raw(rd, i) is DBNull ? null : Raw(rd, i)) : FromDb(Raw(rd, i), r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
+                    {
+                        var v = Raw(rd, i);
+                        row[i] = raw ? (v is DBNull ? null : v) : FromDb(v, r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
+                    }
                     r.Rows.Add(row);
                 }
             }
