@@ -142,6 +142,7 @@ namespace SAPbouiCOM
                 if (cell is EditText e) e.Value = value; else if (cell is ComboBox cb) cb.Select(value, BoSearchKey.psk_ByValue);
                 f.Touched(item);
                 RaiseItem(f, BoEventTypes.et_VALIDATE, itemUID, col, row);
+                RaiseItem(f, BoEventTypes.et_LOST_FOCUS, itemUID, col, row, beforeToo: false);
                 if (c.ChooseFromListUID != "") f.cfls.First(x => x.UniqueID == c.ChooseFromListUID).Choose(item, col, row, value, c.ChooseFromListAlias);
                 return;
             }
