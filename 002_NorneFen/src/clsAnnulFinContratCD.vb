@@ -141,7 +141,7 @@ Imports MG2S_ClassLib.Objets
 
         ' A failed series selection is ignored, and the search then relies on DocNum alone.
         Try
-            DirectCast(vItems.Item("88").Specific, SAPbouiCOM.ComboBox).Select(vSeriesName.Trim, BoSearchKey.psk_ByValue)
+            DirectCast(vItems.Item("88").Specific, SAPbouiCOM.ComboBox).Select(vSeriesName.Trim, BoSearchKey.psk_ByDescription)
         Catch
         End Try
         ' Only the first matching delivery is handled.

@@ -418,7 +418,7 @@ Module frmAssistantFinContrat
                 If Not oRs.EoF Then
                     Try
                         ' If the series cannot be selected, the document keeps its default series.
-                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(oRs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(oRs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByDescription)
                     Catch
                     End Try
                 End If

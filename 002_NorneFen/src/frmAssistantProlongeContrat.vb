@@ -857,7 +857,7 @@ Partial Module frmAssistantProlongeContrat
                     ' If the series name from the U_SoucheP parameter cannot be selected, the
                     ' error is swallowed and the form keeps its current series.
                     Try
-                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(oRs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByValue)
+                        CType(SBOforms.ActiveForm.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(oRs.Fields.Item("SeriesName").Value.ToString.Trim, SAPbouiCOM.BoSearchKey.psk_ByDescription)
                     Catch ex As Exception
                     End Try
                 End If

@@ -109,9 +109,9 @@ Module frmGenereDocs
             ' orders. The first series collected is preselected and the others are listed in the
             ' warning.
             If OnAGenereDesFactures Then
-                MainTypeCM.Select("13 --", BoSearchKey.psk_Index)
+                MainTypeCM.Select("13 --", BoSearchKey.psk_ByValue)
                 If ColSouchesFactures.Count > 0 Then
-                    SerieCM.Select(ColSouchesFactures.Item(0).ToString, BoSearchKey.psk_Index)
+                    SerieCM.Select(ColSouchesFactures.Item(0).ToString, BoSearchKey.psk_ByValue)
                     If ColSouchesFactures.Count > 1 Then
                         ' Items 1 to Count-1 are the extra series. The trailing ", " is cut after
                         ' the loop. Example: three series give one preselected and "'A', 'B'" in
@@ -129,9 +129,9 @@ Module frmGenereDocs
                 End If
 
             ElseIf OnAGenereDesBL Then
-                MainTypeCM.Select("15 --", BoSearchKey.psk_Index)
+                MainTypeCM.Select("15 --", BoSearchKey.psk_ByValue)
                 If ColSouchesBL.Count > 0 Then
-                    SerieCM.Select(ColSouchesBL.Item(0).ToString, BoSearchKey.psk_Index)
+                    SerieCM.Select(ColSouchesBL.Item(0).ToString, BoSearchKey.psk_ByValue)
                     If ColSouchesBL.Count > 1 Then
                         For i = 2 To ColSouchesBL.Count
                             MsgSuppSouches &= "'" & MG2S_SBOClass.SBOTools.GetIntituleSerie(CInt(ColSouchesBL.Item(i - 1).ToString), BoObjectTypes.oDeliveryNotes) & "', "
@@ -146,9 +146,9 @@ Module frmGenereDocs
                 End If
 
             ElseIf OnAGenereDesBC Then
-                MainTypeCM.Select("23 --", BoSearchKey.psk_Index)
+                MainTypeCM.Select("23 --", BoSearchKey.psk_ByValue)
                 If ColSouchesBC.Count > 0 Then
-                    SerieCM.Select(ColSouchesBC.Item(0).ToString, BoSearchKey.psk_Index)
+                    SerieCM.Select(ColSouchesBC.Item(0).ToString, BoSearchKey.psk_ByValue)
                     If ColSouchesBC.Count > 1 Then
                         For i = 2 To ColSouchesBC.Count
                             MsgSuppSouches &= "'" & MG2S_SBOClass.SBOTools.GetIntituleSerie(CInt(ColSouchesBC.Item(i - 1).ToString), BoObjectTypes.oOrders) & "', "

@@ -59,6 +59,24 @@ Public Class CommissioningTests
     End Sub
 
     <Fact>
+    Public Sub TwoDeliveryNotesChosenWithCtrl_AreCommissionedTogether_UntilUndone()
+        Using a As New AddOn(Company.Concat({
+                "INSERT INTO ODLN (DocEntry, DocNum, CardCode, CardName, DocDate, BPChCode) VALUES (2, 901, 'C001', 'Dupont SA', '20261202', 'CANAL1')",
+                "INSERT INTO OSRI (SysSerial, ItemCode, IntrSerial) VALUES (2,'NACELLE','NA-4')", "INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('NACELLE',2,15,2)",
+                "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (23,'C001','Dupont SA','NACELLE','Nacelle 12m','NA-4','A')"}).ToArray())
+            Dim output As String = a.Run({"menu MG2S_NorneFen_AssMES", "select MG2S_FAssMES cTypeSelec L", "click MG2S_FAssMES gSelection Clé 0",
+                                          "click MG2S_FAssMES gSelection Clé 1 ctrl"}.Concat(Panes("MG2S_FAssMES", "Chantier Nord", "LLD 36 MOIS", "")).ToArray())
+            Assert.Contains("MSGBOX: Confirmez-vous la mise en service du(des) BL numéro 900, 901 ?", output)
+            Assert.Equal("20,23", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=31 ORDER BY InsID)"))
+            Assert.Equal("O|O", a.Scalar("SELECT GROUP_CONCAT(U_IXVINOR_MES, '|') FROM ODLN"))
+
+            output = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            Assert.Contains("contrat(s) 31 depuis le(s) BL 1, 2", output)
+            Assert.Equal("N|N", a.Scalar("SELECT GROUP_CONCAT(U_IXVINOR_MES, '|') FROM ODLN"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CommissioningACompanyCard_GivesItToTheChosenCustomer()
         Using a As New AddOn(Company)
             a.Run({"menu MG2S_NorneFen_AssMES", "select MG2S_FAssMES cTypeSelec E", "click MG2S_FAssMES gSelection FE 0"}.Concat(Panes("MG2S_FAssMES", "Usine Sud", "LLD 36 MOIS", "C002")).ToArray())

@@ -12,7 +12,7 @@ Public Class ContractTests
         "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType, U_TypeLoc) VALUES " &
         "(12,'C001','Dupont SA','20250101','20261231','A','S','R','L'), (13,'C001','Dupont SA','20250101','20271231','A','S','R','E'), (14,'C001','Dupont SA','20261101','20261130','A','S','R','C')",
         "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (12,1,'GRUE01','SN-5',5), (12,2,'GRUE01','SN-6',6), (14,1,'GRUE01','SN-7',7)",
-        "INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 10, 'DEV-A')",
+        "INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 10, 'LOC'), ('13', 30, 'FAC'), ('13', 31, 'LOC')",
         "INSERT INTO OQUT (DocEntry, DocNum, Series, CardCode, CardName, DocDate, DocStatus, U_IXVINOR_ContractID) VALUES (1, 700, 10, 'C001', 'Dupont SA', '20250101', 'O', 12), (2, 710, 10, 'C001', 'Dupont SA', '20250101', 'O', 13)",
         "INSERT INTO QUT1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'GRUE01', 1, 100), (2, 0, 'GRUE01', 1, 50)",
         "INSERT INTO [@IXVINOR_ContratService] (Code, Name, U_NumDevis) VALUES ('12','12',700), ('13','13',710)",
@@ -74,16 +74,17 @@ Public Class ContractTests
 
     <Fact>
     Public Sub TerminatingContracts_EndsThemOnTheDate_OpensThePenaltyInvoice_UntilUndone()
-        Using a As New AddOn(Contracts)
+        Using a As New AddOn(Contracts.Concat({"UPDATE OCRD SET ListNum=1 WHERE CardCode='C001'", "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('PEN',1,250)"}).ToArray())
             Dim output As String = a.Run("menu MG2S_NorneFen_AssRup", "click MG2S_FAssRUPT gSelection Contrat 0", "click MG2S_FAssRUPT bSuivant",
                                          "set MG2S_FAssRUPT Date ", "click MG2S_FAssRUPT bSuivant", "1",
                                          "click MG2S_FAssRUPT chAntRupt", "click MG2S_FAssRUPT chWithPen", "set MG2S_FAssRUPT Date 15122026",
-                                         "click MG2S_FAssRUPT bSuivant", "1", "2", "1", "show 133", "show -133",
+                                         "click MG2S_FAssRUPT bSuivant", "1", "2", "1", "show 133", "show -133", "click 133 1",
                                          "menu MG2S_NorneFen_ceRup", "show MG2S_FAssRUPTE", "click MG2S_FAssRUPTE gSelection Contrat 0", "click MG2S_FAssRUPTE bSuivant",
                                          "click MG2S_FAssRUPTE bSuivant", "1", "2", "2", "quit")
             Assert.Contains("MSGBOX: Veuillez renseigner la date de l'opération", output)
             Assert.Contains("    1 | PEN | ", output)
             Assert.Contains("U_IXVINOR_ContractID [saisie] = 12", output)
+            Assert.Equal("31|12|PEN|1|250", a.Scalar("SELECT Series || '|' || U_IXVINOR_ContractID || '|' || ItemCode || '|' || Quantity || '|' || Price FROM OINV INNER JOIN INV1 ON INV1.DocEntry=OINV.DocEntry"))
             Assert.Contains("    0 | 13 | C001", output)
             Assert.Equal("T|20261215", a.Scalar("SELECT Status || '|' || EndDate FROM OCTR WHERE ContractID=12"))
             Assert.Equal("T", a.Scalar("SELECT Status FROM OCTR WHERE ContractID=13"))

@@ -11,7 +11,7 @@ Public Class ExtensionTests
         "(12,'C001','Dupont SA','20250101','20261231','A','S','R','L'), (13,'C001','Dupont SA','20250101','20271231','A','S','R','E'), (14,'C001','Dupont SA','20261101','20261130','A','S','R','C')",
         "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID, EndDate) VALUES (12,1,'GRUE01','SN-5',5,'20261231'), (12,2,'GRUE01','SN-6',6,'20261231'), " &
         "(13,1,'GRUE01','SN-8',8,'20271231'), (14,1,'GRUE01','SN-7',7,'20261130')",
-        "INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 10, 'DEV-A'), ('15', 20, 'BL-P')",
+        "INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 10, 'DEV-A'), ('15', 19, 'BL-A'), ('15', 20, 'BL-P')",
         "INSERT INTO OQUT (DocEntry, DocNum, Series, CardCode, CardName, DocDate, DocStatus, U_IXVINOR_ContractID) VALUES (1, 700, 10, 'C001', 'Dupont SA', '20250101', 'O', 12)",
         "INSERT INTO QUT1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'GRUE01', 1, 100), (1, 1, 'GRUE01', 1, 100)",
         "INSERT INTO [@IXVINOR_ContratService] (Code, Name, U_NumDevis, U_FrequQte, U_FrequUnite) VALUES ('12','12',700,1,'M')",
@@ -94,14 +94,18 @@ Public Class ExtensionTests
     <Fact>
     Public Sub ExtendingASpotRental_MovesItsEndDate_AndOffersTheDeliveryNoteOfItsCards()
         Using a As New AddOn(Company)
+            ' Extended twice: the first delivery note is closed unsaved, the second one is saved.
             Dim output As String = a.Run(Extend("MG2S_NorneFen_AssPrlC", "MG2S_FAssPRLC", "set MG2S_FAssPRLC Date 15122026", "click MG2S_FAssPRLC bSuivant", "1", "1",
-                                                "show 140", "show -140", "quit"))
-            Assert.Equal("20261215|20261215", a.Scalar("SELECT EndDate || '|' || (SELECT EndDate FROM CTR1 WHERE ContractID=14) FROM OCTR WHERE ContractID=14"))
-            Assert.Equal("20261130|20261215", a.Scalar("SELECT U_Date1 || '|' || U_Date2 FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_Nature=10 AND U_ContractID=14"))
+                                                "show 140", "show -140", "close 140").Concat(
+                                         Extend("MG2S_NorneFen_AssPrlC", "MG2S_FAssPRLC", "set MG2S_FAssPRLC Date 20122026", "click MG2S_FAssPRLC bSuivant", "1", "1", "click 140 1", "quit")).ToArray())
+            Assert.Equal("20261220|20261220", a.Scalar("SELECT EndDate || '|' || (SELECT EndDate FROM CTR1 WHERE ContractID=14) FROM OCTR WHERE ContractID=14"))
+            Assert.Equal("20261130-20261215|20261215-20261220", a.Scalar("SELECT GROUP_CONCAT(U_Date1 || '-' || U_Date2, '|') FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_Nature=10 AND U_ContractID=14"))
             Assert.Contains("    1 | LOCP |  |  | SN-7", output)
             Assert.Contains("    2 | - | Grue à tour n°SN-7 |  | ", output)
             Assert.Contains("U_MG2S_FinPer [saisie] = 15/12/2026", output)
             Assert.Equal(0L, a.Scalar("SELECT COUNT(*) FROM [@MG2S_DataAnnulation]"))
+            Assert.Equal("20|14|20261220", a.Scalar("SELECT Series || '|' || U_IXVINOR_ContractID || '|' || U_MG2S_FinPer FROM ODLN"))
+            Assert.Equal("LOCP:SN-7|-:Grue à tour n°SN-7", a.Scalar("SELECT GROUP_CONCAT(ItemCode || ':' || IFNULL(U_IXVINOR_SERIAL, Dscription), '|') FROM (SELECT * FROM DLN1 ORDER BY LineNum)"))
         End Using
     End Sub
 

@@ -17,12 +17,12 @@ Public Class GenerationTests
         "INSERT INTO [@IXVINOR_ContratService] (Code, Name, U_FrequQte, U_FrequUnite, U_JourGen, U_TypeDoc, U_Souche, U_NumDevis, U_AlerteTxt, U_AlerteDate) VALUES " &
         "('20','20',1,'M',1,'F',30,800,'Réviser le tarif','20260215'), ('21','21',3,'M',5,'L',40,801,NULL,NULL)")
 
-    ''' <summary>Opens the form and sets every criterion the last run may have saved.</summary>
-    Private Shared Function Criteria(ByVal pDateAu As String, ByVal pButton As String) As String()
+    ''' <summary>Opens the form and sets every criterion the last run may have saved; then the lines given.</summary>
+    Private Shared Function Criteria(ByVal pDateAu As String, ByVal pButton As String, ParamArray pThen() As String) As String()
         Return {"menu MG2S_NorneFen_GenereDocuments", "set MG2S_GenDoc DateDu", "set MG2S_GenDoc DateAu " & pDateAu, "set MG2S_GenDoc DateDocDu",
                 "set MG2S_GenDoc DateDocAu", "set MG2S_GenDoc ClientDu", "set MG2S_GenDoc ClientAu", "set MG2S_GenDoc ContractID",
                 "select MG2S_GenDoc cModeleCon (tous)", "set MG2S_GenDoc cFact Y", "set MG2S_GenDoc cLivr Y", "set MG2S_GenDoc cMensu Y",
-                "set MG2S_GenDoc cTrime Y", "set MG2S_GenDoc oPre N", "click MG2S_GenDoc " & pButton, "show MG2S_GenDoc", "quit"}
+                "set MG2S_GenDoc cTrime Y", "set MG2S_GenDoc oPre N", "click MG2S_GenDoc " & pButton, "show MG2S_GenDoc"}.Concat(pThen).Concat({"quit"}).ToArray()
     End Function
 
     <Fact>
@@ -36,9 +36,13 @@ Public Class GenerationTests
             Assert.Contains("    4 | 21 | C002 | Martin SARL |  | Maintenance | L | 801 | 20260115 | 20260414 | 20260205 | ", output)
             Assert.Equal(0L, a.Scalar("SELECT (SELECT COUNT(*) FROM OINV) + (SELECT COUNT(*) FROM ODLN)"))
 
-            output = a.Run(Criteria("31032026", "bGenerer"))
+            output = a.Run(Criteria("31032026", "bGenerer", "show 2058"))
             Assert.Contains("    2 | 20 | C001 | Dupont SA |  | Location grue | F | 800 | 20260201 | 20260228 | 20260201 | Ok", output)
             Assert.Contains("MSGBOX: Traitements terminés.", output)
+            Assert.DoesNotContain("[Erreur]", output)
+            Assert.Contains("  3 [liste] = 13 -- (Factures clients)", output)
+            Assert.Contains("  25 [liste] = 30 (FAC)", output)
+            Assert.Contains("  9 [saisie] = 31/03/2026", output)
             Assert.Equal("20260101-20260131|20260201-20260228|20260301-20260331", a.Scalar("SELECT GROUP_CONCAT(U_MG2S_DebPer || '-' || U_MG2S_FinPer, '|') FROM (SELECT * FROM OINV WHERE U_IXVINOR_ContractID=20 AND Series=30 AND CardCode='C001' AND DocDate=U_MG2S_DebPer ORDER BY DocEntry)"))
             Assert.Equal(3L, a.Scalar("SELECT COUNT(*) FROM INV1 WHERE ItemCode='GRUE01' AND Quantity=1 AND Price=1500"))
             Assert.Equal(3L, a.Scalar("SELECT COUNT(*) FROM INV1 WHERE ItemCode='MAINT' AND Quantity=2 AND Price=100"))

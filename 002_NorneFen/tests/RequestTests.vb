@@ -23,7 +23,8 @@ Public Class RequestTests
             Dim output As String = a.Run("menu MG2S_NorneFen_AssREST", "click MG2S_FAssRES gSelection FE 2", "set MG2S_FAssRES tRestDate 31012027",
                                          "set MG2S_FAssRES tRestInfos Fin de chantier", "click MG2S_FAssRES bSuivant", "1", "close MG2S_SelModCont",
                                          "menu MG2S_NorneFen_AssREST", "select MG2S_FAssRES cTypeSelec C", "click MG2S_FAssRES gSelection Contrat 0",
-                                         "click MG2S_FAssRES bSuivant", "click MG2S_FAssRES gSelFe FE 1", "set MG2S_FAssRES tRestDate 28022027", "click MG2S_FAssRES bSuivant", "1", "close MG2S_SelModCont",
+                                         "click MG2S_FAssRES bSuivant", "click MG2S_FAssRES gSelFe FE 0", "click MG2S_FAssRES gSelFe FE 1 alt",
+                                         "click MG2S_FAssRES gSelFe FE 0 alt", "set MG2S_FAssRES tRestDate 28022027", "click MG2S_FAssRES bSuivant", "1", "close MG2S_SelModCont",
                                          "menu MG2S_NorneFen_LResLD", "show MG2S_UserQuery", "quit")
             Assert.Contains("MSGBOX: Confirmez-vous la demande de restitution du numero de série SN-7 ?", output)
             Assert.Contains("MSGBOX: Confirmez-vous la demande restitution du contrat de service n° 12 (équipements SN-6 uniquement) ?", output)

@@ -61,6 +61,31 @@ Public Class SystemFormTests
     End Sub
 
     <Fact>
+    Public Sub ANewQuotationFromAContract_TakesItsCustomerContactAndSeries_AndClosingItLeavesTheContractInFront()
+        Using a As New AddOn(Contract.Concat({
+                "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status) VALUES (13,'C001','Dupont SA','20250101','20251231','A')",
+                "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1,'C001','M. Dupont'), (2,'C001','Mme Durand'), (3,'C002','M. Martin')",
+                "UPDATE OCTR SET CntctCode=2, Descriptio='Grue Nord' WHERE ContractID=12",
+                "INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('23', 10, 'DEV-A'), ('23', 11, 'DEV-B')", "UPDATE [@IXVINOR_NorneFen_Params] SET U_Souche=11"}).ToArray())
+            Dim output As String = a.Run("menu 3585", "menu 1290", "click 60126 IXVINOR_Vtes", "click 60126 IXVINOR_BNDoc", "show 149", "close 149", "menu 1288", "show 60126", "quit")
+            Assert.Contains("  4 [saisie] = C001", output)
+            Assert.Contains("  85 [liste] = 2 (Mme Durand)  {1=M. Dupont, 2=Mme Durand}", output)
+            Assert.Contains("  14 [saisie] = Grue Nord", output)
+            Assert.Contains("  88 [liste] = 11 (DEV-B)  {10=DEV-A, 11=DEV-B}", output)
+            Assert.Contains("  10 [saisie] = 13", output.Substring(output.IndexOf("> show 60126")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheModelQuotationPickedOnAContract_IsSavedWithIt()
+        Using a As New AddOn(Contract.Concat({"INSERT INTO OQUT (DocEntry, DocNum, CardCode, CardName, DocDate, DocStatus) VALUES (2, 702, 'C001', 'Dupont SA', '20250301', 'O')"}).ToArray())
+            Dim output As String = a.Run("menu 3585", "menu 1290", "click 60126 IXVINOR_Vtes", "click 60126 IXVINOR_BSDoc", "702", "click 60126 1", "quit")
+            Assert.Contains("PICKER: IXVINOR_TNDoc (23)", output)
+            Assert.Equal(702L, a.Scalar("SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='12'"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheFrameContractButtonOfAnEquipmentCard_NeedsItsCustomer_ThenOffersTheModels()
         Dim models As String = Path.Combine(Path.GetTempPath(), "nornefen-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(models)
@@ -80,6 +105,21 @@ Public Class SystemFormTests
             End Using
         Finally
             Directory.Delete(models, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheFrameContractButtonOfAnEquipmentCard_ShowsTheCustomersSignedContract()
+        Dim signed As String = Path.GetTempFileName()
+        File.WriteAllText(signed, "Contrat cadre signé par Dupont SA")
+        Try
+            Using a As New AddOn(Data.With("UPDATE OCRD SET U_MG2S_ContratC='" & signed & "' WHERE CardCode='C001'",
+                                           "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (5,'C001','Dupont SA','GRUE01','Grue à tour','SN-5','A')"))
+                Dim output As String = a.Run("menu 3591", "menu 1291", "click 60150 MG2S_CtCd", "docs", "quit")
+                Assert.Contains("DOC " & signed & " (lecture seule)" & vbLf & "  Contrat cadre signé par Dupont SA", output.Replace(vbCr, ""))
+            End Using
+        Finally
+            File.Delete(signed)
         End Try
     End Sub
 

@@ -25,7 +25,7 @@ namespace SAPbouiCOM
     public enum BoStatusBarMessageType { smt_None = 0, smt_Warning = 1, smt_Error = 2, smt_Success = 3 }
     public enum BoCreatableObjectType { cot_Conditions = 0, cot_FormCreationParams = 1, cot_ChooseFromListCreationParams = 2 }
     public enum BoFormObjectEnum { fo_None = -1, fo_BusinessPartner = 2, fo_Invoice = 13, fo_DeliveryNotes = 15, fo_Order = 17, fo_Quotation = 23, fo_ServiceContract = 190, fo_ServiceCall = 191 }
-    public enum BoModifiersEnum { mt_None = 0, mt_SHIFT = 1, mt_CTRL = 2, mt_ALT = 4 }
+    public enum BoModifiersEnum { mt_None = 0, mt_SHIFT = 512, mt_ALT = 2048, mt_CTRL = 4096 }
     public enum BoMenuType { mt_STRING = 1, mt_POPUP = 2, mt_SEPERATOR = 3 }
 
     public delegate void _IApplicationEvents_ItemEventEventHandler(string FormUID, ref ItemEvent pVal, ref bool BubbleEvent);
@@ -397,6 +397,7 @@ namespace SAPbouiCOM
             Add("2049", "Offre", "2048", () => SystemForms.Open(this, "149", null));
             Add("2051", "Livraison", "2048", () => SystemForms.Open(this, "140", null));
             Add("2053", "Facture client", "2048", () => SystemForms.Open(this, "133", null));
+            Add("2058", "Impression de documents", "2048", () => SystemForms.Open(this, "2058", null));
             Add("3584", "Service", "43520", null, BoMenuType.mt_POPUP);
             Add("3585", "Contrat de service", "3584", () => SystemForms.Open(this, "60126", null));
             Add("3591", "Fiche d'équipement client", "3584", () => SystemForms.Open(this, "60150", null));

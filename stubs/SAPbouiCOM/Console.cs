@@ -1,8 +1,8 @@
 // Stand-in for the ERP client's UI API (SAPbouiCOM): the console through which a user drives the
 // client, one command a line on standard input, each run on the add-on's UI thread:
 //   menu UID | menus | set FORM ITEM VALUE | set FORM ITEM COL ROW VALUE | select FORM ITEM VALUE
-//   click FORM ITEM [COL ROW [ctrl]] | dblclick FORM ITEM [COL ROW] | link FORM ITEM COL ROW
-//   close FORM | show FORM | forms | open TYPE [KEY] | quit
+//   click FORM ITEM [COL ROW [ctrl|alt|shift]] | dblclick FORM ITEM [COL ROW [ctrl|alt|shift]] | link FORM ITEM COL ROW
+//   close FORM | show FORM | forms | open TYPE [KEY] | docs | quit
 // FORM is a form's UID or type (the last one opened). A message box takes the next line as the
 // number of the button chosen.
 using System;
@@ -84,11 +84,11 @@ namespace SAPbouiCOM
                     case "show": Show(FormOf(w[1])); break;
                     case "close": FormOf(w[1]).Close(); break;
                     case "open": SystemForms.Open(this, w[1], w.Length > 2 ? Rest(2) : null); break;
+                    case "docs": ShowDocuments(); break;
                     case "set": UserSet(FormOf(w[1]), w[2], w, Rest); break;
                     case "select": UserSelect(FormOf(w[1]), w[2], Rest(3)); break;
-                    case "click": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Regular,
-                                            w.Length > 5 && w[5].Equals("ctrl", StringComparison.OrdinalIgnoreCase) ? BoModifiersEnum.mt_CTRL : BoModifiersEnum.mt_None); break;
-                    case "dblclick": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Double); break;
+                    case "click": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Regular, Modifier(w)); break;
+                    case "dblclick": UserClick(FormOf(w[1]), w[2], w.Length > 4 ? w[3] : null, w.Length > 4 ? int.Parse(w[4]) : -1, BoCellClickType.ct_Double, Modifier(w)); break;
                     case "link": UserClick(FormOf(w[1]), w[2], w[3], int.Parse(w[4]), BoCellClickType.ct_Linked); break;
                     case "quit":
                         quitting = true;
@@ -104,6 +104,10 @@ namespace SAPbouiCOM
                 Out("ERREUR: " + (ex.InnerException ?? ex).Message);
             }
         }
+
+        /// <summary>The key held during a click on a cell: ctrl, alt or shift after the row.</summary>
+        static BoModifiersEnum Modifier(string[] w)
+            => w.Length > 5 && Enum.TryParse("mt_" + w[5].ToUpperInvariant(), out BoModifiersEnum m) ? m : BoModifiersEnum.mt_None;
 
         internal Form FormOf(string name)
         {
@@ -185,9 +189,9 @@ namespace SAPbouiCOM
             if (item.specific is Matrix m && col != null) { f.activeCell = Tuple.Create(col, row); m.ClickCell(col, row, type); return; }
             if (item.specific is Grid g && col != null)
             {
-                if (type == BoCellClickType.ct_Double) { RaiseItem(f, BoEventTypes.et_DOUBLE_CLICK, itemUID, col, row); return; }
-                if (type == BoCellClickType.ct_Linked) { RaiseItem(f, BoEventTypes.et_MATRIX_LINK_PRESSED, itemUID, col, row); return; }
                 var pressed = new ItemEvent { Modifiers = modifiers };
+                if (type == BoCellClickType.ct_Double) { RaiseItem(f, BoEventTypes.et_DOUBLE_CLICK, itemUID, col, row, template: pressed); return; }
+                if (type == BoCellClickType.ct_Linked) { RaiseItem(f, BoEventTypes.et_MATRIX_LINK_PRESSED, itemUID, col, row); return; }
                 if (!RaiseItem(f, BoEventTypes.et_CLICK, itemUID, col, row, action: () => g.ClickRow(row, col, modifiers), template: pressed)) return;
                 RaiseItem(f, BoEventTypes.et_ITEM_PRESSED, itemUID, col, row, template: pressed);
                 return;
@@ -196,6 +200,18 @@ namespace SAPbouiCOM
         }
 
         // ------------------------------------------------------------------ show
+
+        /// <summary>The word processor's open documents: path, state and text.</summary>
+        void ShowDocuments()
+        {
+            var word = Microsoft.Office.Interop.Word.Documents.Shown;
+            lock (word)
+                foreach (var d in word)
+                {
+                    Out("DOC " + d.FullName + (d.ReadOnly ? " (lecture seule)" : "") + (d.Saved ? "" : " (non enregistré)"));
+                    foreach (var l in d.Content.Text.TrimEnd('\r', '\n').Replace("\r\n", "\n").Split('\n')) Out("  " + l);
+                }
+        }
 
         void Show(Form f)
         {

@@ -192,6 +192,8 @@ namespace SAPbouiCOM
                 app.forms.Remove(this);
             });
             if (!Exists) app.RaiseItem(this, BoEventTypes.et_FORM_UNLOAD, beforeToo: false);
+            // The side form of the record's user fields goes with it.
+            if (!Exists) app.forms.FirstOrDefault(f => f.TypeEx == "-" + TypeEx && f.TypeCount == TypeCount)?.Close();
         }
 
         internal Item Find(string uid) => items.FirstOrDefault(i => i.UniqueID == uid);
@@ -346,6 +348,7 @@ namespace SAPbouiCOM
         public void Click(BoCellClickType ClickType = BoCellClickType.ct_Regular)
         {
             if (!enabled) throw new COMException("L'élément n'est pas actif : " + UniqueID);
+            if (specific is EditText) form.ActiveItem = UniqueID;
             if (ClickType == BoCellClickType.ct_Double) { form.app.RaiseItem(form, BoEventTypes.et_DOUBLE_CLICK, UniqueID); return; }
             if (!form.app.RaiseItem(form, BoEventTypes.et_CLICK, UniqueID)) return;
             Press();
@@ -562,10 +565,22 @@ namespace SAPbouiCOM
         internal readonly Item item;
         readonly Func<string> get;
         readonly Action<string> set;
-        public ValidValues ValidValues { get; }
+        readonly ValidValues values;
         readonly bool ownItem;
+        string valuesQuery = "", valuesItem = "";
         internal ComboBox(Item item) : this(item, () => item.Raw, v => item.Raw = v, new ValidValues()) { ownItem = true; }
-        internal ComboBox(Item item, Func<string> get, Action<string> set, ValidValues values) { this.item = item; this.get = get; this.set = set; ValidValues = values; }
+        internal ComboBox(Item item, Func<string> get, Action<string> set, ValidValues values) { this.item = item; this.get = get; this.set = set; this.values = values; }
+        public ValidValues ValidValues { get { if (valuesQuery != "") Fill(); return values; } }
+
+        /// <summary>A list the client fills from the company (an ERP form's series, contacts ...):
+        /// the query's rows as value and description, @p0 the form's object type, @p1 the value of
+        /// the item the list depends on.</summary>
+        void Fill()
+        {
+            var r = item.form.app.DI.Engine.Select(valuesQuery, item.form.objectType, valuesItem == "" ? "" : item.form.Find(valuesItem)?.Raw ?? "");
+            values.list.Clear();
+            foreach (var row in r.Rows) values.list.Add(new ValidValue { Value = Convert.ToString(row[0], CultureInfo.InvariantCulture), Description = Convert.ToString(row[1], CultureInfo.InvariantCulture) });
+        }
         public DataBind DataBind => item.bind;
         public BoExpandType ExpandType { get; set; } = BoExpandType.et_DescriptionOnly;
         public string Value => get();
@@ -582,6 +597,7 @@ namespace SAPbouiCOM
         public void Load(XmlElement sp)
         {
             foreach (XmlElement v in sp.SelectNodes("ValidValues/action/ValidValue")) ValidValues.Add(v.GetAttribute("value"), v.GetAttribute("description"));
+            if (sp.HasAttribute("ValuesQuery")) { valuesQuery = sp.GetAttribute("ValuesQuery"); valuesItem = sp.GetAttribute("ValuesItem"); }
         }
     }
 }

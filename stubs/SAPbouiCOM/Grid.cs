@@ -129,11 +129,12 @@ namespace SAPbouiCOM
             if (sp.HasAttribute("SelectionMode")) SelectionMode = (BoMatrixSelect)int.Parse(sp.GetAttribute("SelectionMode"));
         }
 
-        /// <summary>A user's click on a cell: the selection follows the grid's mode.</summary>
+        /// <summary>A user's click on a cell: the selection follows the grid's mode; a click with a
+        /// key held leaves a single-selection grid's selection as it is.</summary>
         internal void ClickRow(int row, string col, BoModifiersEnum modifiers)
         {
             if (row < 0 || col == "") return;
-            if (SelectionMode == BoMatrixSelect.ms_Single || SelectionMode == BoMatrixSelect.ms_Auto && modifiers == BoModifiersEnum.mt_None) { selected.Clear(); selected.Add(row); }
+            if ((SelectionMode == BoMatrixSelect.ms_Single || SelectionMode == BoMatrixSelect.ms_Auto) && modifiers == BoModifiersEnum.mt_None) { selected.Clear(); selected.Add(row); }
             else if (SelectionMode == BoMatrixSelect.ms_Auto) { if (selected.rows.Contains(row)) selected.Remove(row); else selected.Add(row); }
         }
     }
@@ -318,10 +319,11 @@ namespace SAPbouiCOM
             var bound = columns.FirstOrDefault(c => c.bind.DataBound && c.bind.TableName != "");
             if (bound == null) return;
             var ds = item.form.dataSources.DBDataSources[bound.bind.TableName];
-            ds.Clear();
+            // A row keeps the values of the columns the matrix does not show.
+            while (ds.rows.Count > rowCount) ds.rows.RemoveAt(ds.rows.Count - 1);
             for (int r = 0; r < rowCount; r++)
             {
-                ds.rows.Add(ds.EmptyRow());
+                if (r == ds.rows.Count) ds.rows.Add(ds.EmptyRow());
                 foreach (var c in columns.Where(c => c.bind.DataBound && c.bind.TableName == ds.TableName)) ds.SetValue(c.bind.Alias, r, c.values[r]);
             }
         }

@@ -218,6 +218,18 @@ namespace SAPbouiCOM
                 if (string.Equals(kv.Key, keyCol, StringComparison.OrdinalIgnoreCase) && (adding || kv.Value == "")) continue;
                 obj.row[kv.Key] = kv.Value == "" ? null : (object)kv.Value;
             }
+            // A document's lines: the matrix's rows, priced from the customer's price list where
+            // no price was typed, as the client does when an item is entered.
+            var lines = form.dataSources.dbs.Skip(1).FirstOrDefault(d => d.TableName.Length == 4 && d.TableName.EndsWith("1"));
+            if (obj is SAPbobsCOM.Documents doc && lines != null)
+            {
+                foreach (var m in form.items.Select(i => i.specific).OfType<Matrix>()) m.FlushToDataSource();
+                doc.Lines.rows = lines.rows.Select(r => r.Where(kv => kv.Value != "" && !kv.Key.Equals("DocEntry", StringComparison.OrdinalIgnoreCase) && !kv.Key.Equals("LineNum", StringComparison.OrdinalIgnoreCase))
+                                                        .ToDictionary(kv => kv.Key, kv => lines.TypeOf(kv.Key) == BoDataType.dt_SUM ? (object)double.Parse(kv.Value, CultureInfo.InvariantCulture) : kv.Value, StringComparer.OrdinalIgnoreCase)).ToList();
+                foreach (var l in doc.Lines.rows.Where(l => l.ContainsKey("ItemCode") && !l.ContainsKey("Price")))
+                    l["Price"] = di.Engine.Scalar("SELECT Price FROM ITM1 WHERE ItemCode=@p0 AND PriceList=(SELECT ListNum FROM OCRD WHERE CardCode=@p1)", l["ItemCode"], values["CardCode"]);
+                if (doc.Lines.rows.Count == 0) doc.Lines.rows.Add(SAPbobsCOM.TableObject.NewRow());
+            }
             var add = obj.GetType().GetMethod(adding ? "Add" : "Update");
             int rc = (int)add.Invoke(obj, null);
             if (rc != 0) { form.app.Status(di.GetLastErrorDescription(), BoStatusBarMessageType.smt_Error); throw new COMException(di.GetLastErrorDescription()); }
@@ -227,7 +239,8 @@ namespace SAPbouiCOM
         }
     }
 
-    /// <summary>SendKeys: typed characters go into the item that has the focus; TAB leaves it.</summary>
+    /// <summary>SendKeys: typed characters go into the item that has the focus; TAB leaves it,
+    /// and opens the field's choose-from-list when it leaves it empty.</summary>
     internal static class Keyboard
     {
         internal static void Send(Application app, string keys)
@@ -235,6 +248,7 @@ namespace SAPbouiCOM
             var form = app.ActiveForm();
             if (form == null) return;
             var item = form.Find(form.ActiveItem);
+            if (keys == "{TAB}" && item?.specific is EditText picker && item.cflUID != "" && picker.Value == "") { picker.ClickPicker(); return; }
             string text = System.Text.RegularExpressions.Regex.Replace(keys ?? "", @"\{[^}]*\}|[\^\(\)>%+]", "");
             if (item?.specific is EditText e && text != "") e.Value = e.Value + text;
             else if (item?.specific is Matrix m && form.activeCell != null && text != "")

@@ -16,12 +16,18 @@ namespace Microsoft.Office.Interop.Word
 
     public class Documents
     {
+        /// <summary>The documents open on the screen, until they are closed (the client's console
+        /// shows them).</summary>
+        public static readonly System.Collections.Generic.List<Document> Shown = new System.Collections.Generic.List<Document>();
+
         /// <summary>Opens a document file; a read-only document refuses Save.</summary>
         public Document Open(object FileName, object ConfirmConversions = null, object ReadOnly = null)
         {
             string path = Convert.ToString(FileName).Replace('\\', Path.DirectorySeparatorChar);
             if (!File.Exists(path)) throw new FileNotFoundException("Document introuvable : " + FileName, path);
-            return new Document(path, ReadOnly is bool b && b);
+            var doc = new Document(path, ReadOnly is bool b && b);
+            lock (Shown) Shown.Add(doc);
+            return doc;
         }
     }
 
@@ -60,7 +66,9 @@ namespace Microsoft.Office.Interop.Word
             Saved = true;
         }
 
-        public void Close(object SaveChanges = null) { }
+        public void Close(object SaveChanges = null) { lock (Documents.Shown) Documents.Shown.Remove(this); }
+
+        public bool ReadOnly => readOnly;
     }
 
     public class Characters
