@@ -68,4 +68,16 @@ Public Class GenerationTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FromAPeriodOrDocumentDate_OnlyTheContractsRunningPastItAreDue()
+        ' Contract 21 was terminated on 28/02/2026; contract 20 runs to the end of 2026.
+        Using a As New AddOn(Contracts.Concat({"UPDATE OCTR SET TermDate='20260228' WHERE ContractID=21"}).ToArray())
+            For Each critere As String In {"DateDu", "DateDocDu"}
+                Dim output As String = a.Run(Criteria("31032026", "bPrevisu").Select(Function(l) If(l = "set MG2S_GenDoc " & critere, l & " 01032026", l)).ToArray())
+                Assert.Contains("Matrix [matrice] 3 ligne(s)", output)
+                Assert.Contains("    3 | 20 | C001 | Dupont SA |  | Location grue | F | 800 | 20260301 | 20260331 | 20260301 | ", output)
+            Next
+        End Using
+    End Sub
+
 End Class

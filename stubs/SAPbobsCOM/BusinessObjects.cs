@@ -776,7 +776,7 @@ namespace SAPbobsCOM
                     return co.SetError(-2035, "Le champ U_" + Name + " existe déjà dans la table " + TableName);
                 if (!string.IsNullOrEmpty(LinkedTable) && co.db.Scalar("SELECT 1 FROM sqlite_master WHERE type='table' AND name=@p0 COLLATE NOCASE", "@" + LinkedTable) == null)
                     return co.SetError(-1120, "Table liée introuvable : @" + LinkedTable);
-                string sqlType = Type == BoFieldTypes.db_Date ? "DATE" : Type == BoFieldTypes.db_Numeric ? "INTEGER" : Type == BoFieldTypes.db_Float ? "NUMERIC" :
+                string sqlType = Type == BoFieldTypes.db_Date ? "DATETEXT" : Type == BoFieldTypes.db_Numeric ? "INTEGER" : Type == BoFieldTypes.db_Float ? "NUMERIC" :
                                  Type == BoFieldTypes.db_Memo ? "NTEXT COLLATE NOCASE" : "NVARCHAR(" + Math.Max(Size, EditSize == 0 ? 10 : EditSize) + ") COLLATE NOCASE";
                 int fieldId = Convert.ToInt32(co.db.Scalar("SELECT IFNULL(MAX(FieldID),-1)+1 FROM CUFD WHERE TableID=@p0", t));
                 string dflt = DefaultValue == "" ? "" : " DEFAULT '" + DefaultValue.Replace("'", "''") + "'";

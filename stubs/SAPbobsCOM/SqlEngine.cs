@@ -1,7 +1,7 @@
 // Stand-in for the ERP's company database server: one SQLite file is the company. The code's
 // Transact-SQL is rewritten for SQLite (ISNULL, TOP n, DATEADD/DATEDIFF/CONVERT, + between texts,
 // N'..', WITH (NOLOCK), dbo., LEFT, HOST_NAME, ...) and run on Mono.Data.Sqlite. Columns declared
-// DATE hold 'yyyyMMdd' text and come back as DateTime, as the data API gives them.
+// DATETEXT hold 'yyyyMMdd' text and come back as DateTime, as the data API gives them.
 using System;
 using System.Collections.Generic;
 using System.Data;
