@@ -153,13 +153,6 @@ namespace SAPbobsCOM
             return t;
         }
 
-        // A date column holding a text that is no date (as '' written by a query) reads as that text.
-        static object Raw(SqliteDataReader rd, int i)
-        {
-            try { return rd.GetValue(i); }
-            catch (FormatException) { return rd.GetString(i); }
-        }
-
         QueryResult Read(SqliteCommand cmd, bool raw = false)
         {
             var r = new QueryResult();
@@ -177,7 +170,7 @@ namespace SAPbobsCOM
                     var row = new object[rd.FieldCount];
                     for (int i = 0; i < rd.FieldCount; i++)
                     {
-                        var v = Raw(rd, i);
+                        var v = rd.GetValue(i);
                         row[i] = raw ? (v is DBNull ? null : v) : FromDb(v, r.Types[i] != "" ? r.Types[i] : ExpressionType(r.Columns[i]));
                     }
                     r.Rows.Add(row);
