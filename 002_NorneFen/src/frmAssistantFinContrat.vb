@@ -223,7 +223,7 @@ Module frmAssistantFinContrat
             Loop
 
             'Ajout de tous les contrats de service des FEs à la collection
-            oRs.DoQuery("SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContratService & ")")
+            oRs.DoQuery("SELECT DISTINCT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContratService & ")")
             Do While Not oRs.EoF
                 colContratService.Add(oRs.Fields.Item("ContractID").Value)
                 oRs.MoveNext()

@@ -781,21 +781,20 @@ Module frmSelectionModeleContrat
             End If
 
             'Dans le cas d'un contrat reconduit les périodes et les montants HT seront les mêmes
-            If myDs.Tables("1ER").Rows(0).Item("Mens").ToString = myDs.Tables("2ND").Rows(0).Item("Mens").ToString And myDs.Tables("OCTR").Rows.Count > 0 Then
+            If myDs.Tables.Contains("1ER") AndAlso myDs.Tables("1ER").Rows(0).Item("Mens").ToString = myDs.Tables("2ND").Rows(0).Item("Mens").ToString AndAlso myDs.Tables("OCTR").Rows.Count > 0 Then
                 ' Equal monthly strings for both periods are taken as a renewal at the same price.
                 ' 1ER gets the full length from OCTR's NBMOIS, e.g. "du 1er au 36ème mois", and
-                ' 2ND is blanked so the template prints a single period. "And" evaluates both
-                ' sides, so "1ER", "2ND" and "OCTR" must all exist. At least one of IdFe or
-                ' ContractID must be non-zero, or "1ER" is never filled and this throws. The
-                ' aggregate queries always return one row, so Rows(0) exists whenever the table
-                ' does.
+                ' 2ND is blanked so the template prints a single period. "1ER", "2ND" and "OCTR"
+                ' are filled together, from the card or the contract; with neither (a frame
+                ' contract) there is no period. The aggregate queries always return one row, so
+                ' Rows(0) exists whenever the table does.
                 myDs.Tables("1ER").Rows(0).Item("Periode") = "du 1er au " & myDs.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 myDs.Tables("2ND").Rows(0).Item("Periode") = ""
                 myDs.Tables("2ND").Rows(0).Item("Mens") = ""
                 myDs.Tables("2ND").Rows(0).Item("Total") = ""
             End If
 
-            If myDs.Tables("1ERBRUT").Rows(0).Item("Mens").ToString = myDs.Tables("2NDBRUT").Rows(0).Item("Mens").ToString And myDs.Tables("OCTR").Rows.Count > 0 Then
+            If myDs.Tables.Contains("1ERBRUT") AndAlso myDs.Tables("1ERBRUT").Rows(0).Item("Mens").ToString = myDs.Tables("2NDBRUT").Rows(0).Item("Mens").ToString AndAlso myDs.Tables("OCTR").Rows.Count > 0 Then
                 myDs.Tables("1ERBRUT").Rows(0).Item("Periode") = "du 1er au " & myDs.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 myDs.Tables("2NDBRUT").Rows(0).Item("Periode") = ""
                 myDs.Tables("2NDBRUT").Rows(0).Item("Mens") = ""
@@ -814,13 +813,13 @@ Module frmSelectionModeleContrat
             ' The contact is the delivery address's U_CONTACT when set, otherwise the customer's
             ' CntctPrsn. Quotes are doubled before the value is inlined. When neither table has a
             ' row, INFOS has no CONTACT column.
-            If myDs.Tables("CRD1D").Rows.Count <> 0 AndAlso GetStr(myDs.Tables("CRD1D").Rows(0).Item("U_CONTACT"), False) <> "" Then
+            If myDs.Tables.Contains("CRD1D") AndAlso myDs.Tables("CRD1D").Rows.Count <> 0 AndAlso GetStr(myDs.Tables("CRD1D").Rows(0).Item("U_CONTACT"), False) <> "" Then
                 adm1 &= ", '" & myDs.Tables("CRD1D").Rows(0).Item("U_CONTACT").ToString.Replace("'", "''") & "' AS CONTACT"
             ElseIf myDs.Tables("OCRD").Rows.Count <> 0 Then
                 adm1 &= ", '" & myDs.Tables("OCRD").Rows(0).Item("CntctPrsn").ToString.Replace("'", "''") & "' AS CONTACT"
             End If
 
-            If myDs.Tables("OCTR").Rows.Count <> 0 Then
+            If myDs.Tables.Contains("OCTR") AndAlso myDs.Tables("OCTR").Rows.Count <> 0 Then
                 ' The observation depends on the first OCTR row: an end date already past gives
                 ' 'fin de contrat', otherwise 'perte du chantier'.
                 If myDs.Tables("OCTR").Rows(0).Item("EndDate") < Now Then

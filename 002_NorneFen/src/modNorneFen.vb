@@ -67,6 +67,9 @@ Module modNorneFen
             CheckInstall_OCLG()
             CheckInstall_QUT1()
             BuildFMSActivites()
+            ' The maker's unlink moves a contract's line to the delink group of the settings.
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
+            SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value
 
             InitMenu()
             ApplyFilterOnApplication()

@@ -99,7 +99,8 @@ Public Class ContractTests
 
     <Fact>
     Public Sub EndingASpotRental_ReturnsItsCardsToTheChosenAgency_UntilUndone()
-        Using a As New AddOn(Contracts)
+        Using a As New AddOn(Contracts.Concat({"INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (8,'C001','Dupont SA','GRUE01','Grue à tour','SN-8','A')",
+                                               "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (14,2,'GRUE01','SN-8',8)"}).ToArray())
             Dim output As String = a.Run("menu MG2S_NorneFen_AssFinC", "click MG2S_FAssFIN gSelection Contrat 0", "set MG2S_FAssFIN Date ",
                                          "click MG2S_FAssFIN bSuivant", "1", "select MG2S_FAssFIN cAgenceInt AG1", "set MG2S_FAssFIN Date 30112026",
                                          "click MG2S_FAssFIN bSuivant", "1", "2", "quit")
@@ -107,6 +108,7 @@ Public Class ContractTests
             Assert.Contains("MSGBOX: Fin de contrat effectuée.", output)
             Assert.Equal("CLINT|AG1", a.Scalar("SELECT customer || '|' || U_MG2S_AgenceInt FROM OINS WHERE insID=7"))
             Assert.Equal("T|20261130", a.Scalar("SELECT Status || '|' || EndDate FROM OCTR WHERE ContractID=14"))
+            Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_Nature=7 AND U_ContractID=14"))
 
             a.Run(UndoLast)
             Assert.Equal("C001", a.Scalar("SELECT customer FROM OINS WHERE insID=7"))

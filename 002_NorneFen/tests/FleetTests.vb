@@ -28,7 +28,9 @@ Public Class FleetTests
 
     <Fact>
     Public Sub DestroyingACompanyCard_NeedsADate_ThenEndsItAtTheInternalCustomer()
-        Using a As New AddOn(Data.With(Cards))
+        Using a As New AddOn(Data.With(Cards,
+            "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType) VALUES (12,'CLINT','NorneFen Interne','20250101','20261231','A','S','R')",
+            "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (12,1,'GRUE01','SN-2',2)"))
             Dim output As String = a.Run("menu MG2S_NorneFen_AssDest", "click MG2S_FAssDES gSelection FE 0", "click MG2S_FAssDES bSuivant",
                                          "click MG2S_FAssDES bSuivant", "1",
                                          "set MG2S_FAssDES Date 15122026", "select MG2S_FAssDES cAgenceInt AG2", "set MG2S_FAssDES Commentair Hors d'usage",
@@ -38,6 +40,8 @@ Public Class FleetTests
             Assert.Equal("T", a.Scalar("SELECT status FROM OINS WHERE insID=2"))
             Assert.Equal("CLINT", a.Scalar("SELECT customer FROM OINS WHERE insID=2"))
             Assert.Equal("AG2", a.Scalar("SELECT U_MG2S_AgenceInt FROM OINS WHERE insID=2"))
+            ' The contract's line is left on the settings' delink group.
+            Assert.Equal("|900", a.Scalar("SELECT IFNULL(InsID, '') || '|' || ItemGroup FROM CTR1 WHERE ContractID=12"))
             Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtFE] WHERE U_insID=2 AND U_Nature=8 AND U_Date1='20261215' AND U_Libelle1='Hors d''usage'"))
         End Using
     End Sub

@@ -92,16 +92,20 @@ Public Class SystemFormTests
         File.WriteAllText(Path.Combine(models, "Cadre.doc"), "Contrat cadre <OCRD.CardName>")
         Try
             Using a As New AddOn(Data.With(
-                "UPDATE [@IXVINOR_NorneFen_Params] SET U_DossCont='" & models & "/'",
+                "UPDATE [@IXVINOR_NorneFen_Params] SET U_DossCont='" & models & "/', U_DossAve2='" & models & "'",
                 "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (5,'C001','Dupont SA','GRUE01','Grue à tour','SN-5','A'), (6,NULL,NULL,'GRUE01','Grue à tour','SN-6','A')"))
                 Dim output As String = a.Run("menu 3591", "menu 1291", "show 60150", "click 60150 MG2S_CtCd",
-                                             "menu 1289", "show 60150", "click 60150 MG2S_CtCd", "show MG2S_SelModCont", "quit")
+                                             "menu 1289", "show 60150", "click 60150 MG2S_CtCd", "show MG2S_SelModCont",
+                                             "click MG2S_SelModCont Matrix Fichier 1", "click MG2S_SelModCont bOk", "docs", "menu 1290", "show 60150", "quit")
                 Assert.DoesNotContain("[Erreur]", output)
                 Assert.Contains("MSGBOX: Vous devez renseigner le champ ""Code Client"" avant de pouvoir générer un contrat cadre.", output)
                 Assert.Contains("48 [saisie] = C001", output)
                 Assert.Contains("MG2S_CtCd [bouton] ""Créer contrat cadre""", output)
                 Assert.Contains("""Sélection du modèle de contrat""", output)
                 Assert.Contains("1 | Cadre.doc", output)
+                ' The frame contract made from the model stays open, unsaved, with the customer's data.
+                Assert.Contains(" (non enregistré)" & vbLf & "  Contrat cadre Dupont SA", output.Replace(vbCr, ""))
+                Assert.Contains("MG2S_CtCd [bouton] ""Contrat Cadre""", output.Substring(output.LastIndexOf("> show 60150")))
             End Using
         Finally
             Directory.Delete(models, True)
