@@ -400,10 +400,10 @@ Friend Class clsAnnulEchangeLD
             'Il existait (avant l'échange) pour cet ctrgar, et il a été créé lors de l'échange de toute pièce...
             '... dans ce cas on relinke auto, et basta....
 
-            If InfosCSs.ContainsKey(nouveauContratGarantieFE1) Then
+            If InfosCSs.ContainsKey(ancienContratGarantieFE2) Then
 
-                SBOTools.AddLog("Annulation Echange : Relinkage auto du CS " & nouveauContratGarantieFE1.ToString, 5)
-                If nouveauContratGarantieFE1 <> -1 AndAlso Not SBOTools.ReLinkServiceContract(nouveauContratGarantieFE1) Then
+                SBOTools.AddLog("Annulation Echange : Relinkage auto du CS " & ancienContratGarantieFE2.ToString, 5)
+                If ancienContratGarantieFE2 <> -1 AndAlso Not SBOTools.ReLinkServiceContract(ancienContratGarantieFE2) Then
 
                     Call SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                     Throw New ExceptionAnnulation("NorneFen : " & PROC_NAME & " : " & SBOTools.LastErrorString & " (source=" & SBOTools.LastErrorSource & ")", False)
@@ -440,8 +440,8 @@ Friend Class clsAnnulEchangeLD
                 ' These values are read from the card that was replaced in the swap.
                 Call oRS.DoQuery("select * from OINS where InsId=" & ancienInsID_FE2.ToString)
 
-                ' Fields are set on the current line without Lines.Add, so they overwrite that
-                ' line instead of appending one.
+                ' The card is appended after the cards that stayed on the contract.
+                If oCS_FE1.Lines.ItemCode <> "" Then oCS_FE1.Lines.Add()
                 oCS_FE1.Lines.InternalSerialNum = oRS.Fields.Item("InternalSN").Value
                 oCS_FE1.Lines.ItemCode = oRS.Fields.Item("ItemCode").Value
                 oCS_FE1.Lines.ItemName = oRS.Fields.Item("ItemName").Value
@@ -512,10 +512,10 @@ Friend Class clsAnnulEchangeLD
         ' the swap.
         If AncienContratGarantieFEremplacante <> -1 Then
 
-            If InfosCSs.ContainsKey(ancienContratGarantieFE2) Then
+            If InfosCSs.ContainsKey(nouveauContratGarantieFE1) Then
 
-                SBOTools.AddLog("Annulation Echange : Relinkage auto du CS " & ancienContratGarantieFE2.ToString, 4)
-                If ancienContratGarantieFE2 <> -1 AndAlso Not SBOTools.ReLinkServiceContract(ancienContratGarantieFE2) Then
+                SBOTools.AddLog("Annulation Echange : Relinkage auto du CS " & nouveauContratGarantieFE1.ToString, 4)
+                If nouveauContratGarantieFE1 <> -1 AndAlso Not SBOTools.ReLinkServiceContract(nouveauContratGarantieFE1) Then
 
                     Call SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                     Throw New ExceptionAnnulation("NorneFen : " & PROC_NAME & " : " & SBOTools.LastErrorString & " (source=" & SBOTools.LastErrorSource & ")", False)
@@ -645,7 +645,7 @@ Friend Class clsAnnulEchangeLD
     End Sub
 
     Public Overrides Function ToString() As String
-
+        Return "Echange n°" & NumOperation & " sur le contrat de location n°" & ContractID_Location & " : fiche d'équipement " & InsID_Remplacee & " remplacée par la fiche d'équipement " & InsID_Remplacante
     End Function
 
 End Class

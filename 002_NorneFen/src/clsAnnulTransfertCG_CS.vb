@@ -25,21 +25,21 @@ Imports SAPbobsCOM
     End Sub
 
     Public Overrides Sub DoAnnulation()
-        ' The base undo runs before the dates change.
+        ' The base undo runs before the dates change, and gives the contract its former end date
+        ' back (RestoreInfoCS): only its start date is restored here, when an old one is known. A
+        ' Date left at Nothing (its default value) skips this step.
         MyBase.DoAnnulation()
-        ' Dates are restored only if a separate new contract was created and an old start date is
-        ' known. A Date left at Nothing (its default value) skips this step.
         If ContractID <> NewContractID And AncienneDate <> Nothing Then
-            RetablitDebutContrat(CInt(ContractID), AncienneDate, "AnnulTransfertCG_CS")
+            RetablitDebutContrat(CInt(ContractID), AncienneDate, "AnnulTransfertCG_CS", True)
         End If
 
     End Sub
 
     ''' <summary>
-    ''' Moves a warranty contract back to pDebut, keeping its length, for the undo of a transfer that
-    ''' had moved it to a new start date.
+    ''' Moves a warranty contract back to pDebut, keeping its length (or its end date when
+    ''' pGardeFin), for the undo of a transfer that had moved it to a new start date.
     ''' </summary>
-    Friend Shared Sub RetablitDebutContrat(ByVal pContractID As Integer, ByVal pDebut As Date, ByVal pSource As String)
+    Friend Shared Sub RetablitDebutContrat(ByVal pContractID As Integer, ByVal pDebut As Date, ByVal pSource As String, Optional ByVal pGardeFin As Boolean = False)
         Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
         If oContract.GetByKey(pContractID) Then
             ''Tout d'abord, nous allons apporter une petite modification aux dates : 
@@ -49,7 +49,7 @@ Imports SAPbobsCOM
             ' For example, 1 Mar to 31 Mar gives 30 days, and a pDebut of 1 Jan then
             ' gives an end date of 31 Jan.
             oContract.StartDate = pDebut
-            oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
+            If Not pGardeFin Then oContract.EndDate = DateAdd(DateInterval.Day, nDuree, oContract.StartDate)
 
             ' Each line gets the header dates so that all lines cover the same period.
             For i As Integer = 0 To oContract.Lines.Count - 1
@@ -59,7 +59,7 @@ Imports SAPbobsCOM
             Next
 
             If oContract.Update <> 0 Then
-                Throw New ExceptionAnnulation(pSource & " : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(pDebut, "dd/MM/yyyy") & " ; Fin : " & Format(pDebut.AddDays(nDuree), "dd/MM/yyyy") & ")", True)
+                Throw New ExceptionAnnulation(pSource & " : Le transfert a été annulé, néanmoins, les anciennes date du contrat n'ont pu être rétablies (début : " & Format(pDebut, "dd/MM/yyyy") & " ; Fin : " & Format(oContract.EndDate, "dd/MM/yyyy") & ")", True)
             End If
 
         End If

@@ -213,12 +213,12 @@ Friend Class clsAnnulTransfertLD_CS : Inherits clsAnnulation
         '************ Suppression du nouveau devis avec les infos du nouveau CS
         Dim collDevis As New Collection
         Dim DocEntryDevisModele As String
-        ' The model quotation is resolved from AncienDevis and the original contract once, before
-        ' either branch uses it.
-        DocEntryDevisModele = NorneFen.GetDocEntryDevisModele(AncienDevis, ContractID, "")
         ' Quotations are restored only for TransfertLD_CS. For TransfertCG_CS, collDevis stays
         ' empty.
         If Me.TypeOperation = enTypeOperation.TransfertLD_CS Then
+            ' The model quotation is resolved from AncienDevis and the original contract once,
+            ' before either branch uses it.
+            DocEntryDevisModele = NorneFen.GetDocEntryDevisModele(AncienDevis, ContractID, "")
             'on connait le nouveau contrat, que ce soit sur le transfert partiel ou total
             If Not InfosDevis Is Nothing Then
                 oRSCTR.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" & intNewCTR.ToString)

@@ -59,6 +59,24 @@ Public Class CommissioningTests
     End Sub
 
     <Fact>
+    Public Sub UndoingTheCommissioningOfASpotRentalRequest_GivesTheRequestBackAsItWas()
+        ' Request 31 of C001: a draft contract on the item group of its placeholder line.
+        Using a As New AddOn(Company.Concat({
+            "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType, CntrcTmplt, U_TypeLoc, Remarks1) VALUES (31,'C001','Dupont SA','20270201','20270228','D','G','R','LCD 1 MOIS','C','Chantier : Chantier Nord')",
+            "INSERT INTO CTR1 (ContractID, Line, ItemGroup, StartDate, EndDate) VALUES (31,1,900,'20270201','20270228')"}).ToArray())
+            a.Run("menu MG2S_NorneFen_AssMesP", "set MG2S_FAssMESP tDemande 31", "click MG2S_FAssMESP gSelection FE 0", "click MG2S_FAssMESP bSuivant",
+                  "select MG2S_FAssMESP cOwner 1", "click MG2S_FAssMESP bSuivant", "click MG2S_FAssMESP bSuivant", "1", "2", "quit")
+            Assert.Equal("A|Chantier Nord|NA-2", a.Scalar("SELECT Status || '|' || Remarks1 || '|' || (SELECT InternalSN FROM CTR1 WHERE ContractID=31) FROM OCTR WHERE ContractID=31"))
+
+            Dim output As String = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)
+            Assert.Equal("D|G|Chantier : Chantier Nord|20270201|20270228", a.Scalar("SELECT Status || '|' || CntrcType || '|' || Remarks1 || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=31"))
+            Assert.Equal("|900", a.Scalar("SELECT GROUP_CONCAT(IFNULL(InternalSN, '') || '|' || ItemGroup) FROM CTR1 WHERE ContractID=31"))
+            Assert.Equal("CLINT", a.Scalar("SELECT customer FROM OINS WHERE insID=21"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CommissioningACompanyCard_GivesItToTheChosenCustomer()
         Using a As New AddOn(Company)
             a.Run({"menu MG2S_NorneFen_AssMES", "select MG2S_FAssMES cTypeSelec E", "click MG2S_FAssMES gSelection FE 0"}.Concat(Panes("MG2S_FAssMES", "Usine Sud", "LLD 36 MOIS", "C002")).ToArray())

@@ -60,6 +60,24 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
+    Public Sub UndoingAnExchangeThatSplitTheReplacedUnitsWarranty_GivesItItsWarrantyBack()
+        ' Warranty contract 20 also covers card 7: the exchange gives card 5 a contract of its own (22).
+        Using a As New AddOn(Company.Concat({
+            "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (7,'C001','Dupont SA','GRUE01','Grue à tour','SN-7','A')",
+            "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (20,2,'GRUE01','SN-7',7)"}).ToArray())
+            a.Run(Exchange("select MG2S_FAssECH cAgenceInt AG1", "set MG2S_FAssECH Date 14122026", "click MG2S_FAssECH bSuivant", "1", "2", "quit"))
+            Assert.Equal("CLINT|5", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=22) FROM OCTR WHERE ContractID=22"))
+            Dim output As String = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            Assert.Contains("MSGBOX: Confirmez vous l'annulation? / Echange n°00000001 sur le contrat de location n°12 : fiche d'équipement 5 remplacée par la fiche d'équipement 9", output)
+            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)
+            Assert.Equal("5,7", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=20 ORDER BY InsID)"))
+            Assert.Equal("CLINT|9", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=21) FROM OCTR WHERE ContractID=21"))
+            Assert.Equal("T", a.Scalar("SELECT Status FROM OCTR WHERE ContractID=22"))
+            Assert.Equal("C001|CLINT", a.Scalar("SELECT GROUP_CONCAT(customer, '|') FROM (SELECT customer FROM OINS WHERE insID IN (5,9) ORDER BY insID)"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnExchangeWithoutInternalAgency_OrOnAUnitUnderServiceCall_IsRefused()
         Using a As New AddOn(Company.Concat({"INSERT INTO OSCL (callID, customer, insID, contractID, status, subject) VALUES (1, 'C001', 5, 12, -3, 'Panne')"}).ToArray())
             Dim output As String = a.Run(Exchange("click MG2S_FAssECH bSuivant", "1", "select MG2S_FAssECH cAgenceInt AG1", "click MG2S_FAssECH bSuivant", "1", "quit"))

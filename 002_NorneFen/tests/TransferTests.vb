@@ -48,13 +48,18 @@ Public Class TransferTests
     End Sub
 
     <Fact>
-    Public Sub TransferringOneCardOfATwoCardContract_SplitsTheContract()
+    Public Sub TransferringOneCardOfATwoCardContract_SplitsTheContract_UntilUndone()
         Using a As New AddOn(Company)
             Dim output As String = a.Run(Transfer("MG2S_NorneFen_AssTrf", "MG2S_FAssTRF", "C", "Contrat", 0, "click MG2S_FAssTRF gSelFe FE 1 ctrl", "click MG2S_FAssTRF bSuivant").Concat({"1", "1", "2", "quit"}).ToArray())
             Assert.Contains("MSGBOX: Confirmez-vous le transfert du contrat de service n° 50 (équipements NA-10 uniquement) ?", output)
             Assert.Equal("C001|31", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=50) FROM OCTR WHERE ContractID=50"))
             Assert.Equal("C002|30", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=54) FROM OCTR WHERE ContractID=54"))
             Assert.Equal("O|O", a.Scalar("SELECT GROUP_CONCAT(DocStatus, '|') FROM OQUT WHERE DocNum IN (SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code IN ('50','54'))"))
+
+            a.Run(Undo.Split("|"c))
+            Assert.Equal("30,31", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=50 ORDER BY InsID)"))
+            ' Contract 50 keeps an open model quotation of its customer and site, with both cards.
+            Assert.Equal("O|C001|Principal|Chantier Nord|NA-10,NA-11", a.Scalar("SELECT DocStatus || '|' || CardCode || '|' || ShipToCode || '|' || U_IXVINOR_Chantier || '|' || (SELECT GROUP_CONCAT(U_IXVINOR_SERIAL) FROM QUT1 WHERE QUT1.DocEntry=OQUT.DocEntry) FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='50')"))
         End Using
     End Sub
 
@@ -92,6 +97,17 @@ Public Class TransferTests
             Assert.Equal("C002|20270301|20290227", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=53"))
             a.Run(Undo.Split("|"c))
             Assert.Equal("C001|20260101|20271231", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=53"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWarrantyContractTransfer_OnceUndone_IsItsCustomersAgain_WithItsDates()
+        Using a As New AddOn(Company)
+            a.Run(Transfer("MG2S_NorneFen_cgTrf", "MG2S_FAssTRFW", "C", "Contrat", 0, "set MG2S_FAssTRFW DepLiv 69", "set MG2S_FAssTRFW tDateDeb 01/03/2027").Concat({"1", "quit"}).ToArray())
+            Assert.Equal("C002|20270301", a.Scalar("SELECT CstmrCode || '|' || StartDate FROM OCTR WHERE ContractID=53"))
+            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", a.Run(Undo.Split("|"c)))
+            Assert.Equal("C001|20260101|20271231|34", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate || '|' || (SELECT InsID FROM CTR1 WHERE ContractID=53) FROM OCTR WHERE ContractID=53"))
+            Assert.Equal("C001", a.Scalar("SELECT customer FROM OINS WHERE insID=34"))
         End Using
     End Sub
 

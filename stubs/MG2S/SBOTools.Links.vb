@@ -133,12 +133,12 @@ Namespace MG2S_SBOClass
             Return copy
         End Function
 
-        ''' <summary>An open copy (in pSeries) of a closed model quotation, or the quotation itself
-        ''' while it is open. Returns its DocEntry, "" on failure.</summary>
+        ''' <summary>An open copy (in pSeries) of a model quotation, closed or open: the callers that
+        ''' keep an open one test its status first; the original is left as it is. Returns the copy's
+        ''' DocEntry, "" on failure.</summary>
         Public Shared Function DuplicateClosedQuotations_ByDocEntry(ByVal pDocEntry As Object, ByVal pSeries As Object, ByVal pCopyUserFields As Boolean) As String
             Dim q As SAPbobsCOM.Documents = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
             If Not q.GetByKey(CInt(pDocEntry)) Then Return FailedText("Devis " & CStr(pDocEntry) & " introuvable")
-            If q.DocumentStatus = SAPbobsCOM.BoStatus.bost_Open Then Return CStr(pDocEntry)
             Dim copy As SAPbobsCOM.Documents = CopyOf(q, CInt(pSeries))
             If Not pCopyUserFields Then
                 For i As Integer = 0 To copy.UserFields.Fields.Count - 1

@@ -351,6 +351,7 @@ namespace SAPbobsCOM
         DateTime TaxDate { get; set; }
         int Series { get; set; }
         string Address2 { get; set; }
+        string ShipToCode { get; set; }
         string NumAtCard { get; set; }
         string BPChannelCode { get; set; }
         string Comments { get; set; }
