@@ -3,8 +3,8 @@ Imports MG2S_SBOClass
 ''' <summary>
 ''' Undo record of a commissioning: the contracts it created (ColNewCS), the delivery notes it used
 ''' (ColBLs), the model quotation it made and the site the quotation had. A commissioning on a
-''' request (Demande) changed the request's contract instead of creating one: its former dates,
-''' its snapshot (InfosCSs) and the item group of its placeholder line are kept to put it back.
+''' request (Demande) changed the request's contract instead of creating one: its former dates
+''' and its snapshot (InfosCSs) are kept to put it back.
 ''' </summary>
 <Serializable()>
 Public MustInherit Class clsAnnulMiseEnService_generic
@@ -18,7 +18,6 @@ Public MustInherit Class clsAnnulMiseEnService_generic
     Public Demande As Boolean
     Public ancienneDateDebut As Date
     Public ancienneDateFin As Date
-    Public GroupeDemande As Integer
 
     Public Sub New()
     End Sub
@@ -33,7 +32,6 @@ Public MustInherit Class clsAnnulMiseEnService_generic
             Demande = info.GetBoolean("Demande")
             ancienneDateDebut = info.GetDateTime("ancienneDateDebut")
             ancienneDateFin = info.GetDateTime("ancienneDateFin")
-            GroupeDemande = info.GetInt32("GroupeDemande")
         Catch ex As Exception
             Throw New System.Exception("Impossible de désérialiser l'objet")
         End Try
@@ -48,7 +46,6 @@ Public MustInherit Class clsAnnulMiseEnService_generic
         info.AddValue("Demande", Demande)
         info.AddValue("ancienneDateDebut", ancienneDateDebut)
         info.AddValue("ancienneDateFin", ancienneDateFin)
-        info.AddValue("GroupeDemande", GroupeDemande)
     End Sub
 
     ''' <summary>Ends the contracts the commissioning created, or puts the request's contract back
@@ -92,14 +89,6 @@ Public MustInherit Class clsAnnulMiseEnService_generic
             SBOTools.StartTransaction("")
             SupprimeCScréés(FuncName)
             RestaureFEetCS(FuncName)
-            ' The request's line, emptied by the unlinking, is its placeholder again.
-            For Each ContractID As String In ColNewCS
-                Dim oCS As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
-                If Demande AndAlso oCS.GetByKey(CInt(ContractID)) Then
-                    oCS.Lines.ItemGroup = GroupeDemande
-                    If oCS.Update() <> 0 Then Throw New ExceptionAnnulation(FuncName & " : Impossible de modifier la demande " & ContractID & " : " & SBOcomp.GetLastErrorDescription, False)
-                End If
-            Next
             For Each BL As String In ColBLs
                 Dim oBL As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oDeliveryNotes)
                 If Not oBL.GetByKey(CInt(BL)) Then Throw New ExceptionAnnulation(FuncName & " : BL " & BL & " introuvable", False)

@@ -180,10 +180,8 @@ Partial Module frmAssistantMiseEnService
                     ' contract are not touched here.
                     oEvent.ancienneDateFin = oCS.EndDate
                     oEvent.ancienneDateDebut = oCS.StartDate
-                    ' The request as it was (remarks, history) and the item group of its
-                    ' placeholder line are kept for the undo.
+                    ' The request as it was (remarks, history) is kept for the undo.
                     oEvent.SaveInfoCS(oCS)
-                    oEvent.GroupeDemande = oCS.Lines.ItemGroup
                     oCS.Status = SAPbobsCOM.BoSvcContractStatus.scs_Approved
                     oCS.ContractType = SAPbobsCOM.BoContractTypes.ct_SerialNumber
                     oCS.Remarks = CType(oItems.Item("tNom").Specific, SAPbouiCOM.EditText).Value.ToString
