@@ -49,7 +49,7 @@ Public Class CommissioningTests
             Assert.Equal("O", a.Scalar("SELECT U_IXVINOR_MES FROM ODLN"))
             Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_Nature=1 AND U_ContractID=31"))
 
-            output = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            output = a.Run(UndoLast)
             Assert.Contains("MSGBOX: Confirmez vous l'annulation? / Mise en service n°00000001 : contrat(s) 31 depuis le(s) BL 1", output)
             Assert.Equal("T", a.Scalar("SELECT Status FROM OCTR WHERE ContractID=31"))
             Assert.Equal("", a.Scalar("SELECT IFNULL(instLction, '') FROM OINS WHERE insID=20"))
@@ -70,7 +70,7 @@ Public Class CommissioningTests
             Assert.Equal("20,23", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=31 ORDER BY InsID)"))
             Assert.Equal("O|O", a.Scalar("SELECT GROUP_CONCAT(U_IXVINOR_MES, '|') FROM ODLN"))
 
-            output = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            output = a.Run(UndoLast)
             Assert.Contains("contrat(s) 31 depuis le(s) BL 1, 2", output)
             Assert.Equal("N|N", a.Scalar("SELECT GROUP_CONCAT(U_IXVINOR_MES, '|') FROM ODLN"))
         End Using
@@ -86,7 +86,7 @@ Public Class CommissioningTests
                   "select MG2S_FAssMESP cOwner 1", "click MG2S_FAssMESP bSuivant", "click MG2S_FAssMESP bSuivant", "1", "2", "quit")
             Assert.Equal("A|Chantier Nord|NA-2", a.Scalar("SELECT Status || '|' || Remarks1 || '|' || (SELECT InternalSN FROM CTR1 WHERE ContractID=31) FROM OCTR WHERE ContractID=31"))
 
-            Dim output As String = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            Dim output As String = a.Run(UndoLast)
             Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)
             Assert.Equal("D|G|Chantier : Chantier Nord|20270201|20270228", a.Scalar("SELECT Status || '|' || CntrcType || '|' || Remarks1 || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=31"))
             Assert.Equal("|900", a.Scalar("SELECT GROUP_CONCAT(IFNULL(InternalSN, '') || '|' || ItemGroup) FROM CTR1 WHERE ContractID=31"))

@@ -20,8 +20,6 @@ Public Class ContractTests
 
     Private Shared ReadOnly Freeze As String() = {"menu MG2S_NorneFen_AssGel", "click MG2S_FAssGEL gSelection Contrat 0", "click MG2S_FAssGEL bSuivant",
                                                   "select MG2S_FAssGEL cAgenceInt AG2", "click MG2S_FAssGEL bSuivant", "1", "2", "quit"}
-    Private Shared ReadOnly UndoLast As String() = {"menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit"}
-
     <Fact>
     Public Sub FreezingAContract_GivesItAndItsCardsToTheInternalCustomer_UntilUndone()
         Using a As New AddOn(Contracts)

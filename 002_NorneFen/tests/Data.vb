@@ -8,6 +8,9 @@ Public Module Data
         "INSERT INTO [@IXVINOR_NorneFen_Params] (Code, Name, U_ClientInt, U_GrpDelnk) VALUES ('1','1','CLINT',900)",
         "INSERT INTO [@MG2S_AgencesInt] (Code, Name) VALUES ('AG1','Agence Nord'), ('AG2','Agence Sud')"}
 
+    ''' <summary>Undoes the last operation through "Annuler une opération", confirmed.</summary>
+    Public ReadOnly UndoLast As String() = {"menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit"}
+
     Public Function [With](ParamArray pMore As String()) As String()
         Return Base.Concat(pMore).ToArray()
     End Function

@@ -47,7 +47,7 @@ Public Class ExchangeTests
                 Assert.Single(merged)
                 Assert.Equal("Dupont SA : SN-5 remplacé par SN-9 le 14/12/2026, contrat 12", File.ReadAllText(merged(0)))
 
-                output = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+                output = a.Run(UndoLast)
                 Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)
                 Assert.Equal("5,6", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=12 ORDER BY InsID)"))
                 Assert.Equal("C001|Chantier D", a.Scalar("SELECT customer || '|' || instLction FROM OINS WHERE insID=5"))
@@ -67,7 +67,7 @@ Public Class ExchangeTests
             "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (20,2,'GRUE01','SN-7',7)"}).ToArray())
             a.Run(Exchange("select MG2S_FAssECH cAgenceInt AG1", "set MG2S_FAssECH Date 14122026", "click MG2S_FAssECH bSuivant", "1", "2", "quit"))
             Assert.Equal("CLINT|5", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=22) FROM OCTR WHERE ContractID=22"))
-            Dim output As String = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            Dim output As String = a.Run(UndoLast)
             Assert.Contains("MSGBOX: Confirmez vous l'annulation? / Echange n°00000001 sur le contrat de location n°12 : fiche d'équipement 5 remplacée par la fiche d'équipement 9", output)
             Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)
             Assert.Equal("5,7", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=20 ORDER BY InsID)"))

@@ -22,8 +22,6 @@ Public Class ExtensionTests
         Return New String() {"menu " & pMenu, "click " & pForm & " gSelection Contrat 0", "click " & pForm & " bSuivant"}.Concat(pPane2).ToArray()
     End Function
 
-    Private Shared ReadOnly UndoLast As String() = {"menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit"}
-
     <Fact>
     Public Sub ExtendingALongTermContractBy12Months_MovesItsEndDate_AndWritesTheMotive_UntilUndone()
         Using a As New AddOn(Company)

@@ -88,7 +88,7 @@ Public Class RenewalTests
             Assert.Equal("22|42", a.Scalar("SELECT (SELECT ReplaceSN FROM OINS WHERE insID=24) || '|' || U_IXVINOR_RemplPar FROM OINS WHERE insID=22"))
             Assert.Equal("C|503", a.Scalar("SELECT (SELECT DocStatus FROM OQUT WHERE DocNum=501) || '|' || U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='42'"))
 
-            output = a.Run("menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit")
+            output = a.Run(UndoLast)
             Assert.Contains("MSGBOX: Confirmez vous l'annulation? / Renouvellement du contrat 41 : Mise à jour du contrats de location 42", output)
             Assert.Equal("A|20271231|", a.Scalar("SELECT Status || '|' || EndDate || '|' || IFNULL(U_IXVINOR_CTRREN, '') FROM OCTR WHERE ContractID=41"))
             Assert.Equal("20291130|502", a.Scalar("SELECT EndDate || '|' || (SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='42') FROM OCTR WHERE ContractID=42"))

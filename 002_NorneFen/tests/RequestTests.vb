@@ -15,8 +15,6 @@ Public Class RequestTests
         "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (12,1,'GRUE01','SN-5',5), (12,2,'GRUE01','SN-6',6), (13,1,'GRUE01','SN-7',7)",
         "INSERT INTO OCTT (TmpltName, Duration, U_TypeLoc) VALUES ('LCD 1 MOIS',1,'C'), ('LLD 36 MOIS',36,'L')")
 
-    Private Shared ReadOnly UndoLast As String() = {"menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit"}
-
     <Fact>
     Public Sub AReturnRequest_OnACardAndOnPartOfAContract_FlagsTheCards_ListedUntilUndone()
         Using a As New AddOn(Company)

@@ -13,8 +13,6 @@ Public Class ReturnTests
         "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES " &
         "(10,1,'GRUE01','SN-1',1), (10,2,'GRUE01','SN-3',3), (11,1,'GRUE01','SN-4',4), (12,1,'GRUE01','SN-5',5), (12,2,'GRUE01','SN-6',6)")
 
-    Private Shared ReadOnly UndoLast As String() = {"menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1", "quit"}
-
     <Fact>
     Public Sub ReturningAWholeContract_GivesItsCardsToTheInternalCustomerAndEndsIt_UntilUndone()
         Using a As New AddOn(Fleet)
