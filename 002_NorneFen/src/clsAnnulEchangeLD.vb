@@ -544,9 +544,10 @@ Friend Class clsAnnulEchangeLD
 
                 Call oCS_FE2.GetByKey(AncienContratGarantieFEremplacante)
 
-                Call oRS.DoQuery("select * from OINS where InsId=" & ancienInsID_FE2.ToString)
+                Call oRS.DoQuery("select * from OINS where InsId=" & nouveauInsID_FE1.ToString)
                 If Not oRS.EoF Then
 
+                    If oCS_FE2.Lines.ItemCode <> "" Then oCS_FE2.Lines.Add()
                     oCS_FE2.Lines.InternalSerialNum = oRS.Fields.Item("InternalSN").Value
                     oCS_FE2.Lines.ItemCode = oRS.Fields.Item("ItemCode").Value
                     oCS_FE2.Lines.ItemName = oRS.Fields.Item("ItemName").Value
@@ -562,14 +563,9 @@ Friend Class clsAnnulEchangeLD
 
                 End If
 
-                'Et enfin, on doit relinker l'ancien contrat de garantie...
-                ' => faut-il un relinkage manuel ?
+                'Et enfin, on doit relinker manuellement l'ancien contrat de garantie de la FE remplacée
+                If ancienContratGarantieFE2 <> -1 Then
 
-                SBOTools.colBackupLinkServiceContract.Remove(CStr(nouveauContratGarantieFE1))
-
-                SBOTools.AddLog("Annulation Echange : Relinkage manuel du CS " & nouveauContratGarantieFE1.ToString & " effectué", 5)
-
-                'Oui, il faut relinker manuellement
                 SBOTools.AddLog("Annulation Echange : Relinkage manuel du CS " & ancienContratGarantieFE2.ToString, 4)
 
                 Call oCS_FE2.GetByKey(ancienContratGarantieFE2)
@@ -601,10 +597,9 @@ Friend Class clsAnnulEchangeLD
 
                 End If
 
-                ' Once this contract has been relinked manually, its entry is removed from the
-                ' saved link list.
-                SBOTools.colBackupLinkServiceContract.Remove(CStr(ancienContratGarantieFE2))
                 SBOTools.AddLog("Annulation Echange : Relinkage manuel du CS " & ancienContratGarantieFE2.ToString & " effectué", 5)
+
+                End If
 
             End If
 

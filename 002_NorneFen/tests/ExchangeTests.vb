@@ -78,6 +78,23 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
+    Public Sub UndoingAnExchangeThatSplitTheReplacingUnitsWarranty_GivesItItsWarrantyBack()
+        ' Warranty contract 21 also covers card 10: the exchange gives card 9 a contract of its own (22).
+        Using a As New AddOn(Company.Concat({
+            "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (10,'CLINT','NorneFen Interne','GRUE01','Grue à tour','SN-10','A')",
+            "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (21,2,'GRUE01','SN-10',10)"}).ToArray())
+            a.Run(Exchange("select MG2S_FAssECH cAgenceInt AG1", "set MG2S_FAssECH Date 14122026", "click MG2S_FAssECH bSuivant", "1", "2", "quit"))
+            Assert.Equal("C001|9", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=22) FROM OCTR WHERE ContractID=22"))
+            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", a.Run(UndoLast))
+            Assert.Equal("5,6", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=12 ORDER BY InsID)"))
+            Assert.Equal("C001|5", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=20) FROM OCTR WHERE ContractID=20"))
+            Assert.Equal("CLINT|10,9", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=21 ORDER BY Line)) FROM OCTR WHERE ContractID=21"))
+            Assert.Equal("T", a.Scalar("SELECT Status FROM OCTR WHERE ContractID=22"))
+            Assert.Equal("C001|CLINT", a.Scalar("SELECT GROUP_CONCAT(customer, '|') FROM (SELECT customer FROM OINS WHERE insID IN (5,9) ORDER BY insID)"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnExchangeWithoutInternalAgency_OrOnAUnitUnderServiceCall_IsRefused()
         Using a As New AddOn(Company.Concat({"INSERT INTO OSCL (callID, customer, insID, contractID, status, subject) VALUES (1, 'C001', 5, 12, -3, 'Panne')"}).ToArray())
             Dim output As String = a.Run(Exchange("click MG2S_FAssECH bSuivant", "1", "select MG2S_FAssECH cAgenceInt AG1", "click MG2S_FAssECH bSuivant", "1", "quit"))
