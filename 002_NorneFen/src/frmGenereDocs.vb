@@ -146,7 +146,7 @@ Module frmGenereDocs
                 End If
 
             ElseIf OnAGenereDesBC Then
-                MainTypeCM.Select("23 --", BoSearchKey.psk_ByValue)
+                MainTypeCM.Select("17 --", BoSearchKey.psk_ByValue)
                 If ColSouchesBC.Count > 0 Then
                     SerieCM.Select(ColSouchesBC.Item(0).ToString, BoSearchKey.psk_ByValue)
                     If ColSouchesBC.Count > 1 Then

@@ -21,7 +21,7 @@ Public Class GenerationTests
     Private Shared Function Criteria(ByVal pDateAu As String, ByVal pButton As String, ParamArray pThen() As String) As String()
         Return {"menu MG2S_NorneFen_GenereDocuments", "set MG2S_GenDoc DateDu", "set MG2S_GenDoc DateAu " & pDateAu, "set MG2S_GenDoc DateDocDu",
                 "set MG2S_GenDoc DateDocAu", "set MG2S_GenDoc ClientDu", "set MG2S_GenDoc ClientAu", "set MG2S_GenDoc ContractID",
-                "select MG2S_GenDoc cModeleCon (tous)", "set MG2S_GenDoc cFact Y", "set MG2S_GenDoc cLivr Y", "set MG2S_GenDoc cMensu Y",
+                "select MG2S_GenDoc cModeleCon (tous)", "set MG2S_GenDoc cFact Y", "set MG2S_GenDoc cLivr Y", "set MG2S_GenDoc cCdes Y", "set MG2S_GenDoc cMensu Y",
                 "set MG2S_GenDoc cTrime Y", "set MG2S_GenDoc oPre N", "click MG2S_GenDoc " & pButton, "show MG2S_GenDoc"}.Concat(pThen).Concat({"quit"}).ToArray()
     End Function
 
@@ -51,6 +51,20 @@ Public Class GenerationTests
             output = a.Run(Criteria("31032026", "bGenerer"))
             Assert.Contains("Matrix [matrice] 0 ligne(s)", output)
             Assert.Equal(4L, a.Scalar("SELECT (SELECT COUNT(*) FROM OINV) + (SELECT COUNT(*) FROM ODLN)"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AGenerationOfOrders_OpensThePrintingFormOnTheOrders()
+        ' Both contracts make customer orders on series 71.
+        Using a As New AddOn(Contracts.Concat({"INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('17', 71, 'BC'), ('17', 72, 'BC2')",
+                                               "UPDATE [@IXVINOR_ContratService] SET U_TypeDoc='C', U_Souche=71"}).ToArray())
+            Dim output As String = a.Run(Criteria("31012026", "bGenerer", "show 2058"))
+            Assert.DoesNotContain("[Erreur]", output)
+            Assert.Contains("  3 [liste] = 17 -- (Commandes clients)", output)
+            Assert.Contains("  25 [liste] = 71 (BC)", output)
+            Assert.Contains("  9 [saisie] = 31/01/2026", output)
+            Assert.Equal(2L, a.Scalar("SELECT COUNT(*) FROM ORDR WHERE Series=71"))
         End Using
     End Sub
 
