@@ -371,7 +371,7 @@ namespace SAPbobsCOM
     {
         internal static readonly Dictionary<BoObjectTypes, string> Tables = new Dictionary<BoObjectTypes, string>
         {
-            { BoObjectTypes.oQuotations, "OQUT" }, { BoObjectTypes.oOrders, "ORDR" }, { BoObjectTypes.oDeliveryNotes, "ODLN" },
+            { BoObjectTypes.oQuotations, "OQUT" }, { BoObjectTypes.oOrders, "ORDR" }, { BoObjectTypes.oDeliveryNotes, "ODLN" }, { BoObjectTypes.oReturns, "ORDN" },
             { BoObjectTypes.oInvoices, "OINV" }, { BoObjectTypes.oCreditNotes, "ORIN" }, { BoObjectTypes.oDrafts, "ODRF" },
             { BoObjectTypes.oPurchaseDeliveryNotes, "OPDN" }, { BoObjectTypes.oPurchaseInvoices, "OPCH" }
         };

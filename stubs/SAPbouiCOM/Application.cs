@@ -398,6 +398,8 @@ namespace SAPbouiCOM
             Add("2051", "Livraison", "2048", () => SystemForms.Open(this, "140", null));
             Add("2053", "Facture client", "2048", () => SystemForms.Open(this, "133", null));
             Add("2058", "Impression de documents", "2048", () => SystemForms.Open(this, "2058", null));
+            Add("2304", "Achats", "43520", null, BoMenuType.mt_POPUP);
+            Add("2306", "Réception de marchandises", "2304", () => SystemForms.Open(this, "143", null));
             Add("3584", "Service", "43520", null, BoMenuType.mt_POPUP);
             Add("3585", "Contrat de service", "3584", () => SystemForms.Open(this, "60126", null));
             Add("3591", "Fiche d'équipement client", "3584", () => SystemForms.Open(this, "60150", null));

@@ -421,8 +421,9 @@ namespace SAPbouiCOM
         };
 
         /// <summary>The user typed a value in a field of this list: the record whose alias column
-        /// holds it (under the list's conditions) is chosen, with before and after events.</summary>
-        internal void Choose(Item item, string colUID, int row, string typed, string alias)
+        /// holds it (under the list's conditions) is chosen, with before and after events; false
+        /// when none is.</summary>
+        internal bool Choose(Item item, string colUID, int row, string typed, string alias)
         {
             if (!Objects.TryGetValue(ObjectType, out var obj)) obj = new[] { ObjectType.StartsWith("@") ? ObjectType : "@" + ObjectType, "Code" };
             var args = new List<object>();
@@ -433,16 +434,16 @@ namespace SAPbouiCOM
             if (r.Rows.Count == 0)
             {
                 form.app.Status("Aucun enregistrement correspondant : " + typed, BoStatusBarMessageType.smt_Error);
-                return;
+                return false;
             }
             var selected = new DataTable(form, UniqueID + "_SEL");
             foreach (var c in r.Columns) selected.columns.Add(new DataColumn { Name = c });
             selected.rows.Add(r.Rows[0].Select((v, i) => SAPbobsCOM.SqlEngine.FromDb(v, r.Types[i])).ToList());
             var template = new ChooseFromListEvent { ChooseFromListUID = UniqueID, SelectedObjects = null };
-            if (!form.app.RaiseItem(form, BoEventTypes.et_CHOOSE_FROM_LIST, item.UniqueID, colUID ?? "", row, template: template, beforeToo: true, action: () =>
+            return form.app.RaiseItem(form, BoEventTypes.et_CHOOSE_FROM_LIST, item.UniqueID, colUID ?? "", row, template: template, beforeToo: true, action: () =>
             {
                 template.SelectedObjects = selected;
-            })) return;
+            });
         }
     }
 

@@ -400,7 +400,8 @@ namespace SAPbouiCOM
         }
 
         /// <summary>The picker button: opens the field's choose-from-list; the user's pick is the
-        /// next console line (the key of the record), which the field then holds.</summary>
+        /// next console line (the key of the record), which the field then holds. The list offers
+        /// only existing records: a key it refuses leaves the field as it was.</summary>
         public void ClickPicker()
         {
             var cfl = item.form.cfls.FirstOrDefault(c => c.UniqueID == item.cflUID);
@@ -408,8 +409,9 @@ namespace SAPbouiCOM
             item.form.app.Out("PICKER: " + item.UniqueID + " (" + cfl.ObjectType + ") [clé choisie ?]");
             string key = item.form.app.Input.Next();
             if (string.IsNullOrEmpty(key)) return;
+            string was = item.Raw;
             item.Raw = key.Trim();
-            cfl.Choose(item, null, -1, item.Raw, item.cflAlias);
+            if (!cfl.Choose(item, null, -1, item.Raw, item.cflAlias)) item.Raw = was;
         }
 
         public void Load(XmlElement sp) { }
@@ -568,6 +570,7 @@ namespace SAPbouiCOM
         readonly ValidValues values;
         readonly bool ownItem;
         string valuesQuery = "", valuesItem = "";
+        readonly Dictionary<string, string> copyTo = new Dictionary<string, string>();
         internal ComboBox(Item item) : this(item, () => item.Raw, v => item.Raw = v, new ValidValues()) { ownItem = true; }
         internal ComboBox(Item item, Func<string> get, Action<string> set, ValidValues values) { this.item = item; this.get = get; this.set = set; this.values = values; }
         public ValidValues ValidValues { get { if (valuesQuery != "") Fill(); return values; } }
@@ -589,14 +592,23 @@ namespace SAPbouiCOM
         public void Select(object Index, BoSearchKey SearchKey = BoSearchKey.psk_ByValue)
         {
             var v = ValidValues.Find(Index, SearchKey).Value;
-            if (ownItem) item.form.app.RaiseItem(item.form, BoEventTypes.et_COMBO_SELECT, item.UniqueID, action: () => set(v));
+            if (ownItem) item.form.app.RaiseItem(item.form, BoEventTypes.et_COMBO_SELECT, item.UniqueID, action: () => SetValue(v));
             else set(v);
         }
         public void SelectExclusive(object Index, BoSearchKey SearchKey = BoSearchKey.psk_ByValue) => Select(Index, SearchKey);
-        internal void SetValue(string v) => set(v);
+        /// <summary>A value with a form ("Copier vers") opens that form on a copy of the document shown.</summary>
+        internal void SetValue(string v)
+        {
+            set(v);
+            if (copyTo.TryGetValue(v, out var type)) SystemForms.CopyTo(item.form, type);
+        }
         public void Load(XmlElement sp)
         {
-            foreach (XmlElement v in sp.SelectNodes("ValidValues/action/ValidValue")) ValidValues.Add(v.GetAttribute("value"), v.GetAttribute("description"));
+            foreach (XmlElement v in sp.SelectNodes("ValidValues/action/ValidValue"))
+            {
+                ValidValues.Add(v.GetAttribute("value"), v.GetAttribute("description"));
+                if (v.HasAttribute("form")) copyTo[v.GetAttribute("value")] = v.GetAttribute("form");
+            }
             if (sp.HasAttribute("ValuesQuery")) { valuesQuery = sp.GetAttribute("ValuesQuery"); valuesItem = sp.GetAttribute("ValuesItem"); }
         }
     }

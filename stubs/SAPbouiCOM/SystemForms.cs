@@ -1,7 +1,8 @@
 // Stand-in for the ERP client's UI API (SAPbouiCOM): the ERP's own forms (minimal .srf files in
 // forms/ holding the items the add-on uses, bound to their tables). Item "1" saves through the
 // data objects and raises FORM_DATA_ADD/UPDATE; find and navigation load a record and raise
-// FORM_DATA_LOAD. Also the keyboard of SendKeys.
+// FORM_DATA_LOAD; "Copier vers" opens a new document copied from the one shown. Also the keyboard
+// of SendKeys.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -68,6 +69,27 @@ namespace SAPbouiCOM
             form.Select();
         }
 
+        /// <summary>"Copier vers": a new document of that form for the shown document's customer,
+        /// with its lines, each based on the line it comes from.</summary>
+        internal static Form CopyTo(Form source, string formType)
+        {
+            var target = Open(source.app, formType, null);
+            var head = source.Main;
+            target.Main.SetValue("CardCode", 0, head.GetValue("CardCode", head.Offset));
+            var from = source.Lines;
+            var to = target.Lines;
+            to.Clear();
+            foreach (var r in from.rows)
+            {
+                var l = to.EmptyRow();
+                foreach (var k in l.Keys.ToList()) if (r.TryGetValue(k, out var v) && k != "LineStatus" && k != "TargetType") l[k] = v;
+                l["BaseType"] = source.objectType; l["BaseEntry"] = head.GetValue("DocEntry", head.Offset); l["BaseLine"] = r["LineNum"];
+                to.rows.Add(l);
+            }
+            foreach (var m in target.items.Select(i => i.specific).OfType<Matrix>()) m.LoadFromDataSource();
+            return target;
+        }
+
         internal static Form OpenObject(Application app, string objectType, string key)
         {
             if (!FormOfObject.TryGetValue(objectType, out var type)) throw new COMException("Pas de formulaire pour l'objet " + objectType);
@@ -87,6 +109,7 @@ namespace SAPbouiCOM
     public partial class Form
     {
         internal DBDataSource Main => dataSources.dbs.FirstOrDefault();
+        internal DBDataSource Lines => dataSources.dbs.Skip(1).FirstOrDefault(d => d.TableName.Length == 4 && d.TableName.EndsWith("1"));
         string KeyColumn => browseBy != "" ? Find(browseBy)?.bind.Alias ?? browseBy : Main?.Types.Keys.First();
 
         internal void ClearForNew(BoFormMode m)
