@@ -119,10 +119,9 @@ Public Class ContractTests
     Public Sub UndoingTheEndOfASpotRental_OpensACustomerReturnOfItsDeliveryNote()
         Using a As New AddOn(Contracts.Concat({"INSERT INTO NNM1 (ObjectCode, Series, SeriesName) VALUES ('15', 49, 'BL'), ('15', 50, 'BLLOC')",
                                                "UPDATE [@IXVINOR_NorneFen_Params] SET U_SoucheP=50, U_ArtLocP='GRUE01'"}).ToArray())
-            Dim output As String = a.Run("menu MG2S_NorneFen_AssFinC", "click MG2S_FAssFIN gSelection Contrat 0", "select MG2S_FAssFIN cAgenceInt AG1",
-                                         "set MG2S_FAssFIN Date 30112026", "click MG2S_FAssFIN bSuivant", "1", "1", "click 140 1",
-                                         "menu MG2S_NorneFen_Annuler", "click MG2S_FAssANN gSelection Type 0", "click MG2S_FAssANN bSuivant", "1",
-                                         "show 180", "click 180 1", "quit")
+            Dim output As String = a.Run({"menu MG2S_NorneFen_AssFinC", "click MG2S_FAssFIN gSelection Contrat 0", "select MG2S_FAssFIN cAgenceInt AG1",
+                                          "set MG2S_FAssFIN Date 30112026", "click MG2S_FAssFIN bSuivant", "1", "1", "click 140 1"}.Concat(
+                                         UndoLast.TakeWhile(Function(l) l <> "quit")).Concat({"show 180", "click 180 1", "quit"}).ToArray())
             Assert.Contains("MSGBOX: L'assistant de fin de contrat avait généré le BL 1. / NorneFen a généré un bon de retour correspondant", output)
             Dim shown As String = output.Substring(output.IndexOf("> show 180"))
             Assert.Contains("  4 [saisie] = C001", shown)

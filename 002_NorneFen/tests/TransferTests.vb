@@ -21,8 +21,6 @@ Public Class TransferTests
         "(10,700,'C001','Dupont SA','Principal','Chantier Nord',50,'44','O'), (11,701,'C001','Dupont SA','Principal','Chantier Nord',51,'44','O'), (12,702,'C001','Dupont SA','Principal','Chantier Nord',52,'44','O')",
         "INSERT INTO QUT1 (DocEntry, LineNum, ItemCode, Quantity, Price, U_IXVINOR_SERIAL) VALUES (10,0,'FA001',1,500,'NA-10'), (10,1,'FA001',1,500,'NA-11'), (11,0,'FA001',1,450,'NA-12'), (12,0,'FA001',1,80,'NA-13')")
 
-    Private Const Undo As String = "menu MG2S_NorneFen_Annuler|click MG2S_FAssANN gSelection Type 0|click MG2S_FAssANN bSuivant|1|quit"
-
     ' From the menu to the confirmation: the row chosen, pane 2 when given, then the new customer and site.
     Private Shared Function Transfer(ByVal pMenu As String, ByVal pForm As String, ByVal pType As String, ByVal pColumn As String, ByVal pRow As Integer, ParamArray pMore() As String) As String()
         Dim lines As New List(Of String) From {"menu " & pMenu}
@@ -56,7 +54,7 @@ Public Class TransferTests
             Assert.Equal("C002|30", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=54) FROM OCTR WHERE ContractID=54"))
             Assert.Equal("O|O", a.Scalar("SELECT GROUP_CONCAT(DocStatus, '|') FROM OQUT WHERE DocNum IN (SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code IN ('50','54'))"))
 
-            a.Run(Undo.Split("|"c))
+            a.Run(UndoLast)
             Assert.Equal("30,31", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=50 ORDER BY InsID)"))
             ' Contract 50 keeps an open model quotation of its customer and site, with both cards.
             Assert.Equal("O|C001|Principal|Chantier Nord|NA-10,NA-11", a.Scalar("SELECT DocStatus || '|' || CardCode || '|' || ShipToCode || '|' || U_IXVINOR_Chantier || '|' || (SELECT GROUP_CONCAT(U_IXVINOR_SERIAL) FROM QUT1 WHERE QUT1.DocEntry=OQUT.DocEntry) FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='50')"))
@@ -71,7 +69,7 @@ Public Class TransferTests
             Assert.Equal("C002|30", a.Scalar("SELECT CstmrCode || '|' || (SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=54) FROM OCTR WHERE ContractID=54"))
             Assert.Equal("31", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM CTR1 WHERE ContractID=50"))
 
-            output = a.Run(Undo.Split("|"c))
+            output = a.Run(UndoLast)
             Assert.Contains("Attention : le contrat de service n°54 sera supprimé, et la FE réintégré au contrat initial (n°50)", output)
             Assert.Equal("T", a.Scalar("SELECT Status FROM OCTR WHERE ContractID=54"))
             Assert.Equal("30,31", a.Scalar("SELECT GROUP_CONCAT(InsID) FROM (SELECT InsID FROM CTR1 WHERE ContractID=50 ORDER BY InsID)"))
@@ -84,7 +82,7 @@ Public Class TransferTests
         Using a As New AddOn(Company)
             a.Run(Transfer("MG2S_NorneFen_ceTrf", "MG2S_FAssTRFE", "", "Contrat", 0).Concat({"1", "1", "2", "quit"}).ToArray())
             Assert.Equal("C002", a.Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=52"))
-            a.Run(Undo.Split("|"c))
+            a.Run(UndoLast)
             Assert.Equal("C001", a.Scalar("SELECT CstmrCode FROM OCTR WHERE ContractID=52"))
             Assert.Equal("C001|O", a.Scalar("SELECT CardCode || '|' || DocStatus FROM OQUT WHERE DocNum=(SELECT U_NumDevis FROM [@IXVINOR_ContratService] WHERE Code='52')"))
         End Using
@@ -95,7 +93,7 @@ Public Class TransferTests
         Using a As New AddOn(Company)
             a.Run(Transfer("MG2S_NorneFen_cgTrf", "MG2S_FAssTRFW", "", "FE", 0, "set MG2S_FAssTRFW DepLiv 69", "set MG2S_FAssTRFW tDateDeb 01/03/2027").Concat({"1", "quit"}).ToArray())
             Assert.Equal("C002|20270301|20290227", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=53"))
-            a.Run(Undo.Split("|"c))
+            a.Run(UndoLast)
             Assert.Equal("C001|20260101|20271231", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate FROM OCTR WHERE ContractID=53"))
         End Using
     End Sub
@@ -105,7 +103,7 @@ Public Class TransferTests
         Using a As New AddOn(Company)
             a.Run(Transfer("MG2S_NorneFen_cgTrf", "MG2S_FAssTRFW", "C", "Contrat", 0, "set MG2S_FAssTRFW DepLiv 69", "set MG2S_FAssTRFW tDateDeb 01/03/2027").Concat({"1", "quit"}).ToArray())
             Assert.Equal("C002|20270301", a.Scalar("SELECT CstmrCode || '|' || StartDate FROM OCTR WHERE ContractID=53"))
-            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", a.Run(Undo.Split("|"c)))
+            Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", a.Run(UndoLast))
             Assert.Equal("C001|20260101|20271231|34", a.Scalar("SELECT CstmrCode || '|' || StartDate || '|' || EndDate || '|' || (SELECT InsID FROM CTR1 WHERE ContractID=53) FROM OCTR WHERE ContractID=53"))
             Assert.Equal("C001", a.Scalar("SELECT customer FROM OINS WHERE insID=34"))
         End Using

@@ -243,7 +243,7 @@ namespace SAPbouiCOM
             }
             // A document's lines: the matrix's rows, priced from the customer's price list where
             // no price was typed, as the client does when an item is entered.
-            var lines = form.dataSources.dbs.Skip(1).FirstOrDefault(d => d.TableName.Length == 4 && d.TableName.EndsWith("1"));
+            var lines = form.Lines;
             if (obj is SAPbobsCOM.Documents doc && lines != null)
             {
                 foreach (var m in form.items.Select(i => i.specific).OfType<Matrix>()) m.FlushToDataSource();
