@@ -26,7 +26,7 @@ Public Class GDI32Wrappers
     End Function
 
     <DllImport("gdi32.dll")> _
-    Shared Function SelectObject(ByVal hdc As Long, ByVal hObject As Long) As Long
+    Shared Function SelectObject(ByVal hdc As Integer, ByVal hObject As Integer) As Integer
     End Function
 
     <DllImport("gdi32.dll")> _
@@ -34,7 +34,7 @@ Public Class GDI32Wrappers
     End Function
 
     <DllImport("gdi32.dll")> _
-    Shared Function CombineRgn(ByVal hDestRgn As Long, ByVal hSrcRgn1 As Long, ByVal hSrcRgn2 As Long, ByVal nCombineMode As Long) As Long
+    Shared Function CombineRgn(ByVal hDestRgn As Integer, ByVal hSrcRgn1 As Integer, ByVal hSrcRgn2 As Integer, ByVal nCombineMode As Integer) As Integer
     End Function
 
 End Class

@@ -59,12 +59,12 @@ intptr_t DeleteObject(intptr_t object)
     return object != 0 ? 1 : 0;
 }
 
-int64_t SelectObject(int64_t hdc, int64_t object)
+int32_t SelectObject(int32_t hdc, int32_t object)
 {
     return 0;
 }
 
-int64_t CombineRgn(int64_t dest, int64_t src1, int64_t src2, int64_t mode)
+int32_t CombineRgn(int32_t dest, int32_t src1, int32_t src2, int32_t mode)
 {
     return dest != 0 ? 2 : 0;
 }
