@@ -165,8 +165,8 @@ Imports SAPbobsCOM
                 oCustomerEquipmentCards.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
 
                 If oCustomerEquipmentCards.Update Then
-                    SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, MG2S_SBOClass.clsTools.enSeverity.ERR_, False, "Opération annulée")
                     SBOcomp.GetLastError(iErr, sErr)
+                    SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, MG2S_SBOClass.clsTools.enSeverity.ERR_, False, "Opération annulée")
                     Throw New ExceptionAnnulation("Gel_Annulation : Impossible de réaffecter un équipement à l'ancien client ! Err#" & iErr.ToString & ":" & sErr, False)
                 End If
 
