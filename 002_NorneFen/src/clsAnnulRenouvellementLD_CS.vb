@@ -30,16 +30,20 @@ Friend Class clsAnnulRenouvellementLD_CS
         Catch ex As Exception
             IsDealRenew = False
         End Try
-        ' One Try covers three keys. If any is missing, AncienSuiviRen becomes Nothing and
-        ' UpdatedContractID empty, even when earlier keys were read, and DevisModeleOfUpdatedCtr
-        ' stays Nothing.
+        ' One Try covers two keys. If either is missing, AncienSuiviRen becomes Nothing and
+        ' UpdatedContractID empty, even when the first key was read. DevisModeleOfUpdatedCtr
+        ' is read on its own and stays Nothing when missing.
         Try
             AncienSuiviRen = info.GetString("AncienSuiviRen")
             UpdatedContractID = info.GetString("UpdatedContractID")
-            DevisModeleOfUpdatedCtr = info.GetString("DevisModeleOfUpdatedCtr")
         Catch ex As Exception
             AncienSuiviRen = Nothing
             UpdatedContractID = ""
+        End Try
+        Try
+            DevisModeleOfUpdatedCtr = info.GetString("DevisModeleOfUpdatedCtr")
+        Catch ex As Exception
+            DevisModeleOfUpdatedCtr = Nothing
         End Try
     End Sub
 
