@@ -74,7 +74,7 @@ Public MustInherit Class clsAnnulation
         Dim ms As New MemoryStream
         Dim sf As New SoapFormatter
         sf.Serialize(ms, Me)
-        Return System.Text.Encoding.UTF8.GetString(ms.GetBuffer)
+        Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
     End Function
 
     Public Shared Function FromXML(ByVal sXML As String) As clsAnnulation
@@ -151,6 +151,10 @@ Public MustInherit Class clsAnnulation
             Me.ColFE = info.GetValue("ColFE", ColFE.GetType)
             Me.InfosFEs = info.GetValue("InfosFEs", Type.GetType("System.Collections.Hashtable"))
             Me.InfosCSs = info.GetValue("InfosCSs", Type.GetType("System.Collections.Hashtable"))
+        Catch ex As Exception
+            Throw
+        End Try
+        Try
             Me.ColEvtCS = info.GetValue("ColEvtCS", ColEvtCS.GetType)
             Me.ColEvtFE = info.GetValue("ColEvtFE", ColEvtFE.GetType)
 
@@ -384,9 +388,9 @@ Public MustInherit Class clsAnnulation
                                             Dim sw As System.IO.StreamWriter
                                             sw = New System.IO.StreamWriter(SBOcomp.AttachMentPath + objLigAttNew.FileName + "." + objLigAttNew.FileExtension, True)
                                             sw.Close()
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                         objLigAttNew.SourcePath = SBOcomp.AttachMentPath
@@ -394,9 +398,9 @@ Public MustInherit Class clsAnnulation
                                             Dim sw As System.IO.StreamWriter
                                             sw = New System.IO.StreamWriter(SBOcomp.AttachMentPath + objLigAttNew.FileName + "." + objLigAttNew.FileExtension, True)
                                             sw.Close()
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                     End If
@@ -464,9 +468,9 @@ Public MustInherit Class clsAnnulation
                                             Dim sw As System.IO.StreamWriter
                                             sw = New System.IO.StreamWriter(SBOcomp.AttachMentPath + objLigAttNew.FileName + "." + objLigAttNew.FileExtension, True)
                                             sw.Close()
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tYES
                                         Catch ex As Exception
-                                            objLigAttOR.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            objLigAttNew.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
                                         objLigAttNew.SourcePath = SBOcomp.AttachMentPath
                                     End If
@@ -927,10 +931,9 @@ Public MustInherit Class clsAnnulation
         End If
 
         objCS.GetByKey(pContractID)
-        If objCS.Status <> status Then
-            If objCS.TerminationDate <> TermDate Then
-                Throw New ExceptionAnnulation("Une erreur s'est produite lors de la réactivation du CS " + pContractID.ToString + " : le CS n'a pas été réactivé", False)
-            End If
+        ' An empty date (Date.MinValue) reads back as 30/12/1899: only a given date is compared.
+        If objCS.Status <> status OrElse (TermDate <> Date.MinValue AndAlso objCS.TerminationDate <> TermDate) Then
+            Throw New ExceptionAnnulation("Une erreur s'est produite lors de la réactivation du CS " + pContractID.ToString + " : le CS n'a pas été réactivé", False)
         End If
     End Sub
 
