@@ -212,7 +212,12 @@ Module frmAssistantActuTarifs
         Dim ArticleAu As String = GetValDataSource(pFormUID, "ArticleAu", True)
 
         ' Exits before the confirmation when neither option is checked.
-        If Recalc = False And ModifTVA = False Then SBOApp.MessageBox("Rien à effectuer.", 1, "Ok") : Exit Sub
+        If Recalc = False And ModifTVA = False Then
+            SBOApp.MessageBox("Rien à effectuer.", 1, "Ok")
+            If System.Runtime.InteropServices.Marshal.IsComObject(RS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RS)
+            If System.Runtime.InteropServices.Marshal.IsComObject(RSTmp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RSTmp)
+            Exit Sub
+        End If
 
         Dim vMsg As String = "Confirmez-vous "
         If Recalc Then vMsg &= "l'actualisation des tarifs"
@@ -222,7 +227,11 @@ Module frmAssistantActuTarifs
         End If
         vMsg &= " pour ces devis modèles ?"
 
-        If SBOApp.MessageBox(vMsg, 1, "Oui", "Non") <> 1 Then Exit Sub
+        If SBOApp.MessageBox(vMsg, 1, "Oui", "Non") <> 1 Then
+            If System.Runtime.InteropServices.Marshal.IsComObject(RS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RS)
+            If System.Runtime.InteropServices.Marshal.IsComObject(RSTmp) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RSTmp)
+            Exit Sub
+        End If
 
         RS.DoQuery(Qry)
         ' The bar's maximum is the number of selected contracts, one step per contract.
@@ -426,6 +435,7 @@ Module frmAssistantActuTarifs
                     vNames &= RS.Fields.Item(0).Value.ToString
                     RS.MoveNext()
                 End While
+                If System.Runtime.InteropServices.Marshal.IsComObject(RS) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(RS) : RS = Nothing
             End If
         End If
 
