@@ -138,7 +138,7 @@ Partial Module frmAssistantDegelContrat
             ' Next is enabled only while a row is selected. Loading the contract data fills the
             ' customer, branch and site fields.
             If Grid.Rows.SelectedRows.Count > 0 Then
-                frmAssistantDegelContrat_LoadDataFromCS(pFormUID, Grid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                frmAssistantDegelContrat_LoadDataFromCS(pFormUID, Grid.GetDataTableRowIndex(Grid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = True
             Else
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
@@ -152,10 +152,10 @@ Partial Module frmAssistantDegelContrat
 
             Dim tInfos As SAPbouiCOM.EditText = SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Specific
             If oSelectedRows.Count <> 0 Then
-                tInfos.Value = GetInfosContrat(CInt(oGrid.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+                tInfos.Value = GetInfosContrat(CInt(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))))
                 ' The market is taken from the first equipment card returned for the contract. If
                 ' the cards disagree, the one shown depends on the database order.
-                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(SBOTools.GetSelect("SELECT TOP 1 U_MARCHE FROM OINS INNER JOIN CTR1 on OINS.InsId=CTR1.InsId where CTR1.ContractId=" & oGrid.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString), SAPbouiCOM.BoSearchKey.psk_ByValue)
+                CType(SBOforms.Item(pFormUID).Items.Item("cMarche").Specific, SAPbouiCOM.ComboBox).Select(SBOTools.GetSelect("SELECT TOP 1 U_MARCHE FROM OINS INNER JOIN CTR1 on OINS.InsId=CTR1.InsId where CTR1.ContractId=" & oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString), SAPbouiCOM.BoSearchKey.psk_ByValue)
                 SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
             Else
                 tInfos.Value = String.Empty
@@ -932,6 +932,7 @@ Partial Module frmAssistantDegelContrat
             ' Keep the pairing.
             For Each InsID In Col_FE
                 frmAssistantDeGelContrat_UpdateFE(CStr(InsID), CSoldCardCode, pFormUID, InfosFE)
+                If Not SBOTools.InTransaction Then Exit Sub
                 EvtAnnuDegel.AddLastEvtFE()
             Next
 
@@ -940,6 +941,7 @@ Partial Module frmAssistantDegelContrat
             For Each InsID In Col_FEoCSoFE
                 If Not Col_FE.Contains(CStr(InsID)) Then
                     frmAssistantDeGelContrat_UpdateFE(CStr(InsID), CSoldCardCode, pFormUID, InfosFE)
+                    If Not SBOTools.InTransaction Then Exit Sub
                     EvtAnnuDegel.AddLastEvtFE()
                 End If
             Next
@@ -1004,7 +1006,7 @@ Partial Module frmAssistantDegelContrat
                 Dim docEntryDevisModele As Integer
                 docEntryDevisModele = GetDocEntryDevisModele(ancientDevis, CInt(ContractID_AssDegel), "")
                 ObjRec2.DoQuery("select Address2, U_IXVINOR_Chantier,CardCode,DocDate, U_MARCHE from OQUT where DocEntry=" & docEntryDevisModele.ToString)
-                If Not ObjRec.EoF Then
+                If Not ObjRec2.EoF Then
                     InfosDevisModele.Add("Address2", ObjRec2.Fields.Item(0).Value.ToString)
                     InfosDevisModele.Add("U_IXVINOR_Chantier", ObjRec2.Fields.Item(1).Value.ToString)
                     InfosDevisModele.Add("CardCode", ObjRec2.Fields.Item(2).Value.ToString)
@@ -1115,7 +1117,7 @@ Partial Module frmAssistantDegelContrat
                 frmSelectionModeleContrat.Operation = EvtAnnuDegel.NumOperation
                 frmSelectionModeleContrat.insID = Nothing
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
-                frmSelectionModeleContrat.ContractID = CInt(oGrid1.DataTable.GetValue(0, oSelectedRows1.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmSelectionModeleContrat.ContractID = CInt(ContractID_AssDegel)
                 frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
             End If
             SBOTools.AddLog("DegelContrat_Validation : Correction des appels de service", 4)
