@@ -194,7 +194,7 @@ Module frmAssistantDemandeLocPonc
         Try
             Dim rs As SAPbobsCOM.Recordset
             rs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx IsNot Nothing Then
+            If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx <> "" Then
                 frmChantiers.frmChantiers_Load(pFormUID, SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx())
             Else
                 SBOapp.MessageBox("Veuillez d'abord sélectionner un client", 1, "Ok", "", "")
