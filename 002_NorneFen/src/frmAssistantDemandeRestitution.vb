@@ -19,8 +19,8 @@ Partial Module frmAssistantDemandeRestitution
 
     ''' <summary>
     ''' Lists active equipment ('A') not yet flagged for return that sits on a rental contract of
-    ''' type 'S' with U_TypeLoc 'L'. In SQL a NULL flag fails &lt;&gt;'Y', so only cards with a
-    ''' non-null flag appear. WHERE 1=1 lets further conditions be appended, each starting with AND.
+    ''' type 'S' with U_TypeLoc 'L'. ISNULL counts a NULL flag as not flagged. WHERE 1=1 lets
+    ''' further conditions be appended, each starting with AND.
     ''' </summary>
     Public frmAssistantDemandeRestitution_ReqSqlFE As String = _
         "select distinct " &
@@ -33,7 +33,7 @@ Partial Module frmAssistantDemandeRestitution
         "LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode " &
         "INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID " &
         "INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID " &
-        "WHERE 1=1 AND OINS.Status='A' AND OINS.U_IXVINOR_DmdRestitu<>'Y' And OCTR.SrvcType='R' and OCTR.CntrcType='S' and OCTR.U_TypeLoc='L'"
+        "WHERE 1=1 AND OINS.Status='A' AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y' And OCTR.SrvcType='R' and OCTR.CntrcType='S' and OCTR.U_TypeLoc='L'"
 
     ''' <summary>
     ''' Lists rental contracts that still have at least one equipment line not flagged for return.
@@ -216,6 +216,10 @@ Partial Module frmAssistantDemandeRestitution
                 ' written at least one entry.
                 mensgae = mensgae.Substring(0, mensgae.Length - 2) & " ?"
             Else
+                If mgSelFE.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
+                    SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter")
+                    Exit Sub
+                End If
                 mensgae = "Confirmez-vous la demande restitution du contrat de service n° "
                 mgSelection = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 msr = mgSelection.Rows.SelectedRows
