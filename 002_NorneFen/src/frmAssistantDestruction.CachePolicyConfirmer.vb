@@ -127,7 +127,7 @@ Module frmAssistantDestruction
 					MyGrid.Rows.SelectedRows.Clear()
 					MyGrid.Rows.SelectedRows.Add(pEvent.Row)
 					' Column 5 is 'Code Client'.
-					ShowContratsConditionsSpecifics(MyGrid.DataTable.GetValue(5, pEvent.Row))
+					ShowContratsConditionsSpecifics(MyGrid.DataTable.GetValue(5, MyGrid.GetDataTableRowIndex(pEvent.Row)))
 				End If
 			End If
 
@@ -149,7 +149,7 @@ Module frmAssistantDestruction
 			' Nothing converted to Integer is 0, so this tests for a non-empty selection.
 			If SelectRows.Count <> Nothing Then
 				' Column 0 is the FE (insID) of the first selected row.
-				TW.Value = GetInfosFE(MyGrid.DataTable.GetValue(0, SelectRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+				TW.Value = GetInfosFE(MyGrid.DataTable.GetValue(0, MyGrid.GetDataTableRowIndex(SelectRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 				SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
 			Else
 				TW.Value = String.Empty
@@ -181,7 +181,7 @@ Module frmAssistantDestruction
 			SelectRows = MyGrid.Rows.SelectedRows
 			' Only the first selected row is used. The trailing ", " is cut off on the next line,
 			' giving for example "... série SN01 ?".
-			MyMsg += MyGrid.DataTable.GetValue(3, SelectRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+			MyMsg += MyGrid.DataTable.GetValue(3, MyGrid.GetDataTableRowIndex(SelectRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
 			MyMsg = MyMsg.Substring(0, MyMsg.Length - 2) & " ?"
 			If SBOapp.MessageBox(MyMsg, 1, "Oui", "Non") = 1 Then
 				frmAssistantDestruction_Validation(pFormUID)
