@@ -345,7 +345,7 @@ Module frmAssistantEchange
             End If
 
             ' on recuèrer le LNUM de l'instance de l'article manquante dans le contrat de location
-            sSQL = "SELECT Line FROM CTR1 WHERE ContractID=" & aServiceContract_Location.ContactCode.ToString & " AND insID=" & InsID_FERemplacee.ToString
+            sSQL = "SELECT Line FROM CTR1 WHERE ContractID=" & ContractID_Location.ToString & " AND insID=" & InsID_FERemplacee.ToString
             aRS.DoQuery(sSQL)
             Dim LineNumFE As Integer
             If aRS.EoF Then
