@@ -383,7 +383,7 @@ Partial Module frmAssistantGelContrat
 
             ' Every card of those other contracts. This also returns the frozen contract's own
             ' shared cards, which the linked-card loop filters out.
-            rs.DoQuery("SELECT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" + ContractID_AssGel + ") AND ContractID<>" + ContractID_AssGel + ")")
+            rs.DoQuery("SELECT DISTINCT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" + ContractID_AssGel + ") AND ContractID<>" + ContractID_AssGel + ")")
             While Not rs.EoF
                 LinkedInsIDs.Add(rs.Fields.Item("InsID").Value)
                 rs.MoveNext()
@@ -435,6 +435,7 @@ Partial Module frmAssistantGelContrat
             ' AddLastEvtFE is called once per card, right after the card's event row is inserted.
             For Each InsID In InsIDs
                 frmAssistantGelContrat_UpdateFE(CStr(InsID))
+                If Not IXVINOR_SBOClass.SBOTools.InTransaction Then Exit Sub
                 objGel.AddLastEvtFE()
             Next
 
@@ -444,6 +445,7 @@ Partial Module frmAssistantGelContrat
                 ' Cards already handled in the loop above are not reassigned a second time.
                 If Not InsIDs.Contains(CStr(InsID)) Then
                     frmAssistantGelContrat_UpdateFE(CStr(InsID))
+                    If Not IXVINOR_SBOClass.SBOTools.InTransaction Then Exit Sub
                     objGel.AddLastEvtFE()
                 End If
             Next
