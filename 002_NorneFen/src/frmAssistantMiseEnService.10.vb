@@ -34,11 +34,11 @@ Partial Module frmAssistantMiseEnService
                         If ItemChampName.Equals("tJourGen") Then
                             Dim Date1 As Integer
                             ' The day of month is only bounded when cTermEchu is "N". A
-                            ' non-numeric value or a day above 31 (e.g. 32) returns the message
+                            ' non-numeric value or a day outside 1 to 31 (e.g. 0 or 32) returns the message
                             ' plus "(Err)".
                             If SBOTools.GetValComboBox(pformUid, "cTermEchu") = "N" Then
                                 If Integer.TryParse(DirectCast(ItemA_Controler.Specific, SAPbouiCOM.EditText).Value, Date1) Then
-                                    If Date1 > 31 Then
+                                    If Date1 > 31 OrElse Date1 < 1 Then
                                         Return liste_champs_Obligatoires(Iterator).Substring(liste_champs_Obligatoires(Iterator).IndexOf(":") + 1) & "(Err)"
                                     End If
                                 Else
