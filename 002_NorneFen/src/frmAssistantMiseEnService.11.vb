@@ -96,6 +96,7 @@ Partial Module frmAssistantMiseEnService
 
             '-- Chargement des modes de paiement (IXVINOR_CntModPay, DfModPay)
             SBOTools.ClearComboBox(cModPay)
+            SBOTools.ClearComboBox(cModPay2)
 
             sSQL = "Select PymCode, Descript from CRD2 Inner Join OPYM on Crd2.PymCode=OPYM.PayMethCod where CardCode='" + StrClean(Card) + "' and Type='I' order by Descript"
             rs.DoQuery(sSQL)
@@ -118,6 +119,7 @@ Partial Module frmAssistantMiseEnService
 
             '-- Chargement des CONDITIONS DE PAIEMENT
             SBOTools.ClearComboBox(cCdtPay)
+            SBOTools.ClearComboBox(cCdtPay2)
             ' Only payment terms whose name starts with "Cl" are offered.
             rs.DoQuery("Select GroupNum, PymntGroup from OCTG WHERE PymntGroup LIKE 'Cl%' order by PymntGroup")
             While Not rs.EoF
@@ -199,7 +201,7 @@ Partial Module frmAssistantMiseEnService
                     mDevis.Columns.Item("PrixLoc").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(Remise)
                     ' Discount percent = (reference - net) * 100 / reference. For example, 200 and
                     ' 150 give 25.
-                    mDevis.Columns.Item("RemiseLoc").Cells.Item(mDevis.RowCount).Specific.value = SBOStr((Remise - PrixNet) * 100 / Remise)
+                    mDevis.Columns.Item("RemiseLoc").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(If(Remise = 0, 0.0, (Remise - PrixNet) * 100 / Remise))
                     mDevis.Columns.Item("DesArtLoc").Cells.Item(mDevis.RowCount).Specific.Value = GetSelect("SELECT ItemName FROM OITM WHERE ItemCode='" & StrClean(Article) & "'")
 
                 Else
@@ -231,7 +233,7 @@ Partial Module frmAssistantMiseEnService
                     End If
 
                     mDevis.Columns.Item("PrixEnt").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(Remise)
-                    mDevis.Columns.Item("RemiseEnt").Cells.Item(mDevis.RowCount).Specific.value = SBOStr((Remise - PrixNet) * 100 / Remise)
+                    mDevis.Columns.Item("RemiseEnt").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(If(Remise = 0, 0.0, (Remise - PrixNet) * 100 / Remise))
                     mDevis.Columns.Item("DesArtEnt").Cells.Item(mDevis.RowCount).Specific.Value = GetSelect("SELECT ItemName FROM OITM WHERE ItemCode='" & StrClean(Article) & "'")
 
                 Else
@@ -258,7 +260,7 @@ Partial Module frmAssistantMiseEnService
                     End If
 
                     mDevis.Columns.Item("PrixRac").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(Remise)
-                    mDevis.Columns.Item("RemiseRac").Cells.Item(mDevis.RowCount).Specific.value = SBOStr((Remise - PrixNet) * 100 / Remise)
+                    mDevis.Columns.Item("RemiseRac").Cells.Item(mDevis.RowCount).Specific.value = SBOStr(If(Remise = 0, 0.0, (Remise - PrixNet) * 100 / Remise))
                 Else
                     mDevis.Columns.Item("PrixRac").Cells.Item(mDevis.RowCount).Specific.value = "0"
                     mDevis.Columns.Item("RemiseRac").Cells.Item(mDevis.RowCount).Specific.value = "0"
