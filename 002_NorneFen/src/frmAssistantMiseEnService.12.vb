@@ -11,9 +11,10 @@ Partial Module frmAssistantMiseEnService
     End Structure
 
     Public Sub frmAssistantMiseEnService_cAdrLiv_ComboSelect(ByVal pFormUID As String)
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             Dim Items As SAPbouiCOM.Items = SBOForms.Item(pFormUID).Items
-            Dim rs As SAPbobsCOM.Recordset = CType(SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+            rs = CType(SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             ' The address name is matched together with the card code, so only the chosen
             ' customer's addresses are searched.
             rs.DoQuery("SELECT Street, Block, ZipCode, City FROM CRD1 WHERE Address='" & Objets.StrClean(SBOTools.GetValComboBox(pFormUID, "cAdrLiv"), False) & "' AND CardCode='" & Objets.StrClean(SBOTools.GetValEditText(pFormUID, "tCardCode"), False) & "'")
@@ -23,13 +24,17 @@ Partial Module frmAssistantMiseEnService
             Items.Item("tAdrLivVil").Specific.Value = rs.Fields.Item("City").Value
 
         Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_cAdrLiv_ComboSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If rs IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
         End Try
     End Sub
 
     Public Sub frmAssistantMiseEnService_cRIB_ComboSelect(ByVal pFormUID As String)
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             Dim Items As SAPbouiCOM.Items = SBOForms.Item(pFormUID).Items
-            Dim rs As SAPbobsCOM.Recordset = CType(SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
+            rs = CType(SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             ' The first branch matches the bank account key as text. The second returns a row only
             ' when the combo holds 'GIE', and then reads the mandate from the customer record.
             ' Only the first row is used.
@@ -43,6 +48,9 @@ Partial Module frmAssistantMiseEnService
                 SBOTools.SetValDataSource(pFormUID, "RUM", "", True)
             End If
         Catch ex As Exception
+            SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_cRIB_ComboSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If rs IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rs) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
         End Try
     End Sub
 End Module
