@@ -70,9 +70,10 @@ Partial Module frmAssistantMiseEnService
                             End While
                             SBOapp.MessageBox(sMess & vbCrLf)
 
-                            ' Returns before the RIB, serial lookup, prefill flags and the Suivant
-                            ' button are refreshed. Key, TypeDocSource and CardCode keep the
-                            ' values just set.
+                            ' Returns before the RIB, serial lookup and prefill flags are
+                            ' refreshed, with Suivant disabled. Key, TypeDocSource and CardCode
+                            ' keep the values just set.
+                            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
                             Exit Sub
 
                         End If
@@ -158,6 +159,8 @@ Partial Module frmAssistantMiseEnService
                             ' only that customer anyway.
                             If sGroupName.StartsWith("0 ") Then
                                 SBOforms.Item(pFormUID).Items.Item("tCardCode").Enabled = False
+                            Else
+                                SBOforms.Item(pFormUID).Items.Item("tCardCode").Enabled = True
                             End If
 
                         End If
@@ -177,6 +180,8 @@ Partial Module frmAssistantMiseEnService
 
                 ' Suivant is enabled only once at least one row is selected.
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = True
+            Else
+                SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
             End If
 
         Catch ex As Exception
@@ -263,8 +268,8 @@ Partial Module frmAssistantMiseEnService
             '-----------------------------------------------------------------------------------------
             Dim oRS As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
-            ' The site form is opened only for a Client value that is not Nothing.
-            If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx IsNot Nothing Then
+            ' The site form is opened only for a Client value that is not empty.
+            If Not String.IsNullOrEmpty(SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx) Then
                 frmChantiers.frmChantiers_Load(pFormUID, SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx)
             Else
                 SBOapp.MessageBox("Veuillez d'abord sélectionner un client")
