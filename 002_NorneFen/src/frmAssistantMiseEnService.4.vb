@@ -102,7 +102,7 @@ Partial Module frmAssistantMiseEnService
                             MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixLoc", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(lPrix))
                             ' The discount is a percentage of the base price. For example, base
                             ' 100 and customer price 80 give (100 - 80) * 100 / 100 = 20.
-                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseLoc", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr((lPrix - lPrixRemise) * 100 / lPrix))
+                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseLoc", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(If(lPrix = 0, 0.0, (lPrix - lPrixRemise) * 100 / lPrix)))
 
                             ' A failure while writing the chosen code into the cell is ignored so
                             ' the prices already written stay.
@@ -133,7 +133,7 @@ Partial Module frmAssistantMiseEnService
                             End If
 
                             MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixEnt", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(lPrix))
-                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseEnt", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr((lPrix - lPrixRemise) * 100 / lPrix))
+                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseEnt", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(If(lPrix = 0, 0.0, (lPrix - lPrixRemise) * 100 / lPrix)))
 
                             Try
                                 'Mise à jour du champ
@@ -162,7 +162,7 @@ Partial Module frmAssistantMiseEnService
                             End If
 
                             MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "PrixRac", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(lPrix))
-                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseRac", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr((lPrix - lPrixRemise) * 100 / lPrix))
+                            MG2S_SBOClass.SBOTools.SetValEditText(pFormUID, pEvent.ItemUID, "RemiseRac", pEvent.Row, MG2S_SBOClass.SBOTools.SBOStr(If(lPrix = 0, 0.0, (lPrix - lPrixRemise) * 100 / lPrix)))
 
                             Try
                                 'Mise à jour du champ
@@ -205,7 +205,7 @@ Partial Module frmAssistantMiseEnService
             ' For example, "Ref: 42" becomes "42". A colon at position 0, or no colon, leaves the
             ' text whole.
             If sText.IndexOf(":") > 0 Then
-                sText = sText.Substring(sText.IndexOf(":") + 2)
+                sText = sText.Substring(Min(sText.IndexOf(":") + 2, sText.Length))
             End If
             'Renseigner le modèle de contrat renseigné sur la demande de SAV
             SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("ModeleCon").Value = lRecordSet.Fields.Item(2).Value.ToString()
