@@ -286,6 +286,7 @@ Partial Module frmAssistantMiseEnService
 
         ' FE de la selection
         If oFE.GetByKey(pinsID) = False Then
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -295,6 +296,7 @@ Partial Module frmAssistantMiseEnService
         frmAssistantMiseEnService_Maj_FE(pFormUID, oFE, strAgence, pSvg, pinsID)
         If oFE.Update() <> 0 Then
             SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorSource = "ModifFEetGarantie"
             ModifFEetGarantie = False
             Exit Function
@@ -302,6 +304,7 @@ Partial Module frmAssistantMiseEnService
         ' Re-reading gives the stored state. The second pass passes Nothing, so it takes no
         ' snapshot and adds no history. It saves only if some value still differs from the form.
         If oFE.GetByKey(pinsID) = False Then
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -311,6 +314,7 @@ Partial Module frmAssistantMiseEnService
         If frmAssistantMiseEnService_Maj_FE(pFormUID, oFE, strAgence, Nothing, pinsID) = 1 Then
             If oFE.Update() <> 0 Then
                 SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+                SBOTools.ReLinkCustomerEquipmentCard(pinsID)
                 SBOTools.LastErrorSource = "ModifFEetGarantie"
                 ModifFEetGarantie = False
                 Exit Function
