@@ -625,6 +625,9 @@ Partial Module frmAssistantMiseEnService
                     End If
                 Else
                     ' For a selection type other than "L", no contract is created.
+                    ''Rollback de la transaction
+                    SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack)
+                    SBOTools.AddLog("frmAssistantMiseEnService_ValidationBL : RollBack effectué", 3)
                     SBOapp.MessageBox("Désolé, la mise en service depuis une Fiche d'Equipement n'est actuellement pas gérée.")
                 End If
 
