@@ -884,7 +884,9 @@ Partial Module frmAssistantProlongeContrat
 
                     For Margin As Integer = 0 To nom.Split(New Char() {CType("µ", Char)})(nbLignes).Length - 1
                         If nom.Split(New Char() {CType("µ", Char)})(nbLignes)(Margin) <> "µ" Then
-                            SBOApp.SendKeys(nom.Split(New Char() {CType("µ", Char)})(nbLignes)(Margin))
+                            Dim Touche As String = nom.Split(New Char() {CType("µ", Char)})(nbLignes)(Margin)
+                            If "+^%~(){}[]".Contains(Touche) Then Touche = "{" & Touche & "}"
+                            SBOApp.SendKeys(Touche)
                         End If
                     Next
                     SBOApp.SendKeys("^{TAB}")
