@@ -200,6 +200,7 @@ Module frmAssistantRachat
     Sub frmAssistantRachat_Validation(pFormUID As String)
         Dim sSQL As String = ""
         Dim clsAnnul As New clsAnnulRachat
+        Dim bRachatOk As Boolean = False
 
         Try
             SBOTools.AddLog("Rachat_Validation : Début", 3)
@@ -302,10 +303,7 @@ Module frmAssistantRachat
                     Return
                 End If
 
-                SBOTools.AddLog("Rachat_Validation : Fermeture de l'assistant", 4)
-                objFormAssistantRachat.Close()
-                SBOTools.SetStatusBarMessage("NorneFen" & " : " & "Rachat effectué.", 5, False)
-                SBOapp.MessageBox("Rachat effectué.")
+                bRachatOk = True
             Else
                 SBOTools.AddLog("Rachat_Validation : Validation impossible : Aucun document sélectionner", 3)
                 SBOapp.MessageBox("Veuillez sélectionner un document.")
@@ -317,6 +315,13 @@ Module frmAssistantRachat
             clsAnnul.Save()
 
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+
+            If bRachatOk Then
+                SBOTools.AddLog("Rachat_Validation : Fermeture de l'assistant", 4)
+                objFormAssistantRachat.Close()
+                SBOTools.SetStatusBarMessage("NorneFen" & " : " & "Rachat effectué.", 5, False)
+                SBOapp.MessageBox("Rachat effectué.")
+            End If
 
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen" & " : " & "frmAssistantRachat_Validation : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", 5)
