@@ -19,11 +19,11 @@ Partial Module frmAssistantRenouvellement
             lMGNorneFen.GetByKey("1")
             ' The delink group is mandatory. A value of zero stops the wizard before any form is
             ' created.
-            If SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+            If lMGNorneFen.UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
                 SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.", 1, "Ok", "", "")
                 Exit Sub
             End If
-            SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value
+            SBOTools.oItemGroupsDeLink = lMGNorneFen.UserFields.Fields.Item("U_GrpDelnk").Value
 
             Dim frmNewAssistantRenouvellement As SAPbouiCOM.Form
 
