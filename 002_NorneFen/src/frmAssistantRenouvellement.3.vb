@@ -127,7 +127,7 @@ Partial Module frmAssistantRenouvellement
     Public Sub frmAssistantRenouvellement_bCreer_Click(ByVal pFormUID As String)
         Try
             Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx IsNot Nothing Then
+            If SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx <> "" Then
 
                 frmChantiers.frmChantiers_Load(pFormUID, SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("Client").ValueEx)
             Else
@@ -174,7 +174,7 @@ Partial Module frmAssistantRenouvellement
 
             ' Both sides are trimmed so that padding does not make equal series look different.
             Dim valTransaction As String = CType(cTrans.Selected, SAPbouiCOM.ValidValue).Value.Trim
-            If oContractTemplate.GetByKey(CType(cModeleCon.Selected, SAPbouiCOM.ValidValue).Value) = True Then
+            If cModeleCon.Selected IsNot Nothing AndAlso oContractTemplate.GetByKey(CType(cModeleCon.Selected, SAPbouiCOM.ValidValue).Value) = True Then
                 Dim valModele As String = oContractTemplate.UserFields.Fields.Item("U_IXVINOR_Souche").Value.ToString.Trim
                 If valModele.Equals(valTransaction) = False Then
                     ' If the user answers "Non" (button 2), the series goes back to the one set on
