@@ -176,7 +176,7 @@ Partial Module frmAssistantRenouvellement
             pFE.CustomerCode = frmAssistantRenouvellement_CardCode
         End If
 
-        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")) Then
+        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation) Then
             pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = pFE.InstallLocation + vbCr + pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
         End If
 
@@ -214,7 +214,7 @@ Partial Module frmAssistantRenouvellement
         pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
         If pFE.UserFields.Fields.Item("U_MARCHE").Value.ToString <> SBOTools.GetValComboBox(pFormUID, "cMarche") Then
             pFE.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
-        Else
+        ElseIf SBOTools.GetValComboBox(pFormUID, "cMarche") = "" Then
             pFE.UserFields.Fields.Item("U_MARCHE").SetNullValue()
         End If
         ' Nothing keeps the current branch; an empty string overwrites it.
