@@ -264,6 +264,7 @@ Partial Module frmAssistantTransfert
             For Each contrat As String In dico.Keys
 
                 If objDSCTR.GetByKey(contrat) = True Then
+                    If objDSNewCTR IsNot Nothing AndAlso IsComObject(objDSNewCTR) Then ReleaseComObject(objDSNewCTR)
                     objDSNewCTR = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
                     '' Récupération des lignes conservées
                     CopyInfosOfCS(objDSCTR, objDSNewCTR)
@@ -510,7 +511,7 @@ Partial Module frmAssistantTransfert
                     'cas ou il y a eu un scindage : duplication du devis si fermé, mise à jour si ouvert
                     If Not sOldContractID = sNewContractID Then
                         Dim docEntryNew As String = DuplicateClosedQuotations_ByDocEntry(lDevis, GetSoucheDevisModele("U_Souche"), True)
-                        sNumernoDevisNew = GetDocNumDevisModele(CInt(docEntryNew))
+                        sNumernoDevisNew = If(docEntryNew = "", "", GetDocNumDevisModele(CInt(docEntryNew)))
                         If sNumernoDevisNew = "" Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -525,7 +526,7 @@ Partial Module frmAssistantTransfert
 
 
                         sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_IXVINOR_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
-                        sNumernoDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
+                        If Not sNumDevisNew = "" Then sNumernoDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
                         If sNumDevisNew = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CInt(sNumDevisNew)) Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -578,6 +579,7 @@ Partial Module frmAssistantTransfert
             Else
                 ''MG2S_ALRTE 20080725
                 AddLog("Mise à jour du contrat de garantie : nouvelles dates", 3)
+                If objDSNewCTR IsNot Nothing AndAlso IsComObject(objDSNewCTR) Then ReleaseComObject(objDSNewCTR)
                 objDSNewCTR = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
                 If objDSNewCTR.GetByKey(CInt(sNewContractID)) Then
 
@@ -699,7 +701,7 @@ Partial Module frmAssistantTransfert
                     '' Recuperation de la liste des équipements
 
                     frmSelectionModeleContrat.insID = Nothing
-                    ReDim frmSelectionModeleContrat.insID(colFE.Count)
+                    ReDim frmSelectionModeleContrat.insID(colFE.Count - 1)
                     Dim i = 0
                     For Each sFE In colFE
                         frmSelectionModeleContrat.insID(i) = CInt(sFE)
@@ -725,6 +727,11 @@ Partial Module frmAssistantTransfert
             If InTransaction Then
                 EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             End If
+        Finally
+            If objRecordset IsNot Nothing AndAlso IsComObject(objRecordset) Then ReleaseComObject(objRecordset)
+            If objRecordset1 IsNot Nothing AndAlso IsComObject(objRecordset1) Then ReleaseComObject(objRecordset1)
+            If objDSCTR IsNot Nothing AndAlso IsComObject(objDSCTR) Then ReleaseComObject(objDSCTR)
+            If objDSNewCTR IsNot Nothing AndAlso IsComObject(objDSNewCTR) Then ReleaseComObject(objDSNewCTR)
         End Try
     End Sub
 End Module
