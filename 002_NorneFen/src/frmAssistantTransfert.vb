@@ -88,7 +88,7 @@ Partial Module frmAssistantTransfert
     ''' Here the return-request exclusion is applied only inside the rental-contract subquery, not
     ''' to the warranty contracts themselves.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT " &
+    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT DISTINCT " &
         "OCTR.ContractID AS 'Contrat'" &
         ", GroupName as 'Groupe du client'" &
         ", OCTR.CstmrCode as 'Code Client'" &
@@ -245,7 +245,7 @@ Partial Module frmAssistantTransfert
                     oRS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     ' The grid holds the group name, not its code, so the code is looked up in
                     ' OCRG. The name goes through StrClean before it is placed in the SQL text.
-                    oRS.DoQuery("SELECT GroupCode FROM OCRG WHERE GroupName='" & IXVINOR_ClassLib.Objets.StrClean(CStr(MatrixSelection.DataTable.GetValue("Groupe du client", MatrixSelection.GetDataTableRowIndex(pEvent.Row))), False) & "'")
+                    oRS.DoQuery("SELECT GroupCode FROM OCRG WHERE GroupName='" & IXVINOR_ClassLib.Objets.StrClean(CStr(MatrixSelection.DataTable.GetValue("Groupe du client", MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))), False) & "'")
                     If Not oRS.EoF Then
                         oCon.CondVal = CStr(oRS.Fields.Item("GroupCode").Value)
                     Else
