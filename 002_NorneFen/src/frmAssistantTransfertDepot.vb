@@ -222,7 +222,7 @@ Module frmAssistantTransfertDepot
                 'on ajoute l'FE dans la liste des FEs conernées pour le docuemnt du GED
                 AnnulTransfert.AddElements(insID, clsAnnulation.enTypeElement.FicheEquipement)
 
-                frmSelectionModeleContrat.insID(0) = (Integer.Parse(insID))
+                frmSelectionModeleContrat.insID(i) = (Integer.Parse(insID))
 
                 'vérif si il a un appel de services
                 If checkServicesCallsOnFE(insID.ToString) Then
@@ -257,6 +257,7 @@ Module frmAssistantTransfertDepot
 
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     AddLog("frmAssistantTransfertDepot_Validation : RollBack effectué", 3)
+                    Exit Sub
 
                 Else
                     AddLog("frmAssistantTransfertDepot_Validation : Traitement de la FE " + insID.ToString() + " : Transfert vers le dépot " + AgenceNew + " réussi", 5)
