@@ -14,6 +14,7 @@ Module frmChantiers
     ''' for a customer, and a later load of that kind replaces it.
     ''' </summary>
     Dim Parent_FormUID As String
+    Dim Parent_ChildFormUID As String
 
     Public Sub frmChantiers_BeforeItemEvent(ByVal pFormUID As String, ByRef pEvent As ItemEvent, ByRef pBubbleEvent As Boolean)
 
@@ -40,7 +41,7 @@ Module frmChantiers
             End If
         End If
 
-        If pEvent.ItemUID = "bDelete" Then
+        If pEvent.ItemUID = "bDelete" AndAlso pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
             ' Usage is matched on the site name (U_Nom), but the delete below targets the row's
             ' Code.
             Dim codeChantier As String = SBOforms.Item(pFormUID).DataSources.DataTables.Item("IXVINOR_Chan").GetValue("U_Nom", 0)
@@ -157,6 +158,7 @@ Module frmChantiers
                 If Not cardCode Is Nothing Then
                     SBOforms.Item(tmp).Mode = BoFormMode.fm_ADD_MODE
                     Parent_FormUID = pFormUID
+                    Parent_ChildFormUID = tmp
                     SBOforms.Item(tmp).EnableMenu("1282", False)
                     SBOforms.Item(tmp).EnableMenu("1288", False)
                     SBOforms.Item(tmp).EnableMenu("1289", False)
@@ -338,7 +340,7 @@ Module frmChantiers
 
                 StatusBarSetText("NorneFen : Chantier créé avec succés ", 5, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
 
-                If Parent_FormUID IsNot Nothing And FormExists(Parent_FormUID) Then
+                If Parent_FormUID IsNot Nothing And FormExists(Parent_FormUID) And pFormUID = Parent_ChildFormUID Then
                     ' The Code is read back by name and customer, because the INSERT does not
                     ' return it.
                     existU.DoQuery("SELECT [CODE] as code from [@IXVINOR_Chantiers] where U_Nom='" & StrClean(nomChantier.ToString, False) & "' AND U_CodeCli='" & StrClean(codeClient, False) & "'")
@@ -346,7 +348,7 @@ Module frmChantiers
                         ' The assistant form to notify is chosen from the prefix of the parent's
                         ' UID. Each one receives the new site's Code.
                         Select Case Parent_FormUID.Substring(0, 11)
-                            Case "MG2S_FAsTRF"
+                            Case "MG2S_FAsTRC"
                                 frmAssistantTransfert.frmAssistantTransfert_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
                             Case "MG2S_FAsMES"
                                 frmAssistantMiseEnService.frmAssistantMiseEnService_RenseigneAdresse(Nothing, Parent_FormUID, existU.Fields.Item("code").Value.ToString)
@@ -414,7 +416,7 @@ Module frmChantiers
         Try
             ' An empty current record, as after new or find, starts from the first record.
             If SBOforms.Item(pFormUID).DataSources.DataTables.Item("IXVINOR_Chan").GetValue(0, 0).ToString = "" Then
-                SBOforms.Item(pFormUID).DataSources.DataTables.Item("IXVINOR_Chan").ExecuteQuery("select * from [@IXVINOR_Chantiers] where code = (select min(code) from [@IXVINOR_Chantiers])")
+                SBOforms.Item(pFormUID).DataSources.DataTables.Item("IXVINOR_Chan").ExecuteQuery("select * from [@IXVINOR_Chantiers] where code = (select min(cast(code as integer)) from [@IXVINOR_Chantiers])")
                 SBOforms.Item(pFormUID).Mode = BoFormMode.fm_OK_MODE
             End If
             ' déterminer l'élément ayant le code immédiatement supérieur
