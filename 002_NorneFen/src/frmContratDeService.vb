@@ -349,10 +349,11 @@ Module frmContratDeService
 
                 If i <> 0 Then
                     SBOTools.StatusBarSetText("NorneFen : " & SBOcomp.GetLastErrorDescription, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+                Else
+                    SBOTools.StatusBarSetText("Enregistrement réussi", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                    ' Set back to OK mode after the write, so the form does not stay in update mode.
+                    SBOForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
                 End If
-                SBOTools.StatusBarSetText("Enregistrement réussi", SAPbouiCOM.BoMessageTime.bmt_Long, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                ' Set back to OK mode after the write, so the form does not stay in update mode.
-                SBOForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE
             End If
         Catch ex As Exception
             SBOTools.StatusBarSetText("NorneFen : ContratDeService_SaveData : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
@@ -571,8 +572,9 @@ Module frmContratDeService
 
             ' The series comes from row "1" of IXVINOR_NorneFen_Params. If that value is not in
             ' combo "88", Select throws and the rest of the fields are not filled.
-            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
-            mLoca = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_Souche").Value.ToString
+            Dim tblParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params")
+            tblParams.GetByKey("1")
+            mLoca = tblParams.UserFields.Fields.Item("U_Souche").Value.ToString
             DirectCast(Form.Items.Item("88").Specific, SAPbouiCOM.ComboBox).Select(mLoca, SAPbouiCOM.BoSearchKey.psk_ByValue)
 
             ' Items "2", "7" and "46" of the contract are copied into items "4", "85" and "14" of
