@@ -55,10 +55,10 @@ Public Class frmMessageBulle
 
         ' Draw here Corner
         Dim rgn As Long = GDI32Wrappers.CreateRoundRectRgn(0, 0, Width, Height, 25, 25)
-        User32Wrappers.SetWindowRgn(Me.Handle, rgn, True)
+        Dim rgnSet As Integer = User32Wrappers.SetWindowRgn(Me.Handle, rgn, True)
 
-        ' Clean
-        GDI32Wrappers.DeleteObject(rgn)
+        ' Clean only if the window did not take the region; once set, the system owns it
+        If rgnSet = 0 Then GDI32Wrappers.DeleteObject(rgn)
 
         ' Active Tick
         Timer1.Enabled = True
@@ -81,7 +81,7 @@ Public Class frmMessageBulle
             If DiffY > SpeedZone Then MStepY = Math.Min(MStepY * (DiffY / SpeedZone), MaxSpeed)
 
             If (Left < DestinationX) Then
-                If Left < DestinationX + MStepX Then
+                If Left < DestinationX - MStepX Then
                     Left += MStepX
                 Else
                     Left = DestinationX
@@ -96,7 +96,7 @@ Public Class frmMessageBulle
             End If
 
             If Top < DestinationY Then
-                If Top < DestinationY + MStepY Then
+                If Top < DestinationY - MStepY Then
                     Top += MStepY
                 Else
                     Top = DestinationY
