@@ -78,7 +78,9 @@ Module frmRemplaceSouche
             While Not oRsT.EoF
                 oUserTable.GetByKey(oRsT.Fields.Item("Code").Value)
                 oUserTable.UserFields.Fields.Item("U_Souche").Value = cSouche_Fin.Selected.Value.ToString
-                oUserTable.Update()
+                If oUserTable.Update() <> 0 Then
+                    Throw New Exception(SBOcomp.GetLastErrorDescription())
+                End If
                 ' The guard keeps the bar's value from going past its maximum.
                 If oProgressBar.Value < oProgressBar.Maximum Then
                     oProgressBar.Value = oProgressBar.Value + 1
@@ -124,7 +126,9 @@ Module frmRemplaceSouche
             End While
             ' Preselects the source series, so the default target leaves contracts on their
             ' current series.
-            cSoucheFin.Select(cSoucheIni.Selected.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+            If cSoucheFin.ValidValues.Count > 0 Then
+                cSoucheFin.Select(cSoucheIni.Selected.Value, SAPbouiCOM.BoSearchKey.psk_ByValue)
+            End If
 
             oRsT = Nothing
             ' Releases the recordset and forces a collection so the COM object is freed now.
@@ -149,7 +153,11 @@ Module frmRemplaceSouche
             ' A series can come back on several rows, and ORDER BY puts these rows next to each
             ' other. Comparing with the previous value keeps one entry per series.
             If CurrValue <> PrevValue Then
-                cSoucheIni.ValidValues.Add(oRsT.Fields.Item("U_Souche").Value.ToString, oRsT.Fields.Item("SeriesName").Value.ToString & " (" & CType(oRsT.Fields.Item("ObjectCode").Value, SAPbobsCOM.BoObjectTypes).ToString & ")")
+                Dim Libelle As String = oRsT.Fields.Item("SeriesName").Value.ToString
+                If oRsT.Fields.Item("ObjectCode").Value.ToString <> "" Then
+                    Libelle = Libelle & " (" & CType(oRsT.Fields.Item("ObjectCode").Value, SAPbobsCOM.BoObjectTypes).ToString & ")"
+                End If
+                cSoucheIni.ValidValues.Add(oRsT.Fields.Item("U_Souche").Value.ToString, Libelle)
             End If
             PrevValue = CurrValue
             oRsT.MoveNext()
