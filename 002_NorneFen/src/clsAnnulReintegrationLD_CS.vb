@@ -81,8 +81,9 @@ Imports System.Runtime.Serialization.Formatters.Soap
                 oEquip.CustomerCode = oSC.CustomerCode
                 oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
                 If oEquip.Update() <> 0 Then
+                    Dim sErr As String = SBOcomp.GetLastErrorDescription
                     EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                    Throw New ExceptionAnnulation("ReintegrationLD_CS_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & SBOcomp.GetLastErrorDescription, False)
+                    Throw New ExceptionAnnulation("ReintegrationLD_CS_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & sErr, False)
                 End If
                 ' The first InsID writes into the line oSC currently points at. Each later InsID
                 ' adds a line first, so two InsIDs give two lines.

@@ -83,8 +83,9 @@ Imports System.Runtime.Serialization.Formatters.Soap
                 oEquip.CustomerCode = oSC.CustomerCode
                 oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
                 If oEquip.Update() <> 0 Then
+                    Dim sErr As String = SBOcomp.GetLastErrorDescription
                     EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                    Throw New ExceptionAnnulation("ReintegrationLD_FE_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & SBOcomp.GetLastErrorDescription, False)
+                    Throw New ExceptionAnnulation("ReintegrationLD_FE_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & sErr, False)
                 End If
                 ' Phase 1 keeps the contract's existing lines and appends to them. A line is added
                 ' whenever one already exists, so only an empty contract has its first line filled
@@ -136,8 +137,9 @@ Imports System.Runtime.Serialization.Formatters.Soap
                 oEquip.CustomerCode = oSC.CustomerCode
                 oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
                 If oEquip.Update() <> 0 Then
+                    Dim sErr As String = SBOcomp.GetLastErrorDescription
                     EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                    Throw New ExceptionAnnulation("ReintegrationLD_FE_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & SBOcomp.GetLastErrorDescription, False)
+                    Throw New ExceptionAnnulation("ReintegrationLD_FE_Annulation : Impossible de modifier l'équipement n°" & InsID & " : " & sErr, False)
                 End If
                 ' Unlike phase 1, the first InsID writes into the line oSC currently points at,
                 ' and only later InsIDs add lines.
