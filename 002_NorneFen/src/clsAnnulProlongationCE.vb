@@ -37,7 +37,7 @@ Imports MG2S_SBOClass.SBOTools
 
     ''' <summary>
     ''' A missing key does not fail the load. Fields after it stay Nothing, and AncienSuiviRen is
-    ''' reset to empty even if it was already read.
+    ''' empty when it was not read.
     ''' </summary>
     Public Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
         MyBase.New(info, context)
@@ -48,7 +48,7 @@ Imports MG2S_SBOClass.SBOTools
             AncienSuiviRen = info.GetString("AncienSuiviRen")
             AncienDevis = info.GetString("AncienDevis")
         Catch ex As Exception
-            AncienSuiviRen = ""
+            If AncienSuiviRen Is Nothing Then AncienSuiviRen = ""
         End Try
     End Sub
 
