@@ -193,7 +193,7 @@ Partial Module frmAssistantDegelContrat
             oGrid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
             oSelectedRows = oGrid.Rows.SelectedRows
             ' Item 0 requires a selected row, which is guaranteed while Next is enabled.
-            message = message + "n°" + (oGrid.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString
+            message = message + "n°" + (oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString
             message = message + " ?"
 
             ' MessageBox returns the 1-based button number, so 1 is "Oui".

@@ -119,7 +119,7 @@ Partial Module frmAssistantDemandeRestitution
                         mgSelection.Rows.SelectedRows.Remove(pEvent.Row)
                     Else
                         mgSelection.Rows.SelectedRows.Add(pEvent.Row)
-                        ShowContratsConditionsSpecifics(mgSelection.DataTable.GetValue(2, pEvent.Row))
+                        ShowContratsConditionsSpecifics(mgSelection.DataTable.GetValue(2, mgSelection.GetDataTableRowIndex(pEvent.Row)))
                     End If
                 End If
 
@@ -209,7 +209,7 @@ Partial Module frmAssistantDemandeRestitution
                 For i = 0 To SelCount - 1
                     ' Column 3 is 'Numero de série' in the equipment query, and column 0 in the
                     ' contract branch is 'Contrat'.
-                    mensgae += mgSelection.DataTable.GetValue(3, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                    mensgae += mgSelection.DataTable.GetValue(3, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
                 ' Drops the trailing ", " left by the loop, so "... série A, B, " becomes "...
                 ' série A, B ?". Next is enabled only when a row is selected, so the loop has
@@ -230,7 +230,7 @@ Partial Module frmAssistantDemandeRestitution
                 Dim i As Integer
 
                 For i = 0 To SelCount - 1
-                    mensgae += mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                    mensgae += mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
 
                 ' When only some equipment rows are selected, their serial numbers are appended
@@ -240,7 +240,7 @@ Partial Module frmAssistantDemandeRestitution
                     SelCount = msrFE.Count
 
                     For i = 0 To SelCount - 1
-                        mensgae += mgSelFE.DataTable.GetValue("Numero de serie", msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                        mensgae += mgSelFE.DataTable.GetValue("Numero de serie", mgSelFE.GetDataTableRowIndex(msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                     Next
                     mensgae = mensgae.Substring(0, mensgae.Length - 2) & " uniquement) ?"
                 Else
@@ -612,9 +612,9 @@ Partial Module frmAssistantDemandeRestitution
                 If mInfos <> String.Empty Then mInfos &= vbNewLine
 
                 If mTypeSelec.Selected.Value = "E" Then
-                    mInfos &= GetInfosFE(mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    mInfos &= GetInfosFE(mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 Else
-                    mInfos &= GetInfosContrat(mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    mInfos &= GetInfosContrat(mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 End If
                 i += 1
             End While

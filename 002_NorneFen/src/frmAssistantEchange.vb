@@ -131,7 +131,7 @@ Module frmAssistantEchange
                     ' L'évènement ROW_SELECT ne déclenche pas toujours lorsque l'on sélectionne une ligne,
                     ' surement dû à la création manuelle de la liste. Donc on appelle directement la fonction
 
-                    ShowContratsConditionsSpecifics(CType(SBOGrid.DataTable.GetValue(5, pEvent.Row), String))
+                    ShowContratsConditionsSpecifics(CType(SBOGrid.DataTable.GetValue(5, SBOGrid.GetDataTableRowIndex(pEvent.Row)), String))
                 End If
 
                 ' Suivant is enabled only when both grids have a selected row. Validation reads
@@ -204,7 +204,7 @@ Module frmAssistantEchange
             Dim SBOSRows As SAPbouiCOM.SelectedRows = SBOGrid.Rows.SelectedRows
 
             If SBOSRows.Count > 0 Then
-                Message = Message & SBOGrid.DataTable.GetValue(3, SBOSRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString()
+                Message = Message & SBOGrid.DataTable.GetValue(3, SBOGrid.GetDataTableRowIndex(SBOSRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString()
             End If
 
             Message = Message & " par le n° "
@@ -213,7 +213,7 @@ Module frmAssistantEchange
             SBOSRows = SBOGrid.Rows.SelectedRows
 
             If SBOSRows.Count > 0 Then
-                Message = Message & SBOGrid.DataTable.GetValue(3, SBOSRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString()
+                Message = Message & SBOGrid.DataTable.GetValue(3, SBOGrid.GetDataTableRowIndex(SBOSRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString()
             End If
 
             Message = Message & " ?"
@@ -1189,7 +1189,7 @@ Module frmAssistantEchange
                     frmSelectionModeleContrat.ListeOfFrmDevisToUpdate = aCollFrmDevis
                     ' The source grid still holds the data shown before the exchange, so column 5
                     ' is the replaced unit's customer, the lessee.
-                    frmSelectionModeleContrat.CardCode = CType(SBOGridFESource.DataTable.GetValue(5, SBOGridFESource.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)), String)
+                    frmSelectionModeleContrat.CardCode = CType(SBOGridFESource.DataTable.GetValue(5, SBOGridFESource.GetDataTableRowIndex(SBOGridFESource.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))), String)
                     frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                     frmSelectionModeleContrat.PrefixDoc = "Av_Ech"
                     frmSelectionModeleContrat.Operation = aAnnul.NumOperation
@@ -1197,8 +1197,8 @@ Module frmAssistantEchange
                     ' ReDim(2) gives indices 0 to 2. Index 0 holds the replaced unit and index 1
                     ' the replacing unit.
                     ReDim frmSelectionModeleContrat.insID(2)
-                    frmSelectionModeleContrat.insID(0) = CType(SBOGridFESource.DataTable.GetValue(0, SBOGridFESource.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)), Integer)
-                    frmSelectionModeleContrat.insID(1) = CType(SBOGridFERemplacante.DataTable.GetValue(0, SBOGridFERemplacante.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)), Integer)
+                    frmSelectionModeleContrat.insID(0) = CType(SBOGridFESource.DataTable.GetValue(0, SBOGridFESource.GetDataTableRowIndex(SBOGridFESource.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer)
+                    frmSelectionModeleContrat.insID(1) = CType(SBOGridFERemplacante.DataTable.GetValue(0, SBOGridFERemplacante.GetDataTableRowIndex(SBOGridFERemplacante.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer)
                     frmSelectionModeleContrat.ContractID = 0
                     frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
                 End If

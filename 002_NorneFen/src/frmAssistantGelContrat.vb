@@ -144,12 +144,12 @@ Partial Module frmAssistantGelContrat
 
             If SelectedRowsContrat.Count <> 0 Then
                 CType(SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Specific, SAPbouiCOM.EditText).Value = _
-                    GetInfosContrat(CInt(SBOGrid_strContrat.DataTable.GetValue(0, SelectedRowsContrat.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+                    GetInfosContrat(CInt(SBOGrid_strContrat.DataTable.GetValue(0, SBOGrid_strContrat.GetDataTableRowIndex(SelectedRowsContrat.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))))
 
                 SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
                 ' The customer code is kept for the specific-conditions display shown when leaving
                 ' pane 1.
-                frmAssistantGelContrat_CardCode = CStr(SBOGrid_strContrat.DataTable.GetValue(1, SelectedRowsContrat.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmAssistantGelContrat_CardCode = CStr(SBOGrid_strContrat.DataTable.GetValue(1, SBOGrid_strContrat.GetDataTableRowIndex(SelectedRowsContrat.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
             Else
                 CType(SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Specific, SAPbouiCOM.EditText).Value = String.Empty
                 SBOapp.Forms.Item(pFormUID).Items.Item("numserie").Click(SAPbouiCOM.BoCellClickType.ct_Regular)
@@ -189,7 +189,7 @@ Partial Module frmAssistantGelContrat
             Dim SBOGrid_end As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
             Dim SelectedRows_end As SAPbouiCOM.SelectedRows = SBOGrid_end.Rows.SelectedRows
             ' A row is always selected here, because Next is disabled otherwise.
-            strMessage += "n°" + SBOGrid_end.DataTable.GetValue(0, SelectedRows_end.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString + " ?"
+            strMessage += "n°" + SBOGrid_end.DataTable.GetValue(0, SBOGrid_end.GetDataTableRowIndex(SelectedRows_end.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString + " ?"
 
             If SBOapp.MessageBox(strMessage, 1, "Oui", "Non", "") = 1 Then
                 Call frmAssistantGelContrat_Validation(pFormUID)
@@ -525,7 +525,7 @@ Partial Module frmAssistantGelContrat
                 'Lancement de la création du document
                 '*******************************************************************************************
                 IXVINOR_SBOClass.SBOTools.AddLog("Gel_Validation : Edition du document", 4)
-                frmSelectionModeleContrat.CardCode = CStr(SBOGrid.DataTable.GetValue(1, SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmSelectionModeleContrat.CardCode = CStr(SBOGrid.DataTable.GetValue(1, SBOGrid.GetDataTableRowIndex(SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                 frmSelectionModeleContrat.PrefixDoc = "Av_Gel"
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
@@ -549,7 +549,7 @@ Partial Module frmAssistantGelContrat
                 Next
                 'ajout de l'opération
                 frmSelectionModeleContrat.Operation = objGel.NumOperation
-                frmSelectionModeleContrat.ContractID = CInt(SBOGrid.DataTable.GetValue(0, SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmSelectionModeleContrat.ContractID = CInt(SBOGrid.DataTable.GetValue(0, SBOGrid.GetDataTableRowIndex(SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 frmSelectionModeleContrat.frmSelectionModeleContrat_Load(False)
             Else
                 IXVINOR_SBOClass.SBOTools.AddLog("Gel_Validation : Pas d'édition du document", 5)
