@@ -848,7 +848,7 @@ Partial Module frmAssistantDegelContrat
             End While
 
             '----------------on recupère toutes les FE en liaison avec un Contrat de service autre que le contrat en cours
-            ObjRec.DoQuery("SELECT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssDegel & ") AND ContractID<>" & ContractID_AssDegel & ")")
+            ObjRec.DoQuery("SELECT DISTINCT InsID FROM CTR1 WHERE ContractID IN (SELECT ContractID FROM CTR1 WHERE insID IN (SELECT insID FROM CTR1 WHERE ContractID=" & ContractID_AssDegel & ") AND ContractID<>" & ContractID_AssDegel & ")")
             ' This set can hold cards of the current contract and repeated insIDs. The loop below
             ' skips the first and relies on the snapshot rule in UpdateFE for the second.
             While Not ObjRec.EoF
