@@ -208,9 +208,9 @@ Partial Module frmAssistantRenouvellement
                     Else
                         If sNItem.Equals("tJourGen") Then
                             ' The day of month is checked only when cTermEchu is "N", and it must
-                            ' parse as an integer no greater than 31.
+                            ' parse as an integer from 1 to 31.
                             If (SBOTools.GetValComboBox(pformUid, "cTermEchu") = "N") Then
-                                If (Integer.TryParse(CType(oItem.Specific, SAPbouiCOM.EditText).Value, nTmp) = False) OrElse (nTmp > 31) Then
+                                If (Integer.TryParse(CType(oItem.Specific, SAPbouiCOM.EditText).Value, nTmp) = False) OrElse (nTmp > 31) OrElse (nTmp < 1) Then
                                     Return Controles(nFor).Substring(Controles(nFor).IndexOf(":") + 1) & "(Err)"
                                 End If
                             End If
