@@ -224,7 +224,7 @@ Partial Module frmAssistantRenouvellement
                     ' Catalog 100 and price 90 give (90-100)*100/90 = -11.11. A zero dPV makes
                     ' this a Double division by zero, giving Infinity or NaN instead of an
                     ' exception.
-                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr((dPV - dPVCata) * 100 / dPV)
+                    oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPV = 0, 0.0, (dPV - dPVCata) * 100 / dPV))
                 Else
                     oMatrix.Columns.Item("PrixLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseLoc").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -239,7 +239,7 @@ Partial Module frmAssistantRenouvellement
                     oRecordSet2.DoQuery("SELECT Price FROM OSPP WHERE CardCode='" & Objets.StrClean(sCardCode, False) & "' AND ItemCode='" & Objets.StrClean(sArticle, False) & "' AND Discount=0")
                     If oRecordSet2.EoF = False Then dPV = oRecordSet2.Fields.Item(0).Value
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(dPV)
-                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr((dPV - dPVCata) * 100 / dPV)
+                    oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPV = 0, 0.0, (dPV - dPVCata) * 100 / dPV))
                 Else
                     oMatrix.Columns.Item("PrixEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseEnt").Cells.Item(oMatrix.RowCount).Specific.value = "0"
@@ -254,7 +254,7 @@ Partial Module frmAssistantRenouvellement
                     oRecordSet2.DoQuery("SELECT Price FROM OSPP WHERE CardCode='" & Objets.StrClean(sCardCode, False) & "' AND ItemCode='" & Objets.StrClean(sArticle, False) & "' AND Discount=0")
                     If oRecordSet2.EoF = False Then dPV = oRecordSet2.Fields.Item(0).Value
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(dPV)
-                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr((dPV - dPVCata) * 100 / dPV)
+                    oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = SBOTools.SBOStr(If(dPV = 0, 0.0, (dPV - dPVCata) * 100 / dPV))
                 Else
                     oMatrix.Columns.Item("PrixRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
                     oMatrix.Columns.Item("RemiseRac").Cells.Item(oMatrix.RowCount).Specific.value = "0"
