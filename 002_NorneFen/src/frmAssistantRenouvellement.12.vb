@@ -13,11 +13,11 @@ Partial Module frmAssistantRenouvellement
         Dim EnumNew As String
     End Structure
     Public Sub frmAssistantRenouvellement_cAdrLiv_ComboSelect(ByVal pFormUID As String)
+        Dim rst As SAPbobsCOM.Recordset = Nothing
         Try
             Dim oItems As SAPbouiCOM.Items
             oItems = SBOforms.Item(pFormUID).Items
 
-            Dim rst As SAPbobsCOM.Recordset
             rst = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             ' The address name is matched together with the form's customer code, so only that
@@ -30,15 +30,17 @@ Partial Module frmAssistantRenouvellement
             oItems.Item("tAdrLivVil").Specific.Value = rst.Fields.Item("City").Value
 
         Catch ex As Exception
-
+            SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_cAdrLiv_ComboSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If rst IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rst)
         End Try
     End Sub
     Public Sub frmAssistantRenouvellement_cRIB_ComboSelect(ByVal pFormUID As String)
+        Dim rst As SAPbobsCOM.Recordset = Nothing
         Try
             Dim oItems As SAPbouiCOM.Items
             oItems = SBOforms.Item(pFormUID).Items
 
-            Dim rst As SAPbobsCOM.Recordset
             rst = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             ' The cRIB value is text, so the bank account entry is cast before comparing; the
@@ -55,7 +57,9 @@ Partial Module frmAssistantRenouvellement
 
 
         Catch ex As Exception
-
+            SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_cRIB_ComboSelect : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        Finally
+            If rst IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rst) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rst)
         End Try
     End Sub
 End Module
