@@ -242,6 +242,7 @@ Partial Module frmAssistantRenouvellement
                                 lrecordset.MoveNext()
                             Loop
                             SBOapp.MessageBox(lStrMsg & vbCrLf, 1, "Ok", "", "")
+                            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
                             Exit Sub
                         End If
                     Case "C"
@@ -255,6 +256,8 @@ Partial Module frmAssistantRenouvellement
                 ' The pre-filled quote flag is reset on every accepted selection.
                 frmAssistantRenouvellement_DevisPreRempli = False
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = True
+            Else
+                SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
             End If
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_gSelection_ItemPressed : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)
