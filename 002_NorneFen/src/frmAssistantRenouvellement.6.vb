@@ -259,14 +259,14 @@ Partial Module frmAssistantRenouvellement
             oRS.MoveNext()
         End While
 
-        ' The card is unlinked from its contracts before it is edited; ReLinkCustomerEquipmentCard
-        ' is reached only when the main card update succeeds.
+        ' The card is unlinked from its contracts before it is edited, and relinked when its update fails.
         If Not SBOTools.UnLinkCustomerEquipmentCard(pinsID) Then
             Return False
         End If
 
         If Not oCardEq.GetByKey(pinsID) Then
             ' No DI API call failed here, so the error fields are filled by hand.
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -277,6 +277,7 @@ Partial Module frmAssistantRenouvellement
         ' error, which may come from the old card.
         If frmAssistantRenouvellement_Maj_FE(pFormUID, oCardEq, strAgence, pSvg, pinsID, pOldInsId) <> 0 OrElse oCardEq.Update() <> 0 Then
             SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorSource = "ModifFEetGarantie"
             Return False
         Else
