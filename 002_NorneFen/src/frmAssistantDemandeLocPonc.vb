@@ -339,7 +339,7 @@ Module frmAssistantDemandeLocPonc
                             ' : Site A" gives "Site A". A remark with no colon, or one starting
                             ' with a colon, leaves the site name empty.
                             If remarque.IndexOf(":") > 0 Then
-                                Chantier = remarque.Substring(remarque.IndexOf(":") + 2)
+                                Chantier = remarque.Substring(Math.Min(remarque.IndexOf(":") + 2, remarque.Length))
                             End If
 
                             SBOforms.Item(pFormUID).DataSources.UserDataSources.Item("ModeleCon").Value = rs.Fields.Item(2).Value.ToString
