@@ -441,7 +441,9 @@ Module frmAssistantFinContrat
                         If TitreAlerte.Split(CChar("µ"))(I)(J) = "µ" Then
 
                         Else
-                            SBOapp.SendKeys(TitreAlerte.Split(CChar("µ"))(I)(J))
+                            Dim Touche As String = TitreAlerte.Split(CChar("µ"))(I)(J)
+                            If "+^%~(){}[]".Contains(Touche) Then Touche = "{" & Touche & "}"
+                            SBOapp.SendKeys(Touche)
                         End If
                     Next
                     SBOapp.SendKeys("^{TAB}")
