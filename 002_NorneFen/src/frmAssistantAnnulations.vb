@@ -159,7 +159,7 @@ Module frmAssistantAnnulations
             Dim myGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
             ' Column 0 of the grid holds the operation ID. Only the first selected row in row
             ' order is used. Quotes are doubled because the ID is spliced into the SQL.
-            oRecordset.DoQuery("Select U_DATA_XML,U_VERSION_XML, U_Type from [@MG2S_DATAAnnulation] where U_IDOperation='" & myGrid.DataTable.GetValue(0, myGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.Replace("'", "''") & "'")
+            oRecordset.DoQuery("Select U_DATA_XML,U_VERSION_XML, U_Type from [@MG2S_DATAAnnulation] where U_IDOperation='" & myGrid.DataTable.GetValue(0, myGrid.GetDataTableRowIndex(myGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString.Replace("'", "''") & "'")
 
             If oRecordset.EoF = False Then
                 ' If no row matches, oLocaAnnul stays Nothing and the confirmation is never shown.
@@ -229,8 +229,8 @@ Module frmAssistantAnnulations
             Return ""
         End If
 
-        Dim vIDOpe As String = oMatrix.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
-        Dim vTypeOpe As String = oMatrix.DataTable.GetValue(1, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+        Dim vIDOpe As String = oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+        Dim vTypeOpe As String = oMatrix.DataTable.GetValue(1, oMatrix.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
         Dim vResult As String = "Contrat(s) conncerné(s) : "
         Dim vInfocourant = ""
 

@@ -75,7 +75,7 @@ Module frmAssistantFinContrat
                     oGridSelect.Rows.SelectedRows.Clear()
                     oGridSelect.Rows.SelectedRows.Add(pEvent.Row)
                     ' Column 1 is the customer code.
-                    Call ShowContratsConditionsSpecifics(CStr(oGridSelect.DataTable.GetValue(1, pEvent.Row)))
+                    Call ShowContratsConditionsSpecifics(CStr(oGridSelect.DataTable.GetValue(1, oGridSelect.GetDataTableRowIndex(pEvent.Row))))
                 End If
             End If
             'Activation bouton
@@ -91,7 +91,7 @@ Module frmAssistantFinContrat
             tInfos = DirectCast(SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Specific, EditText)
             If oselected.Count <> 0 Then
                 ' Column 0 is the contract number.
-                tInfos.Value = GetInfosContrat(oGridFind.DataTable.GetValue(0, oselected.Item(0, BoOrderType.ot_RowOrder)))
+                tInfos.Value = GetInfosContrat(oGridFind.DataTable.GetValue(0, oGridFind.GetDataTableRowIndex(oselected.Item(0, BoOrderType.ot_RowOrder))))
                 SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
             Else
                 tInfos.Value = String.Empty
@@ -118,7 +118,7 @@ Module frmAssistantFinContrat
             Dim msg As String = "Confirmez-vous la fin du contrat "
             Dim oGridFind As SAPbouiCOM.Grid = CType(SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific, SAPbouiCOM.Grid)
             Dim oselected As SAPbouiCOM.SelectedRows = oGridFind.Rows.SelectedRows
-            msg = msg & "n°" & oGridFind.DataTable.GetValue(0, oselected.Item(0, BoOrderType.ot_RowOrder)).ToString & " ?"
+            msg = msg & "n°" & oGridFind.DataTable.GetValue(0, oGridFind.GetDataTableRowIndex(oselected.Item(0, BoOrderType.ot_RowOrder))).ToString & " ?"
             If SBOapp.MessageBox(msg, 1, "Oui", "Non") = 1 Then
                 frmAssistantFinContrat_Validation(pFormUID)
             End If
@@ -396,9 +396,9 @@ Module frmAssistantFinContrat
                 AddLog("FinContrat_Validation : Edition du document ", LogType.lt_DEBUG)
                 SBOapp.Menus.Item("2051").Activate()
                 ' Column 1 of the grid is the customer code.
-                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = oGridSelect.DataTable.GetValue(1, oselected.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString
+                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = oGridSelect.DataTable.GetValue(1, oGridSelect.GetDataTableRowIndex(oselected.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString
 
-                oRs.DoQuery("select * from [OCTR] where contractId=" & oGridSelect.DataTable.GetValue(0, oselected.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString)
+                oRs.DoQuery("select * from [OCTR] where contractId=" & oGridSelect.DataTable.GetValue(0, oGridSelect.GetDataTableRowIndex(oselected.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString)
                 Try
                     ' If the -140 form of the active document is not found, menu 6913 is activated
                     ' and the document form is selected again. This keeps ActiveForm pointing at

@@ -247,7 +247,7 @@ Partial Module frmAssistantMiseEnService
             ' Column 1 of each selected row is appended as "value, ". The trailing separator is
             ' cut below, so an empty selection gives the bare prefix.
             For i = 0 To oGrid.Rows.SelectedRows.Count - 1
-                sMess &= oGrid.DataTable.GetValue(1, oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                sMess &= oGrid.DataTable.GetValue(1, oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
             Next
 
             If sMess.EndsWith(", ") Then

@@ -54,7 +54,7 @@ Partial Module frmAssistantMiseEnService
             Select Case frmAssistantMiseEnService_TypeDocSource
                 Case "E"
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        DocNum = mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                        DocNum = mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                         strRes = strRes + GetInfosFE(CInt(DocNum)) + vbCrLf
                         frmAssistantMiseEnService_colListeFE.Add(DocNum)
                     Next
@@ -67,7 +67,7 @@ Partial Module frmAssistantMiseEnService
                                                                              " FROM SRI1 INNER JOIN OSRI ON OSRI.ItemCode=SRI1.ItemCode AND OSRI.SysSerial=SRI1.SysSerial" & _
                                                                              " WHERE (SRI1.BaseType = 15) AND SRI1.BaseEntry in ( "
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        strSQL = strSQL + CInt(mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL + CInt(mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     ' Drops the trailing comma and closes both the BaseEntry list and the IN
                     ' subquery. With no selected row the list is empty and DoQuery throws, which
@@ -92,7 +92,7 @@ Partial Module frmAssistantMiseEnService
                                             " INNER JOIN OINS ON OINS.InsID=CTR1.InsID" & _
                                  " WHERE OCTR.ContractID IN ( "
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        strSQL_CTR = strSQL_CTR + CInt(mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL_CTR = strSQL_CTR + CInt(mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     ' Only one parenthesis to close here, unlike the delivery query.
                     strSQL_CTR = strSQL_CTR.Substring(0, strSQL_CTR.Length - 1) & ")"

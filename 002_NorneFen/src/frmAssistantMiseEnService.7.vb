@@ -80,7 +80,7 @@ Partial Module frmAssistantMiseEnService
             For index As Integer = 0 To CInt(oGrid.Rows.SelectedRows.Count - 1)
                 ' Column 0 of the grid's data table holds the delivery note DocEntry. Rows are
                 ' read in the order the user selected them, not in display order.
-                Dim docentry As String = oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(index, BoOrderType.ot_SelectionOrder)).ToString
+                Dim docentry As String = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(index, BoOrderType.ot_SelectionOrder))).ToString
                 cLPM_BL.ColBLs.Add(docentry, Nothing, Nothing, Nothing)
 
                 oServDoc.GetByKey(docentry)

@@ -128,7 +128,7 @@ Partial Module frmAssistantMiseEnService
                 ' comma. The Substring below removes the trailing comma, so IDs 12 and 15 give "in
                 ' (12,15)". With no selected row, it would remove the opening parenthesis instead.
                 For cpt2 As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
-                    sQuery = sQuery & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(cpt2, BoOrderType.ot_RowOrder)).ToString & ","
+                    sQuery = sQuery & oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(cpt2, BoOrderType.ot_RowOrder))).ToString & ","
                 Next
                 sQuery = sQuery.Substring(0, sQuery.Length - 1) & ")"
                 AddLog(sQuery, 6)

@@ -105,7 +105,7 @@ Partial Module frmAssistantProlongeContrat
                 Else
                     oGridSel.Rows.SelectedRows.Clear()
                     oGridSel.Rows.SelectedRows.Add(pEvent.Row)
-                    ShowContratsConditionsSpecifics(CStr(oGridSel.DataTable.GetValue(1, pEvent.Row)))
+                    ShowContratsConditionsSpecifics(CStr(oGridSel.DataTable.GetValue(1, oGridSel.GetDataTableRowIndex(pEvent.Row))))
                 End If
             End If
 
@@ -172,7 +172,7 @@ Partial Module frmAssistantProlongeContrat
             _NumContrat = "Confirmez-vous la prolongation du contrat "
             oGrid = SBOApp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
             oSelRows = oGrid.Rows.SelectedRows
-            _NumContrat = _NumContrat & "n°" & oGrid.DataTable.GetValue(0, oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ?"
+            _NumContrat = _NumContrat & "n°" & oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & " ?"
 
             If SBOApp.MessageBox(_NumContrat, 1, "Oui", "Non", "") = 1 Then
                 If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssPRLC" Then
@@ -666,7 +666,7 @@ Partial Module frmAssistantProlongeContrat
                 SBOTools.AddLog("ProlongeContrat_Validation : Edition du document (Prolongation de contrat)", 4)
                 frmSelectionModeleContrat.ResetParam()
                 frmSelectionModeleContrat.ListeOfFrmDevisToUpdate = ListeOfFrmDevisToUpdate
-                frmSelectionModeleContrat.CardCode = CStr(oGridSel.DataTable.GetValue(1, oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                frmSelectionModeleContrat.CardCode = CStr(oGridSel.DataTable.GetValue(1, oGridSel.GetDataTableRowIndex(oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                 frmSelectionModeleContrat.PrefixDoc = "Av_Prolong"
                 frmSelectionModeleContrat.TitreEcrans = "Sélection du modèle d'avenant"
@@ -831,8 +831,8 @@ Partial Module frmAssistantProlongeContrat
 
                 SBOApp.Menus.Item("2051").Activate()
 
-                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = oGridSel.DataTable.GetValue(1, oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString
-                oRs.DoQuery("select * from [OCTR] where contractId=" & oGridSel.DataTable.GetValue(0, oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString)
+                CType(SBOforms.ActiveForm.Items.Item("4").Specific, SAPbouiCOM.EditText).Value = oGridSel.DataTable.GetValue(1, oGridSel.GetDataTableRowIndex(oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString
+                oRs.DoQuery("select * from [OCTR] where contractId=" & oGridSel.DataTable.GetValue(0, oGridSel.GetDataTableRowIndex(oSelRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString)
                 Dim FrmIDbefore As String
                 ' GetFormByTypeAndCount throws when no form of type -140 with the same TypeCount
                 ' is open. In that case the catch activates menu 6913 and then reselects the

@@ -112,7 +112,7 @@ Module frmAssistantRachat
                     Else
                         gride.Rows.SelectedRows.Add(pEvent.Row)
                         ' Column 6 holds the customer code in the selection query.
-                        ShowContratsConditionsSpecifics(gride.DataTable.GetValue(6, pEvent.Row))
+                        ShowContratsConditionsSpecifics(gride.DataTable.GetValue(6, gride.GetDataTableRowIndex(pEvent.Row)))
 
 
                     End If
@@ -169,7 +169,7 @@ Module frmAssistantRachat
             Dim sel As Integer
             If selRows.Count > 0 Then
                 ' sel is never assigned, so the first selected row's serial (column 3) is shown.
-                Msg &= gride.DataTable.GetValue(3, selRows.Item(sel, BoOrderType.ot_RowOrder)).ToString
+                Msg &= gride.DataTable.GetValue(3, gride.GetDataTableRowIndex(selRows.Item(sel, BoOrderType.ot_RowOrder))).ToString
             End If
             Msg &= " ?"
 
@@ -344,7 +344,7 @@ Module frmAssistantRachat
             ' The newline is only added between entries. With no selection the result is empty and
             ' tInfos is hidden.
             If Renseigne_tInfos <> String.Empty Then Renseigne_tInfos &= ControlChars.NewLine
-            Renseigne_tInfos &= GetInfosFE(CType(gride.DataTable.GetValue(0, SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)), Integer))
+            Renseigne_tInfos &= GetInfosFE(CType(gride.DataTable.GetValue(0, gride.GetDataTableRowIndex(SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer))
 
             i += 1
         End While

@@ -139,7 +139,7 @@ Partial Module frmAssistantReintegration
                     End If
                     CType(oGrid.Rows, SAPbouiCOM.IGridRows).SelectedRows.Add(pEvent.Row)
 
-                    Call ShowContratsConditionsSpecifics(CStr(oGrid.DataTable.GetValue(2, pEvent.Row)))
+                    Call ShowContratsConditionsSpecifics(CStr(oGrid.DataTable.GetValue(2, oGrid.GetDataTableRowIndex(pEvent.Row))))
                 End If
             End If
             ' The double-click handler and the confirmation in bSuivant_Click rely on this enabled
@@ -155,7 +155,7 @@ Partial Module frmAssistantReintegration
             If Not oSelectedRows.Count = 0 Then
 
                 If CType(SBOforms.Item(pFormUID).Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Selected.Value <> "FE" Then
-                    tInfos.Value = GetInfosContrat(oGridArticles.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    tInfos.Value = GetInfosContrat(oGridArticles.DataTable.GetValue(0, oGridArticles.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 Else
                     Dim sValues As String = ""
                     Dim i As Integer
@@ -163,7 +163,7 @@ Partial Module frmAssistantReintegration
                     ' One info block per selected card, each ending in CRLF. oGrid and
                     ' oGridArticles are the same gSelection item.
                     For i = 0 To CType(oGrid.Rows, SAPbouiCOM.IGridRows).SelectedRows.Count - 1
-                        sValues += GetInfosFE(oGridArticles.DataTable.GetValue(0, oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))) & vbCrLf
+                        sValues += GetInfosFE(oGridArticles.DataTable.GetValue(0, oGridArticles.GetDataTableRowIndex(oSelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))) & vbCrLf
                     Next
 
                     tInfos.Value = sValues
@@ -200,11 +200,11 @@ Partial Module frmAssistantReintegration
 
             If CType(SBOforms.Item(pFormUID).Items.Item("cTypeObjet").Specific, SAPbouiCOM.ComboBox).Selected.Value <> "FE" Then
                 SQLMsg = "Confirmez-vous la réintégration en stock des articles du contrat "
-                SQLMsg += "n°" & oGridSelection.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ?"
+                SQLMsg += "n°" & oGridSelection.DataTable.GetValue(0, oGridSelection.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & " ?"
             Else
                 SQLMsg = "Confirmez-vous la réintégration en stock des n° de série "
                 For Ind = 0 To oGridSelection.Rows.SelectedRows.Count - 1
-                    SQLMsg += oGridSelection.DataTable.GetValue(1, oSelectedRows.Item(Ind, SAPbouiCOM.BoOrderType.ot_RowOrder)) + ", "
+                    SQLMsg += oGridSelection.DataTable.GetValue(1, oGridSelection.GetDataTableRowIndex(oSelectedRows.Item(Ind, SAPbouiCOM.BoOrderType.ot_RowOrder))) + ", "
                 Next
                 ' Rows A and B give "série A, B, "; cutting the last two characters then gives
                 ' "série A, B ?".
@@ -485,7 +485,7 @@ Partial Module frmAssistantReintegration
                 Dim oSelectedRows As SAPbouiCOM.SelectedRows = oGridArticles.Rows.SelectedRows
                 If SBOapp.MessageBox("Voulez-vous générer le document ""Avenant de Réintégration en Stock""?", , "Oui", "Non") = 1 Then
                     IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : Edition du document ", 4)
-                    frmSelectionModeleContrat.CardCode = oGridArticles.DataTable.GetValue(1, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                    frmSelectionModeleContrat.CardCode = oGridArticles.DataTable.GetValue(1, oGridArticles.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                     frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                     frmSelectionModeleContrat.PrefixDoc = "Av_Reint"
                     frmSelectionModeleContrat.Operation = oAnnulReint.NumOperation
@@ -499,7 +499,7 @@ Partial Module frmAssistantReintegration
                         frmSelectionModeleContrat.insID(IndFE) = CType(InsIDX, Integer)
                         ' Every card maps to the selected contract, even a card also held by
                         ' another contract in oColCtrts.
-                        frmSelectionModeleContrat.CorrespondanceInsIDContractID.Add(InsIDX, oGridArticles.DataTable.GetValue(0, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString)
+                        frmSelectionModeleContrat.CorrespondanceInsIDContractID.Add(InsIDX, oGridArticles.DataTable.GetValue(0, oGridArticles.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString)
                         IndFE += 1
                     Next
 
@@ -895,7 +895,7 @@ Partial Module frmAssistantReintegration
                     IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationFE : Edition du document ", 4)
                     ' This mode reads column 2 while the contract mode reads column 1, because the
                     ' grid columns depend on cTypeObjet.
-                    frmSelectionModeleContrat.CardCode = oGridArticles.DataTable.GetValue(2, oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                    frmSelectionModeleContrat.CardCode = oGridArticles.DataTable.GetValue(2, oGridArticles.GetDataTableRowIndex(oSelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                     frmSelectionModeleContrat.TypeModele = frmSelectionModeleContrat.EnumTypeModele.Avenant
                     frmSelectionModeleContrat.PrefixDoc = "Av_Reint"
                     frmSelectionModeleContrat.Operation = oAnnulReint.NumOperation

@@ -56,7 +56,7 @@ Partial Module frmAssistantRenouvellement
                 Dim oGridCREnd As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 ' Reads the contract code from column 0 of the first selected grid row. With no
                 ' row selected this throws, and the flag above is already set.
-                oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & Objets.StrClean(oGridCREnd.DataTable.GetValue(0, oGridCREnd.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString, False) & "'")
+                oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & Objets.StrClean(oGridCREnd.DataTable.GetValue(0, oGridCREnd.GetDataTableRowIndex(oGridCREnd.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString, False) & "'")
             Else
 
                 'Récupération du devis du contrat

@@ -103,7 +103,7 @@ Partial Module frmAssistantRenouvellement
             ' the text ends "BL1, BL2 ?" once the trailing separator is removed. If no row is
             ' selected, the prefix is followed directly by " ?".
             For i As Integer = 0 To grid.Rows.SelectedRows.Count - 1
-                message = message & grid.DataTable.GetValue(1, nb.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                message = message & grid.DataTable.GetValue(1, grid.GetDataTableRowIndex(nb.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
             Next
             If message.EndsWith(", ") = True Then
                 message = message.Substring(0, message.Length - 2)

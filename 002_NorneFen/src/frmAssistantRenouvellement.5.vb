@@ -50,7 +50,7 @@ Partial Module frmAssistantRenouvellement
 
                 If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
                     Dim oGrid As Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
-                    cContrat = oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder))
+                    cContrat = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, BoOrderType.ot_RowOrder)))
                     ' With selection type C, the contract comes from the first selected grid row
                     ' and replaces cContrat, so the service-contract query below reads that
                     ' contract too. If no row is selected, the call raises and the outer handler

@@ -98,7 +98,7 @@ Partial Module frmAssistantRenouvellement
                 Case "E"
                     ' For "E" the first grid column already holds the equipment card ID.
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
-                        strInsID = oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                        strInsID = oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                         strInfos = strInfos & GetInfosFE(strInsID) & vbCrLf
                         frmAssistantRenouvellement_colListeFE.Add(strInsID)
                     Next
@@ -110,7 +110,7 @@ Partial Module frmAssistantRenouvellement
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
                         ' CInt forces each selected key to an integer before it goes into the SQL
                         ' text; the Substring below drops the last comma.
-                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     oRS.DoQuery(strSQL.Substring(0, strSQL.Length - 1) & "))")
 
@@ -130,7 +130,7 @@ Partial Module frmAssistantRenouvellement
                 Case "C"
                     strSQL = "SELECT OINS.insID, OINS.internalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE OCTR.ContractID IN ( "
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
-                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     strSQL = strSQL.Substring(0, strSQL.Length - 1) & ")"
                     oRS.DoQuery(strSQL)

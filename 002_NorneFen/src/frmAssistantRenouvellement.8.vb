@@ -58,7 +58,7 @@ Partial Module frmAssistantRenouvellement
             ' same one. "C1","C1" passes, while "C1","C2" or a blank channel stops the renewal
             ' before any transaction starts.
             For i As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
-                Dim strBLEntry As String = oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder)).ToString
+                Dim strBLEntry As String = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder))).ToString
                 oParentContractCompo.ColBLs.Add(strBLEntry)
                 oDoc.GetByKey(strBLEntry)
                 If oDoc.BPChannelCode = "" Then
@@ -181,7 +181,7 @@ Partial Module frmAssistantRenouvellement
                                     "WHERE (SRI1.BaseType = 15) AND (OITB.ItmsGrpNam LIKE 'A%' OR OITB.ItmsGrpNam LIKE 'IMO%' OR OITB.ItmsGrpNam LIKE 'OCC%') AND " &
                                     "SRI1.BaseEntry in ("
                         For i As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
-                            strSQL &= oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder)).ToString & ","
+                            strSQL &= oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder))).ToString & ","
                         Next
                         ' With delivery-note entries 12 and 15 the list reads "in (12,15," and
                         ' becomes "in (12,15))": the last comma is dropped and both the IN list
@@ -417,7 +417,7 @@ Partial Module frmAssistantRenouvellement
                     ' fetched document object. A failure on any note rolls back the whole renewal.
                     For i As Integer = 0 To oGrid.Rows.SelectedRows.Count - 1
                         oDoc = SBOcomp.GetBusinessObject(BoObjectTypes.oDeliveryNotes)
-                        Dim strBLEntry As String = oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder)).ToString()
+                        Dim strBLEntry As String = oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(i, BoOrderType.ot_RowOrder))).ToString()
                         oDoc.GetByKey(strBLEntry)
                         oDoc.UserFields.Fields.Item("U_IXVINOR_MES").Value = "O"
                         If oDoc.Update <> 0 Then

@@ -199,7 +199,7 @@ Partial Module frmAssistantRenouvellement
                     condLOW = "SELECT insID, internalSN FROM OINS WHERE InsID in("
 
                     For j = 0 To GridHW.Rows.SelectedRows.Count - 1
-                        condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.Rows.SelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString() + ","
+                        condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.GetDataTableRowIndex(GridHW.Rows.SelectedRows.Item(j, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString() + ","
 
                     Next j
 
@@ -284,7 +284,7 @@ Partial Module frmAssistantRenouvellement
 
                 Dim k As Integer
                 For k = 0 To GridHW.Rows.SelectedRows.Count - 1
-                    condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString() + ","
+                    condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.GetDataTableRowIndex(GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString() + ","
 
                 Next k
 
@@ -378,9 +378,9 @@ Partial Module frmAssistantRenouvellement
 
                     For k = 0 To GridHW.Rows.SelectedRows.Count - 1
 
-                        condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString() + ","
+                        condLOW = condLOW & GridHW.DataTable.GetValue(0, GridHW.GetDataTableRowIndex(GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString() + ","
 
-                        SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un enregistrement dans IXVINOR_NORNEFEN_EVTFE pour " + GridHW.DataTable.GetValue(0, GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString(), enuLogType.logDebug)
+                        SBOTools.AddLog("Renouvellement_ValidationFE : Création d'un enregistrement dans IXVINOR_NORNEFEN_EVTFE pour " + GridHW.DataTable.GetValue(0, GridHW.GetDataTableRowIndex(GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString(), enuLogType.logDebug)
 
                         ' Code and Name both get the next integer after the highest existing code,
                         ' or '0' on an empty table. With codes '4' and '12' the new row gets '13'.
@@ -390,7 +390,7 @@ Partial Module frmAssistantRenouvellement
                         condLOW = "INSERT INTO [@IXVINOR_NORNEFEN_EVTFE] ([code],name,U_insID,U_CardCode,U_Date,U_Heure,U_Nature,U_Date1, U_Libelle1, U_Libelle2, U_Libelle3, U_Libelle4, U_User, U_Computer, U_ContractID) " &
                                 "SELECT cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), cast(coalesce(max(cast(code as integer)+1),'0') as varchar(10)), "
 
-                        condLOW = condLOW + GridHW.DataTable.GetValue(0, GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).ToString() + " ,"
+                        condLOW = condLOW + GridHW.DataTable.GetValue(0, GridHW.GetDataTableRowIndex(GridHW.Rows.SelectedRows.Item(k, SAPbouiCOM.BoOrderType.ot_SelectionOrder))).ToString() + " ,"
 
                         condLOW = condLOW + "'" & StrClean(frmAssistantRenouvellement_CardCode, False) & "', "
 

@@ -328,7 +328,7 @@ Partial Module frmAssistantRenouvellement
             ' The chosen contract carries on with the renewal's end, remarks and description.
             clsAnnul.BaseContractID = NumContrat
             clsAnnul.AncienSuiviRen = frmAssistantRenouvellement_AncienSuiviRen
-            clsAnnul.UpdatedContractID = GridSel.DataTable.GetValue(0, GridSel.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString
+            clsAnnul.UpdatedContractID = GridSel.DataTable.GetValue(0, GridSel.GetDataTableRowIndex(GridSel.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString
             Dim oContract As SAPbobsCOM.ServiceContracts = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
             oContract.GetByKey(CInt(clsAnnul.UpdatedContractID))
             clsAnnul.SaveInfoCS(oContract)

@@ -112,9 +112,9 @@ Partial Module frmAssistantRuptureContrat
                 If rowsCE.Count <> 0 Then
                     ' Column 0 gives the contract shown in tInfos, and column 1 gives the customer
                     ' code kept in frmAssistantRuptureContrat_CardCode.
-                    tInfosCE.Value = GetInfosContrat(gCE.DataTable.GetValue(0, rowsCE.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    tInfosCE.Value = GetInfosContrat(gCE.DataTable.GetValue(0, gCE.GetDataTableRowIndex(rowsCE.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                     SBOapp.Forms.Item(pFormUID).Items.Item("tInfos").Visible = True
-                    frmAssistantRuptureContrat_CardCode = gCE.DataTable.GetValue(1, rowsCE.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                    frmAssistantRuptureContrat_CardCode = gCE.DataTable.GetValue(1, gCE.GetDataTableRowIndex(rowsCE.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                 Else
                     tInfosCE.Value = String.Empty
                     ' Focus moves off tInfos before it is hidden.
@@ -505,7 +505,7 @@ Partial Module frmAssistantRuptureContrat
             End If
         Else
             Dim oGrid As SAPbouiCOM.Grid = SBOforms.Item(pFormUID).Items.Item("gSelection").Specific
-            If SBOapp.MessageBox("Confirmez-vous la rupture du contrat n°" & oGrid.DataTable.GetValue(0, oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & " ?", 1, "Oui", "Non") = 1 Then
+            If SBOapp.MessageBox("Confirmez-vous la rupture du contrat n°" & oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oGrid.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & " ?", 1, "Oui", "Non") = 1 Then
                 frmAssistantRuptureContrat_Validation(pFormUID)
             End If
         End If

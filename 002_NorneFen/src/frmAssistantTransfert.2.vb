@@ -60,7 +60,7 @@ Partial Module frmAssistantTransfert
                 For i As Integer = 0 To iCountE - 1
                     ' In serial-number mode, column index 3 of gSelection is what the prompt shows
                     ' for each selected row.
-                    strMsgInvite &= oGridE.DataTable.GetValue(3, oSelectedRowsE.Item(i, BoOrderType.ot_RowOrder)).ToString() & ", "
+                    strMsgInvite &= oGridE.DataTable.GetValue(3, oGridE.GetDataTableRowIndex(oSelectedRowsE.Item(i, BoOrderType.ot_RowOrder))).ToString() & ", "
                 Next
                 ' This trims the trailing ", " left by the loop, so "série A, B, " becomes "série
                 ' A, B ?".
@@ -76,7 +76,7 @@ Partial Module frmAssistantTransfert
                 Dim iCount As Integer = oSelectedRows.Count
                 For i As Integer = 0 To iCount - 1
                     ' Column 0 of gSelection gives the contract number for each selected row.
-                    strMsgInvite &= oGrid.DataTable.GetValue(0, oSelectedRows.Item(i, BoOrderType.ot_RowOrder)).ToString() & ", "
+                    strMsgInvite &= oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelectedRows.Item(i, BoOrderType.ot_RowOrder))).ToString() & ", "
                 Next
 
                 'Si il y a des fiches équipement à transférer, afficher le n° de série
@@ -84,7 +84,7 @@ Partial Module frmAssistantTransfert
                     strMsgInvite = strMsgInvite.Substring(0, strMsgInvite.Length - 2) & " (équipements "
                     iCount = oSelectedFe.Count
                     For i As Integer = 0 To iCount - 1
-                        strMsgInvite &= oGridEqpts.DataTable.GetValue("Numero de serie", oSelectedFe.Item(i, BoOrderType.ot_RowOrder)).ToString() & ", "
+                        strMsgInvite &= oGridEqpts.DataTable.GetValue("Numero de serie", oGridEqpts.GetDataTableRowIndex(oSelectedFe.Item(i, BoOrderType.ot_RowOrder))).ToString() & ", "
                     Next
                     strMsgInvite = strMsgInvite.Substring(0, strMsgInvite.Length - 2) & " uniquement) ?"
                 Else

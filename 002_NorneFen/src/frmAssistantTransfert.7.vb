@@ -193,9 +193,9 @@ Partial Module frmAssistantTransfert
                 ' Any value other than "E" is treated as a contract. If nothing is selected in the
                 ' combo, the exception returns the text built so far.
                 If oCombo.Selected.Value = "E" Then
-                    tInfos = tInfos & GetInfosFE(oGridChoix.DataTable.GetValue(0, selectedRows.Item(selectedRowIndex, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    tInfos = tInfos & GetInfosFE(oGridChoix.DataTable.GetValue(0, oGridChoix.GetDataTableRowIndex(selectedRows.Item(selectedRowIndex, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 Else
-                    tInfos = tInfos & GetInfosContrat(oGridChoix.DataTable.GetValue(0, selectedRows.Item(selectedRowIndex, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    tInfos = tInfos & GetInfosContrat(oGridChoix.DataTable.GetValue(0, oGridChoix.GetDataTableRowIndex(selectedRows.Item(selectedRowIndex, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
                 End If
 

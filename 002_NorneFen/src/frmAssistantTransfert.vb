@@ -262,7 +262,7 @@ Partial Module frmAssistantTransfert
                         ' Index 8 is 'Groupe du client' in the equipment card queries: FE, article
                         ' code, description, two serial numbers, location, customer code and name
                         ' come first. For that group, cardCode is locked.
-                        If MatrixSelection.DataTable.GetValue(8, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If MatrixSelection.DataTable.GetValue(8, MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = True
@@ -273,7 +273,7 @@ Partial Module frmAssistantTransfert
                     If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                         ' In the contract queries, 'Groupe du client' is column 1, right after
                         ' 'Contrat'.
-                        If MatrixSelection.DataTable.GetValue(1, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If MatrixSelection.DataTable.GetValue(1, MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = True

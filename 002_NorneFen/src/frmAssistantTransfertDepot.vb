@@ -134,7 +134,7 @@ Module frmAssistantTransfertDepot
 
         While p < TotLigne
             ' Column 3 is the 'Numero de série' column of the query.
-            message += oGrid.DataTable.GetValue(3, ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString + ", "
+            message += oGrid.DataTable.GetValue(3, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString + ", "
             p += 1
         End While
         ' This removes the trailing ", " after the last serial number. Next is enabled only while
@@ -411,7 +411,7 @@ Module frmAssistantTransfertDepot
             While p < TotLigne
                 If txt <> String.Empty Then txt &= vbNewLine
 
-                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
                 p += 1
 
