@@ -59,6 +59,20 @@ Public Class ContractTests
     End Sub
 
     <Fact>
+    Public Sub FreezingAndUnfreezingAContract_TakeACardOfSeveralLinkedContractsOnce()
+        Using a As New AddOn(Contracts.Concat({"INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (13,1,'GRUE01','SN-5',5), (13,2,'GRUE01','SN-7',7), (14,2,'GRUE01','SN-6',6)"}).ToArray())
+            Assert.Contains("MSGBOX: Gel du contrat effectué.", a.Run(Freeze))
+            Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtFE] WHERE U_insID=7 AND U_Nature=3"))
+
+            Dim output As String = a.Run("menu MG2S_NorneFen_AssDGel", "click MG2S_FAssDGEL gSelection Contrat 0", "click MG2S_FAssDGEL bSuivant",
+                                         "set MG2S_FAssDGEL tCardCode C002", "select MG2S_FAssDGEL cAgence Siège", "set MG2S_FAssDGEL tNom Tour Part-Dieu",
+                                         "set MG2S_FAssDGEL Date 01122026", "click MG2S_FAssDGEL bSuivant", "1", "2", "quit")
+            Assert.Contains("MSGBOX: Degel du contrat effectué.", output)
+            Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtFE] WHERE U_insID=7 AND U_Nature=4"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AFrozenContractWithAServiceCall_IsNotUnfrozen()
         Using a As New AddOn(Contracts)
             a.Run(Freeze)

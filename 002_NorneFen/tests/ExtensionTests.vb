@@ -82,6 +82,7 @@ Public Class ExtensionTests
             a.Run(Extend("MG2S_NorneFen_cePrl", "MG2S_FAssPRLE", "set MG2S_FAssPRLE Date 31122028", "click MG2S_FAssPRLE bSuivant", "1", "2", "quit"))
             Assert.Equal("20281231|20281231", a.Scalar("SELECT EndDate || '|' || (SELECT EndDate FROM CTR1 WHERE ContractID=13) FROM OCTR WHERE ContractID=13"))
             Assert.Equal("160", a.Scalar("SELECT U_Type FROM [@MG2S_DataAnnulation]"))
+            Assert.Equal(0L, a.Scalar("SELECT instr(CAST(U_DATA_XML AS BLOB), zeroblob(1)) FROM [@MG2S_DataAnnulation]"))
 
             Dim output As String = a.Run(UndoLast)
             Assert.Contains("MSGBOX: Confirmez vous l'annulation? / Prolongation du contrat d'entretien n°13", output)
