@@ -132,13 +132,35 @@ Public Class CommissioningTests
     End Sub
 
     <Fact>
+    Public Sub GoingBackToChooseAnotherDeliveryNote_QuotesItsMachine_AndNoRowLeftDisablesSuivant()
+        Using a As New AddOn(Company.Concat({
+                "INSERT INTO ODLN (DocEntry, DocNum, CardCode, CardName, DocDate, BPChCode) VALUES (2, 901, 'C001', 'Dupont SA', '20261202', 'CANAL1')",
+                "INSERT INTO OSRI (SysSerial, ItemCode, IntrSerial) VALUES (2,'NACELLE','NA-4')", "INSERT INTO SRI1 (ItemCode, SysSerial, BaseType, BaseEntry) VALUES ('NACELLE',2,15,2)",
+                "INSERT INTO OINS (insID, customer, custmrName, itemCode, itemName, internalSN, status) VALUES (23,'C001','Dupont SA','NACELLE','Nacelle 12m','NA-4','A')",
+                "INSERT INTO OPYM (PayMethCod, Descript, Type) VALUES ('VIR','Virement','I')", "INSERT INTO CRD2 (CardCode, PymCode) VALUES ('C001','VIR')"}).ToArray())
+            Dim output As String = a.Run({"menu MG2S_NorneFen_AssMES", "select MG2S_FAssMES cTypeSelec L", "click MG2S_FAssMES gSelection Clé 0", "click MG2S_FAssMES gSelection Clé 0 ctrl",
+                                          "show MG2S_FAssMES", "click MG2S_FAssMES gSelection Clé 0", "click MG2S_FAssMES bSuivant", "set MG2S_FAssMES tNom Chantier Nord",
+                                          "select MG2S_FAssMES cModeleCon LLD 36 MOIS", "select MG2S_FAssMES cOwner 1", "click MG2S_FAssMES bSuivant", "set MG2S_FAssMES tJourGen 5",
+                                          "click MG2S_FAssMES bSuivant", "click MG2S_FAssMES bPrecedent", "click MG2S_FAssMES bPrecedent", "click MG2S_FAssMES bPrecedent",
+                                          "click MG2S_FAssMES gSelection Clé 1"}.Concat(Panes("MG2S_FAssMES", "Chantier Nord", "LLD 36 MOIS", "")).ToArray())
+            Assert.Contains("bSuivant [bouton] (inactif) ""Suivant""", output)
+            Assert.DoesNotContain("LoadTab4", output)
+            Assert.Contains("MSGBOX: Confirmez-vous la mise en service du(des) BL numéro 901 ?", output)
+            Assert.Equal(23L, a.Scalar("SELECT InsID FROM CTR1 WHERE ContractID=31"))
+            Assert.Equal("-:|LOC01:NA-4|ENT01:NA-4", a.Scalar("SELECT GROUP_CONCAT(ItemCode || ':' || IFNULL(U_IXVINOR_SERIAL, ''), '|') FROM (SELECT * FROM QUT1 ORDER BY LineNum)"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AnIncompletePane_KeepsTheWizardOnIt()
         Using a As New AddOn(Company)
             Dim output As String = a.Run("menu MG2S_NorneFen_AssMES", "select MG2S_FAssMES cTypeSelec E", "click MG2S_FAssMES gSelection FE 0", "click MG2S_FAssMES bSuivant",
                                          "set MG2S_FAssMES tCardCode C002", "set MG2S_FAssMES tNom Usine Sud", "select MG2S_FAssMES cModeleCon LLD 36 MOIS",
-                                         "select MG2S_FAssMES cOwner 1", "click MG2S_FAssMES bSuivant", "set MG2S_FAssMES tJourGen 45", "click MG2S_FAssMES bSuivant", "show MG2S_FAssMES",
+                                         "select MG2S_FAssMES cOwner 1", "click MG2S_FAssMES bSuivant", "set MG2S_FAssMES tJourGen 0", "click MG2S_FAssMES bSuivant",
+                                         "set MG2S_FAssMES tJourGen 45", "click MG2S_FAssMES bSuivant", "show MG2S_FAssMES",
                                          "set MG2S_FAssMES tJourGen 5", "click MG2S_FAssMES bSuivant", "click MG2S_FAssMES bSuivant", "1", "show MG2S_FAssMES", "quit")
             Assert.Contains("MSGBOX: Veuillez renseigner une information correcte dans le champ Jour de génération", output)
+            Assert.Contains("tJourGen 0" & vbLf & "> click MG2S_FAssMES bSuivant" & vbLf & "MSGBOX: Veuillez renseigner une information correcte dans le champ Jour de génération", output)
             Assert.Contains("pane=3", output)
             Assert.Contains("MSGBOX: Veuillez renseigner une information dans le champ Conditions de paiement", output)
             Assert.Contains("pane=4", output)
