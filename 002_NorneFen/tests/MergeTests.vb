@@ -4,7 +4,7 @@ Imports System.IO
 Public Class MergeTests
 
     <Fact>
-    Public Sub TheDocumentOfADepotTransfer_IsMergedFromTheChosenModelAndAttachedToTheCard()
+    Public Sub TheDocumentOfADepotTransfer_IsMergedFromTheChosenModelForEachCardAndAttachedToIt()
         Dim root As String = Path.Combine(Path.GetTempPath(), "nornefen-" & Guid.NewGuid().ToString("N"))
         For Each folder As String In {"modeles", "avenants", "pj"}
             Directory.CreateDirectory(Path.Combine(root, folder))
@@ -14,12 +14,12 @@ Public Class MergeTests
             Using a As New AddOn(Data.With(
                 "UPDATE [@IXVINOR_NorneFen_Params] SET U_DossAven='" & Path.Combine(root, "modeles") & "/', U_DossAve2='" & Path.Combine(root, "avenants") & "'",
                 "INSERT INTO OADP (AttachPath) VALUES ('" & Path.Combine(root, "pj") & "/')",
-                "INSERT INTO OINS (insID, customer, itemCode, internalSN, status) VALUES (4, 'C001', 'GRUE01', 'SN-4', 'A')",
+                "INSERT INTO OINS (insID, customer, itemCode, internalSN, status) VALUES (4, 'C001', 'GRUE01', 'SN-4', 'A'), (5, 'C001', 'GRUE01', 'SN-5', 'A')",
                 "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, SrvcType) VALUES (11, 'C001', 'Dupont SA', '20250101', '20261231', 'A', 'R')",
-                "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (11, 1, 'GRUE01', 'SN-4', 4)"))
+                "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (11, 1, 'GRUE01', 'SN-4', 4), (11, 2, 'GRUE01', 'SN-5', 5)"))
                 a.Run("quit")
                 a.Scalar("UPDATE OINS SET U_MG2S_AgenceInt='AG1'")
-                Dim output As String = a.Run("menu MG2S_NorneFen_deTrf", "click MG2S_FAssTRFDep gSelection FE 0", "select MG2S_FAssTRFDep cAgenceNew AG2",
+                Dim output As String = a.Run("menu MG2S_NorneFen_deTrf", "click MG2S_FAssTRFDep gSelection FE 0", "click MG2S_FAssTRFDep gSelection FE 1 ctrl", "select MG2S_FAssTRFDep cAgenceNew AG2",
                                              "click MG2S_FAssTRFDep bSuivant", "1", "1", "show MG2S_SelModCont",
                                              "click MG2S_SelModCont bOk", "click MG2S_SelModCont Matrix Fichier 1", "click MG2S_SelModCont bOk", "quit")
                 Assert.Contains("1 | Transfert.doc", output)
@@ -28,6 +28,9 @@ Public Class MergeTests
                 Assert.Single(merged)
                 Assert.Equal("Client C001, SN-4 : AG1 vers AG2, contrat 11 (24 mois)", File.ReadAllText(merged(0)))
                 Assert.True(File.Exists(Path.Combine(root, "pj", Path.GetFileName(merged(0)))))
+                merged = Directory.GetFiles(Path.Combine(root, "avenants"), "Av_TrfDepot_*_FE5_*.doc")
+                Assert.Single(merged)
+                Assert.Equal("Client C001, SN-5 : AG1 vers AG2, contrat 11 (24 mois)", File.ReadAllText(merged(0)))
                 Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM ATC1 INNER JOIN OINS ON OINS.AtcEntry=ATC1.AbsEntry WHERE OINS.insID=4 AND ATC1.FileExt='doc'"))
                 Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_PJAnnulation] WHERE U_IDElement='4'"))
             End Using

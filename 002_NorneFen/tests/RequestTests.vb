@@ -18,6 +18,11 @@ Public Class RequestTests
     <Fact>
     Public Sub AReturnRequest_OnACardAndOnPartOfAContract_FlagsTheCards_ListedUntilUndone()
         Using a As New AddOn(Company)
+            Assert.Contains("MSGBOX: Veuillez sélectionner au moins une fiche équipement à restituter", a.Run("menu MG2S_NorneFen_AssREST", "select MG2S_FAssRES cTypeSelec C",
+                            "click MG2S_FAssRES gSelection Contrat 0", "click MG2S_FAssRES bSuivant", "click MG2S_FAssRES gSelFe FE 0", "click MG2S_FAssRES gSelFe FE 0 alt",
+                            "click MG2S_FAssRES bSuivant", "1", "quit"))
+            Assert.Equal(0L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtCS]"))
+
             Dim output As String = a.Run("menu MG2S_NorneFen_AssREST", "click MG2S_FAssRES gSelection FE 2", "set MG2S_FAssRES tRestDate 31012027",
                                          "set MG2S_FAssRES tRestInfos Fin de chantier", "click MG2S_FAssRES bSuivant", "1", "close MG2S_SelModCont",
                                          "menu MG2S_NorneFen_AssREST", "select MG2S_FAssRES cTypeSelec C", "click MG2S_FAssRES gSelection Contrat 0",
@@ -87,6 +92,18 @@ Public Class RequestTests
                            "set MG2S_FAsDLoc tTypeMat Nacelle", "click MG2S_FAsDLoc bSuivant", "1", "quit")
             Assert.Contains("Numéro de série 'NE PAS UTILISER' introuvable.", output)
             Assert.Equal(0L, a.Scalar("SELECT COUNT(*) FROM OCTR WHERE ContractID>13"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASiteCreatedFromItsMenu_AfterOneOpenedFromASpotRentalRequestIsClosed_StaysOpenAndOutOfTheRequest()
+        Using a As New AddOn(Company.Concat({"INSERT INTO OCRY (Code, Name) VALUES ('FR', 'France')"}).ToArray())
+            Dim output As String = a.Run("menu MG2S_NorneFen_AssDLP", "set MG2S_FAsDLoc tCardCode C001", "click MG2S_FAsDLoc bCreerCh", "close MG2S_Chant",
+                                         "menu MG2S_NorneFen_Chantiers", "menu 1282", "set MG2S_Chant tCodeCli C001", "set MG2S_Chant tNomChan Gare Est", "click MG2S_Chant 1",
+                                         "forms", "show MG2S_FAsDLoc", "quit")
+            Assert.Contains("STATUS: NorneFen : Chantier créé avec succés", output)
+            Assert.Contains("FORM MG2S_Chant1 (type MG2S_Chant)", output)
+            Assert.DoesNotContain("tNom [saisie] = Gare Est", output)
         End Using
     End Sub
 

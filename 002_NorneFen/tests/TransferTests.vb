@@ -120,4 +120,14 @@ Public Class TransferTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ASiteCreatedFromATransfer_IsTheSiteTheContractGoesTo()
+        Using a As New AddOn(Company.Concat({"INSERT INTO OCRY (Code, Name) VALUES ('FR', 'France')"}).ToArray())
+            a.Run("menu MG2S_NorneFen_AssTrf", "select MG2S_FAssTRF cTypeSelec C", "click MG2S_FAssTRF gSelection Contrat 1", "click MG2S_FAssTRF bSuivant",
+                  "set MG2S_FAssTRF cardCode C002", "click MG2S_FAssTRF bCreerCh", "set MG2S_Chant tNomChan Atelier Ouest", "click MG2S_Chant 1",
+                  "click MG2S_FAssTRF bSuivant", "1", "2", "quit")
+            Assert.Equal("C002|Atelier Ouest", a.Scalar("SELECT CstmrCode || '|' || IFNULL(Remarks1, '') FROM OCTR WHERE ContractID=51"))
+        End Using
+    End Sub
+
 End Class
