@@ -19,8 +19,8 @@ Partial Module frmAssistantDemandeRestitution
 
     ''' <summary>
     ''' Lists active equipment ('A') not yet flagged for return that sits on a rental contract of
-    ''' type 'S' with U_TypeLoc 'L'. In SQL a NULL flag fails &lt;&gt;'Y', so only cards with a
-    ''' non-null flag appear. WHERE 1=1 lets further conditions be appended, each starting with AND.
+    ''' type 'S' with U_TypeLoc 'L'. ISNULL counts a NULL flag as not flagged. WHERE 1=1 lets
+    ''' further conditions be appended, each starting with AND.
     ''' </summary>
     Public frmAssistantDemandeRestitution_ReqSqlFE As String = _
         "select distinct " &
@@ -33,7 +33,7 @@ Partial Module frmAssistantDemandeRestitution
         "LEFT JOIN OCRD ON CardCode=customer LEFT JOIN OCRG ON OCRG.GroupCode=OCRD.GroupCode " &
         "INNER JOIN CTR1 ON CTR1.InsID = OINS.InsID " &
         "INNER JOIN OCTR ON CTR1.ContractID=OCTR.ContractID " &
-        "WHERE 1=1 AND OINS.Status='A' AND OINS.U_IXVINOR_DmdRestitu<>'Y' And OCTR.SrvcType='R' and OCTR.CntrcType='S' and OCTR.U_TypeLoc='L'"
+        "WHERE 1=1 AND OINS.Status='A' AND ISNULL(OINS.U_IXVINOR_DmdRestitu,'')<>'Y' And OCTR.SrvcType='R' and OCTR.CntrcType='S' and OCTR.U_TypeLoc='L'"
 
     ''' <summary>
     ''' Lists rental contracts that still have at least one equipment line not flagged for return.
@@ -119,7 +119,7 @@ Partial Module frmAssistantDemandeRestitution
                         mgSelection.Rows.SelectedRows.Remove(pEvent.Row)
                     Else
                         mgSelection.Rows.SelectedRows.Add(pEvent.Row)
-                        ShowContratsConditionsSpecifics(mgSelection.DataTable.GetValue(2, pEvent.Row))
+                        ShowContratsConditionsSpecifics(mgSelection.DataTable.GetValue(2, mgSelection.GetDataTableRowIndex(pEvent.Row)))
                     End If
                 End If
 
@@ -209,13 +209,17 @@ Partial Module frmAssistantDemandeRestitution
                 For i = 0 To SelCount - 1
                     ' Column 3 is 'Numero de série' in the equipment query, and column 0 in the
                     ' contract branch is 'Contrat'.
-                    mensgae += mgSelection.DataTable.GetValue(3, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                    mensgae += mgSelection.DataTable.GetValue(3, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
                 ' Drops the trailing ", " left by the loop, so "... série A, B, " becomes "...
                 ' série A, B ?". Next is enabled only when a row is selected, so the loop has
                 ' written at least one entry.
                 mensgae = mensgae.Substring(0, mensgae.Length - 2) & " ?"
             Else
+                If mgSelFE.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
+                    SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter")
+                    Exit Sub
+                End If
                 mensgae = "Confirmez-vous la demande restitution du contrat de service n° "
                 mgSelection = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 msr = mgSelection.Rows.SelectedRows
@@ -226,7 +230,7 @@ Partial Module frmAssistantDemandeRestitution
                 Dim i As Integer
 
                 For i = 0 To SelCount - 1
-                    mensgae += mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                    mensgae += mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
 
                 ' When only some equipment rows are selected, their serial numbers are appended
@@ -236,7 +240,7 @@ Partial Module frmAssistantDemandeRestitution
                     SelCount = msrFE.Count
 
                     For i = 0 To SelCount - 1
-                        mensgae += mgSelFE.DataTable.GetValue("Numero de serie", msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString & ", "
+                        mensgae += mgSelFE.DataTable.GetValue("Numero de serie", mgSelFE.GetDataTableRowIndex(msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                     Next
                     mensgae = mensgae.Substring(0, mensgae.Length - 2) & " uniquement) ?"
                 Else
@@ -608,9 +612,9 @@ Partial Module frmAssistantDemandeRestitution
                 If mInfos <> String.Empty Then mInfos &= vbNewLine
 
                 If mTypeSelec.Selected.Value = "E" Then
-                    mInfos &= GetInfosFE(mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    mInfos &= GetInfosFE(mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 Else
-                    mInfos &= GetInfosContrat(mgSelection.DataTable.GetValue(0, msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                    mInfos &= GetInfosContrat(mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
                 End If
                 i += 1
             End While

@@ -54,7 +54,7 @@ Partial Module frmAssistantMiseEnService
             Select Case frmAssistantMiseEnService_TypeDocSource
                 Case "E"
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        DocNum = mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                        DocNum = mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                         strRes = strRes + GetInfosFE(CInt(DocNum)) + vbCrLf
                         frmAssistantMiseEnService_colListeFE.Add(DocNum)
                     Next
@@ -67,7 +67,7 @@ Partial Module frmAssistantMiseEnService
                                                                              " FROM SRI1 INNER JOIN OSRI ON OSRI.ItemCode=SRI1.ItemCode AND OSRI.SysSerial=SRI1.SysSerial" & _
                                                                              " WHERE (SRI1.BaseType = 15) AND SRI1.BaseEntry in ( "
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        strSQL = strSQL + CInt(mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL + CInt(mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     ' Drops the trailing comma and closes both the BaseEntry list and the IN
                     ' subquery. With no selected row the list is empty and DoQuery throws, which
@@ -92,7 +92,7 @@ Partial Module frmAssistantMiseEnService
                                             " INNER JOIN OINS ON OINS.InsID=CTR1.InsID" & _
                                  " WHERE OCTR.ContractID IN ( "
                     For i = 0 To mtxList.Rows.SelectedRows.Count - 1
-                        strSQL_CTR = strSQL_CTR + CInt(mtxList.DataTable.GetValue(0, mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL_CTR = strSQL_CTR + CInt(mtxList.DataTable.GetValue(0, mtxList.GetDataTableRowIndex(mtxList.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     ' Only one parenthesis to close here, unlike the delivery query.
                     strSQL_CTR = strSQL_CTR.Substring(0, strSQL_CTR.Length - 1) & ")"
@@ -286,6 +286,7 @@ Partial Module frmAssistantMiseEnService
 
         ' FE de la selection
         If oFE.GetByKey(pinsID) = False Then
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -295,6 +296,7 @@ Partial Module frmAssistantMiseEnService
         frmAssistantMiseEnService_Maj_FE(pFormUID, oFE, strAgence, pSvg, pinsID)
         If oFE.Update() <> 0 Then
             SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorSource = "ModifFEetGarantie"
             ModifFEetGarantie = False
             Exit Function
@@ -302,6 +304,7 @@ Partial Module frmAssistantMiseEnService
         ' Re-reading gives the stored state. The second pass passes Nothing, so it takes no
         ' snapshot and adds no history. It saves only if some value still differs from the form.
         If oFE.GetByKey(pinsID) = False Then
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -311,6 +314,7 @@ Partial Module frmAssistantMiseEnService
         If frmAssistantMiseEnService_Maj_FE(pFormUID, oFE, strAgence, Nothing, pinsID) = 1 Then
             If oFE.Update() <> 0 Then
                 SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+                SBOTools.ReLinkCustomerEquipmentCard(pinsID)
                 SBOTools.LastErrorSource = "ModifFEetGarantie"
                 ModifFEetGarantie = False
                 Exit Function

@@ -112,7 +112,7 @@ Module frmAssistantRachat
                     Else
                         gride.Rows.SelectedRows.Add(pEvent.Row)
                         ' Column 6 holds the customer code in the selection query.
-                        ShowContratsConditionsSpecifics(gride.DataTable.GetValue(6, pEvent.Row))
+                        ShowContratsConditionsSpecifics(gride.DataTable.GetValue(6, gride.GetDataTableRowIndex(pEvent.Row)))
 
 
                     End If
@@ -169,7 +169,7 @@ Module frmAssistantRachat
             Dim sel As Integer
             If selRows.Count > 0 Then
                 ' sel is never assigned, so the first selected row's serial (column 3) is shown.
-                Msg &= gride.DataTable.GetValue(3, selRows.Item(sel, BoOrderType.ot_RowOrder)).ToString
+                Msg &= gride.DataTable.GetValue(3, gride.GetDataTableRowIndex(selRows.Item(sel, BoOrderType.ot_RowOrder))).ToString
             End If
             Msg &= " ?"
 
@@ -200,6 +200,7 @@ Module frmAssistantRachat
     Sub frmAssistantRachat_Validation(pFormUID As String)
         Dim sSQL As String = ""
         Dim clsAnnul As New clsAnnulRachat
+        Dim bRachatOk As Boolean = False
 
         Try
             SBOTools.AddLog("Rachat_Validation : Début", 3)
@@ -302,10 +303,7 @@ Module frmAssistantRachat
                     Return
                 End If
 
-                SBOTools.AddLog("Rachat_Validation : Fermeture de l'assistant", 4)
-                objFormAssistantRachat.Close()
-                SBOTools.SetStatusBarMessage("NorneFen" & " : " & "Rachat effectué.", 5, False)
-                SBOapp.MessageBox("Rachat effectué.")
+                bRachatOk = True
             Else
                 SBOTools.AddLog("Rachat_Validation : Validation impossible : Aucun document sélectionner", 3)
                 SBOapp.MessageBox("Veuillez sélectionner un document.")
@@ -317,6 +315,13 @@ Module frmAssistantRachat
             clsAnnul.Save()
 
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+
+            If bRachatOk Then
+                SBOTools.AddLog("Rachat_Validation : Fermeture de l'assistant", 4)
+                objFormAssistantRachat.Close()
+                SBOTools.SetStatusBarMessage("NorneFen" & " : " & "Rachat effectué.", 5, False)
+                SBOapp.MessageBox("Rachat effectué.")
+            End If
 
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen" & " : " & "frmAssistantRachat_Validation : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", 5)
@@ -339,7 +344,7 @@ Module frmAssistantRachat
             ' The newline is only added between entries. With no selection the result is empty and
             ' tInfos is hidden.
             If Renseigne_tInfos <> String.Empty Then Renseigne_tInfos &= ControlChars.NewLine
-            Renseigne_tInfos &= GetInfosFE(CType(gride.DataTable.GetValue(0, SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)), Integer))
+            Renseigne_tInfos &= GetInfosFE(CType(gride.DataTable.GetValue(0, gride.GetDataTableRowIndex(SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer))
 
             i += 1
         End While

@@ -19,11 +19,11 @@ Partial Module frmAssistantRenouvellement
             lMGNorneFen.GetByKey("1")
             ' The delink group is mandatory. A value of zero stops the wizard before any form is
             ' created.
-            If SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
+            If lMGNorneFen.UserFields.Fields.Item("U_GrpDelnk").Value = 0 Then
                 SBOapp.MessageBox("Le paramètre obligatoire ""Groupe utilisé pour delink"" n'est pas renseigné. Exécution de l'assistant impossible.", 1, "Ok", "", "")
                 Exit Sub
             End If
-            SBOTools.oItemGroupsDeLink = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_GrpDelnk").Value
+            SBOTools.oItemGroupsDeLink = lMGNorneFen.UserFields.Fields.Item("U_GrpDelnk").Value
 
             Dim frmNewAssistantRenouvellement As SAPbouiCOM.Form
 
@@ -242,6 +242,7 @@ Partial Module frmAssistantRenouvellement
                                 lrecordset.MoveNext()
                             Loop
                             SBOapp.MessageBox(lStrMsg & vbCrLf, 1, "Ok", "", "")
+                            SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
                             Exit Sub
                         End If
                     Case "C"
@@ -255,6 +256,8 @@ Partial Module frmAssistantRenouvellement
                 ' The pre-filled quote flag is reset on every accepted selection.
                 frmAssistantRenouvellement_DevisPreRempli = False
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = True
+            Else
+                SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
             End If
         Catch ex As Exception
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_gSelection_ItemPressed : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Medium, True)

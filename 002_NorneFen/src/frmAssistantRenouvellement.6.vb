@@ -98,7 +98,7 @@ Partial Module frmAssistantRenouvellement
                 Case "E"
                     ' For "E" the first grid column already holds the equipment card ID.
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
-                        strInsID = oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))
+                        strInsID = oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))
                         strInfos = strInfos & GetInfosFE(strInsID) & vbCrLf
                         frmAssistantRenouvellement_colListeFE.Add(strInsID)
                     Next
@@ -110,7 +110,7 @@ Partial Module frmAssistantRenouvellement
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
                         ' CInt forces each selected key to an integer before it goes into the SQL
                         ' text; the Substring below drops the last comma.
-                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     oRS.DoQuery(strSQL.Substring(0, strSQL.Length - 1) & "))")
 
@@ -130,7 +130,7 @@ Partial Module frmAssistantRenouvellement
                 Case "C"
                     strSQL = "SELECT OINS.insID, OINS.internalSN FROM OCTR INNER JOIN CTR1 ON CTR1.ContractID=OCTR.ContractID INNER JOIN OINS ON OINS.InsID=CTR1.InsID WHERE OCTR.ContractID IN ( "
                     For i As Integer = 0 To oMatrix.Rows.SelectedRows.Count() - 1
-                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ","
+                        strSQL = strSQL & CInt(oMatrix.DataTable.GetValue(0, oMatrix.GetDataTableRowIndex(oMatrix.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder)))).ToString & ","
                     Next
                     strSQL = strSQL.Substring(0, strSQL.Length - 1) & ")"
                     oRS.DoQuery(strSQL)
@@ -176,7 +176,7 @@ Partial Module frmAssistantRenouvellement
             pFE.CustomerCode = frmAssistantRenouvellement_CardCode
         End If
 
-        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation = SBOTools.GetValEditText(pFormUID, "tNom")) Then
+        If Not pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value.ToString.StartsWith(pFE.InstallLocation) Then
             pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value = pFE.InstallLocation + vbCr + pFE.UserFields.Fields.Item("U_IXVINOR_HistoChantier").Value
         End If
 
@@ -214,7 +214,7 @@ Partial Module frmAssistantRenouvellement
         pFE.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = ""
         If pFE.UserFields.Fields.Item("U_MARCHE").Value.ToString <> SBOTools.GetValComboBox(pFormUID, "cMarche") Then
             pFE.UserFields.Fields.Item("U_MARCHE").Value = SBOTools.GetValComboBox(pFormUID, "cMarche")
-        Else
+        ElseIf SBOTools.GetValComboBox(pFormUID, "cMarche") = "" Then
             pFE.UserFields.Fields.Item("U_MARCHE").SetNullValue()
         End If
         ' Nothing keeps the current branch; an empty string overwrites it.
@@ -259,14 +259,14 @@ Partial Module frmAssistantRenouvellement
             oRS.MoveNext()
         End While
 
-        ' The card is unlinked from its contracts before it is edited; ReLinkCustomerEquipmentCard
-        ' is reached only when the main card update succeeds.
+        ' The card is unlinked from its contracts before it is edited, and relinked when its update fails.
         If Not SBOTools.UnLinkCustomerEquipmentCard(pinsID) Then
             Return False
         End If
 
         If Not oCardEq.GetByKey(pinsID) Then
             ' No DI API call failed here, so the error fields are filled by hand.
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorNum = -1
             SBOTools.LastErrorString = "Fiche équipement " & pinsID.ToString & " introuvable."
             SBOTools.LastErrorSource = "ModifFEetGarantie"
@@ -277,6 +277,7 @@ Partial Module frmAssistantRenouvellement
         ' error, which may come from the old card.
         If frmAssistantRenouvellement_Maj_FE(pFormUID, oCardEq, strAgence, pSvg, pinsID, pOldInsId) <> 0 OrElse oCardEq.Update() <> 0 Then
             SBOcomp.GetLastError(SBOTools.LastErrorNum, SBOTools.LastErrorString)
+            SBOTools.ReLinkCustomerEquipmentCard(pinsID)
             SBOTools.LastErrorSource = "ModifFEetGarantie"
             Return False
         Else

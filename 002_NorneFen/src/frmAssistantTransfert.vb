@@ -88,7 +88,7 @@ Partial Module frmAssistantTransfert
     ''' Here the return-request exclusion is applied only inside the rental-contract subquery, not
     ''' to the warranty contracts themselves.
     ''' </summary>
-    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT " &
+    Public frmAssistantTransfert_ReqSqlCS_Garantie As String = "SELECT DISTINCT " &
         "OCTR.ContractID AS 'Contrat'" &
         ", GroupName as 'Groupe du client'" &
         ", OCTR.CstmrCode as 'Code Client'" &
@@ -245,7 +245,7 @@ Partial Module frmAssistantTransfert
                     oRS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     ' The grid holds the group name, not its code, so the code is looked up in
                     ' OCRG. The name goes through StrClean before it is placed in the SQL text.
-                    oRS.DoQuery("SELECT GroupCode FROM OCRG WHERE GroupName='" & IXVINOR_ClassLib.Objets.StrClean(CStr(MatrixSelection.DataTable.GetValue("Groupe du client", MatrixSelection.GetDataTableRowIndex(pEvent.Row))), False) & "'")
+                    oRS.DoQuery("SELECT GroupCode FROM OCRG WHERE GroupName='" & IXVINOR_ClassLib.Objets.StrClean(CStr(MatrixSelection.DataTable.GetValue("Groupe du client", MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)))), False) & "'")
                     If Not oRS.EoF Then
                         oCon.CondVal = CStr(oRS.Fields.Item("GroupCode").Value)
                     Else
@@ -262,7 +262,7 @@ Partial Module frmAssistantTransfert
                         ' Index 8 is 'Groupe du client' in the equipment card queries: FE, article
                         ' code, description, two serial numbers, location, customer code and name
                         ' come first. For that group, cardCode is locked.
-                        If MatrixSelection.DataTable.GetValue(8, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If MatrixSelection.DataTable.GetValue(8, MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = True
@@ -273,7 +273,7 @@ Partial Module frmAssistantTransfert
                     If SBOforms.Item(pFormUID).TypeEx <> "MG2S_FAssTRFW" Then
                         ' In the contract queries, 'Groupe du client' is column 1, right after
                         ' 'Contrat'.
-                        If MatrixSelection.DataTable.GetValue(1, MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString.ToUpper = "0 - CLIENTS" Then
+                        If MatrixSelection.DataTable.GetValue(1, MatrixSelection.GetDataTableRowIndex(MatrixSelection.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString.ToUpper = "0 - CLIENTS" Then
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = False
                         Else
                             SBOapp.Forms.Item(pFormUID).Items.Item("cardCode").Enabled = True

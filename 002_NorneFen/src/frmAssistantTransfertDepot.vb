@@ -134,7 +134,7 @@ Module frmAssistantTransfertDepot
 
         While p < TotLigne
             ' Column 3 is the 'Numero de série' column of the query.
-            message += oGrid.DataTable.GetValue(3, ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder)).ToString + ", "
+            message += oGrid.DataTable.GetValue(3, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString + ", "
             p += 1
         End While
         ' This removes the trailing ", " after the last serial number. Next is enabled only while
@@ -222,7 +222,7 @@ Module frmAssistantTransfertDepot
                 'on ajoute l'FE dans la liste des FEs conernées pour le docuemnt du GED
                 AnnulTransfert.AddElements(insID, clsAnnulation.enTypeElement.FicheEquipement)
 
-                frmSelectionModeleContrat.insID(0) = (Integer.Parse(insID))
+                frmSelectionModeleContrat.insID(i) = (Integer.Parse(insID))
 
                 'vérif si il a un appel de services
                 If checkServicesCallsOnFE(insID.ToString) Then
@@ -257,6 +257,7 @@ Module frmAssistantTransfertDepot
 
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                     AddLog("frmAssistantTransfertDepot_Validation : RollBack effectué", 3)
+                    Exit Sub
 
                 Else
                     AddLog("frmAssistantTransfertDepot_Validation : Traitement de la FE " + insID.ToString() + " : Transfert vers le dépot " + AgenceNew + " réussi", 5)
@@ -410,7 +411,7 @@ Module frmAssistantTransfertDepot
             While p < TotLigne
                 If txt <> String.Empty Then txt &= vbNewLine
 
-                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder)))
+                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
                 p += 1
 
