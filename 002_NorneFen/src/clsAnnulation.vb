@@ -173,13 +173,13 @@ Public MustInherit Class clsAnnulation
 
     Public Function Save() As Integer
         Dim res As Recordset
-        Dim IdOperationObjet As String
+        Dim xmlOperation As String
         Dim IDElement As Integer
-        Dim termSBOTranscation_local As Boolean = SBOTools.InTransaction
+        Dim dejaEnTransaction As Boolean = SBOTools.InTransaction
 
         SBOTools.AddLog("Sauvegarde des infos d'annulation", 4)
 
-        If (termSBOTranscation_local = False) Then
+        If (dejaEnTransaction = False) Then
             SBOTools.StartTransaction("")
         End If
         res = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -192,7 +192,7 @@ Public MustInherit Class clsAnnulation
             NumOperation = "00000001"
         End If
 
-        IdOperationObjet = ToXML()
+        xmlOperation = ToXML()
         Dim objAnnulation As UserTable
         objAnnulation = SBOcomp.UserTables.Item("MG2S_DataAnnulation")
 
@@ -206,7 +206,7 @@ Public MustInherit Class clsAnnulation
         objAnnulation.UserFields.Fields.Item("U_User").Value = SBOcomp.UserName
         objAnnulation.UserFields.Fields.Item("U_Poste").Value = System.Environment.MachineName
         objAnnulation.UserFields.Fields.Item("U_Version_XML").Value = "4.0.0.0"
-        objAnnulation.UserFields.Fields.Item("U_DATA_XML").Value = IdOperationObjet
+        objAnnulation.UserFields.Fields.Item("U_DATA_XML").Value = xmlOperation
         If objAnnulation.Add <> 0 Then
             Throw New Exception("SaveData (Infos annulations) : " + SBOcomp.GetLastErrorDescription)
         End If
@@ -229,7 +229,7 @@ Public MustInherit Class clsAnnulation
         Next
 
         'Validation de la transaction
-        If termSBOTranscation_local = False Then
+        If dejaEnTransaction = False Then
             SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
         End If
 

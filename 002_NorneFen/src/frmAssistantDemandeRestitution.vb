@@ -194,12 +194,12 @@ Partial Module frmAssistantDemandeRestitution
         Else
             'Affichage de la popup de demande.
 
-            Dim mensgae As String
+            Dim message As String
             Dim mgSelection As SAPbouiCOM.Grid
             Dim msr As SAPbouiCOM.SelectedRows
             ' "E" selects equipment mode, and any other value is handled as contract mode.
             If CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "E" Then
-                mensgae = "Confirmez-vous la demande de restitution du numero de série "
+                message = "Confirmez-vous la demande de restitution du numero de série "
                 mgSelection = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 msr = mgSelection.Rows.SelectedRows
 
@@ -209,18 +209,18 @@ Partial Module frmAssistantDemandeRestitution
                 For i = 0 To SelCount - 1
                     ' Column 3 is 'Numero de série' in the equipment query, and column 0 in the
                     ' contract branch is 'Contrat'.
-                    mensgae += mgSelection.DataTable.GetValue(3, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
+                    message += mgSelection.DataTable.GetValue(3, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
                 ' Drops the trailing ", " left by the loop, so "... série A, B, " becomes "...
                 ' série A, B ?". Next is enabled only when a row is selected, so the loop has
                 ' written at least one entry.
-                mensgae = mensgae.Substring(0, mensgae.Length - 2) & " ?"
+                message = message.Substring(0, message.Length - 2) & " ?"
             Else
                 If mgSelFE.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
                     SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter")
                     Exit Sub
                 End If
-                mensgae = "Confirmez-vous la demande restitution du contrat de service n° "
+                message = "Confirmez-vous la demande restitution du contrat de service n° "
                 mgSelection = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 msr = mgSelection.Rows.SelectedRows
 
@@ -230,26 +230,26 @@ Partial Module frmAssistantDemandeRestitution
                 Dim i As Integer
 
                 For i = 0 To SelCount - 1
-                    mensgae += mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
+                    message += mgSelection.DataTable.GetValue(0, mgSelection.GetDataTableRowIndex(msr.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                 Next
 
                 ' When only some equipment rows are selected, their serial numbers are appended
                 ' and the message ends with "uniquement".
                 If msrFE.Count <> mgSelFE.Rows.Count Then
-                    mensgae = mensgae.Substring(0, mensgae.Length - 2) & " (équipements "
+                    message = message.Substring(0, message.Length - 2) & " (équipements "
                     SelCount = msrFE.Count
 
                     For i = 0 To SelCount - 1
-                        mensgae += mgSelFE.DataTable.GetValue("Numero de serie", mgSelFE.GetDataTableRowIndex(msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
+                        message += mgSelFE.DataTable.GetValue("Numero de serie", mgSelFE.GetDataTableRowIndex(msrFE.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString & ", "
                     Next
-                    mensgae = mensgae.Substring(0, mensgae.Length - 2) & " uniquement) ?"
+                    message = message.Substring(0, message.Length - 2) & " uniquement) ?"
                 Else
-                    mensgae = mensgae.Substring(0, mensgae.Length - 2) & " ?"
+                    message = message.Substring(0, message.Length - 2) & " ?"
                 End If
             End If
 
             ' MessageBox returns the 1-based index of the pressed button, so 1 means "Oui".
-            Dim infoProgression As Int32 = SBOapp.MessageBox(mensgae, 1, "Oui", "Non", "")
+            Dim infoProgression As Int32 = SBOapp.MessageBox(message, 1, "Oui", "Non", "")
 
             If infoProgression = 1 Then
                 ' Entrainera l'execution du bouton Valider

@@ -272,7 +272,7 @@ Partial Module frmAssistantProlongeContrat
         Dim oGridSel As SAPbouiCOM.Grid
         Dim oGrid As SAPbouiCOM.Grid
         Dim oSelRows As SAPbouiCOM.SelectedRows
-        Dim sysdatetime As Date
+        Dim dateFinNouvelle As Date
         Dim dev_Old As String
         Dim devis As String
         Dim ListeOfFrmDevisToUpdate As New Collection
@@ -470,24 +470,24 @@ Partial Module frmAssistantProlongeContrat
             ' Ancien suivi de renouvellement 
             _obj.AncienSuiviRen = ContractDeService.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value
             '-------------------------------------------------------------------------------
-            sysdatetime = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "Date"))
+            dateFinNouvelle = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "Date"))
 
             Dim nbLigneCt As Integer
             nbLigneCt = ContractDeService.Lines.Count
 
-            SBOTools.AddLog("ProlongeContrat_Validation : ContractId=" & NumContrat.ToString & ", Ancienne date de fin = " & dateFinAncienne.ToString & ", Nouvelle date de fin = " & sysdatetime.ToString & " NbFE=" & nbLigneCt.ToString, 3)
+            SBOTools.AddLog("ProlongeContrat_Validation : ContractId=" & NumContrat.ToString & ", Ancienne date de fin = " & dateFinAncienne.ToString & ", Nouvelle date de fin = " & dateFinNouvelle.ToString & " NbFE=" & nbLigneCt.ToString, 3)
 
             ' The header, U_IXVINOR_FINCTR and every line all receive the same date. This keeps
             ' header and line end dates equal, which is the condition IsOKCoherenceDateFinContrat
             ' checks after the update.
-            ContractDeService.EndDate = sysdatetime
+            ContractDeService.EndDate = dateFinNouvelle
             ' MAJ date de fin de contrat dans l'entete
-            ContractDeService.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = sysdatetime
+            ContractDeService.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = dateFinNouvelle
             ' MAJ de suivi de renouvellement a tiret
             ContractDeService.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = "-"
             For indexRow = 0 To nbLigneCt - 1
                 ContractDeService.Lines.SetCurrentLine(indexRow)
-                ContractDeService.Lines.EndDate = sysdatetime
+                ContractDeService.Lines.EndDate = dateFinNouvelle
             Next
 
             If ContractDeService.Update() <> 0 Then
@@ -712,7 +712,7 @@ Partial Module frmAssistantProlongeContrat
         Dim message As String = ""
         Dim dateFinAncienne As Date
         Dim ContractDeService As SAPbobsCOM.ServiceContracts
-        Dim Sysdatetime As Date
+        Dim dateFinNouvelle As Date
         Dim oGrid As SAPbouiCOM.Grid = oItems.Item("gSelection").Specific
 
 
@@ -750,21 +750,21 @@ Partial Module frmAssistantProlongeContrat
 
             dateFinAncienne = ContractDeService.EndDate
 
-            Sysdatetime = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "Date"))
+            dateFinNouvelle = SBOTools.DStr2Date(SBOTools.GetValEditText(pFormUID, "Date"))
 
             Dim nbLigneCt As Integer
             nbLigneCt = ContractDeService.Lines.Count
 
-            SBOTools.AddLog("ProlongeContrat_ValidationCD : ContractId=" & NumContrat.ToString & ", Ancienne date de fin = " & dateFinAncienne.ToString & ", Nouvelle date de fin = " & Sysdatetime.ToString & " NbFE=" & nbLigneCt.ToString, 3)
+            SBOTools.AddLog("ProlongeContrat_ValidationCD : ContractId=" & NumContrat.ToString & ", Ancienne date de fin = " & dateFinAncienne.ToString & ", Nouvelle date de fin = " & dateFinNouvelle.ToString & " NbFE=" & nbLigneCt.ToString, 3)
 
-            ContractDeService.EndDate = Sysdatetime
+            ContractDeService.EndDate = dateFinNouvelle
             ' MAJ date de fin de contrat dans l'entete
-            ContractDeService.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = Sysdatetime
+            ContractDeService.UserFields.Fields.Item("U_IXVINOR_FINCTR").Value = dateFinNouvelle
             ' MAJ de suivi de renouvellement a tiret
             ContractDeService.UserFields.Fields.Item("U_IXVINOR_SUIVIREN").Value = "-"
             For indexRow As Integer = 0 To nbLigneCt - 1
                 ContractDeService.Lines.SetCurrentLine(indexRow)
-                ContractDeService.Lines.EndDate = Sysdatetime
+                ContractDeService.Lines.EndDate = dateFinNouvelle
             Next
 
             If ContractDeService.Update() <> 0 Then

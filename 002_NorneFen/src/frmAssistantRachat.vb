@@ -91,9 +91,9 @@ Module frmAssistantRachat
     End Sub
 
     Sub frmAssistantRachat_gSelection_ItemPressed(ByVal pFormUID As String, ByVal pEvent As SAPbouiCOM.ItemEvent)
-        Dim gride As Grid
+        Dim oGrid As Grid
         Try
-            gride = CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
+            oGrid = CType(SBOforms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
             Dim MG2S_CLIENTINT As String
             SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
             MG2S_CLIENTINT = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString()
@@ -106,13 +106,13 @@ Module frmAssistantRachat
                 Else
                     ' The selection is cleared first, so at most one equipment row is selected at
                     ' a time.
-                    gride.Rows.SelectedRows.Clear()
-                    If gride.Rows.IsSelected(pEvent.Row) Then
-                        gride.Rows.SelectedRows.Remove(pEvent.Row)
+                    oGrid.Rows.SelectedRows.Clear()
+                    If oGrid.Rows.IsSelected(pEvent.Row) Then
+                        oGrid.Rows.SelectedRows.Remove(pEvent.Row)
                     Else
-                        gride.Rows.SelectedRows.Add(pEvent.Row)
+                        oGrid.Rows.SelectedRows.Add(pEvent.Row)
                         ' Column 6 holds the customer code in the selection query.
-                        ShowContratsConditionsSpecifics(gride.DataTable.GetValue(6, gride.GetDataTableRowIndex(pEvent.Row)))
+                        ShowContratsConditionsSpecifics(oGrid.DataTable.GetValue(6, oGrid.GetDataTableRowIndex(pEvent.Row)))
 
 
                     End If
@@ -121,7 +121,7 @@ Module frmAssistantRachat
 
             ' Next is enabled only while a row is selected, which the double-click handlers also
             ' rely on.
-            If gride.Rows.SelectedRows.Count > 0 Then
+            If oGrid.Rows.SelectedRows.Count > 0 Then
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = True
             Else
                 SBOforms.Item(pFormUID).Items.Item("bSuivant").Enabled = False
@@ -142,7 +142,7 @@ Module frmAssistantRachat
 
 
     Sub frmAssistantRachat_bSuivant_Click(pFormUID As String)
-        Dim gride As Grid
+        Dim oGrid As Grid
         Dim selRows As SelectedRows
         Dim Msg As String
         Dim Rep As Integer
@@ -164,12 +164,12 @@ Module frmAssistantRachat
 
             Msg = "Confirmez-vous le Rachat du numero de série "
 
-            gride = CType(SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
-            selRows = gride.Rows.SelectedRows
+            oGrid = CType(SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
+            selRows = oGrid.Rows.SelectedRows
             Dim sel As Integer
             If selRows.Count > 0 Then
                 ' sel is never assigned, so the first selected row's serial (column 3) is shown.
-                Msg &= gride.DataTable.GetValue(3, gride.GetDataTableRowIndex(selRows.Item(sel, BoOrderType.ot_RowOrder))).ToString
+                Msg &= oGrid.DataTable.GetValue(3, oGrid.GetDataTableRowIndex(selRows.Item(sel, BoOrderType.ot_RowOrder))).ToString
             End If
             Msg &= " ?"
 
@@ -333,9 +333,9 @@ Module frmAssistantRachat
     End Sub
 
     Function Renseigne_tInfos(pFormUID As String) As String
-        Dim gride As Grid, SelectedRows As SelectedRows
-        gride = CType(SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
-        SelectedRows = gride.Rows.SelectedRows
+        Dim oGrid As Grid, SelectedRows As SelectedRows
+        oGrid = CType(SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific, Grid)
+        SelectedRows = oGrid.Rows.SelectedRows
         Dim iCountRows As Integer = SelectedRows.Count
         Dim i As Integer = 0
         Renseigne_tInfos = ""
@@ -344,7 +344,7 @@ Module frmAssistantRachat
             ' The newline is only added between entries. With no selection the result is empty and
             ' tInfos is hidden.
             If Renseigne_tInfos <> String.Empty Then Renseigne_tInfos &= ControlChars.NewLine
-            Renseigne_tInfos &= GetInfosFE(CType(gride.DataTable.GetValue(0, gride.GetDataTableRowIndex(SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer))
+            Renseigne_tInfos &= GetInfosFE(CType(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))), Integer))
 
             i += 1
         End While

@@ -63,12 +63,12 @@ Partial Module frmAssistantReintegration
     End Sub
 
     Public Sub frmAssistantReintegration_Load()
-        Dim BlocLytX As Xml.XmlDocument
+        Dim oXmlDoc As Xml.XmlDocument
 
         Try
             Dim NewFormID As String
 
-            BlocLytX = New Xml.XmlDocument
+            oXmlDoc = New Xml.XmlDocument
 
             SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
             ' Checked before the form is built. With a zero group the wizard never opens, and
@@ -83,15 +83,15 @@ Partial Module frmAssistantReintegration
             ' leaves 1 for the next form. Each open wizard therefore has its own UID.
             NewFormID = "IXVINOR_FAsRIN" + IXVINOR_FAssRIN_Count.ToString
             IXVINOR_FAssRIN_Count += 1
-            BlocLytX.Load(AppPath & "frmAssRIN.srf")
+            oXmlDoc.Load(AppPath & "frmAssRIN.srf")
             ' Image paths in the layout are rebased onto AppPath.
-            BlocLytX.InnerXml = BlocLytX.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
+            oXmlDoc.InnerXml = oXmlDoc.InnerXml.Replace("F:\Valdanor\IXVINOR\Opti-One\Dev_VB.NET\Common Library\Images\", AppPath)
             ' The uid must be set before LoadBatchActions, because the form is created under it.
-            BlocLytX.SelectSingleNode("/Application/forms/action/form/@uid").Value = CStr(NewFormID)
+            oXmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = CStr(NewFormID)
             ' Settings are applied to the XML before the form exists, under the same "NorneFen" key
             ' the close handler saves with.
-            IXVINOR_SBOClass.SBOTools.FormXMLLoadSettings("NorneFen", BlocLytX, True, False, "")
-            SBOapp.LoadBatchActions(BlocLytX.InnerXml)
+            IXVINOR_SBOClass.SBOTools.FormXMLLoadSettings("NorneFen", oXmlDoc, True, False, "")
+            SBOapp.LoadBatchActions(oXmlDoc.InnerXml)
 
             With SBOforms.Item(NewFormID)
                 .Items().Item("bSuivant").Enabled = False
@@ -268,7 +268,7 @@ Partial Module frmAssistantReintegration
             Dim oEquip As SAPbobsCOM.CustomerEquipmentCards
             Dim oContrat As SAPbobsCOM.ServiceContracts
             Dim oGrid As SAPbouiCOM.Grid
-            Dim CustIntX, ContractID As String
+            Dim ClientInt, ContractID As String
             Dim sErrMsg As String = ""
 
             Dim Err As Integer
@@ -284,8 +284,8 @@ Partial Module frmAssistantReintegration
                 oGrid = CType(.Items.Item("gSelection").Specific, SAPbouiCOM.Grid)
 
                 SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey(1)
-                CustIntX = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString())
-                IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : ClientInt=" & CustIntX, 4)
+                ClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString())
+                IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : ClientInt=" & ClientInt, 4)
 
 
                 ' Only one row can be selected in this mode, because the grid handler clears the
@@ -377,7 +377,7 @@ Partial Module frmAssistantReintegration
                     ' Each card goes to the internal customer from U_ClientInt and takes the
                     ' agency only when one is chosen. U_IXVINOR_DmdRestitu is always reset to "N".
                     oEquip.GetByKey(InsIDX)
-                    oEquip.CustomerCode = CustIntX
+                    oEquip.CustomerCode = ClientInt
                     If CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
                         oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
                     End If
@@ -572,7 +572,7 @@ Partial Module frmAssistantReintegration
             Dim oEquip As SAPbobsCOM.CustomerEquipmentCards
             Dim oContrat As SAPbobsCOM.ServiceContracts
             Dim oGrid As SAPbouiCOM.Grid
-            Dim CustIntX, ContractID As String
+            Dim ClientInt, ContractID As String
 
             Dim oColFE As New Collection()
             Dim oInsID As New Collection()
@@ -601,8 +601,8 @@ Partial Module frmAssistantReintegration
                 oGrid = CType(.Items.Item("gSelection").Specific, SAPbouiCOM.Grid)
 
                 SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey(1)
-                CustIntX = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString())
-                IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : ClientInt=" & CustIntX, 4)
+                ClientInt = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString())
+                IXVINOR_SBOClass.SBOTools.AddLog("frmAssistantReintegration_ValidationCS : ClientInt=" & ClientInt, 4)
 
                 ReqSql = "SELECT ContractID FROM CTR1 WHERE insID IN ("
                 ReqSqlVerif = "SELECT ContractID, insid FROM CTR1 WHERE insID Not IN ("
@@ -682,16 +682,16 @@ Partial Module frmAssistantReintegration
                     ' The -1 seed keeps the NOT IN list valid. The query returns the contract's
                     ' cards outside its kept set, which are the selected ones. For contract 10
                     ' above, "not in(-1, 6, 7)" returns card 5.
-                    Dim descritionX As String = "Select * from CTR1 where ContractID ='" + keyX.ToString() + "' and insId not in(-1"
+                    Dim sqlLignesContrat As String = "Select * from CTR1 where ContractID ='" + keyX.ToString() + "' and insId not in(-1"
                     Dim InsIDList As New Collection()
 
 
                     For Each InsIDX In CType(objColContratsInsIDs(keyX), Collection)
 
-                        descritionX += ", " + InsIDX.ToString
+                        sqlLignesContrat += ", " + InsIDX.ToString
 
                     Next
-                    Call rsetCtrts.DoQuery(descritionX + ")")
+                    Call rsetCtrts.DoQuery(sqlLignesContrat + ")")
                     Do Until rsetCtrts.EoF
 
                         InsIDList.Add(rsetCtrts.Fields.Item("InsID").Value.ToString)
@@ -746,7 +746,7 @@ Partial Module frmAssistantReintegration
                     ' exist for every selected card. That error lands in the Catch and rolls the
                     ' whole transaction back.
                     IXVINOR_SBOClass.SBOTools.colBackupLinkCustomerEquipmentCard.Remove(InsIDX.ToString)
-                    oEquip.CustomerCode = CustIntX
+                    oEquip.CustomerCode = ClientInt
                     If CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected IsNot Nothing Then
                         oEquip.UserFields.Fields.Item("U_MG2S_AgenceInt").Value = CType(.Items.Item("cAgenceInt").Specific, SAPbouiCOM.ComboBox).Selected.Value
                     End If

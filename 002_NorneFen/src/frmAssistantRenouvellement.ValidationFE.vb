@@ -39,7 +39,7 @@ Partial Module frmAssistantRenouvellement
 
         Dim ArrInsid(-1) As Integer
 
-        Dim WChoice As IXVINOR_Waiter.clsWaiter = New IXVINOR_Waiter.clsWaiter
+        Dim oWaiter As IXVINOR_Waiter.clsWaiter = New IXVINOR_Waiter.clsWaiter
 
         SBOformPreferences = SBOforms.Item(pFormUID)
         oItms = SBOformPreferences.Items
@@ -79,7 +79,7 @@ Partial Module frmAssistantRenouvellement
         If retChk = String.Empty Then
 
             Try
-                WChoice.Show("Traitement en cours..." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
+                oWaiter.Show("Traitement en cours..." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
 
 
                 ' From here on, every exit must roll back the transaction and close the waiting
@@ -107,7 +107,7 @@ Partial Module frmAssistantRenouvellement
                         SBOTools.AddLog("Renouvellement_ValidationFE : Abandon du renouvellement suite à un échec de la génération du devis", enuLogType.logWarning)
 
                         SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                        WChoice.Close()
+                        oWaiter.Close()
                         Exit Sub
 
                     End If
@@ -136,7 +136,7 @@ Partial Module frmAssistantRenouvellement
                                 SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                                 SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
-                                WChoice.Close()
+                                oWaiter.Close()
                                 Exit Sub
                             Else
                                 SBOTools.AddLog("Renouvellement_ValidationFE : Mise à jour du devis modèle effectuée", enuLogType.logSuccess)
@@ -185,7 +185,7 @@ Partial Module frmAssistantRenouvellement
                             SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
-                            WChoice.Close()
+                            oWaiter.Close()
                             Exit Sub
 
                         Else
@@ -220,7 +220,7 @@ Partial Module frmAssistantRenouvellement
                             SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
-                            WChoice.Close()
+                            oWaiter.Close()
                             Exit Sub
 
                         Else
@@ -333,7 +333,7 @@ Partial Module frmAssistantRenouvellement
                     SBOTools.SetStatusBarMessage("NorneFen : Impossible de créer le contrat de service ! Err#" & ErrCode.ToString & ":" & ErrMessage, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
 
                     SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                    WChoice.Close()
+                    oWaiter.Close()
                     Exit Sub
 
                 Else
@@ -363,7 +363,7 @@ Partial Module frmAssistantRenouvellement
                             SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
 
-                            WChoice.Close()
+                            oWaiter.Close()
                             Exit Sub
                         Else
                             SBOTools.AddLog("Renouvellement_ValidationFE : Rupture de l'ancien contrat effectuée", enuLogType.logSuccess)
@@ -505,7 +505,7 @@ Partial Module frmAssistantRenouvellement
                         SBOTools.SetStatusBarMessage("NorneFen : Impossible de modifier la date de fin du contrat de service ! annulation du renouvellement. Err#" & ErrCode.ToString & ":" & ErrMessage, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
                         SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
 
-                        WChoice.Close()
+                        oWaiter.Close()
                         Exit Sub
                     Else
                         SBOTools.AddLog("Renouvellement_ValidationFE : Modification de la date du contrat effectuée", enuLogType.logSuccess)
@@ -535,7 +535,7 @@ Partial Module frmAssistantRenouvellement
                         SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
 
-                        WChoice.Close()
+                        oWaiter.Close()
                         Exit Sub
                     Else
                         SBOTools.AddLog("Renouvellement_ValidationFE : Ajout d'une extention du contrat dans IXVINOR_ContratService effectuée", enuLogType.logSuccess)
@@ -551,7 +551,7 @@ Partial Module frmAssistantRenouvellement
                 '-- mise à jour du devis modele
                 UpdateDevisModeleContractID(CInt(ContractID))
 
-                WChoice.Close()
+                oWaiter.Close()
                 SBOTools.AddLog("Renouvellement_ValidationFE : Proposition d'impression de document", enuLogType.logSuccess)
 
                 frmSelectionModeleContrat.ResetParam()
@@ -624,7 +624,7 @@ Partial Module frmAssistantRenouvellement
                 SBOTools.AddLog("frmAssistantRenouvellement_ValidationFE : RollBack effectué", enuLogType.logInfo)
 
                 SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_ValidationFE : " & ex.Message & vbNewLine & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Long, True)
-                WChoice.Close()
+                oWaiter.Close()
                 Exit Sub
             End Try
         Else

@@ -292,7 +292,7 @@ Partial Module frmAssistantRenouvellement
         Dim GridSel As SAPbouiCOM.Grid = oForm.Items.Item("gSelection").Specific
         Dim GridFE As SAPbouiCOM.Grid = oForm.Items.Item("gSelFE").Specific
         Dim clsAnnul As New clsAnnulRenouvellementLD_CS With {.IsDealRenew = (oForm.TypeEx = "MG2S_FAssREND")}
-        Dim WChoice As New IXVINOR_Waiter.clsWaiter
+        Dim oWaiter As New IXVINOR_Waiter.clsWaiter
         Dim NumContrat As String = SBOTools.GetValDataSource(pFormUID, "NumContrat", True)
 
         If frmAssistantRenouvellement_Key Is Nothing Then
@@ -310,7 +310,7 @@ Partial Module frmAssistantRenouvellement
         End If
 
         Try
-            WChoice.Show("Traitement en cours..." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
+            oWaiter.Show("Traitement en cours..." & vbNewLine & "Merci de bien vouloir patienter...", "CC")
             SBOTools.StartTransaction("")
             If Not frmAssistantRenouvellement_GenereDevisModele(pFormUID) Then Throw New Exception("Echec de la génération du devis modèle")
             Dim oDevis As SAPbobsCOM.Documents = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
@@ -377,13 +377,13 @@ Partial Module frmAssistantRenouvellement
             UpdateActivity(pFormUID, frmAssistantRenouvellement_NumOp)
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
             UpdateDevisModeleContractID(CInt(clsAnnul.UpdatedContractID))
-            WChoice.Close()
+            oWaiter.Close()
             SBOapp.MessageBox("Renouvellement effectuée.")
             oForm.Close()
         Catch ex As Exception
             If SBOTools.InTransaction Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_ValidationCS : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
-            WChoice.Close()
+            oWaiter.Close()
         End Try
     End Sub
 

@@ -49,7 +49,7 @@ Partial Module frmAssistantTransfert
         Dim sOldContractID As String
         Dim sNewContractID As String
         Dim sNumDevis As String = ""
-        Dim sNumernoDevisNew As String = ""
+        Dim sNumeroDevisNew As String = ""
         Dim sNumDevisNew As String = ""
         Dim sCardCode As String = ""
         Dim lDevis As Integer
@@ -511,22 +511,22 @@ Partial Module frmAssistantTransfert
                     'cas ou il y a eu un scindage : duplication du devis si fermé, mise à jour si ouvert
                     If Not sOldContractID = sNewContractID Then
                         Dim docEntryNew As String = DuplicateClosedQuotations_ByDocEntry(lDevis, GetSoucheDevisModele("U_Souche"), True)
-                        sNumernoDevisNew = If(docEntryNew = "", "", GetDocNumDevisModele(CInt(docEntryNew)))
-                        If sNumernoDevisNew = "" Then
+                        sNumeroDevisNew = If(docEntryNew = "", "", GetDocNumDevisModele(CInt(docEntryNew)))
+                        If sNumeroDevisNew = "" Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             Exit Sub
                         End If
-                        If Not sNumernoDevisNew = sNumDevis Then
+                        If Not sNumeroDevisNew = sNumDevis Then
                             ' Hashtable.Add throws on a duplicate key, which is why the later add
                             ' checks ContainsKey first.
                             colDevisACloturer.add(docEntryNew, "ancien contrat n°" & sOldContractID)
-                            objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sOldContractID)
+                            objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumeroDevisNew, False) & " WHERE Code=" & sOldContractID)
                         End If
 
 
                         sNumDevisNew = QuotationSuperUpdate_ByDocEntry(CStr(lDevis), objForm.DataSources.UserDataSources.Item("CardCode").Value, True, True, GetValComboBox(pFormUID, "cAgence"), "U_IXVINOR_Chantier", GetValEditText(pFormUID, "Nom"), GetSoucheDevisModele("U_Souche"), True, True, "U_DEP_LIV", GetValEditText(pFormUID, "DepLiv"))
-                        If Not sNumDevisNew = "" Then sNumernoDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
+                        If Not sNumDevisNew = "" Then sNumeroDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
                         If sNumDevisNew = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CInt(sNumDevisNew)) Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
@@ -536,7 +536,7 @@ Partial Module frmAssistantTransfert
 
                         colDevisACloturer.add(sNumDevisNew, "nouveau contrat n°" & sNewContractID)
 
-                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
+                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumeroDevisNew, False) & " WHERE Code=" & sNewContractID)
                         SBOapp.MessageBox(
                             "Le transfert du/des équipement(s) du contrat " & sOldContractID _
                             & " a généré un nouveau contrat (" & sNewContractID & "). Les devis modèles doivent être modifiés manuellement.")
@@ -548,13 +548,13 @@ Partial Module frmAssistantTransfert
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             Exit Sub
                         End If
-                        sNumernoDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
-                        If sNumernoDevisNew = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CInt(sNumDevisNew)) Then
+                        sNumeroDevisNew = GetDocNumDevisModele(CInt(sNumDevisNew))
+                        If sNumeroDevisNew = "" OrElse Not UpdateQuotationLineChantierByDocEntry(CInt(sNumDevisNew)) Then
                             SetStatusBarMessage("NorneFen : Erreur lors de la modification du devis associé : " & LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, True)
                             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                             Exit Sub
                         End If
-                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumernoDevisNew, False) & " WHERE Code=" & sNewContractID)
+                        objRecordset1.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" & StrClean(sNumeroDevisNew, False) & " WHERE Code=" & sNewContractID)
                     End If
 
                     Dim sMrc As String
@@ -653,8 +653,8 @@ Partial Module frmAssistantTransfert
 
             ''Ouverture du devis modèle pré-rempli
             'modif cST 14/09/2009
-            If Not (sNumernoDevisNew = "") AndAlso Not (sNumernoDevisNew = sNumDevis) Then
-                AddLog("frmAssistantTransfert_ValidationCS : Devis " & sNumDevis & " devenu " & sNumernoDevisNew, 4)
+            If Not (sNumeroDevisNew = "") AndAlso Not (sNumeroDevisNew = sNumDevis) Then
+                AddLog("frmAssistantTransfert_ValidationCS : Devis " & sNumDevis & " devenu " & sNumeroDevisNew, 4)
                 If bMrcModif Then
                     SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.")
                 End If
@@ -676,7 +676,7 @@ Partial Module frmAssistantTransfert
                 Next
 
             Else
-                If Not sNumernoDevisNew = "" And bMrcModif Then
+                If Not sNumeroDevisNew = "" And bMrcModif Then
                     SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.")
                     colListeDevisAouvrir.Add(frmDevis.OpenDevisUpdateByDocEntry(sNumDevisNew, ""))
                 Else

@@ -565,7 +565,7 @@ Partial Module frmAssistantTransfert
                 Next
 
                 ' Modification du devis si on est dans un contrat barème
-                Dim dividomande As Boolean = False
+                Dim bMarcheModifie As Boolean = False
                 ' Quotes are updated only for the other form type. Each contract still linked to
                 ' the card with a non-empty U_NUMDEVIS is processed once.
                 If Not currentForm.TypeEx = "MG2S_FAssTRFW" Then
@@ -614,11 +614,11 @@ Partial Module frmAssistantTransfert
                             RecSetDevisModele.DoQuery("UPDATE [@IXVINOR_CONTRATSERVICE] SET U_NUMDEVIS=" + StrClean(NewQuoteNo, False) + " WHERE Code=" & contractid.ToString)
                         End If
                         ' The market from cMarche is always written to the old quote's DocEntry.
-                        ' dividomande records whether it differs from the market read before.
+                        ' bMarcheModifie records whether it differs from the market read before.
                         RecSetDevisModele.DoQuery("UPDATE OQUT SET U_MARCHE='" + StrClean(SBOTools.GetValComboBox(pFormUID, "cMarche"), False) + "' WHERE DocEntry=" & oldDocEntryDevis.ToString)
 
                         If SBOTools.GetValComboBox(pFormUID, "cMarche") <> oldMarche Then
-                            dividomande = True
+                            bMarcheModifie = True
                         End If
                         FE.MoveNext()
                     End While
@@ -649,7 +649,7 @@ Partial Module frmAssistantTransfert
                     ' quote was split.
                     If colListNewContrat.Count > 0 Then
                         SBOapp.MessageBox("Le transfert de la fiche équipement a généré un nouveau devis modèle. Veuillez vérifier le contenu du nouveau devis, ainsi que celui de l'ancien.", 1, "Ok", "", "")
-                        If dividomande Then SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.", 1, "Ok", "", "")
+                        If bMarcheModifie Then SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.", 1, "Ok", "", "")
                         For Each contract As String In colListNewContrat
                             FE.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code='" + StrClean(contract.ToString, False) + "' AND U_NUMDEVIS<>'' AND U_NUMDEVIS IS NOT NULL")
                             If FE.EoF = False Then
@@ -673,13 +673,13 @@ Partial Module frmAssistantTransfert
                             End If
                         Next
                     Else
-                        If NewQuoteNo <> "" And dividomande Then
+                        If NewQuoteNo <> "" And bMarcheModifie Then
                             SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.", 1, "Ok", "", "")
                             ' CSID still holds the last value from the loops above.
                             colUpdateDevis.Add(frmDevis.OpenDevisUpdateByDocEntry(NewQuote, "contrat n°" & CSID.ToString))
                         End If
                     End If
-                ElseIf NewQuoteNo <> "" And dividomande Then
+                ElseIf NewQuoteNo <> "" And bMarcheModifie Then
                     SBOapp.MessageBox("Le transfert de la fiche équipement a été effectué sur un marché différent. Veuillez vérifier les prix du nouveau devis modèle.", 1, "Ok", "", "")
                     colUpdateDevis.Add(frmDevis.OpenDevisUpdateByDocEntry(NewQuote, "contrat n°" & CSID.ToString))
                 Else

@@ -128,13 +128,13 @@ Module frmAssistantTransfertDepot
 
         Dim message As String = "Confirmez-vous le transfert du numéro de série "
         Dim oGrid As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
-        Dim ierggh As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows
-        Dim TotLigne As Integer = ierggh.Count
+        Dim oSelRows As SAPbouiCOM.SelectedRows = oGrid.Rows.SelectedRows
+        Dim TotLigne As Integer = oSelRows.Count
         Dim p As Integer = 0
 
         While p < TotLigne
             ' Column 3 is the 'Numero de série' column of the query.
-            message += oGrid.DataTable.GetValue(3, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString + ", "
+            message += oGrid.DataTable.GetValue(3, oGrid.GetDataTableRowIndex(oSelRows.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString + ", "
             p += 1
         End While
         ' This removes the trailing ", " after the last serial number. Next is enabled only while
@@ -394,7 +394,7 @@ Module frmAssistantTransfertDepot
     ''' string when nothing is selected, and on error it returns the text built so far.
     ''' </summary>
     Public Function Renseigne_tInfos(ByVal pFormUID As String) As String
-        Dim ierggh As SAPbouiCOM.SelectedRows
+        Dim oSelRows As SAPbouiCOM.SelectedRows
         Dim TotLigne As Integer
         Dim p As Integer = 0
         Dim txt As String = String.Empty
@@ -402,8 +402,8 @@ Module frmAssistantTransfertDepot
 
         oGrid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
 
-        ierggh = oGrid.Rows.SelectedRows
-        TotLigne = ierggh.Count
+        oSelRows = oGrid.Rows.SelectedRows
+        TotLigne = oSelRows.Count
 
         Try
 
@@ -411,7 +411,7 @@ Module frmAssistantTransfertDepot
             While p < TotLigne
                 If txt <> String.Empty Then txt &= vbNewLine
 
-                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(ierggh.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+                txt &= GetInfosFE(oGrid.DataTable.GetValue(0, oGrid.GetDataTableRowIndex(oSelRows.Item(p, SAPbouiCOM.BoOrderType.ot_RowOrder))))
 
                 p += 1
 

@@ -444,7 +444,7 @@ Module frmContratDeService
     Public Sub ContratDeService_TDoc_Select(ByVal pFormUID As String, Optional ByVal pConserveSelect As Boolean = False)
         Dim ComboBox As SAPbouiCOM.ComboBox
         Dim FATargeType As Integer 'FA : Facture client ; BL : Bon de livraison ; BC : BC client
-        Dim recCountries As SAPbobsCOM.Recordset
+        Dim rsSeries As SAPbobsCOM.Recordset
         Dim SQLQuery As String
         Try
             ComboBox = SBOforms.Item(pFormUID).Items.Item("IXVINOR_TDoc").Specific
@@ -463,8 +463,8 @@ Module frmContratDeService
             ' FATargeType is an Integer, so the SQL text only ever contains a number.
             SQLQuery &= " FROM NNM1 WHERE ObjectCode=" & FATargeType.ToString
 
-            recCountries = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            recCountries.DoQuery(SQLQuery)
+            rsSeries = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rsSeries.DoQuery(SQLQuery)
 
             ComboBox = SBOforms.Item(pFormUID).Items.Item("IXVINOR_TSou").Specific
 
@@ -477,9 +477,9 @@ Module frmContratDeService
             ' elsewhere rely on that position and value.
             ComboBox.ValidValues.Add("0", "(souche par défaut)")
 
-            While Not recCountries.EoF
-                ComboBox.ValidValues.Add(recCountries.Fields.Item("Series").Value.ToString, recCountries.Fields.Item("SeriesName").Value.ToString)
-                recCountries.MoveNext()
+            While Not rsSeries.EoF
+                ComboBox.ValidValues.Add(rsSeries.Fields.Item("Series").Value.ToString, rsSeries.Fields.Item("SeriesName").Value.ToString)
+                rsSeries.MoveNext()
             End While
 
             ' When the user changes the document type, the previous series belongs to another

@@ -360,8 +360,8 @@ Module frmSelectionModeleContrat
         Dim CntServ As SAPbobsCOM.ServiceContracts
 
         Dim FeCustEquip As SAPbobsCOM.CustomerEquipmentCards
-        Dim ass As SAPbobsCOM.Attachments2
-        Dim betolines As SAPbobsCOM.Attachments2_Lines
+        Dim oAttachment As SAPbobsCOM.Attachments2
+        Dim oAttachmentLines As SAPbobsCOM.Attachments2_Lines
 
         Dim ext As String = "doc"
         Dim ocon As SAPbobsCOM.Recordset
@@ -873,21 +873,21 @@ Module frmSelectionModeleContrat
                     FeCustEquip = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards), SAPbobsCOM.CustomerEquipmentCards)
                     If IdFe <> 0 AndAlso FeCustEquip.GetByKey(IdFe) Then
 
-                        ass = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
+                        oAttachment = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
                         ' With no attachment entry yet, Attachments2 starts with one line, which
                         ' is filled without Lines.Add. The key of the new entry from
                         ' GetNewObjectKey is then stored on the card.
                         If FeCustEquip.AttachmentEntry = 0 Then
 
-                            betolines = ass.Lines
+                            oAttachmentLines = oAttachment.Lines
 
                             ' FileName is given without extension; FileExtension and SourcePath
                             ' complete it as Dos_Avt\Name.doc. The document reopened afterwards is
                             ' read from AttachMentPath, not from Dos_Avt.
-                            betolines.FileName = NomFichierCopieModele
-                            betolines.FileExtension = ext
-                            betolines.SourcePath = Dos_Avt
-                            If ass.Add() <> 0 Then
+                            oAttachmentLines.FileName = NomFichierCopieModele
+                            oAttachmentLines.FileExtension = ext
+                            oAttachmentLines.SourcePath = Dos_Avt
+                            If oAttachment.Add() <> 0 Then
                                 GenereMsgBox("la fiche equipement n°" & IdFe.ToString _
                                                       & "(Code Article : " & FeCustEquip.ItemCode _
                                                       & "; SN : " & FeCustEquip.InternalSerialNum & ")" _
@@ -914,14 +914,14 @@ Module frmSelectionModeleContrat
                         Else
                             ' For an existing entry a line is appended with Lines.Add before it is
                             ' filled, so earlier files stay on the entry.
-                            If ass.GetByKey(FeCustEquip.AttachmentEntry) Then
-                                betolines = ass.Lines
+                            If oAttachment.GetByKey(FeCustEquip.AttachmentEntry) Then
+                                oAttachmentLines = oAttachment.Lines
                                 'Ajout dans le cas de Rappatriement d'une Pièce Jointe dans un dossier traduit
-                                betolines.Add()
-                                betolines.FileName = NomFichierCopieModele
-                                betolines.FileExtension = ext
-                                betolines.SourcePath = Dos_Avt
-                                If ass.Update <> 0 Then
+                                oAttachmentLines.Add()
+                                oAttachmentLines.FileName = NomFichierCopieModele
+                                oAttachmentLines.FileExtension = ext
+                                oAttachmentLines.SourcePath = Dos_Avt
+                                If oAttachment.Update <> 0 Then
 
                                     GenereMsgBox("la fiche equipement n°" & IdFe.ToString _
                                                         & "(Code Article : " & FeCustEquip.ItemCode _
@@ -953,17 +953,17 @@ Module frmSelectionModeleContrat
                     If ContractID <> 0 Then
                         'Debut version 33
                         If CntServ.GetByKey(ContractID) Then
-                            ass = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
+                            oAttachment = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
                             'Traitement dans le cas ou le lien vers les piéces jointes (utilisé dans Opti'One) n'a pas été établi (sur une machine du projet par exemple)
                             If (CntServ.AttachmentEntry = 0) Then
 
-                                betolines = ass.Lines
+                                oAttachmentLines = oAttachment.Lines
 
-                                betolines.FileName = NomFichierCopieModele
-                                betolines.FileExtension = ext
-                                betolines.SourcePath = Dos_Avt
+                                oAttachmentLines.FileName = NomFichierCopieModele
+                                oAttachmentLines.FileExtension = ext
+                                oAttachmentLines.SourcePath = Dos_Avt
                                 'Ajout dans le cas de Rappatriement d'une Pièce Jointe dans un dossier traduit
-                                If ass.Add() <> 0 Then
+                                If oAttachment.Add() <> 0 Then
                                     GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                                   , Dos_Avt & "\" & NomFichierCopieModele _
                                                   & "." & ext)
@@ -983,11 +983,11 @@ Module frmSelectionModeleContrat
                                 End If
 
                             Else
-                                If ass.GetByKey(CntServ.AttachmentEntry) Then
-                                    betolines = ass.Lines
+                                If oAttachment.GetByKey(CntServ.AttachmentEntry) Then
+                                    oAttachmentLines = oAttachment.Lines
                                     ' SetCurrentLine is zero-based, hence i - 1 over 1 to Count.
-                                    For i As Integer = 1 To betolines.Count
-                                        betolines.SetCurrentLine(i - 1)
+                                    For i As Integer = 1 To oAttachmentLines.Count
+                                        oAttachmentLines.SetCurrentLine(i - 1)
                                         Try
 
                                             ' Each existing file is probed by opening it for
@@ -997,24 +997,24 @@ Module frmSelectionModeleContrat
                                             ' empty file marked tYES. The path is joined without a
                                             ' separator, so it points inside the folder only when
                                             ' AttachMentPath ends with "\".
-                                            Dim err As New StreamWriter(SBOcomp.AttachMentPath & betolines.FileName & "." & betolines.FileExtension, True)
+                                            Dim err As New StreamWriter(SBOcomp.AttachMentPath & oAttachmentLines.FileName & "." & oAttachmentLines.FileExtension, True)
                                             err.Close()
-                                            betolines.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tYES
 
                                         Catch ex As Exception
-                                            betolines.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                     Next
 
-                                    betolines.Add()
-                                    betolines.FileName = NomFichierCopieModele
-                                    betolines.FileExtension = ext
+                                    oAttachmentLines.Add()
+                                    oAttachmentLines.FileName = NomFichierCopieModele
+                                    oAttachmentLines.FileExtension = ext
                                     ' The new line never overrides a file of the same name in the
                                     ' attachments folder.
-                                    betolines.Override = SAPbobsCOM.BoYesNoEnum.tNO
-                                    betolines.SourcePath = Dos_Avt
-                                    If ass.Update <> 0 Then
+                                    oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                    oAttachmentLines.SourcePath = Dos_Avt
+                                    If oAttachment.Update <> 0 Then
 
                                         GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                                       , Dos_Avt & "\" & NomFichierCopieModele _
@@ -1103,8 +1103,8 @@ Module frmSelectionModeleContrat
 
         Dim CntServ As SAPbobsCOM.ServiceContracts
 
-        Dim ass As SAPbobsCOM.Attachments2
-        Dim betolines As SAPbobsCOM.Attachments2_Lines
+        Dim oAttachment As SAPbobsCOM.Attachments2
+        Dim oAttachmentLines As SAPbobsCOM.Attachments2_Lines
 
         'Gestion du nom des fichiers
         Dim ext As String = "doc"
@@ -1238,17 +1238,17 @@ Module frmSelectionModeleContrat
                     If ContractID <> 0 Then
                         'Debut version 33
                         If CntServ.GetByKey(ContractID) Then
-                            ass = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
+                            oAttachment = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
                             'Traitement dans le cas ou le lien vers les piéces jointes (utilisé dans Opti'One) n'a pas été établi (sur une machine du projet par exemple)
                             If (CntServ.AttachmentEntry = 0) Then
 
-                                betolines = ass.Lines
+                                oAttachmentLines = oAttachment.Lines
 
-                                betolines.FileName = NomFichierCopieModele
-                                betolines.FileExtension = ext
-                                betolines.SourcePath = Dos_Avt
+                                oAttachmentLines.FileName = NomFichierCopieModele
+                                oAttachmentLines.FileExtension = ext
+                                oAttachmentLines.SourcePath = Dos_Avt
                                 'Ajout dans le cas de Rappatriement d'une Pièce Jointe dans un dossier traduit
-                                If ass.Add() <> 0 Then
+                                If oAttachment.Add() <> 0 Then
                                     GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                                   , Dos_Avt & "\" & NomFichierCopieModele _
                                                   & "." & ext)
@@ -1268,27 +1268,27 @@ Module frmSelectionModeleContrat
                                 End If
 
                             Else
-                                If ass.GetByKey(CntServ.AttachmentEntry) Then
-                                    betolines = ass.Lines
-                                    For tmpi As Integer = 1 To betolines.Count
-                                        betolines.SetCurrentLine(tmpi - 1)
+                                If oAttachment.GetByKey(CntServ.AttachmentEntry) Then
+                                    oAttachmentLines = oAttachment.Lines
+                                    For tmpi As Integer = 1 To oAttachmentLines.Count
+                                        oAttachmentLines.SetCurrentLine(tmpi - 1)
                                         Try
-                                            Dim err As New StreamWriter(SBOcomp.AttachMentPath & betolines.FileName & "." & betolines.FileExtension, True)
+                                            Dim err As New StreamWriter(SBOcomp.AttachMentPath & oAttachmentLines.FileName & "." & oAttachmentLines.FileExtension, True)
                                             err.Close()
-                                            betolines.Override = SAPbobsCOM.BoYesNoEnum.tYES
+                                            oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tYES
 
                                         Catch ex As Exception
 
-                                            betolines.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                            oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tNO
                                         End Try
 
                                     Next
-                                    betolines.Add()
-                                    betolines.FileName = NomFichierCopieModele
-                                    betolines.FileExtension = ext
-                                    betolines.Override = SAPbobsCOM.BoYesNoEnum.tNO
-                                    betolines.SourcePath = Dos_Avt
-                                    If ass.Update <> 0 Then
+                                    oAttachmentLines.Add()
+                                    oAttachmentLines.FileName = NomFichierCopieModele
+                                    oAttachmentLines.FileExtension = ext
+                                    oAttachmentLines.Override = SAPbobsCOM.BoYesNoEnum.tNO
+                                    oAttachmentLines.SourcePath = Dos_Avt
+                                    If oAttachment.Update <> 0 Then
 
                                         GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                                      , Dos_Avt & "\" & NomFichierCopieModele _
@@ -1338,7 +1338,7 @@ Module frmSelectionModeleContrat
 
         Dim CntServ As SAPbobsCOM.ServiceContracts
 
-        Dim ass As SAPbobsCOM.Attachments2
+        Dim oAttachment As SAPbobsCOM.Attachments2
 
         'Gestion du nom des fichiers
         Dim ext As String = "doc"
@@ -1570,19 +1570,19 @@ Module frmSelectionModeleContrat
             If ContractID <> 0 Then
                 'Debut version 33
                 If CntServ.GetByKey(ContractID) Then
-                    ass = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
+                    oAttachment = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oAttachments2), SAPbobsCOM.Attachments2)
                     'Traitement dans le cas ou le lien vers les piéces jointes (utilisé dans Opti'One) n'a pas été établi (sur une machine du projet par exemple)
                     If CntServ.AttachmentEntry = 0 Then
 
-                        Dim betolines As SAPbobsCOM.Attachments2_Lines
-                        betolines = ass.Lines
+                        Dim oAttachmentLines As SAPbobsCOM.Attachments2_Lines
+                        oAttachmentLines = oAttachment.Lines
 
                         'note 5030 rajout identifiant de l'avenant 
-                        betolines.FileName = NomFichierCopieModele
-                        betolines.FileExtension = ext
-                        betolines.SourcePath = DossierDestination
+                        oAttachmentLines.FileName = NomFichierCopieModele
+                        oAttachmentLines.FileExtension = ext
+                        oAttachmentLines.SourcePath = DossierDestination
                         'Ajout dans le cas de Rappatriement d'une Pièce Jointe dans un dossier traduit
-                        If ass.Add() <> 0 Then
+                        If oAttachment.Add() <> 0 Then
                             GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                           , DossierDestination & "\" & NomFichierCopieModele & "." & ext)
                             SBOTools.SetStatusBarMessage("NorneFen : DoFusion : erreur a la création de la pièce jointe (" & SBOcomp.GetLastErrorDescription() & ")", CType(5, SAPbouiCOM.BoMessageTime), True)
@@ -1598,16 +1598,16 @@ Module frmSelectionModeleContrat
 
                         End If
                     Else
-                        If ass.GetByKey(CntServ.AttachmentEntry) Then
-                            Dim betolines As SAPbobsCOM.Attachments2_Lines
-                            betolines = ass.Lines
+                        If oAttachment.GetByKey(CntServ.AttachmentEntry) Then
+                            Dim oAttachmentLines As SAPbobsCOM.Attachments2_Lines
+                            oAttachmentLines = oAttachment.Lines
 
                             'note 5030 rajout identifiant de l'avenant 
-                            betolines.Add()
-                            betolines.FileName = NomFichierCopieModele
-                            betolines.FileExtension = ext
-                            betolines.SourcePath = DossierDestination
-                            If ass.Update <> 0 Then
+                            oAttachmentLines.Add()
+                            oAttachmentLines.FileName = NomFichierCopieModele
+                            oAttachmentLines.FileExtension = ext
+                            oAttachmentLines.SourcePath = DossierDestination
+                            If oAttachment.Update <> 0 Then
                                 GenereMsgBox("le contrat n°" & CntServ.ContractID.ToString _
                                           , DossierDestination & "\" & NomFichierCopieModele & "." & ext, CntServ.AttachmentEntry)
                             Else
