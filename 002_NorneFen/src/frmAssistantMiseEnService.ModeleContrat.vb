@@ -83,11 +83,11 @@ Partial Module frmAssistantMiseEnService
             ' Any other value leaves myObjectCode at 0.
             Select Case oCombo.Selected.Value
                 Case "F"
-                    myObjectCode = 13
+                    myObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices
                 Case "L"
-                    myObjectCode = 15
+                    myObjectCode = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                 Case "C"
-                    myObjectCode = 17
+                    myObjectCode = SAPbobsCOM.BoObjectTypes.oOrders
             End Select
             Dim myQuery As String = "SELECT Series, SeriesName FROM NNM1 WHERE ObjectCode=" + myObjectCode.ToString()
             Dim myRs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)

@@ -25,7 +25,7 @@ Partial Module frmAssistantMiseEnService
                     Call frmAssistantMiseEnService_LoadSelect(pFormUID, False)
 
                 Else
-                    If pEvent.Modifiers <> 4096 Then
+                    If pEvent.Modifiers <> SAPbouiCOM.BoModifiersEnum.mt_CTRL Then
                         ' Permet de désélectionner les lignes sauf pour le clic avec la touche CTRL
                         oGrid.Rows.SelectedRows.Clear()
                     End If

@@ -453,9 +453,9 @@ Module frmContratDeService
             ' FATargeType at 0, and with no selection Selected is Nothing and the catch below is
             ' reached before the combo is changed.
             Select Case ComboBox.Selected.Value
-                Case "F" : FATargeType = 13
-                Case "L" : FATargeType = 15
-                Case "C" : FATargeType = 17
+                Case "F" : FATargeType = SAPbobsCOM.BoObjectTypes.oInvoices
+                Case "L" : FATargeType = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
+                Case "C" : FATargeType = SAPbobsCOM.BoObjectTypes.oOrders
             End Select
 
             SQLQuery = "SELECT"
