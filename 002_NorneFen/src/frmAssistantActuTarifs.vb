@@ -80,7 +80,7 @@ Module frmAssistantActuTarifs
 
                 .Items.Item("bPrecedent").Enabled = False
 
-                CType(SBOForms.Item(pFormUID), SAPbouiCOM.Form).PaneLevel = 1
+                SBOForms.Item(pFormUID).PaneLevel = 1
             End With
 
         Catch ex As Exception
@@ -178,12 +178,12 @@ Module frmAssistantActuTarifs
     Sub ChooseFromList(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent)
         Try
             Dim oFormChooseFromListEvent As SAPbouiCOM.IChooseFromListEvent = pEvent
-            Dim oEditText As SAPbouiCOM.EditText = CType(CType(SBOForms.Item(pFormUID), SAPbouiCOM.Form).Items.Item(pEvent.ItemUID).Specific, SAPbouiCOM.EditText)
+            Dim oEditText As SAPbouiCOM.EditText = CType(SBOForms.Item(pFormUID).Items.Item(pEvent.ItemUID).Specific, SAPbouiCOM.EditText)
 
             If Not oFormChooseFromListEvent.SelectedObjects Is Nothing Then
                 ' Only the first column of the first selected row is stored, in the user data
                 ' source bound to the field.
-                CType(CType(SBOForms.Item(pFormUID), SAPbouiCOM.Form).DataSources.UserDataSources.Item(oEditText.DataBind.Alias), SAPbouiCOM.UserDataSource).Value = oFormChooseFromListEvent.SelectedObjects.GetValue(0, 0).ToString
+                CType(SBOForms.Item(pFormUID).DataSources.UserDataSources.Item(oEditText.DataBind.Alias), SAPbouiCOM.UserDataSource).Value = oFormChooseFromListEvent.SelectedObjects.GetValue(0, 0).ToString
             End If
 
         Catch ex As Exception
@@ -444,8 +444,8 @@ Module frmAssistantActuTarifs
         If vNames = "" Then vNames = "(Toutes)"
 
         ' Names longer than 250 characters are cut to 247, plus "..." to total 250.
-        CType(SBOForms.Item(ParentFormUid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("CarNames").ValueEx = IIf(Len(vNames) > 250, Left(vNames, 247) & "...", vNames)
-        CType(SBOForms.Item(ParentFormUid), SAPbouiCOM.Form).DataSources.UserDataSources.Item("CarClients").ValueEx = vGuids
+        SBOForms.Item(ParentFormUid).DataSources.UserDataSources.Item("CarNames").ValueEx = IIf(Len(vNames) > 250, Left(vNames, 247) & "...", vNames)
+        SBOForms.Item(ParentFormUid).DataSources.UserDataSources.Item("CarClients").ValueEx = vGuids
 
     End Sub
 #End Region

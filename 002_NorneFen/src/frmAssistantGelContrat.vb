@@ -327,10 +327,10 @@ Partial Module frmAssistantGelContrat
             SBOGrid = SBOFormItems.Item("gSelection").Specific
 
             'Récupération des paramètres
-            CType(SBOcomp.UserTables, SAPbobsCOM.UserTables).Item("IXVINOR_NorneFen_Params").GetByKey(CStr(1))
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey(CStr(1))
 
 
-            ClientInt = Trim(CType(CType(SBOcomp.UserTables, SAPbobsCOM.UserTables).Item("IXVINOR_NorneFen_Params").UserFields.Fields, SAPbobsCOM.Fields).Item("U_ClientInt").Value.ToString)
+            ClientInt = Trim(CType(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields, SAPbobsCOM.Fields).Item("U_ClientInt").Value.ToString)
             ' Without an internal customer there is nothing to reassign to, so the method stops
             ' before any transaction is opened.
             If ClientInt.Trim = "" Then

@@ -36,14 +36,14 @@ Partial Module frmAssistantRuptureContrat
                         ' Focus moves to Commentair first, because the focused item cannot be
                         ' hidden. Unchecking also resets WithPen and AntComm, so hidden values are
                         ' not written to the events.
-                        Dim vWithPen As Boolean = (CType(f.DataSources.UserDataSources.Item("AntRupt"), SAPbouiCOM.UserDataSource).ValueEx = "Y")
+                        Dim vWithPen As Boolean = (f.DataSources.UserDataSources.Item("AntRupt").ValueEx = "Y")
                         f.Items.Item("Commentair").Click()
                         f.Items.Item("chWithPen").Visible = vWithPen
                         f.Items.Item("lAntDet").Visible = vWithPen
                         f.Items.Item("tCommAnt").Visible = vWithPen
                         If Not vWithPen Then
-                            CType(f.DataSources.UserDataSources.Item("WithPen"), SAPbouiCOM.UserDataSource).ValueEx = "N"
-                            CType(f.DataSources.UserDataSources.Item("AntComm"), SAPbouiCOM.UserDataSource).ValueEx = ""
+                            f.DataSources.UserDataSources.Item("WithPen").ValueEx = "N"
+                            f.DataSources.UserDataSources.Item("AntComm").ValueEx = ""
                         End If
                 End Select
             Case SAPbouiCOM.BoEventTypes.et_CLICK
@@ -293,9 +293,9 @@ Partial Module frmAssistantRuptureContrat
 
             ' The result is empty, "Rupture anticipée", or "Rupture anticipée avec pénalités".
             ' Penalties count only when the early-termination box is checked.
-            If CType(oForm.DataSources.UserDataSources.Item("AntRupt"), SAPbouiCOM.UserDataSource).ValueEx = "Y" Then
+            If oForm.DataSources.UserDataSources.Item("AntRupt").ValueEx = "Y" Then
                 commentairSup = "Rupture anticipée"
-                If CType(oForm.DataSources.UserDataSources.Item("WithPen"), SAPbouiCOM.UserDataSource).ValueEx = "Y" Then commentairSup = commentairSup & " avec pénalités"
+                If oForm.DataSources.UserDataSources.Item("WithPen").ValueEx = "Y" Then commentairSup = commentairSup & " avec pénalités"
             End If
 
             For Each insId In v
@@ -322,11 +322,11 @@ Partial Module frmAssistantRuptureContrat
                 sqlString = sqlString & "5,"
                 ' The Date data source is written as yyyyMMdd in U_Date1, while U_Date and U_Heure
                 ' hold the current date and HHmm time.
-                sqlString = sqlString & "'" & Format(CType(CType(oForm.DataSources.UserDataSources.Item("Date"), SAPbouiCOM.UserDataSource).Value, Date), "yyyyMMdd") & "',"
+                sqlString = sqlString & "'" & Format(CType(oForm.DataSources.UserDataSources.Item("Date").Value, Date), "yyyyMMdd") & "',"
                 sqlString = sqlString & "'" & StrClean(contractID.ToString, False) & "',"
-                sqlString = sqlString & "'" & StrClean(CType(oForm.DataSources.UserDataSources.Item("Commentair"), SAPbouiCOM.UserDataSource).Value.ToString, False) & "',"
+                sqlString = sqlString & "'" & StrClean(oForm.DataSources.UserDataSources.Item("Commentair").Value.ToString, False) & "',"
                 sqlString = sqlString & "'" & StrClean(commentairSup, False) & "',"
-                sqlString = sqlString & "'" & StrClean(CType(oForm.DataSources.UserDataSources.Item("AntComm"), SAPbouiCOM.UserDataSource).Value.ToString, False) & "',"
+                sqlString = sqlString & "'" & StrClean(oForm.DataSources.UserDataSources.Item("AntComm").Value.ToString, False) & "',"
                 sqlString = sqlString & "'" & StrClean(SBOcomp.UserName, False) & "',"
                 sqlString = sqlString & "'" & StrClean(My.Computer.Name, False) & "',"
                 ' Unlike the contract event, the equipment event also stores ContractID, in both
@@ -351,11 +351,11 @@ Partial Module frmAssistantRuptureContrat
             sqlString = sqlString & "'" & Format(DateTime.Now, "yyyyMMdd") & "',"
             sqlString = sqlString & "'" & Format(DateTime.Now, "HHmm") & "',"
             sqlString = sqlString & "5,"
-            sqlString = sqlString & "'" & Format(CType(CType(oForm.DataSources.UserDataSources.Item("Date"), SAPbouiCOM.UserDataSource).Value, Date), "yyyyMMdd") & "',"
-            sqlString = sqlString & "'" & StrClean(CType(oForm.DataSources.UserDataSources.Item("Commentair"), SAPbouiCOM.UserDataSource).Value.ToString, False) & "',"
+            sqlString = sqlString & "'" & Format(CType(oForm.DataSources.UserDataSources.Item("Date").Value, Date), "yyyyMMdd") & "',"
+            sqlString = sqlString & "'" & StrClean(oForm.DataSources.UserDataSources.Item("Commentair").Value.ToString, False) & "',"
             sqlString = sqlString & "'" & "" & "',"
             sqlString = sqlString & "'" & StrClean(commentairSup, False) & "',"
-            sqlString = sqlString & "'" & StrClean(CType(oForm.DataSources.UserDataSources.Item("AntComm"), SAPbouiCOM.UserDataSource).Value.ToString, False) & "',"
+            sqlString = sqlString & "'" & StrClean(oForm.DataSources.UserDataSources.Item("AntComm").Value.ToString, False) & "',"
             sqlString = sqlString & "'" & StrClean(SBOcomp.UserName, False) & "',"
             sqlString = sqlString & "'" & StrClean(My.Computer.Name, False) & "'"
             sqlString = sqlString & " FROM [@IXVINOR_NORNEFEN_EVTCS]"

@@ -155,8 +155,8 @@ Partial Module frmAssistantTransfert
             oActualForm.Mode = BoFormMode.fm_ADD_MODE
             ' The parameter row with key "1" is loaded before its U_Souche field is read, so the
             ' field holds that row's value.
-            CType(SBOcomp.UserTables, SAPbobsCOM.UserTables).Item("IXVINOR_NorneFen_Params").GetByKey("1")
-            Dim sSouche As String = CType(SBOcomp.UserTables, SAPbobsCOM.UserTables).Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_Souche").Value.ToString()
+            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
+            Dim sSouche As String = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_Souche").Value.ToString()
             CType(oActualForm.Items.Item("88").Specific, ComboBox).Select(sSouche, BoSearchKey.psk_ByValue)
             ' frmAssistantTransfert_CardCode is a module-level value. Whatever it holds when this
             ' runs is written into the new document.

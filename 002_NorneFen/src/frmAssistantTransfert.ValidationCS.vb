@@ -21,7 +21,7 @@ Partial Module frmAssistantTransfert
         ' Declared as Object, so members such as ContractID, AddElements and SaveInfoCS are bound
         ' at run time on whichever class the form type selects.
         Dim cST As Object
-        Select Case CType(SBOforms.Item(pFormUID), SAPbouiCOM.Form).TypeEx
+        Select Case SBOforms.Item(pFormUID).TypeEx
             Case "MG2S_FAssTRFW"
                 cST = New clsAnnulTransfertCG_CS
             Case "MG2S_FAssTRF"
@@ -501,7 +501,7 @@ Partial Module frmAssistantTransfert
             Dim colDevisACloturer As New Hashtable
             ' Quotations are handled only for forms other than MG2S_FAssTRFW. That form instead
             ' shifts the dates of the warranty contract.
-            If Not (CType(SBOforms.Item(pFormUID), SAPbouiCOM.Form)).TypeEx = "MG2S_FAssTRFW" Then
+            If Not SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssTRFW" Then
                 objRecordset.DoQuery("SELECT Code, U_NUMDEVIS FROM [@IXVINOR_CONTRATSERVICE] WHERE Code=" & sOldContractID)
                 While Not objRecordset.EoF
                     sNumDevis = objRecordset.Fields("U_NUMDEVIS").Value
@@ -689,7 +689,7 @@ Partial Module frmAssistantTransfert
 
             'génération des documents de type "Avenant de transfert de contrat"
             Dim iVal As Integer
-            If Not (CType(SBOforms.Item(pFormUID), SAPbouiCOM.Form)).TypeEx = "MG2S_FAssTRFW" Then
+            If Not SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssTRFW" Then
                 iVal = SBOapp.MessageBox("Voulez-vous générer le(s) document(s) ""Avenant de transfert de contrat""?", 1, "Oui", "Non")
                 If iVal = 1 Then
                     frmSelectionModeleContrat.ListeOfFrmDevisToUpdate = colListeDevisAouvrir
