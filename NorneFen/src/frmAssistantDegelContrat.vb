@@ -1082,12 +1082,6 @@ Partial Module frmAssistantDegelContrat
 
             EvtAnnuDegel.AddLastEvtCS()
 
-            Dim oGrid1 As SAPbouiCOM.Grid
-            Dim oSelectedRows1 As SAPbouiCOM.SelectedRows
-
-            oGrid1 = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
-            oSelectedRows1 = oGrid1.Rows.SelectedRows
-
             frmSelectionModeleContrat.ResetParam()
 
             ' Save returns the operation number. The activity is updated with it before the

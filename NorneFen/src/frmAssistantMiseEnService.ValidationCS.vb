@@ -25,8 +25,6 @@ Partial Module frmAssistantMiseEnService
         Dim sQuery As String = ""
         Dim ErrSource As String = ""
         Dim NewCode As String
-        Dim ErrMsg As String
-        Dim ErrHelp As String
         Dim Agence As String
         Dim insIDs() As Integer = {}
         Dim oClsCE_CS As New clsAnnulMiseEnServiceCE_CS

@@ -10,13 +10,12 @@ Partial Module frmAssistantMiseEnService
     ''' commit.
     ''' </summary>
     Public Sub frmAssistantMiseEnService_ValidationFE(ByVal pFormUID As String)
-        Dim oEvent, oEvent1 As Object
+        Dim oEvent As Object
         Dim _SqlStr As String = ""
         Dim oCS As SAPbobsCOM.ServiceContracts
         Dim _lRetCode As Integer
         Dim _lErrCode As Integer
         Dim _sErrMsg As String = ""
-        Dim _InstcNums As String
         Dim oDoc As SAPbobsCOM.Documents
         Dim oTable As SAPbobsCOM.UserTable
         Dim _agence As String
@@ -63,7 +62,6 @@ Partial Module frmAssistantMiseEnService
                 oRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 Dim oRs2 As SAPbobsCOM.Recordset
                 oRs2 = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                Dim lRetCode As Integer
                 Dim oCEquipment As SAPbobsCOM.CustomerEquipmentCards
                 oCEquipment = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
                 Dim oDoc2 As SAPbobsCOM.ServiceContracts

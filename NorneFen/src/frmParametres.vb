@@ -47,7 +47,7 @@ Friend Module frmParametres
     Public Sub frmParametres_Load()
 
         Dim Cadre As New XmlDocument
-        Dim UniqueID, NewUID As String
+        Dim NewUID As String
 
         Try
             ' Each opening gets its own UID, e.g. IXVINOR_FParm0, then IXVINOR_FParm1. The uid in
@@ -104,7 +104,7 @@ Friend Module frmParametres
             If modNorneFen.SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Type = SAPbouiCOM.BoFormItemTypes.it_EDIT Then
 
 
-                Dim mEdit, bEdit As SAPbouiCOM.EditText
+                Dim mEdit As SAPbouiCOM.EditText
                 Dim mChoose As SAPbouiCOM.ChooseFromListEvent
                 mChoose = pEvent
                 mEdit = modNorneFen.SBOforms.Item(pFormUID).Items.Item(pEvent.ItemUID).Specific
