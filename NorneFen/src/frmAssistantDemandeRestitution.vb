@@ -182,11 +182,6 @@ Partial Module frmAssistantDemandeRestitution
         If SBOforms.Item(pFormUID).PaneLevel < 2 AndAlso
             mgSelFE.DataTable.GetValue(0, 0).ToString <> "" AndAlso
             mgSelFE.DataTable.Rows.Count <> 1 Then
-            If mgSelFE.Rows.SelectedRows.Count = 0 And SBOforms.Item(pFormUID).PaneLevel = 2 Then
-                SBOapp.MessageBox("Veuillez sélectionner au moins une fiche équipement à restituter")
-                Exit Sub
-            End If
-
             SBOforms.Item(pFormUID).PaneLevel += 1
             If SBOforms.Item(pFormUID).PaneLevel = 2 Then
                 CType(SBOforms.Item(pFormUID).Items.Item("bSuivant").Specific, SAPbouiCOM.Button).Caption = "Terminer"
