@@ -110,8 +110,8 @@
 
         sc_Contract = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
 
-        ' Every failure after this point rolls back before throwing. The only commit is after
-        ' MarkAsUndone.
+        ' The failures below roll back before throwing; the service call check throws and the undo
+        ' form rolls back. The only commit is after MarkAsUndone.
         IXVINOR_SBOClass.SBOTools.StartTransaction("")
 
         'Le contrat cible ne doit pas contenir un appel de service ou une intervention

@@ -192,8 +192,9 @@ Module frmAssistantFinContrat
             oService = SBOcomp.GetBusinessObject(BoObjectTypes.oServiceContracts)
             ' This positions the parameters table on row "1". The later reads of U_ClientInt,
             ' U_SoucheP and U_ArtLocP from the same table expect that row.
-            SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").GetByKey("1")
-            Dim clientInterne As String = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ClientInt").Value.ToString)
+            Dim oParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params")
+            oParams.GetByKey("1")
+            Dim clientInterne As String = Trim(oParams.UserFields.Fields.Item("U_ClientInt").Value.ToString)
             AddLog("FinContrat_Validation : ClientInt=" & clientInterne, LogType.lt_DEBUG)
 
             ' The selected grid row is mapped to its DataTable row, so the right contract is read
@@ -414,7 +415,7 @@ Module frmAssistantFinContrat
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_DebPer").Specific, EditText).Value = Format(oRs.Fields.Item("StartDate").Value, "yyyyMMdd")
                 ' TermDate is read after the commit, so it holds the date just written.
                 CType(SBOforms.GetFormByTypeAndCount(-140, SBOforms.ActiveForm.TypeCount).Items.Item("U_MG2S_FinPer").Specific, EditText).Value = Format(oRs.Fields.Item("TermDate").Value, "yyyyMMdd")
-                oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_SoucheP").Value.ToString))
+                oRs.DoQuery("Select seriesName FROM NNM1 Where Series=" & Trim(oParams.UserFields.Fields.Item("U_SoucheP").Value.ToString))
                 If Not oRs.EoF Then
                     Try
                         ' If the series cannot be selected, the document keeps its default series.
@@ -430,7 +431,7 @@ Module frmAssistantFinContrat
                 Dim compteur As Integer = 1
                 For I As Integer = 0 To TitreAlerte.Split(CChar("µ")).Length - 2
                     'affectation du produit parent
-                    CType(oMatrix.Columns.Item("1").Cells.Item(compteur).Specific, SAPbouiCOM.EditText).Value = Trim(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params").UserFields.Fields.Item("U_ArtLocP").Value.ToString)
+                    CType(oMatrix.Columns.Item("1").Cells.Item(compteur).Specific, SAPbouiCOM.EditText).Value = Trim(oParams.UserFields.Fields.Item("U_ArtLocP").Value.ToString)
                     CType(oMatrix.Columns.Item("U_IXVINOR_SERIAL").Cells.Item(compteur).Specific, SAPbouiCOM.EditText).Value = tmpSerial.Split(CChar("µ"))(I)
                     oMatrix.AddRow(1)
                     compteur += 1

@@ -27,7 +27,7 @@ Partial Module frmAssistantMiseEnService
             Dim IsGroup8 As Boolean
 
             ' The flag is set before any query runs, so this tab is filled at most once while it
-            ' stays True, even if a later step throws.
+            ' stays True. The Catch below clears it, so the tab is loaded again after an error.
             If frmAssistantMiseEnService_DevisPreRempli Then
                 Exit Sub
             Else
@@ -283,6 +283,7 @@ Partial Module frmAssistantMiseEnService
         Catch ex As Exception
             ' Any freeze is released so the form stays usable after an error.
             SBOForms.Item(pFormUID).Freeze(False)
+            frmAssistantMiseEnService_DevisPreRempli = False
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantMiseEnService_LoadTab4 : " & ex.Message & " (stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
         End Try
     End Sub

@@ -47,15 +47,15 @@ Partial Module frmAssistantRenouvellement
 
             ' verif pour ne faire ça qu'une seule fois
             If frmAssistantRenouvellement_DevisPreRempli Then Exit Sub
-            ' Set before anything is loaded, so any later call exits at once, even if this call
-            ' stopped in the Catch below. The tab is filled only once while the flag stays True.
+            ' Set before anything is loaded, so a call made while loading exits at once. The
+            ' Catch below clears it, so the tab is loaded again after an error.
             frmAssistantRenouvellement_DevisPreRempli = True
 
             'IXVINOR030811 : possibilité de renouveler depuis la selection
             If SBOforms.Item(pFormUID).TypeEx = "MG2S_FAssREND" And CType(SBOforms.Item(pFormUID).Items.Item("cTypeSelec").Specific, SAPbouiCOM.ComboBox).Selected.Value = "C" Then
                 Dim oGridCREnd As SAPbouiCOM.Grid = SBOapp.Forms.Item(pFormUID).Items.Item("gSelection").Specific
                 ' Reads the contract code from column 0 of the first selected grid row. With no
-                ' row selected this throws, and the flag above is already set.
+                ' row selected this throws into the Catch.
                 oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & Objets.StrClean(oGridCREnd.DataTable.GetValue(0, oGridCREnd.GetDataTableRowIndex(oGridCREnd.Rows.SelectedRows.Item(0, SAPbouiCOM.BoOrderType.ot_RowOrder))).ToString, False) & "'")
             Else
 
@@ -63,10 +63,10 @@ Partial Module frmAssistantRenouvellement
                 oRecordSet.DoQuery("Select U_NumDevis from [@IXVINOR_ContratService] where code='" & Objets.StrClean(SBOTools.GetValDataSource(pFormUID, "NumContrat", True), False) & "'")
             End If
             'Recuperation Du devis du contrat de service 
-            If oRecordSet.EoF = False Then
+            If oRecordSet.EoF = False AndAlso Val(oRecordSet.Fields.Item(0).Value.ToString) <> 0 Then
 
-                ' An empty U_NumDevis gives "" rather than Nothing, so the quote branches below
-                ' still run in that case.
+                ' A contract without a quote (U_NumDevis empty or 0) leaves NumDevis Nothing, so
+                ' the customer's values are read below.
                 NumDevis = oRecordSet.Fields.Item(0).Value.ToString
 
             End If
@@ -265,6 +265,7 @@ Partial Module frmAssistantRenouvellement
             End While
 
         Catch ex As Exception
+            frmAssistantRenouvellement_DevisPreRempli = False
             SBOTools.SetStatusBarMessage("NorneFen : frmAssistantRenouvellement_LoadTab3 : " & ex.Message & " (stacktrace=" & ex.StackTrace & ")", CType(20, SAPbouiCOM.BoMessageTime), True)
         End Try
     End Sub

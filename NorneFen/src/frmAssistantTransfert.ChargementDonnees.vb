@@ -241,9 +241,9 @@ Partial Module frmAssistantTransfert
                     For cpt = 0 To .Rows.Count - 1
 
                         If .Rows.IsSelected(cpt) Then
-                            selectedLines.Add(.DataTable.GetValue(0, cpt))
+                            selectedLines.Add(.DataTable.GetValue(0, .GetDataTableRowIndex(cpt)))
                         Else
-                            unSelectedLines.Add(.DataTable.GetValue(0, cpt))
+                            unSelectedLines.Add(.DataTable.GetValue(0, .GetDataTableRowIndex(cpt)))
                         End If
 
 

@@ -897,7 +897,7 @@ Module modNorneFen
     Public Function GetSoucheDevisModele(Optional ByVal Champs As String = "U_Souche") As Integer
         Dim oCfgParams As SAPbobsCOM.UserTable = SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params")
         oCfgParams.GetByKey("1")
-        Return CInt(CType(SBOcomp.UserTables.Item("IXVINOR_NorneFen_Params"), SAPbobsCOM.UserTable).UserFields.Fields.Item(Champs).Value)
+        Return CInt(oCfgParams.UserFields.Fields.Item(Champs).Value)
     End Function
     ''' <summary>
     ''' Returns the ID of a type R contract holding the card, or -1. With several, whichever row the

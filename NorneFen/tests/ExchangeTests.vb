@@ -12,7 +12,7 @@ Public Class ExchangeTests
         "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType, U_TypeLoc) VALUES " &
         "(12,'C001','Dupont SA','20250101','20261231','A','S','R','L'), (20,'C001','Dupont SA','20240101','20281231','A','S','W',NULL), (21,'CLINT','NorneFen Interne','20240101','20281231','A','S','W',NULL)",
         "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (12,1,'GRUE01','SN-5',5), (12,2,'GRUE01','SN-6',6), (20,1,'GRUE01','SN-5',5), (21,1,'GRUE01','SN-9',9)",
-        "INSERT INTO OQUT (DocEntry, DocNum, CardCode, CardName, DocDate, DocStatus, U_IXVINOR_ContractID) VALUES (1, 700, 'C001', 'Dupont SA', '20250101', 'O', 12)",
+        "INSERT INTO OQUT (DocEntry, DocNum, CardCode, CardName, DocDate, DocStatus, U_IXVINOR_ContractID, VatSum) VALUES (1, 700, 'C001', 'Dupont SA', '20250101', 'O', 12, 20)",
         "INSERT INTO QUT1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'GRUE01', 1, 100)",
         "INSERT INTO [@IXVINOR_ContratService] (Code, Name, U_NumDevis) VALUES ('12','12',700)")
 
@@ -27,7 +27,7 @@ Public Class ExchangeTests
         For Each folder As String In {"modeles", "avenants", "pj"}
             Directory.CreateDirectory(Path.Combine(root, folder))
         Next
-        File.WriteAllText(Path.Combine(root, "modeles", "Echange.doc"), "<OCRD.CardName> : <OINS1.internalSN> remplacé par <OINS2.internalSN> le <DATE.Ope>, contrat <OCTR.ContractID>")
+        File.WriteAllText(Path.Combine(root, "modeles", "Echange.doc"), "<OCRD.CardName> : <OINS1.internalSN> remplacé par <OINS2.internalSN> le <DATE.Ope>, contrat <OCTR.ContractID>, <ECH.MNTECH> HT <ECH.MNTECHTTC> TTC")
         Try
             Using a As New AddOn(Company.Concat({
                 "UPDATE [@IXVINOR_NorneFen_Params] SET U_DossAven='" & Path.Combine(root, "modeles") & "/', U_DossAve2='" & Path.Combine(root, "avenants") & "'",
@@ -45,7 +45,7 @@ Public Class ExchangeTests
                 Assert.Equal(1L, a.Scalar("SELECT COUNT(*) FROM [@IXVINOR_NorneFen_EvtCS] WHERE U_Nature=6 AND U_ContractID=12 AND U_Libelle1='Panne moteur'"))
                 Dim merged As String() = Directory.GetFiles(Path.Combine(root, "avenants"), "Av_Ech_C001_FE5-9_*.doc")
                 Assert.Single(merged)
-                Assert.Equal("Dupont SA : SN-5 remplacé par SN-9 le 14/12/2026, contrat 12", File.ReadAllText(merged(0)))
+                Assert.Equal("Dupont SA : SN-5 remplacé par SN-9 le 14/12/2026, contrat 12, 80.00 HT 100.00 TTC", File.ReadAllText(merged(0)))
 
                 output = a.Run(UndoLast)
                 Assert.Contains("MSGBOX: Annulation de l'opération effectuée avec succés.", output)

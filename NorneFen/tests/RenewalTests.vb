@@ -65,6 +65,14 @@ Public Class RenewalTests
     End Sub
 
     <Fact>
+    Public Sub RenewingAContractWithoutQuotation_QuotesTheCustomersDeliveryAddress()
+        Using a As New AddOn(Company.Concat({"UPDATE [@IXVINOR_ContratService] SET U_NumDevis=NULL WHERE Code='40'"}).ToArray())
+            a.Run(Renew("MG2S_FAssREN", "MG2S_NorneFen_AssRen", "E", "FE", 0, "set MG2S_FAssREN tNom Chantier Nord").Concat({"1", "2", "2", "quit"}).ToArray())
+            Assert.Equal("Principal|43", a.Scalar("SELECT ShipToCode || '|' || U_IXVINOR_ContractID FROM OQUT WHERE DocEntry=8"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AQuotationPaneWithoutPaymentTerms_KeepsTheWizardOnIt()
         Using a As New AddOn(Company)
             Dim output As String = a.Run("menu MG2S_NorneFen_AssRen", "click MG2S_FAssREN gSelCTR Contrat 0", "click MG2S_FAssREN bSuivant", "select MG2S_FAssREN cTypeSelec E",
