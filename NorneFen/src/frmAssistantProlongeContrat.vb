@@ -346,7 +346,7 @@ Partial Module frmAssistantProlongeContrat
             ' empty, because at least one selected card was required above.
             For i As Integer = 0 To oGridFE.Rows.Count - 1
                 If oGridFE.Rows.IsSelected(i) Then
-                    ListeFEs = ListeFEs & oGridFE.DataTable.GetValue(0, i).ToString & ", "
+                    ListeFEs = ListeFEs & oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(i)).ToString & ", "
                 End If
             Next
 
@@ -433,10 +433,10 @@ Partial Module frmAssistantProlongeContrat
                 ' already written.
                 For i As Integer = 0 To oGridFE.Rows.Count - 1
                     If oGridFE.Rows.IsSelected(i) Then
-                        SBOTools.AddLog("ProlongeContrat_Validation : Mise à jour de la FE " & oGridFE.DataTable.GetValue(0, i).ToString & " (Motif prolongation=" & MotifContrat & ")", 5)
+                        SBOTools.AddLog("ProlongeContrat_Validation : Mise à jour de la FE " & oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(i)).ToString & " (Motif prolongation=" & MotifContrat & ")", 5)
                         Dim FE As SAPbobsCOM.CustomerEquipmentCards = SBOComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oCustomerEquipmentCards)
 
-                        Dim InsID As Integer = CType(oGridFE.DataTable.GetValue(0, i), Integer)
+                        Dim InsID As Integer = CType(oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(i)), Integer)
                         If FE.GetByKey(InsID) Then
                             FE.UserFields.Fields.Item("U_IXVINOR_MotifPrl").Value = MotifContrat
                         Else
@@ -948,10 +948,10 @@ Partial Module frmAssistantProlongeContrat
                 If oGridFE.Rows.IsSelected(indexRow) Then
                     'Si la ligne est sélectionnée, alors on la prolonge
                     'Récupération des infos dans la liste via l'index
-                    SBOTools.AddLog("frmAssistantProlongeContrat_ScindeContrat : contrat : " & NumContrat & " : Scindage du contrat : Transfert de la FE " & oGridFE.DataTable.GetValue(0, indexRow).ToString & " vers le nouveau Contrat", 4)
-                    listd.Add(oGridFE.DataTable.GetValue(0, indexRow))
+                    SBOTools.AddLog("frmAssistantProlongeContrat_ScindeContrat : contrat : " & NumContrat & " : Scindage du contrat : Transfert de la FE " & oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(indexRow)).ToString & " vers le nouveau Contrat", 4)
+                    listd.Add(oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(indexRow)))
                 Else
-                    lists.Add(oGridFE.DataTable.GetValue(0, indexRow))
+                    lists.Add(oGridFE.DataTable.GetValue(0, oGridFE.GetDataTableRowIndex(indexRow)))
                 End If
             Next
 
