@@ -250,7 +250,7 @@ Partial Module frmAssistantTransfert
                     ' Only the first selected row is used, with column 0 as the code and column 1
                     ' as the name.
                     SBOapp.Forms.Item(pFormUID).DataSources.UserDataSources.Item("cardCode").ValueEx = pTmpCFLEvent.SelectedObjects.GetValue(0, 0)
-                    SBOapp.Forms.Item(pFormUID).DataSources.UserDataSources.Item("cardname").ValueEx = pTmpCFLEvent.SelectedObjects.GetValue(1, 0)
+                    SBOapp.Forms.Item(pFormUID).DataSources.UserDataSources.Item("cardName").ValueEx = pTmpCFLEvent.SelectedObjects.GetValue(1, 0)
                     frmAssistantTransfert_LoadAdresseLiv(pFormUID)
                     SBOforms.Item(pFormUID).Items.Item("bCreerCh").Enabled = True
 

@@ -226,8 +226,9 @@ Module frmSelectionModeleContrat
                         ' The loop stops as soon as MultiRowsDoc turns True. DoFusion sets it when
                         ' the template contains "<FOREACH:". A multi-row template is therefore
                         ' merged once, for the first non-zero equipment, and covers every id of
-                        ' insID through the rebuilt CTR1 and OINS tables. MultiRowsDoc must be
-                        ' False on entry, otherwise no fusion runs at all.
+                        ' insID through the rebuilt CTR1 and OINS tables. A single fusion or an
+                        ' exchange letter may have left MultiRowsDoc True, so it is cleared first.
+                        MultiRowsDoc = False
                         While rowid < insID.Length AndAlso Not MultiRowsDoc
                             'Ajout boucle si DevisUFA et pas de ContractId passé en entrée
                             If insID(rowid) <> 0 Then
@@ -250,17 +251,19 @@ Module frmSelectionModeleContrat
                                     ContractID = 0
                                     ForceLectureInfosCS = False
                                 Else
-                                    ' ContractID is left as it is here. DoFusion may set it itself
-                                    ' from the equipment's rental contract line, and that value
-                                    ' then carries into the following iterations of this loop.
+                                    ' DoFusion may set ContractID itself from the equipment's
+                                    ' rental contract line; it gets its value back afterwards, so
+                                    ' the next equipment looks up its own contract.
+                                    Dim ContractIDEntree As Integer = ContractID
                                     DoFusion(SBOTools.GetValDataSource(pFormUID, "NomFic", True), insID(rowid))
+                                    ContractID = ContractIDEntree
                                     ForceLectureInfosCS = False
                                 End If
                             End If
                             rowid += 1
                         End While
-                        ' Reset so the next OK click enters the loop; the single-equipment paths
-                        ' leave MultiRowsDoc as DoFusion set it.
+                        ' Cleared again here; the single-equipment paths leave MultiRowsDoc as
+                        ' DoFusion set it.
                         MultiRowsDoc = False
 
                     Else
@@ -944,9 +947,8 @@ Module frmSelectionModeleContrat
                         ocon.DoQuery("select * from octr left join ctr1 on octr.ContractID=ctr1.ContractID where ctr1.InsID=" & IdFe.ToString & " AND SrvcType='R'")
                         ' Takes the first rental (SrvcType 'R') contract line of the equipment;
                         ' the query has no ORDER BY. This writes the module-level ContractID,
-                        ' which keeps its value after DoFusion returns. Later calls in bOK_Click's
-                        ' loop then add "_Cnt" to their file names and read contract tables with
-                        ' it.
+                        ' which keeps its value after DoFusion returns; bOK_Click's loop gives it
+                        ' back its value before the next equipment.
                         If Not ocon.EoF Then ContractID = Integer.Parse(ocon.Fields.Item("ContractID").Value.ToString)
                     End If
 
@@ -1487,9 +1489,7 @@ Module frmSelectionModeleContrat
             ADOda.Fill(myDs, "2NDBRUT")
 
             'Traitement pour vérifier dans le contrat d'échange reconduit que les périodes et les montants HT seront les mêmes
-            If myDs.Tables("1ER").Rows(0).Item("Mens").ToString = myDs.Tables("2ND").Rows(0).Item("Mens").ToString Then
-                ' This branch requires an OCTR row whenever the two Mens strings match, because
-                ' row 0 is read without a count test.
+            If myDs.Tables("1ER").Rows(0).Item("Mens").ToString = myDs.Tables("2ND").Rows(0).Item("Mens").ToString And myDs.Tables("OCTR").Rows.Count > 0 Then
                 myDs.Tables("1ER").Rows(0).Item("Periode") = "du 1er au " & myDs.Tables("OCTR").Rows(0).Item("NBMOIS").ToString & "ème mois"
                 myDs.Tables("2ND").Rows(0).Item("Periode") = ""
                 myDs.Tables("2ND").Rows(0).Item("Mens") = ""

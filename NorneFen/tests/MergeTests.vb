@@ -40,6 +40,33 @@ Public Class MergeTests
     End Sub
 
     <Fact>
+    Public Sub AfterAFrameContract_TheDocumentOfAReturnRequest_IsMergedForEachCardAndAttachedToItsOwnContract()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "nornefen-" & Guid.NewGuid().ToString("N"))
+        For Each folder As String In {"cadres", "modeles", "avenants", "pj"}
+            Directory.CreateDirectory(Path.Combine(root, folder))
+        Next
+        File.WriteAllText(Path.Combine(root, "cadres", "Cadre.doc"), "Contrat cadre <OCRD.CardName> <FOREACH:CTR1>[<CTR1.InternalSN>]</FOREACH>")
+        File.WriteAllText(Path.Combine(root, "modeles", "Restitution.doc"), "Restitution <OINS.internalSN>")
+        Try
+            ' Card 5 was rented before on contract 9, ended; contract 12 holds cards 5 and 6.
+            Using a As New AddOn(Data.With(
+                "UPDATE [@IXVINOR_NorneFen_Params] SET U_DossCont='" & Path.Combine(root, "cadres") & "/', U_DossAven='" & Path.Combine(root, "modeles") & "/', U_DossAve2='" & Path.Combine(root, "avenants") & "'",
+                "INSERT INTO OADP (AttachPath) VALUES ('" & Path.Combine(root, "pj") & "/')",
+                "INSERT INTO OINS (insID, customer, custmrName, itemCode, internalSN, status) VALUES (5, 'C001', 'Dupont SA', 'GRUE01', 'SN-5', 'A'), (6, 'C001', 'Dupont SA', 'GRUE01', 'SN-6', 'A')",
+                "INSERT INTO OCTR (ContractID, CstmrCode, CstmrName, StartDate, EndDate, Status, CntrcType, SrvcType, U_TypeLoc) VALUES (9, 'C001', 'Dupont SA', '20220101', '20241231', 'T', 'S', 'R', 'L'), (12, 'C001', 'Dupont SA', '20250101', '20261231', 'A', 'S', 'R', 'L')",
+                "INSERT INTO CTR1 (ContractID, Line, ItemCode, InternalSN, InsID) VALUES (9, 1, 'GRUE01', 'SN-5', 5), (12, 1, 'GRUE01', 'SN-5', 5), (12, 2, 'GRUE01', 'SN-6', 6)"))
+                a.Run("menu 3591", "menu 1291", "click 60150 MG2S_CtCd", "click MG2S_SelModCont Matrix Fichier 1", "click MG2S_SelModCont bOk", "close 60150",
+                      "menu MG2S_NorneFen_AssREST", "select MG2S_FAssRES cTypeSelec C", "click MG2S_FAssRES gSelection Contrat 1", "click MG2S_FAssRES bSuivant", "click MG2S_FAssRES bSuivant", "1",
+                      "click MG2S_SelModCont Matrix Fichier 1", "click MG2S_SelModCont bOk", "quit")
+                Assert.Equal(2, Directory.GetFiles(Path.Combine(root, "avenants"), "Av_restitutionContrat_C001_*.doc").Length)
+                Assert.Equal("Av_restitutionContrat_C001_FE6", a.Scalar("SELECT SUBSTR(FileName, 1, 30) FROM ATC1 INNER JOIN OCTR ON OCTR.AtcEntry=ATC1.AbsEntry WHERE ContractID=12"))
+            End Using
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FusionWord_WritesAForeachBlockOncePerRow_AndFieldsFromTheFirstRow()
         Dim file As String = Path.GetTempFileName()
         IO.File.WriteAllText(file, "<OCRD.CardName> : <FOREACH:CTR1>[<CTR1.InternalSN> <OCRD.CardCode>]</FOREACH> <CTR1.InternalSN> <OCRD.Absent> <NONE.X>")
